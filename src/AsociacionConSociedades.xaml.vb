@@ -1,0 +1,6 @@
+Imports tsWPF
+
+Partial Public Class ucSociedad
+    Inherits tsUserControl
+
+End Class

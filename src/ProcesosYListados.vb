@@ -1,0 +1,7 @@
+''' <summary>
+''' This declaration adds no members.
+''' </summary>
+Public Class ProcesosYListados
+
+
+End Class
