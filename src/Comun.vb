@@ -6,6 +6,7 @@ Imports System.Windows
 Imports tsWPF
 
 Public Class Comun
+    Inherits tsWPF.Comun
     Friend Shared dcfg As New tsl5.Datos.DatosConfiguracionCliente
     Friend Shared dcn As New tsl5.Datos.DatosConexionCliente
     Friend Shared Property RutaTemporal As String

@@ -1,0 +1,89 @@
+' Compile-level stand-in for DevExpress data and utility types (DevExpress.Data, DevExpress.Data.Filtering, DevExpress.Utils, DevExpress.XtraEditors.DXErrorProvider): only the types and members that VelreRex
+' and its libraries use; members keep state, events can be raised, nothing else.
+
+Namespace DevExpress.Data
+    Public Enum ColumnSortOrder
+        None
+        Ascending
+        Descending
+    End Enum
+    Public Enum SummaryItemType
+        Sum
+        Min
+        Max
+        Count
+        Average
+        Custom
+        None
+    End Enum
+    Public Enum UnboundColumnType
+        Bound
+        [Integer]
+        [Decimal]
+        DateTime
+        [String]
+        [Boolean]
+        [Object]
+    End Enum
+    Public Enum ColumnSortMode
+        [Default]
+        Value
+        DisplayText
+        Custom
+    End Enum
+End Namespace
+
+Namespace DevExpress.Data.Filtering
+    Public Enum FilterCondition
+        [Default]
+        Contains
+        StartsWith
+        [Like]
+        Equals
+    End Enum
+    Public Class CriteriaOperator
+        Public Property Text As String
+        Public Shared Function Parse(criteria As String, ParamArray parameters As Object()) As CriteriaOperator
+            Return New CriteriaOperator() With {.Text = criteria}
+        End Function
+        Public Shared Overloads Function ToString(criteria As CriteriaOperator) As String
+            Return If(criteria Is Nothing, Nothing, criteria.Text)
+        End Function
+        Public Overrides Function ToString() As String
+            Return Text
+        End Function
+    End Class
+End Namespace
+
+Namespace DevExpress.Utils
+    Public Enum DefaultBoolean
+        [True]
+        [False]
+        [Default]
+    End Enum
+    Public Enum HorzAlignment
+        [Default]
+        Near
+        Center
+        Far
+    End Enum
+End Namespace
+
+Namespace DevExpress.XtraEditors.DXErrorProvider
+    Public Enum ErrorType
+        None
+        [Default]
+        Information
+        Warning
+        Critical
+        User1
+        User2
+        User3
+        User4
+        User5
+        User6
+        User7
+        User8
+        User9
+    End Enum
+End Namespace

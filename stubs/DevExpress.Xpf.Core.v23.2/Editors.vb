@@ -1,0 +1,838 @@
+' Compile-level stand-in for DevExpress editors (DevExpress.Xpf.Editors, .Validation): only the types and members that VelreRex
+' and its libraries use; members keep state, events can be raised, nothing else.
+
+Namespace DevExpress.Xpf.Editors
+    Public Class BaseEdit
+        Inherits Control
+        Public Shared ReadOnly EditValueProperty As DependencyProperty = DependencyProperty.Register("EditValue", GetType(Object), GetType(BaseEdit))
+        Public Property EditValue As Object
+            Get
+                Return CType(GetValue(EditValueProperty), Object)
+            End Get
+            Set(value As Object)
+                SetValue(EditValueProperty, value)
+            End Set
+        End Property
+        Public Shared ReadOnly IsReadOnlyProperty As DependencyProperty = DependencyProperty.Register("IsReadOnly", GetType(Boolean), GetType(BaseEdit))
+        Public Property IsReadOnly As Boolean
+            Get
+                Return CType(GetValue(IsReadOnlyProperty), Boolean)
+            End Get
+            Set(value As Boolean)
+                SetValue(IsReadOnlyProperty, value)
+            End Set
+        End Property
+        Public Shared ReadOnly NullTextProperty As DependencyProperty = DependencyProperty.Register("NullText", GetType(String), GetType(BaseEdit))
+        Public Property NullText As String
+            Get
+                Return CType(GetValue(NullTextProperty), String)
+            End Get
+            Set(value As String)
+                SetValue(NullTextProperty, value)
+            End Set
+        End Property
+        Public Shared ReadOnly ShowBorderProperty As DependencyProperty = DependencyProperty.Register("ShowBorder", GetType(Boolean), GetType(BaseEdit), New PropertyMetadata(True))
+        Public Property ShowBorder As Boolean
+            Get
+                Return CType(GetValue(ShowBorderProperty), Boolean)
+            End Get
+            Set(value As Boolean)
+                SetValue(ShowBorderProperty, value)
+            End Set
+        End Property
+        Public Shared ReadOnly StyleSettingsProperty As DependencyProperty = DependencyProperty.Register("StyleSettings", GetType(BaseEditStyleSettings), GetType(BaseEdit))
+        Public Property StyleSettings As BaseEditStyleSettings
+            Get
+                Return CType(GetValue(StyleSettingsProperty), BaseEditStyleSettings)
+            End Get
+            Set(value As BaseEditStyleSettings)
+                SetValue(StyleSettingsProperty, value)
+            End Set
+        End Property
+        Public Property ValidateOnTextInput As Boolean = True
+        Public Property ValidateOnEnterKeyPressed As Boolean
+        Public Property InvalidValueBehavior As InvalidValueBehavior
+        Public Property DisplayFormatString As String
+        Public Property ShowNullText As Boolean = True
+        Public Property AllowNullInput As Boolean = True
+        Public Property NullValue As Object
+        Public Property EditTemplate As ControlTemplate
+        Public Property DisplayTemplate As ControlTemplate
+        Public Property EditMode As EditMode
+        Public Property Header As Object
+        Public Property Label As Object
+        Public Property LabelPosition As Dock
+        Public Property MenuCustomizations As Object
+        Public Property ShowErrorToolTip As Boolean = True
+        Public Property ValidationError As BaseValidationError
+        Public Property HasValidationError As Boolean
+        Public Property AcceptsIllegalValue As Boolean
+        Public Property EditCore As Control
+        Public ReadOnly Property DisplayText As String = ""
+        Public Event EditValueChanged As EditValueChangedEventHandler
+        Public Event EditValueChanging As EditValueChangingEventHandler
+        Public Event Validate As ValidationEventHandler
+        Public Function DoValidate() As Boolean
+            Return True
+        End Function
+        Public Sub ClearError()
+        End Sub
+        Public Sub SetInplaceEditingProvider(provider As Object)
+        End Sub
+    End Class
+    Public Class TextEditBase
+        Inherits BaseEdit
+        Public Shared ReadOnly TextProperty As DependencyProperty = DependencyProperty.Register("Text", GetType(String), GetType(TextEditBase))
+        Public Property Text As String
+            Get
+                Return CType(GetValue(TextProperty), String)
+            End Get
+            Set(value As String)
+                SetValue(TextProperty, value)
+            End Set
+        End Property
+        Public Property MaxLength As Integer
+        Public Property TextWrapping As TextWrapping
+        Public Property AcceptsReturn As Boolean
+        Public Property AcceptsTab As Boolean
+        Public Property CharacterCasing As CharacterCasing
+        Public Property HorizontalScrollBarVisibility As ScrollBarVisibility
+        Public Property VerticalScrollBarVisibility As ScrollBarVisibility
+        Public Property SelectionStart As Integer
+        Public Property SelectionLength As Integer
+        Public Property SelectedText As String
+        Public Property CaretIndex As Integer
+        Public Property ShowValidationIcon As Boolean = True
+        Public Property SelectAllOnGotFocus As Boolean
+        Public Property SelectAllOnFocus As Boolean
+        Public Property SelectAllOnMouseUp As Boolean
+        Public Sub SelectAll()
+        End Sub
+        Public Sub [Select](start As Integer, length As Integer)
+        End Sub
+    End Class
+    Public Class TextEdit
+        Inherits TextEditBase
+        Public Shared ReadOnly MaskProperty As DependencyProperty = DependencyProperty.Register("Mask", GetType(String), GetType(TextEdit))
+        Public Property Mask As String
+            Get
+                Return CType(GetValue(MaskProperty), String)
+            End Get
+            Set(value As String)
+                SetValue(MaskProperty, value)
+            End Set
+        End Property
+        Public Shared ReadOnly MinLinesProperty As DependencyProperty = DependencyProperty.Register("MinLines", GetType(Integer), GetType(TextEdit), New PropertyMetadata(1))
+        Public Property MinLines As Integer
+            Get
+                Return CType(GetValue(MinLinesProperty), Integer)
+            End Get
+            Set(value As Integer)
+                SetValue(MinLinesProperty, value)
+            End Set
+        End Property
+        Public Property MaskType As MaskType
+        Public Property MaskUseAsDisplayFormat As Boolean
+        Public Property UseMaskAsDisplayFormat As Boolean
+        Public Property MaskCulture As System.Globalization.CultureInfo
+        Public Property MaskShowPlaceHolders As Boolean = True
+        Public Property MaskSaveLiteral As Boolean = True
+        Public Property MaskPlaceHolder As Char = "_"c
+        Public Property MaskAutoComplete As AutoCompleteType
+        Public Property AutoHeight As Boolean
+        Public Property IsTextEditable As Boolean = True
+        Public Property MaxLines As Integer
+    End Class
+    <ContentProperty("Buttons")>
+    Public Class ButtonEdit
+        Inherits TextEdit
+        Public Shared ReadOnly ShowTextProperty As DependencyProperty = DependencyProperty.Register("ShowText", GetType(Boolean), GetType(ButtonEdit), New PropertyMetadata(True))
+        Public Property ShowText As Boolean
+            Get
+                Return CType(GetValue(ShowTextProperty), Boolean)
+            End Get
+            Set(value As Boolean)
+                SetValue(ShowTextProperty, value)
+            End Set
+        End Property
+        Public ReadOnly Property Buttons As ButtonInfoCollection = New ButtonInfoCollection()
+        Public Property AllowDefaultButton As Boolean?
+        Public Property ShowTextEditor As Boolean = True
+        Public Property ShowTouchUI As Boolean
+        Public Property NullValueButtonPlacement As EditorPlacement?
+        Public Event DefaultButtonClick As RoutedEventHandler
+    End Class
+    Public Class PopupBaseEdit
+        Inherits ButtonEdit
+        Public Property PopupWidth As Double = Double.NaN
+        Public Property PopupHeight As Double = Double.NaN
+        Public Property PopupMaxHeight As Double = Double.PositiveInfinity
+        Public Property PopupMinWidth As Double
+        Public Property PopupMaxWidth As Double = Double.PositiveInfinity
+        Public Property ShowSizeGrip As Boolean = True
+        Public Property IsPopupOpen As Boolean
+        Public Property IsPopupAutoWidth As Boolean = True
+        Public Property PopupSizeMode As PopupSizeMode
+        Public Property PopupContainerStyle As Style
+        Public Property PopupContainerTemplate As ControlTemplate
+        Public Property PopupContentTemplate As ControlTemplate
+        Public Property PopupFooterButtons As PopupFooterButtons?
+        Public Event PopupOpening As OpenPopupEventHandler
+        Public Event PopupOpened As RoutedEventHandler
+        Public Event PopupClosing As ClosingPopupEventHandler
+        Public Event PopupClosed As ClosePopupEventHandler
+        Public Sub ShowPopup()
+            IsPopupOpen = True
+        End Sub
+        Public Sub ClosePopup()
+            IsPopupOpen = False
+        End Sub
+    End Class
+    Public Class LookUpEditBase
+        Inherits PopupBaseEdit
+        Public Shared ReadOnly ItemsSourceProperty As DependencyProperty = DependencyProperty.Register("ItemsSource", GetType(Object), GetType(LookUpEditBase))
+        Public Property ItemsSource As Object
+            Get
+                Return CType(GetValue(ItemsSourceProperty), Object)
+            End Get
+            Set(value As Object)
+                SetValue(ItemsSourceProperty, value)
+            End Set
+        End Property
+        Public Shared ReadOnly SelectedItemProperty As DependencyProperty = DependencyProperty.Register("SelectedItem", GetType(Object), GetType(LookUpEditBase))
+        Public Property SelectedItem As Object
+            Get
+                Return CType(GetValue(SelectedItemProperty), Object)
+            End Get
+            Set(value As Object)
+                SetValue(SelectedItemProperty, value)
+            End Set
+        End Property
+        Public Shared ReadOnly SelectedIndexProperty As DependencyProperty = DependencyProperty.Register("SelectedIndex", GetType(Integer), GetType(LookUpEditBase), New PropertyMetadata(-1))
+        Public Property SelectedIndex As Integer
+            Get
+                Return CType(GetValue(SelectedIndexProperty), Integer)
+            End Get
+            Set(value As Integer)
+                SetValue(SelectedIndexProperty, value)
+            End Set
+        End Property
+        Public Property DisplayMember As String
+        Public Property ValueMember As String
+        Public Property AutoComplete As Boolean
+        Public Property ImmediatePopup As Boolean
+        Public Property IncrementalFiltering As Boolean?
+        Public Property IncrementalFilteringMode As IncrementalFilteringMode
+        Public Property FilterCondition As DevExpress.Data.Filtering.FilterCondition?
+        Public Property IsSynchronizedWithCurrentItem As Boolean
+        Public Property AllowSpinOnMouseWheel As Boolean = True
+        Public Property SeparatorString As String = ", "
+        Public Property ItemTemplate As DataTemplate
+        Public Property ItemContainerStyle As Style
+        Public Property ShowCustomItems As Boolean?
+        Public Property AllowEditing As Boolean = True
+        Public Property IsTextEditMode As Boolean
+        Public Property DropDownRows As Integer
+        Public Property AllowItemHighlighting As Boolean
+        Public Property ApplyItemTemplateToSelectedItem As Boolean
+        Public Property DxValueConverter As IValueConverter
+        Public Property TextBoxStyle As Style
+        Public Property AllowRejectUnknownValues As Boolean
+        Public ReadOnly Property Items As ListItemCollection = New ListItemCollection()
+        Public ReadOnly Property SelectedItems As ObservableCollection(Of Object) = New ObservableCollection(Of Object)()
+        Public Event ProcessNewValue As ProcessNewValueEventHandler
+        Public Event SelectedIndexChanged As RoutedEventHandler
+        Public Function GetItemFromValue(value As Object) As Object
+            Return Nothing
+        End Function
+        Public Sub RefreshItems()
+        End Sub
+    End Class
+    Public Class ComboBoxEdit
+        Inherits LookUpEditBase
+        Public Property SelectionMode As SelectionMode
+    End Class
+    Public Class ListItemCollection
+        Inherits ObservableCollection(Of Object)
+    End Class
+    Public Class ComboBoxEditItem
+        Inherits ContentControl
+        Public Property IsSelected As Boolean
+    End Class
+    Public Class DateEdit
+        Inherits PopupBaseEdit
+        Public Shared ReadOnly DateTimeProperty As DependencyProperty = DependencyProperty.Register("DateTime", GetType(DateTime), GetType(DateEdit))
+        Public Property DateTime As DateTime
+            Get
+                Return CType(GetValue(DateTimeProperty), DateTime)
+            End Get
+            Set(value As DateTime)
+                SetValue(DateTimeProperty, value)
+            End Set
+        End Property
+        Public Property MinValue As DateTime?
+        Public Property MaxValue As DateTime?
+        Public Property ShowToday As Boolean = True
+        Public Property ShowClearButton As Boolean = True
+        Public Property ShowWeekNumbers As Boolean
+        Public Property AllowRoundOutOfRangeValue As Boolean
+    End Class
+    Public Class SpinEdit
+        Inherits ButtonEdit
+        Public Shared ReadOnly ValueProperty As DependencyProperty = DependencyProperty.Register("Value", GetType(Decimal), GetType(SpinEdit))
+        Public Property Value As Decimal
+            Get
+                Return CType(GetValue(ValueProperty), Decimal)
+            End Get
+            Set(value As Decimal)
+                SetValue(ValueProperty, value)
+            End Set
+        End Property
+        Public Property MinValue As Decimal?
+        Public Property MaxValue As Decimal?
+        Public Property Increment As Decimal = 1D
+        Public Property IsFloatValue As Boolean
+        Public Property AllowRoundOutOfRangeValue As Boolean
+        Public Event Spin As SpinEventHandler
+    End Class
+    Public Class MemoEdit
+        Inherits PopupBaseEdit
+        Public Property MemoTextWrapping As TextWrapping
+        Public Property MemoAcceptsReturn As Boolean = True
+        Public Property MemoAcceptsTab As Boolean
+        Public Property ShowIcon As Boolean = True
+        Public Property MemoVerticalScrollBarVisibility As ScrollBarVisibility
+        Public Property MemoHorizontalScrollBarVisibility As ScrollBarVisibility
+    End Class
+    Public Class PasswordBoxEdit
+        Inherits TextEditBase
+        Public Shared ReadOnly PasswordProperty As DependencyProperty = DependencyProperty.Register("Password", GetType(String), GetType(PasswordBoxEdit))
+        Public Property Password As String
+            Get
+                Return CType(GetValue(PasswordProperty), String)
+            End Get
+            Set(value As String)
+                SetValue(PasswordProperty, value)
+            End Set
+        End Property
+        Public Property PasswordChar As Char = "*"c
+        Public Property ShowCapsLockWarningToolTip As Boolean
+        Public Property ShowPasswordButtonVisibility As Visibility
+        Public Event PasswordChanged As RoutedEventHandler
+    End Class
+    Public Class CheckEdit
+        Inherits BaseEdit
+        Public Shared ReadOnly IsCheckedProperty As DependencyProperty = DependencyProperty.Register("IsChecked", GetType(Boolean?), GetType(CheckEdit), New PropertyMetadata(CType(False, Boolean?)))
+        Public Property IsChecked As Boolean?
+            Get
+                Return CType(GetValue(IsCheckedProperty), Boolean?)
+            End Get
+            Set(value As Boolean?)
+                SetValue(IsCheckedProperty, value)
+            End Set
+        End Property
+        Public Shared ReadOnly ContentProperty As DependencyProperty = DependencyProperty.Register("Content", GetType(Object), GetType(CheckEdit))
+        Public Property Content As Object
+            Get
+                Return CType(GetValue(ContentProperty), Object)
+            End Get
+            Set(value As Object)
+                SetValue(ContentProperty, value)
+            End Set
+        End Property
+        Public Property IsThreeState As Boolean
+        Public Property ContentTemplate As DataTemplate
+        Public Property CheckEditBoxStyle As Style
+        Public Property Command As ICommand
+        Public Property CommandParameter As Object
+        Public Event Checked As RoutedEventHandler
+        Public Event Unchecked As RoutedEventHandler
+        Public Event Indeterminate As RoutedEventHandler
+    End Class
+    Public Class ListBoxEdit
+        Inherits BaseEdit
+        Public Shared ReadOnly ItemsSourceProperty As DependencyProperty = DependencyProperty.Register("ItemsSource", GetType(Object), GetType(ListBoxEdit))
+        Public Property ItemsSource As Object
+            Get
+                Return CType(GetValue(ItemsSourceProperty), Object)
+            End Get
+            Set(value As Object)
+                SetValue(ItemsSourceProperty, value)
+            End Set
+        End Property
+        Public Shared ReadOnly SelectedItemProperty As DependencyProperty = DependencyProperty.Register("SelectedItem", GetType(Object), GetType(ListBoxEdit))
+        Public Property SelectedItem As Object
+            Get
+                Return CType(GetValue(SelectedItemProperty), Object)
+            End Get
+            Set(value As Object)
+                SetValue(SelectedItemProperty, value)
+            End Set
+        End Property
+        Public Shared ReadOnly SelectedIndexProperty As DependencyProperty = DependencyProperty.Register("SelectedIndex", GetType(Integer), GetType(ListBoxEdit), New PropertyMetadata(-1))
+        Public Property SelectedIndex As Integer
+            Get
+                Return CType(GetValue(SelectedIndexProperty), Integer)
+            End Get
+            Set(value As Integer)
+                SetValue(SelectedIndexProperty, value)
+            End Set
+        End Property
+        Public Property DisplayMember As String
+        Public Property ValueMember As String
+        Public Property SelectionMode As SelectionMode
+        Public Property AllowMultipleSelection As Boolean
+        Public Property ItemTemplate As DataTemplate
+        Public Property ItemsPanel As ItemsPanelTemplate
+        Public ReadOnly Property Items As ListItemCollection = New ListItemCollection()
+        Public ReadOnly Property SelectedItems As ObservableCollection(Of Object) = New ObservableCollection(Of Object)()
+        Public Event SelectedIndexChanged As RoutedEventHandler
+        Public Sub SelectAll()
+        End Sub
+        Public Sub UnSelectAll()
+        End Sub
+    End Class
+    Public Class ImageEdit
+        Inherits BaseEdit
+        Public Shared ReadOnly SourceProperty As DependencyProperty = DependencyProperty.Register("Source", GetType(ImageSource), GetType(ImageEdit))
+        Public Property Source As ImageSource
+            Get
+                Return CType(GetValue(SourceProperty), ImageSource)
+            End Get
+            Set(value As ImageSource)
+                SetValue(SourceProperty, value)
+            End Set
+        End Property
+        Public Property NullImageSource As ImageSource
+        Public Property ShowMenu As Boolean = True
+        Public Property Stretch As Stretch = Stretch.Uniform
+        Public Property MenuTemplate As ControlTemplate
+        Public Property ShowLoadDialogOnClickMode As ShowLoadDialogOnClickMode
+        Public Property ShowMenuMode As ShowMenuMode
+        Public Property ImageEffect As System.Windows.Media.Effects.Effect
+        Public Event ImageChanged As RoutedEventHandler
+        Public Sub Clear()
+        End Sub
+        Public Sub Load()
+        End Sub
+        Public Sub Save()
+        End Sub
+    End Class
+    Public Enum ShowLoadDialogOnClickMode
+        Auto
+        Always
+        Never
+        Empty
+    End Enum
+    Public Enum ShowMenuMode
+        Hover
+        Always
+    End Enum
+    Public Class ImageEditToolButton
+        Inherits Button
+        Public Property ExecuteCommandOnClick As Boolean
+    End Class
+    Public Class ColorEdit
+        Inherits BaseEdit
+        Public Shared ReadOnly ColorProperty As DependencyProperty = DependencyProperty.Register("Color", GetType(Color), GetType(ColorEdit))
+        Public Property Color As Color
+            Get
+                Return CType(GetValue(ColorProperty), Color)
+            End Get
+            Set(value As Color)
+                SetValue(ColorProperty, value)
+            End Set
+        End Property
+        Public Property ShowDefaultColorButton As Boolean = True
+        Public Property ShowNoColorButton As Boolean
+        Public Property ShowMoreColorsButton As Boolean = True
+        Public Property DefaultColor As Color
+    End Class
+    Public Class PopupColorEdit
+        Inherits PopupBaseEdit
+        Public Shared ReadOnly ColorProperty As DependencyProperty = DependencyProperty.Register("Color", GetType(Color), GetType(PopupColorEdit))
+        Public Property Color As Color
+            Get
+                Return CType(GetValue(ColorProperty), Color)
+            End Get
+            Set(value As Color)
+                SetValue(ColorProperty, value)
+            End Set
+        End Property
+    End Class
+    Public Class RangeBaseEdit
+        Inherits BaseEdit
+        Public Shared ReadOnly ValueProperty As DependencyProperty = DependencyProperty.Register("Value", GetType(Double), GetType(RangeBaseEdit))
+        Public Property Value As Double
+            Get
+                Return CType(GetValue(ValueProperty), Double)
+            End Get
+            Set(value As Double)
+                SetValue(ValueProperty, value)
+            End Set
+        End Property
+        Public Property Minimum As Double
+        Public Property Maximum As Double = 100.0
+        Public Property SmallStep As Double = 1.0
+        Public Property LargeStep As Double = 10.0
+    End Class
+    Public Class ProgressBarEdit
+        Inherits RangeBaseEdit
+        Public Property IsPercent As Boolean
+        Public Property ContentDisplayMode As ContentDisplayMode
+    End Class
+    Public Enum ContentDisplayMode
+        None
+        Value
+        Content
+    End Enum
+    Public Class TrackBarEdit
+        Inherits RangeBaseEdit
+    End Class
+    Public Class SearchControl
+        Inherits Control
+        Public Shared ReadOnly SearchTextProperty As DependencyProperty = DependencyProperty.Register("SearchText", GetType(String), GetType(SearchControl))
+        Public Property SearchText As String
+            Get
+                Return CType(GetValue(SearchTextProperty), String)
+            End Get
+            Set(value As String)
+                SetValue(SearchTextProperty, value)
+            End Set
+        End Property
+        Public Property NullText As String
+        Public Property ShowMRUButton As Boolean
+        Public Property ShowFindButton As Boolean
+        Public Property ShowClearButton As Boolean = True
+        Public Property FilterCriteria As DevExpress.Data.Filtering.CriteriaOperator
+    End Class
+    Public Class ButtonInfoBase
+        Inherits FrameworkContentElement
+        Public Shared ReadOnly VisibilityProperty As DependencyProperty = DependencyProperty.Register("Visibility", GetType(Visibility), GetType(ButtonInfoBase))
+        Public Property Visibility As Visibility
+            Get
+                Return CType(GetValue(VisibilityProperty), Visibility)
+            End Get
+            Set(value As Visibility)
+                SetValue(VisibilityProperty, value)
+            End Set
+        End Property
+        Public Shared ReadOnly PaddingProperty As DependencyProperty = DependencyProperty.Register("Padding", GetType(Thickness), GetType(ButtonInfoBase))
+        Public Property Padding As Thickness
+            Get
+                Return CType(GetValue(PaddingProperty), Thickness)
+            End Get
+            Set(value As Thickness)
+                SetValue(PaddingProperty, value)
+            End Set
+        End Property
+        Public Shared ReadOnly GlyphKindProperty As DependencyProperty = DependencyProperty.Register("GlyphKind", GetType(GlyphKind), GetType(ButtonInfoBase))
+        Public Property GlyphKind As GlyphKind
+            Get
+                Return CType(GetValue(GlyphKindProperty), GlyphKind)
+            End Get
+            Set(value As GlyphKind)
+                SetValue(GlyphKindProperty, value)
+            End Set
+        End Property
+        Public Shared ReadOnly GlyphWidthProperty As DependencyProperty = DependencyProperty.Register("GlyphWidth", GetType(Double), GetType(ButtonInfoBase), New PropertyMetadata(Double.NaN))
+        Public Property GlyphWidth As Double
+            Get
+                Return CType(GetValue(GlyphWidthProperty), Double)
+            End Get
+            Set(value As Double)
+                SetValue(GlyphWidthProperty, value)
+            End Set
+        End Property
+        Public Shared ReadOnly GlyphHeightProperty As DependencyProperty = DependencyProperty.Register("GlyphHeight", GetType(Double), GetType(ButtonInfoBase), New PropertyMetadata(Double.NaN))
+        Public Property GlyphHeight As Double
+            Get
+                Return CType(GetValue(GlyphHeightProperty), Double)
+            End Get
+            Set(value As Double)
+                SetValue(GlyphHeightProperty, value)
+            End Set
+        End Property
+        Public Property IsDefaultButton As Boolean
+        Public Property IsLeft As Boolean
+        Public Property Width As Double = Double.NaN
+        Public Property Height As Double = Double.NaN
+        Public Property HorizontalContentAlignment As HorizontalAlignment
+        Public Property Margin As Thickness
+    End Class
+    Public Class CommandButtonInfo
+        Inherits ButtonInfoBase
+        Public Shared ReadOnly CommandProperty As DependencyProperty = DependencyProperty.Register("Command", GetType(ICommand), GetType(CommandButtonInfo))
+        Public Property Command As ICommand
+            Get
+                Return CType(GetValue(CommandProperty), ICommand)
+            End Get
+            Set(value As ICommand)
+                SetValue(CommandProperty, value)
+            End Set
+        End Property
+        Public Shared ReadOnly CommandParameterProperty As DependencyProperty = DependencyProperty.Register("CommandParameter", GetType(Object), GetType(CommandButtonInfo))
+        Public Property CommandParameter As Object
+            Get
+                Return CType(GetValue(CommandParameterProperty), Object)
+            End Get
+            Set(value As Object)
+                SetValue(CommandParameterProperty, value)
+            End Set
+        End Property
+        Public Shared ReadOnly ContentProperty As DependencyProperty = DependencyProperty.Register("Content", GetType(Object), GetType(CommandButtonInfo))
+        Public Property Content As Object
+            Get
+                Return CType(GetValue(ContentProperty), Object)
+            End Get
+            Set(value As Object)
+                SetValue(ContentProperty, value)
+            End Set
+        End Property
+        Public Property CommandTarget As IInputElement
+        Public Property Glyph As ImageSource
+        Public Property ContentTemplate As DataTemplate
+        Public Property ClickMode As ClickMode
+        Public Property IsDoubleClickEnabled As Boolean
+        Public Event Click As RoutedEventHandler
+        Public Sub RaiseClick()
+            RaiseEvent Click(Me, New RoutedEventArgs())
+        End Sub
+    End Class
+    Public Class ButtonInfo
+        Inherits CommandButtonInfo
+        Public Property ButtonKind As ButtonKind
+        Public Property IsChecked As Boolean?
+        Public Property GroupName As String
+    End Class
+    Public Class SpinButtonInfo
+        Inherits ButtonInfoBase
+        Public Event SpinUpClick As RoutedEventHandler
+        Public Event SpinDownClick As RoutedEventHandler
+    End Class
+    Public Class ButtonInfoCollection
+        Inherits ObservableCollection(Of ButtonInfoBase)
+    End Class
+    Public Enum ButtonKind
+        Simple
+        Repeat
+        Toggle
+    End Enum
+    Public Enum GlyphKind
+        None
+        User
+        Custom
+        Apply
+        Cancel
+        DropDown
+        Down
+        Edit
+        [Error]
+        Left
+        NextPage
+        Plus
+        Minus
+        PrevPage
+        Redo
+        Refresh
+        Right
+        Search
+        Undo
+        Up
+        Regular
+        Add
+        Clear
+        Info
+        Remove
+        SvgImage_services
+    End Enum
+    Public Enum MaskType
+        None
+        Simple
+        Regular
+        RegEx
+        DateTime
+        DateTimeAdvancingCaret
+        DateOnly
+        DateOnlyAdvancingCaret
+        Numeric
+        TimeSpan
+        TimeSpanAdvancingCaret
+        TimeOnly
+        TimeOnlyAdvancingCaret
+    End Enum
+    Public Enum AutoCompleteType
+        [Default]
+        None
+        Strong
+        Optimistic
+    End Enum
+    Public Enum EditorPlacement
+        None
+        EditBox
+        Popup
+    End Enum
+    Public Enum PopupSizeMode
+        Content
+        Fixed
+    End Enum
+    Public Enum PopupFooterButtons
+        None
+        OkCancel
+        Close
+    End Enum
+    Public Enum IncrementalFilteringMode
+        StartsWith
+        Contains
+    End Enum
+    Public Enum InvalidValueBehavior
+        WaitForValidValue
+        AllowLeaveEditor
+    End Enum
+    Public Enum EditMode
+        Standalone
+        InplaceActive
+        InplaceInactive
+    End Enum
+    Public Class EditValueChangedEventArgs
+        Inherits RoutedEventArgs
+        Public Property OldValue As Object
+        Public Property NewValue As Object
+        Public Sub New(oldValue As Object, newValue As Object)
+            Me.OldValue = oldValue
+            Me.NewValue = newValue
+        End Sub
+        Public Sub New()
+        End Sub
+    End Class
+    Public Class EditValueChangingEventArgs
+        Inherits EditValueChangedEventArgs
+        Public Property IsCancel As Boolean
+    End Class
+    Public Delegate Sub EditValueChangedEventHandler(sender As Object, e As EditValueChangedEventArgs)
+    Public Delegate Sub EditValueChangingEventHandler(sender As Object, e As EditValueChangingEventArgs)
+    Public Class ValidationEventArgs
+        Inherits RoutedEventArgs
+        Public Property Value As Object
+        Public Property IsValid As Boolean = True
+        Public Property ErrorContent As Object
+        Public Property ErrorType As DevExpress.XtraEditors.DXErrorProvider.ErrorType = DevExpress.XtraEditors.DXErrorProvider.ErrorType.Default
+        Public Property Culture As System.Globalization.CultureInfo
+        Public Property UpdateSource As UpdateEditorSource
+        Public Sub SetError(errorContent As Object, Optional errorType As DevExpress.XtraEditors.DXErrorProvider.ErrorType = DevExpress.XtraEditors.DXErrorProvider.ErrorType.Default)
+            IsValid = False
+            Me.ErrorContent = errorContent
+            Me.ErrorType = errorType
+        End Sub
+    End Class
+    Public Enum UpdateEditorSource
+        DoValidate
+        EnterKeyPressed
+        LostFocus
+        TextInput
+        ValueChanging
+    End Enum
+    Public Delegate Sub ValidationEventHandler(sender As Object, e As ValidationEventArgs)
+    Public Class BaseValidationError
+        Public Property ErrorContent As Object
+        Public Property ErrorType As DevExpress.XtraEditors.DXErrorProvider.ErrorType
+        Public Property Exception As Exception
+    End Class
+    Public Class ProcessNewValueEventArgs
+        Inherits RoutedEventArgs
+        Public Property DisplayText As String
+    End Class
+    Public Delegate Sub ProcessNewValueEventHandler(sender As DependencyObject, e As ProcessNewValueEventArgs)
+    Public Class OpenPopupEventArgs
+        Inherits RoutedEventArgs
+        Public Property Cancel As Boolean
+    End Class
+    Public Delegate Sub OpenPopupEventHandler(sender As Object, e As OpenPopupEventArgs)
+    Public Class ClosingPopupEventArgs
+        Inherits RoutedEventArgs
+        Public Property Cancel As Boolean
+        Public Property EditValue As Object
+    End Class
+    Public Delegate Sub ClosingPopupEventHandler(sender As Object, e As ClosingPopupEventArgs)
+    Public Class ClosePopupEventArgs
+        Inherits RoutedEventArgs
+        Public Property CloseMode As PopupCloseMode
+        Public Property EditValue As Object
+    End Class
+    Public Delegate Sub ClosePopupEventHandler(sender As Object, e As ClosePopupEventArgs)
+    Public Enum PopupCloseMode
+        Normal
+        Cancel
+    End Enum
+    Public Class SpinEventArgs
+        Inherits RoutedEventArgs
+        Public Property IsSpinUp As Boolean
+    End Class
+    Public Delegate Sub SpinEventHandler(sender As Object, e As SpinEventArgs)
+    Public Class BaseEditStyleSettings
+        Inherits DependencyObject
+    End Class
+    Public Class TextEditStyleSettings
+        Inherits BaseEditStyleSettings
+    End Class
+    Public Class MultilineTextEditStyleSettings
+        Inherits TextEditStyleSettings
+        Public Property AcceptsTab As Boolean
+        Public Property AllowAcceptReturn As Boolean
+        Public Property TextWrapping As TextWrapping
+        Public Property HorizontalScrollBarVisibility As ScrollBarVisibility
+        Public Property VerticalScrollBarVisibility As ScrollBarVisibility
+    End Class
+    Public Class ButtonEditStyleSettings
+        Inherits TextEditStyleSettings
+        Public Property IsTextEditable As Boolean = True
+    End Class
+    Public Class PopupBaseEditStyleSettings
+        Inherits ButtonEditStyleSettings
+    End Class
+    Public Class ComboBoxStyleSettings
+        Inherits PopupBaseEditStyleSettings
+    End Class
+    Public Class CheckedComboBoxStyleSettings
+        Inherits ComboBoxStyleSettings
+    End Class
+    Public Class RadioComboBoxStyleSettings
+        Inherits ComboBoxStyleSettings
+    End Class
+    Public Class TokenComboBoxStyleSettings
+        Inherits ComboBoxStyleSettings
+    End Class
+    Public Class ListBoxEditStyleSettings
+        Inherits BaseEditStyleSettings
+    End Class
+    Public Class CheckedListBoxEditStyleSettings
+        Inherits ListBoxEditStyleSettings
+    End Class
+    Public Class RadioListBoxEditStyleSettings
+        Inherits ListBoxEditStyleSettings
+    End Class
+    <MarkupExtensionReturnType(GetType(IEnumerable))>
+    Public Class EnumItemsSourceExtension
+        Inherits MarkupExtension
+        Public Property EnumType As Type
+        Public Property UseNumericEnumValue As Boolean
+        Public Property SplitNames As Boolean = True
+        Public Property NameConverter As IValueConverter
+        Public Overrides Function ProvideValue(serviceProvider As IServiceProvider) As Object
+            Return Nothing
+        End Function
+    End Class
+    Public Class CommandBindingExtension
+        Inherits MarkupExtension
+        Public Property Command As Object
+        Public Property CommandParameter As Object
+        Public Overrides Function ProvideValue(serviceProvider As IServiceProvider) As Object
+            Return Nothing
+        End Function
+    End Class
+End Namespace
+
+Namespace DevExpress.Xpf.Editors.Validation
+    Public Class ValidationHelper
+    End Class
+End Namespace

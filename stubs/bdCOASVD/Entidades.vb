@@ -1,0 +1,2229 @@
+' Working replacement of bdCOASVD's entity classes (POCO, mapped by EF 5's DbModelBuilder to the
+' tables and views of the same name), written from their uses in VelreRex. Generated layout: one class
+' per entity, its key, scalar columns, and navigation properties (Overridable for lazy loading).
+Namespace bdCOASVD
+
+    Partial Public Class acciones
+        <Key>
+        Public Property idAccion As Integer
+        Public Property Accion As String
+        Public Property FechaHoraProgramado As Date
+        Public Property idUsuario As Integer
+        Public Property Parametros As String
+    End Class
+
+    Partial Public Class actualizacioneshp
+        <Key>
+        Public Property idActualizacion As Integer
+        Public Property Aplicacion As String
+        Public Property Codigo As String
+        Public Property FechaActualizacion As Date
+        Public Property idAplicacion As Integer
+        Public Property Parametros As String
+        Public Property Procesado As Boolean
+        Public Property Tipo As Integer
+    End Class
+
+    Partial Public Class Agrupaciones
+        <Key>
+        Public Property idAgrupacion As Integer
+        Public Property FechaAlta As Date
+        Public Property FechaBaja As Nullable(Of Date)
+        Public Property Nombre As String
+    End Class
+
+    Partial Public Class apuntes
+        <Key>
+        Public Property idApunte As Integer
+        <ForeignKey("idAsiento")>
+        Public Overridable Property asientos As asientos
+        Public Property Concepto As String
+        Public Property Conciliado As Boolean
+        <ForeignKey("idCuenta")>
+        Public Overridable Property cuentas As cuentas
+        Public Property Debe As Decimal
+        Public Property DebeAnterior As Decimal
+        <NotMapped>
+        Public Property DescripcionCuentaTmp As String
+        Public Property Haber As Decimal
+        Public Property HaberAnterior As Decimal
+        Public Property idAsiento As Integer
+        Public Property idConciliacion As Nullable(Of Integer)
+        Public Property idCuenta As Integer
+        <NotMapped>
+        Public Property NumeroCuentaTmp As String
+        Public Property Saldo As Decimal
+    End Class
+
+    Partial Public Class apuntesmodelo
+        <Key>
+        Public Property idApunteModelo As Integer
+        <ForeignKey("idAsientoModelo")>
+        Public Overridable Property asientosmodelos As asientosmodelos
+        Public Property Concepto As String
+        Public Property Debe As Decimal
+        Public Property Haber As Decimal
+        Public Property idAsientoModelo As Nullable(Of Integer)
+        Public Property NumeroCuenta As String
+    End Class
+
+    Partial Public Class archivosadjuntosci
+        <Key>
+        Public Property idArchivo As Integer
+        <ForeignKey("idComunicacion")>
+        Public Overridable Property comunicacionesinternas As comunicacionesinternas
+        Public Property Descripcion As String
+        <NotMapped>
+        Public Property FicheroOriginal_TMP As Byte()
+        Public Property idComunicacion As Nullable(Of Integer)
+        Public Property NombreArchivo As String
+        <NotMapped>
+        Public Property NombreFicheroOriginalAleatorio_TMP As String
+        Public Property SHA256 As String
+        Public Property Tipo As Integer
+    End Class
+
+    Partial Public Class archivosadjuntosre
+        <Key>
+        Public Property idArchivo As Integer
+        Public Property Descripcion As String
+        <NotMapped>
+        Public Property FicheroOriginal_TMP As Byte()
+        <NotMapped>
+        Public Property FicheroSellado_TMP As Byte()
+        Public Property idRegistroEntrada As Integer
+        Public Property NombreArchivo As String
+        <NotMapped>
+        Public Property NombreFicheroOriginalAleatorio_TMP As String
+        <NotMapped>
+        Public Property NombreFicheroSelladoAleatorio_TMP As String
+        <ForeignKey("idRegistroEntrada")>
+        Public Overridable Property RegistroEntrada As RegistroEntrada
+        Public Property SHA256 As String
+        Public Property Tipo As Integer
+    End Class
+
+    Partial Public Class ArqInter
+        <Key>
+        Public Property idArqInter As Integer
+        <ForeignKey("idDocumento")>
+        Public Overridable Property Documentos As Documentos
+        <ForeignKey("idEntidad")>
+        Public Overridable Property Entidades As Entidades
+        Public Property idColegiado As Integer
+        Public Property idDocumento As Integer
+        Public Property idEntidad As Nullable(Of Integer)
+        Public Property idSdad As Integer
+        Public Property idTipoIntervencion As Integer
+        Public Property PorcentajeCOOSS As Decimal
+        Public Property PorcentajeDIREEJEC As Decimal
+        Public Property PorcentajeDIREOBRA As Decimal
+        Public Property PorcentajeESSEBSS As Decimal
+        Public Property PorcentajeFUNICA As Decimal
+        Public Property PorcentajeIntervencion As Decimal
+        Public Property PorcentajePBASICO As Decimal
+        Public Property PorcentajePEJECUCION As Decimal
+        Public Property PorcentajePROYECTO As Decimal
+        Public Property TipoIntervencionHP As String
+    End Class
+
+    Partial Public Class asambleas
+        <Key>
+        Public Property idAsamblea As Integer
+        <InverseProperty("asambleas")>
+        Public Overridable Property delegacionesvotos As ICollection(Of delegacionesvotos) = New HashSet(Of delegacionesvotos)
+        Public Property Descripcion As String
+        Public Property FechaAsamblea As Date
+        Public Property FechaReferencia As Date
+        Public Property HashPlantilla As String
+        Public Property Tipo As Integer
+    End Class
+
+    Partial Public Class asientos
+        <Key>
+        Public Property idAsiento As Integer
+        <InverseProperty("asientos")>
+        Public Overridable Property apuntes As ICollection(Of apuntes) = New HashSet(Of apuntes)
+        <ForeignKey("idEjercicio")>
+        Public Overridable Property ejercicioscontables As ejercicioscontables
+        <InverseProperty("asientos")>
+        Public Overridable Property facturasemitidas As ICollection(Of facturasemitidas) = New HashSet(Of facturasemitidas)
+        <InverseProperty("asientos")>
+        Public Overridable Property FacturasRecibidas As ICollection(Of FacturasRecibidas) = New HashSet(Of FacturasRecibidas)
+        Public Property Fecha As Date
+        Public Property FechaIntroduccion As Date
+        Public Property idEjercicio As Integer
+        Public Property idUsuario As Integer
+        Public Property Importe As Decimal
+        <InverseProperty("asientos")>
+        Public Overridable Property movimientoscaja As ICollection(Of movimientoscaja) = New HashSet(Of movimientoscaja)
+        Public Property NombreFichero As String
+        Public Property NumeroAsiento As Integer
+        <InverseProperty("asientos")>
+        Public Overridable Property talones As ICollection(Of talones) = New HashSet(Of talones)
+        Public Property Tipo As Integer
+    End Class
+
+    Partial Public Class asientosmodelos
+        <Key>
+        Public Property idAsientoModelo As Integer
+        <InverseProperty("asientosmodelos")>
+        Public Overridable Property apuntesmodelo As ICollection(Of apuntesmodelo) = New HashSet(Of apuntesmodelo)
+    End Class
+
+    Partial Public Class Asociados
+        <Key>
+        Public Property idAsociado As Integer
+        <ForeignKey("idColegiado")>
+        Public Overridable Property Colegiados As Colegiados
+        <ForeignKey("idEntidad")>
+        Public Overridable Property Entidades As Entidades
+        Public Property idColegiado As Nullable(Of Integer)
+        Public Property idEntidad As Nullable(Of Integer)
+        Public Property idSociedad As Integer
+        Public Property NIF_TMP As String
+        <ForeignKey("idSociedad")>
+        Public Overridable Property Sociedades As Sociedades
+    End Class
+
+    Partial Public Class autorizacionesgrupos
+        <Key>
+        Public Property idAutorizacion As Integer
+        <ForeignKey("idGrupo")>
+        Public Overridable Property gruposusuarios As gruposusuarios
+        Public Property idGrupo As Integer
+        Public Property idPermiso As Integer
+        Public Property OtrosPermisos As Boolean
+        <ForeignKey("idPermiso")>
+        Public Overridable Property permisos As permisos
+        Public Property PermitirConsultas As Boolean
+        Public Property PermitirEliminaciones As Boolean
+        Public Property PermitirImpresiones As Boolean
+        Public Property PermitirModificaciones As Boolean
+        Public Property PermitirNuevos As Boolean
+    End Class
+
+    Partial Public Class autorizacionesusuarios
+        <Key>
+        Public Property idAutorizacion As Integer
+        Public Property idPermiso As Integer
+        Public Property idUsuario As Integer
+        Public Property OtrosPermisos As Boolean
+        <ForeignKey("idPermiso")>
+        Public Overridable Property permisos As permisos
+        Public Property PermitirConsultas As Boolean
+        Public Property PermitirEliminaciones As Boolean
+        Public Property PermitirImpresiones As Boolean
+        Public Property PermitirModificaciones As Boolean
+        Public Property PermitirNuevos As Boolean
+        <ForeignKey("idUsuario")>
+        Public Overridable Property usuarios As usuarios
+    End Class
+
+    Partial Public Class avisos
+        <Key>
+        Public Property idAviso As Integer
+        Public Property CodigoMunicipio As String
+        Public Property Fecha As Date
+        Public Property idTrabajo As Integer
+        <NotMapped>
+        Public Property NumeroExpedienteTmp As String
+        <ForeignKey("idTrabajo")>
+        Public Overridable Property Trabajos As Trabajos
+    End Class
+
+    Partial Public Class avisoscolegiados
+        <Key>
+        Public Property idAvisoColegiado As Integer
+        <ForeignKey("idColegiado")>
+        Public Overridable Property Colegiados As Colegiados
+        Public Property idColegiado As Nullable(Of Integer)
+    End Class
+
+    Partial Public Class avisossociedades
+        <Key>
+        Public Property idAvisoSociedad As Integer
+    End Class
+
+    Partial Public Class cajas
+        <Key>
+        Public Property idCaja As Integer
+        <InverseProperty("cajas")>
+        Public Overridable Property cajasautorizadas As ICollection(Of cajasautorizadas) = New HashSet(Of cajasautorizadas)
+        Public Property CuentaContable As String
+        Public Property Descripcion As String
+        Public Property IBAN As String
+    End Class
+
+    Partial Public Class cajasautorizadas
+        <Key>
+        Public Property idCajaAutorizada As Integer
+        <ForeignKey("idCaja")>
+        Public Overridable Property cajas As cajas
+        <ForeignKey("idClave")>
+        Public Overridable Property clavescaja As clavescaja
+        Public Property idCaja As Integer
+        Public Property idClave As Integer
+    End Class
+
+    Partial Public Class calculoscostesvisado
+        <Key>
+        Public Property idCalculo As Integer
+        <ForeignKey("idDocumento")>
+        Public Overridable Property Documentos As Documentos
+        Public Property DtoReduccionReforma As String
+        Public Property idDocumento As Integer
+    End Class
+
+    Partial Public Class categoriaspublicaciones
+        <Key>
+        Public Property idCategoria As Integer
+        Public Property idPublicacion As Nullable(Of Integer)
+        <ForeignKey("idPublicacion")>
+        Public Overridable Property publicaciones As publicaciones
+    End Class
+
+    Partial Public Class celdasinformescontables
+        <Key>
+        Public Property idCelda As Integer
+        Public Property Columna As String
+        <InverseProperty("celdasinformescontables")>
+        Public Overridable Property cuentasceldasinformescontables As ICollection(Of cuentasceldasinformescontables) = New HashSet(Of cuentasceldasinformescontables)
+        Public Property Fila As String
+        Public Property Hoja As String
+        Public Property idInforme As Nullable(Of Integer)
+        <ForeignKey("idInforme")>
+        Public Overridable Property informescontables As informescontables
+        Public Property NombreCampo As String
+    End Class
+
+    Partial Public Class CertificadosPublicos
+        <Key>
+        Public Property CERT_ID As String
+        Public Property CIF As String
+        Public Property Codigo As String
+        Public Property CodigoPersonal As String
+        Public Property ContenedorClaves As String
+        Public Property FechaCaducidad As Date
+        Public Property FechaValidez As Date
+        Public Property Tipo As Integer
+        Public Property TipoContenido As String
+        Public Property Titulo As String
+    End Class
+
+    Partial Public Class citasprevias
+        <Key>
+        Public Property idCita As Integer
+        Public Property Asunto As String
+        Public Property CanceladoPorSOLDEREL As String
+        Public Property CitaTelefonica As String
+        <ForeignKey("idColegiado")>
+        Public Overridable Property Colegiados As Colegiados
+        <ForeignKey("idDepartamento")>
+        Public Overridable Property Departamentos As Departamentos
+        Public Property FechaCancelacion As Nullable(Of Date)
+        Public Property FechaCreacion As Date
+        Public Property FechaHoraFin As Date
+        Public Property FechaHoraInicio As Date
+        <NotMapped>
+        Public Property id_TMP As Integer
+        Public Property idColegiado As Nullable(Of Integer)
+        Public Property idCorreoCancelacion As Integer
+        Public Property idDepartamento As Nullable(Of Integer)
+        Public Property NumeroExpediente As String
+        Public Property Persona As String
+        Public Property Tipo As Integer
+        Public Property Titulo As String
+    End Class
+
+    Partial Public Class clavescaja
+        <Key>
+        Public Property idClave As Integer
+        Public Property CuentaContable As String
+        Public Property Descripcion As String
+    End Class
+
+    Partial Public Class CodigosPostales
+        <Key>
+        Public Property idCodigoPostal As Integer
+        Public Property CodigoMunicipio As String
+        Public Property CodigoPostal As String
+        Public Property DescripcionAdicional As String
+    End Class
+
+    Partial Public Class Colaboradores
+        <Key>
+        Public Property idColaborador As Integer
+        Public Property DescripcionTrabajo As String
+        <ForeignKey("idDocumento")>
+        Public Overridable Property Documentos As Documentos
+        <ForeignKey("idEntidad")>
+        Public Overridable Property Entidades As Entidades
+        Public Property idDocumento As Integer
+        Public Property idEntidad As Integer
+    End Class
+
+    Partial Public Class Colegiados
+        <Key>
+        Public Property idColegiado As Integer
+        Public Property [Alias] As String
+        Public Property Apellidos As String
+        Public Property ApellidosNombreNumeroColegiado As String
+        <InverseProperty("Colegiados")>
+        Public Overridable Property avisoscolegiados As ICollection(Of avisoscolegiados) = New HashSet(Of avisoscolegiados)
+        Public Property ClaveServidorFTP As String
+        Public Property CodigoPaisCSCAE As String
+        Public Property CodigoPostal As String
+        Public Property CodigoPostal1 As String
+        Public Property CodigoPostal2 As String
+        Public Property CodigoPostal3 As String
+        Public Property CodigoPostal4 As String
+        Public Property CodigoProvinciaResidencia As String
+        <InverseProperty("Colegiados")>
+        Public Overridable Property datosperitos As ICollection(Of datosperitos) = New HashSet(Of datosperitos)
+        Public Property DirectorioFTP As String
+        Public Property Domicilio As String
+        Public Property Domicilio1 As String
+        Public Property Domicilio2 As String
+        Public Property Domicilio3 As String
+        Public Property Domicilio4 As String
+        Public Property DomicilioCompleto As String
+        Public Property Email As String
+        Public Property Email1 As String
+        Public Property Email2 As String
+        Public Property Email3 As String
+        Public Property Email4 As String
+        <ForeignKey("idTipoColegiado")>
+        Public Overridable Property Enumeraciones1 As Enumeraciones
+        Public Property EsFuncionario As Boolean
+        <InverseProperty("Colegiados")>
+        Public Overridable Property expedientescolegiados As ICollection(Of expedientescolegiados) = New HashSet(Of expedientescolegiados)
+        Public Property FechaAltaDefinitiva As Nullable(Of Date)
+        Public Property FechaAltaProvisional As Date
+        Public Property FechaAltaSeguro As Date
+        Public Property FechaBaja As Nullable(Of Date)
+        Public Property FechaBajaSeguro As Nullable(Of Date)
+        Public Property FechaJubilacion As Nullable(Of Date)
+        Public Property FechaNacimiento As Nullable(Of Date)
+        Public Property FechaSolicitudBaja As Nullable(Of Date)
+        Public Property FechaTitulacion As Nullable(Of Date)
+        <ForeignKey("idFicheroFirma")>
+        Public Overridable Property FicheroFirmaA As Ficheros
+        <ForeignKey("idFicheroFirmaC")>
+        Public Overridable Property FicheroFirmaC As Ficheros
+        <ForeignKey("idFicheroFoto")>
+        Public Overridable Property FicheroFoto As Ficheros
+        Public Property idCausaBaja As Nullable(Of Integer)
+        Public Property idCiaSeguro As Integer
+        Public Property idColegioResidencia As Integer
+        Public Property idFicheroFirma As Nullable(Of Integer)
+        Public Property idFicheroFirmaC As Nullable(Of Integer)
+        Public Property idFicheroFoto As Nullable(Of Integer)
+        Public Property idNacionalidadActual As Integer
+        Public Property idTipoColegiado As Nullable(Of Integer)
+        Public Property idTipoDireccion1 As Integer
+        Public Property idTipoDireccion2 As Integer
+        Public Property idTipoDireccion3 As Integer
+        Public Property idTipoDireccion4 As Integer
+        Public Property idTipoDomicilio As Integer
+        Public Property idTipoDomicilio1 As Integer
+        Public Property idTipoDomicilio2 As Integer
+        Public Property idTipoDomicilio3 As Integer
+        Public Property idTipoDomicilio4 As Integer
+        Public Property LugarNacimiento As String
+        Public Property ModalidadSeguro As String
+        Public Property Nacion As String
+        Public Property Nacion1 As String
+        Public Property Nacion2 As String
+        Public Property Nacion3 As String
+        Public Property Nacion4 As String
+        Public Property NIF As String
+        Public Property Nombre As String
+        Public Property NumeroColegiado As String
+        Public Property NumeroConsejo As String
+        Public Property PaginaWeb As String
+        Public Property Pasaporte As String
+        Public Property PermisosFTP As String
+        Public Property Poblacion As String
+        Public Property Poblacion1 As String
+        Public Property Poblacion2 As String
+        Public Property Poblacion3 As String
+        Public Property Poblacion4 As String
+        Public Property Provincia As String
+        Public Property Provincia1 As String
+        Public Property Provincia2 As String
+        Public Property Provincia3 As String
+        Public Property Provincia4 As String
+        Public Property ProvinciaResidencia As String
+        Public Property RazonSocial As String
+        Public Property Sexo As String
+        Public Property SKEY As String
+        <InverseProperty("Colegiados")>
+        Public Overridable Property suscripciones As ICollection(Of suscripciones) = New HashSet(Of suscripciones)
+        Public Property Telefono11 As String
+        Public Property Telefono12 As String
+        Public Property Telefono13 As String
+        Public Property Telefono14 As String
+        Public Property Telefono2 As String
+        Public Property Telefono21 As String
+        Public Property Telefono22 As String
+        Public Property Telefono23 As String
+        Public Property Telefono24 As String
+        Public Property TelefonoMovil As String
+        Public Property TelefonoMovil_Publico As String
+        Public Property TipoColegiado As String
+        Public Property TipoPassword As String
+    End Class
+
+    Partial Public Class compulsas
+        <Key>
+        Public Property idCompulsa As Integer
+        <ForeignKey("idColegiado")>
+        Public Overridable Property Colegiados As Colegiados
+        Public Property FechaCompulsa As Nullable(Of Date)
+        Public Property FechaCreacion As Date
+        Public Property FechaError As Nullable(Of Date)
+        Public Property idColegiado As Nullable(Of Integer)
+        Public Property MotivoError As String
+        Public Property SHA256FicheroFirmado As String
+        Public Property SHA256FicheroOriginal As String
+        Public Property Tipo As Integer
+    End Class
+
+    Partial Public Class comunicacionesinternas
+        <Key>
+        Public Property idComunicacion As Integer
+        <InverseProperty("comunicacionesinternas")>
+        Public Overridable Property archivosadjuntosci As ICollection(Of archivosadjuntosci) = New HashSet(Of archivosadjuntosci)
+        <InverseProperty("comunicacionesinternas")>
+        Public Overridable Property destinatarioscomunicacioninterna As ICollection(Of destinatarioscomunicacioninterna) = New HashSet(Of destinatarioscomunicacioninterna)
+        Public Property Fecha As Date
+        Public Property idPersonaOrigen As Integer
+        Public Property idTramite As Nullable(Of Integer)
+        <ForeignKey("idTramite")>
+        Public Overridable Property tramites As tramites
+    End Class
+
+    Partial Public Class conceptosapuntes
+        <Key>
+        Public Property idConcepto As Integer
+        Public Property Codigo As String
+        Public Property Concepto As String
+        Public Property Descripcion As String
+    End Class
+
+    Partial Public Class conceptosfacturas
+        <Key>
+        Public Property idConcepto As Integer
+        Public Property Codigo As String
+        Public Property PorcentajeIva As Decimal
+    End Class
+
+    Partial Public Class conciliacionesbancarias
+        <Key>
+        Public Property idConciliacion As Integer
+        Public Property Año As Nullable(Of Integer)
+        <ForeignKey("idCaja")>
+        Public Overridable Property cajas As cajas
+        Public Property FechaConciliacion As Date
+        Public Property FechaFin As Date
+        Public Property FechaInicio As Date
+        Public Property idCaja As Integer
+        Public Property Mes As Nullable(Of Integer)
+        Public Property TotalApuntes As Decimal
+        Public Property TotalMovimientosBancarios As Decimal
+    End Class
+
+    Partial Public Class Consultas
+        <Key>
+        Public Property idConsulta As Integer
+        <ForeignKey("idColegiado")>
+        Public Overridable Property Colegiados As Colegiados
+        <InverseProperty("Consultas")>
+        Public Overridable Property documentosconsultas As ICollection(Of documentosconsultas) = New HashSet(Of documentosconsultas)
+        Public Property FechaInicio As Date
+        Public Property idColegiado As Nullable(Of Integer)
+        Public Property idDepartamento As Integer
+        Public Property idPersonaAsignada As Integer
+        Public Property idUsuario As Nullable(Of Integer)
+        Public Property ListaDocumentosExtendidos As String
+        Public Property NombreNoColegiado As String
+        Public Property TextoSolucion As String
+        Public Property TipoConsulta As Integer
+        <ForeignKey("idUsuario")>
+        Public Overridable Property usuarios As usuarios
+    End Class
+
+    Partial Public Class consultasaarchivo
+        <Key>
+        Public Property idConsultaArchivo As Integer
+        Public Property CodigoMunicipio As String
+        Public Property CodigoMunicipioFactura As String
+        Public Property CodigoPostal As String
+        Public Property CodigoPostalFactura As String
+        Public Property idRegistroEntrada As Nullable(Of Integer)
+        Public Property idTrabajo As Nullable(Of Integer)
+        Public Property idTramite As Nullable(Of Integer)
+        <ForeignKey("CodigoMunicipio")>
+        Public Overridable Property Municipios As Municipios
+        <ForeignKey("CodigoMunicipioFactura")>
+        Public Overridable Property MunicipiosFactura As Municipios
+        <ForeignKey("idRegistroEntrada")>
+        Public Overridable Property RegistroEntrada As RegistroEntrada
+        <ForeignKey("idTrabajo")>
+        Public Overridable Property Trabajos As Trabajos
+        <ForeignKey("idTramite")>
+        Public Overridable Property tramites As tramites
+    End Class
+
+    Partial Public Class consultasweb
+        <Key>
+        Public Property idConsulta As Integer
+        <ForeignKey("idCorreo")>
+        Public Overridable Property Correos As Correos
+        Public Property idColegiado As Nullable(Of Integer)
+        Public Property idCorreo As Nullable(Of Integer)
+        Public Property idPersonaAsignada As Nullable(Of Integer)
+    End Class
+
+    Partial Public Class contactosmunicipios
+        <Key>
+        Public Property idContacto As Integer
+    End Class
+
+    Partial Public Class Correos
+        <Key>
+        Public Property idCorreo As Integer
+        Public Property Asunto As String
+        Public Property Cuerpo As String
+        Public Property Destinatario As String
+        Public Property DestinatarioCC As String
+        Public Property DestinatarioCCO As String
+        Public Property DireccionRespuesta As String
+        Public Property Estado As Integer
+        Public Property FechaCreacion As Date
+        Public Property FechaEnvio As Nullable(Of Date)
+        Public Property FechaProgramada As Nullable(Of Date)
+        <ForeignKey("idFichero")>
+        Public Overridable Property Ficheros As Ficheros
+        Public Property idAplicacion As Nullable(Of Integer)
+        Public Property idColegiado As Nullable(Of Integer)
+        Public Property idcuenta As Integer
+        Public Property idFichero As Nullable(Of Integer)
+        Public Property Prioridad As Nullable(Of Integer)
+        Public Property Remitente As String
+        Public Property Tipo As String
+    End Class
+
+    Partial Public Class CRL
+        <Key, Column(Order:=0)>
+        Public Property CERT_ID As String
+        <Key, Column(Order:=1)>
+        Public Property Numero_CRL As Integer
+        Public Property Codigo As String
+        Public Property Contenedor_CRL As String
+        Public Property Fecha_Creacion As Date
+        Public Property Fecha_Proxima_Actualizacion As Date
+        Public Property Tipo_Contenido As String
+        Public Property Titulo As String
+    End Class
+
+    Partial Public Class cuentas
+        <Key>
+        Public Property idCuenta As Integer
+        <InverseProperty("cuentas")>
+        Public Overridable Property apuntes As ICollection(Of apuntes) = New HashSet(Of apuntes)
+        Public Property DebeAbril As Decimal
+        Public Property DebeAgosto As Decimal
+        Public Property DebeDiciembre As Decimal
+        Public Property DebeEnero As Decimal
+        Public Property DebeFebrero As Decimal
+        Public Property DebeJulio As Decimal
+        Public Property DebeJunio As Decimal
+        Public Property DebeMarzo As Decimal
+        Public Property DebeMayo As Decimal
+        Public Property DebeNoviembre As Decimal
+        Public Property DebeOctubre As Decimal
+        Public Property DebeSeptiembre As Decimal
+        Public Property Denominacion As String
+        Public Property Descripcion As String
+        <ForeignKey("idEjercicio")>
+        Public Overridable Property ejercicioscontables As ejercicioscontables
+        Public Property EsCuentaFinal As Boolean
+        Public Property HaberAbril As Decimal
+        Public Property HaberAgosto As Decimal
+        Public Property HaberDiciembre As Decimal
+        Public Property HaberEnero As Decimal
+        Public Property HaberFebrero As Decimal
+        Public Property HaberJulio As Decimal
+        Public Property HaberJunio As Decimal
+        Public Property HaberMarzo As Decimal
+        Public Property HaberMayo As Decimal
+        Public Property HaberNoviembre As Decimal
+        Public Property HaberOctubre As Decimal
+        Public Property HaberSeptiembre As Decimal
+        Public Property idEjercicio As Integer
+        Public Property Mote As String
+        Public Property NumeroCuenta As String
+        Public Property Observaciones As String
+        Public Property PresupuestoAbril As Decimal
+        Public Property PresupuestoAgosto As Decimal
+        Public Property PresupuestoDiciembre As Decimal
+        Public Property PresupuestoEnero As Decimal
+        Public Property PresupuestoFebrero As Decimal
+        Public Property PresupuestoJulio As Decimal
+        Public Property PresupuestoJunio As Decimal
+        Public Property PresupuestoMarzo As Decimal
+        Public Property PresupuestoMayo As Decimal
+        Public Property PresupuestoNoviembre As Decimal
+        Public Property PresupuestoOctubre As Decimal
+        Public Property PresupuestoSeptiembre As Decimal
+        Public Property TotalDebe As Decimal
+        Public Property TotalHaber As Decimal
+        Public Property TotalPresupuestado As Decimal
+        Public Property TotalSaldo As Decimal
+        Public Property TotalSaldoAntesCierre As Decimal
+    End Class
+
+    Partial Public Class cuentasceldasinformescontables
+        <Key>
+        Public Property idCuentaCelda As Integer
+        <ForeignKey("idCelda")>
+        Public Overridable Property celdasinformescontables As celdasinformescontables
+        Public Property Factor As Decimal
+        Public Property idCelda As Nullable(Of Integer)
+        Public Property NumeroCuenta As String
+        Public Property SoloSiNegativo As Boolean
+        Public Property SoloSiPositivo As Boolean
+    End Class
+
+    Partial Public Class cuentascorreo
+        <Key>
+        Public Property idCuenta As Integer
+        Public Property Codigo As String
+        Public Property CuentaCorreo As String
+        Public Property Remitente As String
+    End Class
+
+    Partial Public Class datospartidosjudiciales
+        <Key>
+        Public Property idDatoPartidoJudicial As Integer
+        <ForeignKey("idDatoPerito")>
+        Public Overridable Property datosperitos As datosperitos
+        Public Property idDatoPerito As Nullable(Of Integer)
+        Public Property idPartidoJudicial As Integer
+        <ForeignKey("idPartidoJudicial")>
+        Public Overridable Property partidosjudiciales As partidosjudiciales
+    End Class
+
+    Partial Public Class datosperitos
+        <Key>
+        Public Property idDatoPerito As Integer
+        Public Property CesionDatos As Boolean
+        <ForeignKey("idColegiado")>
+        Public Overridable Property Colegiados As Colegiados
+        <InverseProperty("datosperitos")>
+        Public Overridable Property datospartidosjudiciales As ICollection(Of datospartidosjudiciales) = New HashSet(Of datospartidosjudiciales)
+        Public Property FechaInscripcion As Date
+        Public Property idColegiado As Integer
+        Public Property idInscripcion As Integer
+        <ForeignKey("idInscripcion")>
+        Public Overridable Property inscripcionesperitosyforenses As inscripcionesperitosyforenses
+        Public Property JusticiaGratuita As Boolean
+        Public Property PerteneceAPYFCOAS As Boolean
+        Public Property QuierePertenecerAPYFCOAS As Boolean
+    End Class
+
+    Partial Public Class delegacionesvotos
+        <Key>
+        Public Property idDelegacion As Integer
+        <ForeignKey("idAsamblea")>
+        Public Overridable Property asambleas As asambleas
+        Public Property CIFColegiadoRepresentado As String
+        Public Property CIFFirmantePDF As String
+        Public Property CorrectoGeneral As Boolean
+        Public Property FechaHoraComprobacion As Date
+        <ForeignKey("idFicheroOCSP")>
+        Public Overridable Property Ficheros As Ficheros
+        <ForeignKey("idFicheroPDF")>
+        Public Overridable Property Ficheros1 As Ficheros
+        Public Property FirmaCorrecta As Boolean
+        Public Property idAsamblea As Nullable(Of Integer)
+        Public Property idFicheroOCSP As Nullable(Of Integer)
+        Public Property idFicheroPDF As Nullable(Of Integer)
+        Public Property Mensajes As String
+        Public Property NombreColegiadoRepresentadoSOLDEREL As String
+        Public Property NombreColegiadoRepresentanteSOLDEREL As String
+        Public Property NumeroColegiadoRepresentadoSOLDEREL As String
+        Public Property NumeroColegiadoRepresentanteSOLDEREL As String
+        Public Property RegistroManual As Boolean
+        Public Property SHA256FicheroPDF As String
+    End Class
+
+    Partial Public Class Departamentos
+        <Key>
+        Public Property idDepartamento As Integer
+        <InverseProperty("Departamentos")>
+        Public Overridable Property citasprevias As ICollection(Of citasprevias) = New HashSet(Of citasprevias)
+        Public Property Codigo As String
+        Public Property email As String
+        <InverseProperty("Departamentos")>
+        Public Overridable Property excepcioneshorariosdepartamentos As ICollection(Of excepcioneshorariosdepartamentos) = New HashSet(Of excepcioneshorariosdepartamentos)
+        Public Property HoraFinCitas As Nullable(Of Date)
+        Public Property HoraInicioCitas As Nullable(Of Date)
+        Public Property idDepartamentoPadre As Nullable(Of Integer)
+        Public Property Nombre As String
+        Public Property VisibleEnCitas As Boolean
+    End Class
+
+    Partial Public Class desglosedocumentos
+        <Key>
+        Public Property idDesglose As Integer
+        <ForeignKey("idCalculo")>
+        Public Overridable Property calculoscostesvisado As calculoscostesvisado
+        Public Property idCalculo As Nullable(Of Integer)
+    End Class
+
+    Partial Public Class desglosetiposdocumentoscoas
+        <Key>
+        Public Property idDesglose As Integer
+    End Class
+
+    Partial Public Class destinatarioscomunicacioninterna
+        <Key>
+        Public Property idDestinatario As Integer
+        <ForeignKey("idComunicacion")>
+        Public Overridable Property comunicacionesinternas As comunicacionesinternas
+        <ForeignKey("idDepartamento")>
+        Public Overridable Property Departamentos As Departamentos
+        Public Property idComunicacion As Nullable(Of Integer)
+        Public Property idDepartamento As Nullable(Of Integer)
+        Public Property idPersona As Nullable(Of Integer)
+        <ForeignKey("idPersona")>
+        Public Overridable Property Personas As Personas
+    End Class
+
+    Partial Public Class DestinatariosRegEnt
+        <Key>
+        Public Property idDestinatario As Integer
+        Public Property CorreoElectronico As String
+        <ForeignKey("idCorreo")>
+        Public Overridable Property Correos As Correos
+        Public Property EnviarACorreoDirecto As String
+        Public Property FechaVistoDepartamento As Date
+        Public Property idCorreo As Nullable(Of Integer)
+        Public Property idDepartamento As Nullable(Of Integer)
+        Public Property idPersona As Integer
+        Public Property idRegistroEntrada As Nullable(Of Integer)
+        <ForeignKey("idRegistroEntrada")>
+        Public Overridable Property RegistroEntrada As RegistroEntrada
+    End Class
+
+    Partial Public Class DestinatariosTipoRegEnt
+        <Key>
+        Public Property idDestinatario As Integer
+        <ForeignKey("idDepartamento")>
+        Public Overridable Property Departamentos As Departamentos
+        Public Property EnviarACorreoDirecto As String
+        Public Property idDepartamento As Nullable(Of Integer)
+        Public Property idPersona As Nullable(Of Integer)
+        Public Property idTipoRegistroEntrada As Nullable(Of Integer)
+        <ForeignKey("idPersona")>
+        Public Overridable Property Personas As Personas
+        <ForeignKey("idTipoRegistroEntrada")>
+        Public Overridable Property TiposRegistroEntrada As TiposRegistroEntrada
+    End Class
+
+    Partial Public Class detalleminutas
+        <Key>
+        Public Property idDetalle As Integer
+    End Class
+
+    Partial Public Class detallesfacturasemitidas
+        <Key>
+        Public Property idDetalle As Integer
+        <ForeignKey("idFactura")>
+        Public Overridable Property facturasemitidas As facturasemitidas
+        Public Property idFactura As Nullable(Of Integer)
+        Public Property Importe As Decimal
+        Public Property PorcentajeIVA As Decimal
+    End Class
+
+    Partial Public Class DetallesFacturasRecibidas
+        <Key>
+        Public Property idDetalle As Integer
+        <ForeignKey("idFactura")>
+        Public Overridable Property FacturasRecibidas As FacturasRecibidas
+        Public Property idConcepto As Integer
+        Public Property idFactura As Nullable(Of Integer)
+        Public Property PorcentajeIVA As Decimal
+    End Class
+
+    Partial Public Class detallesliquidaciones
+        <Key>
+        Public Property idDetalle As Integer
+    End Class
+
+    Partial Public Class detallesmovimientoscaja
+        <Key>
+        Public Property idDetalle As Integer
+        <ForeignKey("idClave")>
+        Public Overridable Property clavescaja As clavescaja
+        <ForeignKey("idFacturaEmitida")>
+        Public Overridable Property facturasemitidas As facturasemitidas
+        <ForeignKey("idFacturaRecibida")>
+        Public Overridable Property FacturasRecibidas As FacturasRecibidas
+        Public Property idClave As Nullable(Of Integer)
+        Public Property Identificacion As String
+        Public Property idFacturaEmitida As Nullable(Of Integer)
+        Public Property idFacturaRecibida As Nullable(Of Integer)
+        Public Property idMovimiento As Integer
+        Public Property ImporteEntrada As Decimal
+        Public Property ImporteSalida As Decimal
+        <ForeignKey("idMovimiento")>
+        Public Overridable Property movimientoscaja As movimientoscaja
+    End Class
+
+    Partial Public Class Documentos
+        <Key>
+        Public Property idDocumento As Integer
+        <InverseProperty("Documentos")>
+        Public Overridable Property ArqInter As ICollection(Of ArqInter) = New HashSet(Of ArqInter)
+        <InverseProperty("Documentos")>
+        Public Overridable Property calculoscostesvisado As ICollection(Of calculoscostesvisado) = New HashSet(Of calculoscostesvisado)
+        <InverseProperty("Documentos")>
+        Public Overridable Property Colaboradores As ICollection(Of Colaboradores) = New HashSet(Of Colaboradores)
+        Public Property Documento As String
+        <ForeignKey("idEstadoActual")>
+        Public Overridable Property estadoscolegio As estadoscolegio
+        <InverseProperty("Documentos")>
+        Public Overridable Property facturasemitidas As ICollection(Of facturasemitidas) = New HashSet(Of facturasemitidas)
+        Public Property FechaCreacion As Date
+        Public Property FechaEntrada As Nullable(Of Date)
+        <InverseProperty("Documentos")>
+        Public Overridable Property FicherosColegiados As ICollection(Of FicherosColegiados) = New HashSet(Of FicherosColegiados)
+        <InverseProperty("Documentos")>
+        Public Overridable Property FicherosColegio As ICollection(Of FicherosColegio) = New HashSet(Of FicherosColegio)
+        <InverseProperty("Documentos")>
+        Public Overridable Property historicosestados As ICollection(Of historicosestados) = New HashSet(Of historicosestados)
+        Public Property idDocumentoRef1 As Nullable(Of Integer)
+        Public Property idDocumentoRef2 As Nullable(Of Integer)
+        Public Property idEstado As Integer
+        Public Property idEstadoActual As Nullable(Of Integer)
+        Public Property idTipoDocumento As Nullable(Of Integer)
+        Public Property idTrabajo As Integer
+        Public Property ImportePagado As Decimal
+        <InverseProperty("Documentos")>
+        Public Overridable Property minutas As ICollection(Of minutas) = New HashSet(Of minutas)
+        <InverseProperty("Documentos")>
+        Public Overridable Property notasvisado As ICollection(Of notasvisado) = New HashSet(Of notasvisado)
+        Public Property NRL As String
+        Public Property NumeroExpedienteDocumento As String
+        <InverseProperty("Documentos")>
+        Public Overridable Property Propiedades As ICollection(Of Propiedades) = New HashSet(Of Propiedades)
+        Public Property registroencadenado As String
+        <ForeignKey("idTipoDocumento")>
+        Public Overridable Property TiposDocumentos As TiposDocumentos
+        <ForeignKey("idTrabajo")>
+        Public Overridable Property Trabajos As Trabajos
+        Public Property UltimoEnvio As String
+    End Class
+
+    Partial Public Class documentosconsultas
+        <Key>
+        Public Property idDocumentoConsulta As Integer
+        <ForeignKey("idConsulta")>
+        Public Overridable Property Consultas As Consultas
+        <ForeignKey("idDocumento")>
+        Public Overridable Property Documentos As Documentos
+        Public Property idConsulta As Nullable(Of Integer)
+        Public Property idDocumento As Integer
+    End Class
+
+    Partial Public Class ejercicioscontables
+        <Key>
+        Public Property idEjercicio As Integer
+        <InverseProperty("ejercicioscontables")>
+        Public Overridable Property cuentas As ICollection(Of cuentas) = New HashSet(Of cuentas)
+        Public Property Descripcion As String
+        Public Property FechaApertura As Date
+        Public Property FechaCierre As Nullable(Of Date)
+        Public Property FechaFin As Date
+        Public Property FechaInicio As Date
+    End Class
+
+    Partial Public Class elecciones
+        <Key>
+        Public Property idEleccion As Integer
+        Public Property CorreoCopiaOculta As String
+        Public Property Descripcion As String
+        Public Property FechaEleccion As Date
+        Public Property FechaFinalizacionSolicitudVotoPorCorreo As Date
+        Public Property FechaFinPruebas As Date
+        Public Property FechaFinSolicitudesVotoEnvioADomicilio As Nullable(Of Date)
+        Public Property NIFAutenticidadSOLDEREL As String
+        Public Property NombreCampoEnvioPresencial As String
+        Public Property NombreCampoNumeroColegiado As String
+        <InverseProperty("elecciones")>
+        Public Overridable Property participanteselecciones As ICollection(Of participanteselecciones) = New HashSet(Of participanteselecciones)
+        Public Property SHA256FicheroPlantilla As String
+        <InverseProperty("elecciones")>
+        Public Overridable Property solicitudesvotosporcorreo As ICollection(Of solicitudesvotosporcorreo) = New HashSet(Of solicitudesvotosporcorreo)
+        Public Property ValorCampoEnvioPresencial As String
+    End Class
+
+    Partial Public Class Entidades
+        <Key>
+        Public Property idEntidad As Integer
+        <InverseProperty("Entidades")>
+        Public Overridable Property ArqInter As ICollection(Of ArqInter) = New HashSet(Of ArqInter)
+        Public Property CIF As String
+        Public Property CodigoPostal As String
+        <InverseProperty("Entidades")>
+        Public Overridable Property Colaboradores As ICollection(Of Colaboradores) = New HashSet(Of Colaboradores)
+        Public Property Domicilio As String
+        Public Property Email As String
+        Public Property EsComunicante As Boolean
+        Public Property idColegiadoAlta As Nullable(Of Integer)
+        Public Property idTipoDomicilio As Integer
+        Public Property Poblacion As String
+        <InverseProperty("Entidades")>
+        Public Overridable Property Propiedades As ICollection(Of Propiedades) = New HashSet(Of Propiedades)
+        Public Property Provincia As String
+        Public Property RazonSocial As String
+        <InverseProperty("Entidades")>
+        Public Overridable Property RegistroEntrada As ICollection(Of RegistroEntrada) = New HashSet(Of RegistroEntrada)
+        <InverseProperty("Entidades")>
+        Public Overridable Property RegistroSalida As ICollection(Of RegistroSalida) = New HashSet(Of RegistroSalida)
+    End Class
+
+    Partial Public Class Enumeraciones
+        <Key>
+        Public Property idEnumeracion As Integer
+        Public Property Codigo As String
+        Public Property Descripcion As String
+        Public Property Fecha2 As Date
+        <ForeignKey("idGrupoEnumeracion")>
+        Public Overridable Property GruposEnumeraciones As GruposEnumeraciones
+        Public Property idGrupoEnumeracion As Nullable(Of Integer)
+        Public Property SubCodigo As String
+        Public Property ValorAlfabetico1 As String
+        Public Property ValorAlfabetico2 As String
+        Public Property ValorAlfabetico3 As String
+        Public Property ValorAlfabeticoLargo As String
+        Public Property ValorNumerico1 As Nullable(Of Decimal)
+    End Class
+
+    Partial Public Class estadoscolegio
+        <Key>
+        Public Property idEstadoColegio As Integer
+        Public Property Codigo As String
+        Public Property estadosap As Boolean
+    End Class
+
+    Partial Public Class estadostramites
+        <Key>
+        Public Property idEstado As Integer
+        Public Property Codigo As String
+        Public Property CodigoDescripcion As String
+        Public Property estadostramitessiguientes1 As Boolean
+        <InverseProperty("estadostramites")>
+        Public Overridable Property tiposactuacionestramites As ICollection(Of tiposactuacionestramites) = New HashSet(Of tiposactuacionestramites)
+    End Class
+
+    Partial Public Class estadostramitessiguientes
+        <Key>
+        Public Property idEstadoSiguiente As Integer
+    End Class
+
+    Partial Public Class excepcioneshorariosdepartamentos
+        <Key>
+        Public Property idExcepcionHorario As Integer
+        <ForeignKey("idDepartamento")>
+        Public Overridable Property Departamentos As Departamentos
+        Public Property FechaFin As Date
+        Public Property FechaInicio As Date
+        Public Property HoraFin As Nullable(Of Date)
+        Public Property HoraInicio As Nullable(Of Date)
+        Public Property idDepartamento As Nullable(Of Integer)
+        <NotMapped>
+        Public Property idTMP As Integer
+    End Class
+
+    Partial Public Class expedientescolegiados
+        <Key>
+        Public Property idExpediente As Integer
+        <ForeignKey("idColegiado")>
+        Public Overridable Property Colegiados As Colegiados
+        Public Property Descripcion As String
+        <ForeignKey("idSubtipo")>
+        Public Overridable Property Enumeraciones1 As Enumeraciones
+        Public Property Fecha As Nullable(Of Date)
+        Public Property FechaFin As Nullable(Of Date)
+        Public Property idColegiado As Integer
+        Public Property idSubtipo As Integer
+        Public Property idTipo As Integer
+    End Class
+
+    Partial Public Class extractosbancarios
+        <Key>
+        Public Property idExtracto As Integer
+        Public Property idCaja As Integer
+        <InverseProperty("extractosbancarios")>
+        Public Overridable Property movimientosbancarios As ICollection(Of movimientosbancarios) = New HashSet(Of movimientosbancarios)
+    End Class
+
+    Partial Public Class facturasemitidas
+        <Key>
+        Public Property idFactura As Integer
+        <ForeignKey("idAsiento")>
+        Public Overridable Property asientos As asientos
+        Public Property BaseImponible As Decimal
+        Public Property BaseImponible1 As Decimal
+        Public Property BaseImponible2 As Decimal
+        Public Property BaseImponible3 As Decimal
+        Public Property CodigoMinuta As String
+        Public Property CodigoMunicipio As String
+        Public Property CodigoPostal As String
+        Public Property CuotaIRPF As Decimal
+        <InverseProperty("facturasemitidas")>
+        Public Overridable Property detallesfacturasemitidas As ICollection(Of detallesfacturasemitidas) = New HashSet(Of detallesfacturasemitidas)
+        <InverseProperty("facturasemitidas")>
+        Public Overridable Property detallesmovimientoscaja As ICollection(Of detallesmovimientoscaja) = New HashSet(Of detallesmovimientoscaja)
+        <ForeignKey("idDocumento")>
+        Public Overridable Property Documentos As Documentos
+        Public Property Domicilio As String
+        <InverseProperty("facturasemitidas2")>
+        Public Overridable Property facturasemitidas1 As ICollection(Of facturasemitidas) = New HashSet(Of facturasemitidas)
+        <ForeignKey("idFacturaRectificativa")>
+        Public Overridable Property facturasemitidas2 As facturasemitidas
+        Public Property FechaContabilizacion As Nullable(Of Date)
+        Public Property FechaEmision As Date
+        Public Property FechaFactura As Nullable(Of Date)
+        Public Property FechaPago As Nullable(Of Date)
+        Public Property idAsiento As Nullable(Of Integer)
+        Public Property idDocumento As Nullable(Of Integer)
+        Public Property idFacturaRectificativa As Nullable(Of Integer)
+        Public Property idPago As Nullable(Of Integer)
+        Public Property idPais As Nullable(Of Integer)
+        Public Property idSerie As Nullable(Of Integer)
+        Public Property idSerieFactura As Integer
+        Public Property idTipoDomicilio As Integer
+        Public Property ImporteIVA1 As Decimal
+        Public Property ImporteIVA2 As Decimal
+        Public Property ImporteIVA3 As Decimal
+        Public Property Nacion As String
+        Public Property NIF As String
+        Public Property NumeroFactura As String
+        Public Property Observaciones As String
+        <ForeignKey("idPago")>
+        Public Overridable Property pagostelematicos As pagostelematicos
+        Public Property Poblacion As String
+        Public Property PorcentajeIRPF As Decimal
+        Public Property PorcentajeIVA1 As Decimal
+        Public Property PorcentajeIVA2 As Decimal
+        Public Property PorcentajeIVA3 As Decimal
+        Public Property Provincia As String
+        Public Property RazonSocial As String
+        <InverseProperty("facturasemitidas")>
+        Public Overridable Property registrosverifactu As ICollection(Of registrosverifactu) = New HashSet(Of registrosverifactu)
+        <ForeignKey("idSerie")>
+        Public Overridable Property seriesfacturas As seriesfacturas
+        Public Property TotalFactura As Decimal
+        Public Property TotalIVA As Decimal
+    End Class
+
+    Partial Public Class FacturasRecibidas
+        <Key>
+        Public Property idFactura As Integer
+        <ForeignKey("idAsiento")>
+        Public Overridable Property asientos As asientos
+        Public Property Codigo As String
+        Public Property CodigoMunicipio As String
+        Public Property CodigoPostal As String
+        <InverseProperty("FacturasRecibidas")>
+        Public Overridable Property DetallesFacturasRecibidas As ICollection(Of DetallesFacturasRecibidas) = New HashSet(Of DetallesFacturasRecibidas)
+        <InverseProperty("FacturasRecibidas")>
+        Public Overridable Property detallesmovimientoscaja As ICollection(Of detallesmovimientoscaja) = New HashSet(Of detallesmovimientoscaja)
+        Public Property FechaContabilizacion As Nullable(Of Date)
+        Public Property FechaFactura As Date
+        Public Property FechaFirmaDigital As Nullable(Of Date)
+        Public Property FechaListoParaFirma As Date
+        Public Property FechaRegistro As Date
+        Public Property FechaVBAdministrativo As Date
+        Public Property idAsiento As Nullable(Of Integer)
+        Public Property idProveedor As Nullable(Of Integer)
+        Public Property idTipo As Integer
+        Public Property idUsuario As Nullable(Of Integer)
+        Public Property idUsuarioListoParaFirma As Integer
+        Public Property idUsuarioVBAdministrativo As Integer
+        Public Property Poblacion As String
+        <ForeignKey("idProveedor")>
+        Public Overridable Property proveedores As proveedores
+        Public Property Provincia As String
+        <InverseProperty("FacturasRecibidas")>
+        Public Overridable Property talones As ICollection(Of talones) = New HashSet(Of talones)
+        <ForeignKey("idUsuario")>
+        Public Overridable Property usuarios As usuarios
+    End Class
+
+    Partial Public Class Fases
+        <Key>
+        Public Property idFase As Integer
+    End Class
+
+    Partial Public Class fasescostesvisado
+        <Key>
+        Public Property idFase As Integer
+    End Class
+
+    Partial Public Class Ficheros
+        <Key>
+        Public Property idFichero As Integer
+        Public Property Descripcion As String
+        Public Property FechaCreacion As Date
+        Public Property Fichero As Byte()
+        Public Property idTipo As Integer
+        Public Property NombreFichero As String
+        Public Property Tipo As Integer
+        Public Property TipoFichero As String
+    End Class
+
+    Partial Public Class FicherosColegiados
+        <Key>
+        Public Property idFicheroColegiado As Integer
+        <ForeignKey("idDocumento")>
+        Public Overridable Property Documentos As Documentos
+        Public Property FechaEnvio As Nullable(Of Date)
+        Public Property FechaRechazo As Nullable(Of Date)
+        Public Property idDocumento As Nullable(Of Integer)
+        Public Property NumeroFichero As Integer
+    End Class
+
+    Partial Public Class FicherosColegio
+        <Key>
+        Public Property idFicheroColegio As Integer
+        <ForeignKey("idDocumento")>
+        Public Overridable Property Documentos As Documentos
+        <ForeignKey("idTipo")>
+        Public Overridable Property Enumeraciones As Enumeraciones
+        Public Property idDocumento As Integer
+        Public Property idTipo As Nullable(Of Integer)
+    End Class
+
+    Partial Public Class ficherosconfiguracion
+        <Key>
+        Public Property idFicheroConfiguracion As Integer
+        Public Property Codigo As String
+        Public Property Configuracion As String
+        Public Property Descripcion As String
+        Public Property idUsuario As Integer
+        Public Property Tipo As Integer
+    End Class
+
+    Partial Public Class Fiestas
+        <Key>
+        Public Property idFiesta As Integer
+        Public Property Descripcion As String
+        Public Property Fecha As Date
+    End Class
+
+    Partial Public Class FirmantesRegistro
+        <Key>
+        Public Property idFirmante As Integer
+        Public Property ApellidosNombre As String
+        Public Property Cargo As String
+        <ForeignKey("idCuenta")>
+        Public Overridable Property cuentascorreo As cuentascorreo
+        Public Property FechaBaja As Nullable(Of Date)
+        <NotMapped>
+        Public Property FechaValidacionTMP As Nullable(Of Date)
+        Public Property idCuenta As Nullable(Of Integer)
+        Public Property idPersona As Integer
+        Public Property Orden As Integer
+        <ForeignKey("idPersona")>
+        Public Overridable Property Personas As Personas
+        <NotMapped>
+        Public Property SeleccionadoTMP As String
+    End Class
+
+    Partial Public Class gestionesdocumentos
+        <Key>
+        Public Property idGestion As Integer
+        Public Property FechaConfirmacion As Nullable(Of Date)
+        <ForeignKey("idFichero1")>
+        Public Overridable Property Ficheros As Ficheros
+        <ForeignKey("idFichero2")>
+        Public Overridable Property Ficheros1 As Ficheros
+        Public Property idFichero1 As Nullable(Of Integer)
+        Public Property idFichero2 As Nullable(Of Integer)
+        Public Property idUsuario As Nullable(Of Integer)
+        <ForeignKey("idUsuario")>
+        Public Overridable Property usuarios As usuarios
+    End Class
+
+    Partial Public Class gestionestramites
+        <Key>
+        Public Property idGestion As Integer
+        Public Property Fecha As Date
+        Public Property FechaFinalizacion As Nullable(Of Date)
+        <NotMapped>
+        Public Property FicheroTMP As String
+        Public Property idAplicacion As Nullable(Of Integer)
+        Public Property idTipoActuacion As Nullable(Of Integer)
+        Public Property idTramite As Nullable(Of Integer)
+        <ForeignKey("idTipoActuacion")>
+        Public Overridable Property tiposactuacionestramites As tiposactuacionestramites
+        <ForeignKey("idTramite")>
+        Public Overridable Property tramites As tramites
+    End Class
+
+    Partial Public Class GruposEnumeraciones
+        <Key>
+        Public Property idGrupoEnumeracion As Integer
+        <InverseProperty("GruposEnumeraciones")>
+        Public Overridable Property Enumeraciones As ICollection(Of Enumeraciones) = New HashSet(Of Enumeraciones)
+        Public Property Grupo As String
+        Public Property idPermiso As Nullable(Of Integer)
+        Public Property Oculto As Nullable(Of Boolean)
+    End Class
+
+    Partial Public Class gruposmenus
+        <Key>
+        Public Property idGrupoMenu As Integer
+    End Class
+
+    Partial Public Class gruposnotasvisado
+        <Key>
+        Public Property idGrupoNota As Integer
+        Public Property Grupo As String
+        <InverseProperty("gruposnotasvisado")>
+        Public Overridable Property tiposnotasvisado As ICollection(Of tiposnotasvisado) = New HashSet(Of tiposnotasvisado)
+    End Class
+
+    Partial Public Class GruposTrabajo
+        <Key>
+        Public Property idGrupoTrabajo As Integer
+    End Class
+
+    Partial Public Class gruposusuarios
+        <Key>
+        Public Property idGrupo As Integer
+        Public Property Descripcion As String
+        <InverseProperty("gruposusuarios")>
+        Public Overridable Property usuarios As ICollection(Of usuarios) = New HashSet(Of usuarios)
+    End Class
+
+    Partial Public Class historicosestados
+        <Key>
+        Public Property idHistorico As Integer
+        <ForeignKey("idDocumento")>
+        Public Overridable Property Documentos As Documentos
+        <ForeignKey("idEstadoColegio")>
+        Public Overridable Property estadoscolegio As estadoscolegio
+        Public Property FechaEjAccion As Nullable(Of Date)
+        Public Property FechaHora As Date
+        Public Property FechaSigAccion As Date
+        Public Property idAccionSiguiente As Nullable(Of Integer)
+        Public Property idDocumento As Nullable(Of Integer)
+        Public Property idEstadoColegio As Nullable(Of Integer)
+    End Class
+
+    Partial Public Class informescontables
+        <Key>
+        Public Property idInforme As Integer
+        <InverseProperty("informescontables")>
+        Public Overridable Property celdasinformescontables As ICollection(Of celdasinformescontables) = New HashSet(Of celdasinformescontables)
+        Public Property Codigo As String
+        Public Property Descripcion As String
+        <ForeignKey("idFichero")>
+        Public Overridable Property Ficheros As Ficheros
+        Public Property idFichero As Nullable(Of Integer)
+    End Class
+
+    Partial Public Class inscripcionesperitosyforenses
+        <Key>
+        Public Property idInscripcion As Integer
+        <InverseProperty("inscripcionesperitosyforenses")>
+        Public Overridable Property datosperitos As ICollection(Of datosperitos) = New HashSet(Of datosperitos)
+        Public Property DescripcionTipo As String
+        Public Property FechaCreacion As Date
+        Public Property FinPlazoInscripcion As String
+        Public Property InicioPlazoInscripcion As String
+        Public Property Tipo As Integer
+    End Class
+
+    Partial Public Class InventarioArchivo
+        <Key>
+        Public Property idArcus As Integer
+        Public Property ApellidosArquitecto1 As String
+        Public Property ApellidosArquitecto2 As String
+        Public Property ApellidosArquitecto3 As String
+        Public Property ApellidosArquitecto4 As String
+        Public Property ApellidosArquitecto5 As String
+        Public Property ApellidosArquitecto6 As String
+        Public Property FechaSalidaDeDocumentos As Date
+        Public Property FechaVisado As Date
+        Public Property NCLI As String
+        Public Property NombreArquitecto1 As String
+        Public Property NombreArquitecto2 As String
+        Public Property NombreArquitecto3 As String
+        Public Property NombreArquitecto4 As String
+        Public Property NombreArquitecto5 As String
+        Public Property NombreArquitecto6 As String
+        Public Property NombreCalle As String
+        Public Property NombreProyecto As String
+        Public Property NumeroCalle As String
+        Public Property NumeroExpediente As String
+        Public Property Poblacion As String
+        Public Property TipoCalle As String
+    End Class
+
+    Partial Public Class ip
+        <Key>
+        Public Property idIP As Integer
+    End Class
+
+    Partial Public Class liquidaciones
+        <Key>
+        Public Property idLiquidacion As Integer
+        Public Property detallesliquidaciones As String
+        Public Property FechaContabilizacion As Nullable(Of Date)
+        Public Property FechaLiquidacion As Date
+        Public Property idAsiento As Nullable(Of Integer)
+    End Class
+
+    Partial Public Class Logs
+        <Key>
+        Public Property idLog As Integer
+        Public Property Accion As String
+        Public Property Aplicacion As String
+        Public Property Fecha As Date
+        Public Property id As Nullable(Of Integer)
+        Public Property idRelacionado As Nullable(Of Integer)
+        Public Property idUsuario As Nullable(Of Integer)
+        <InverseProperty("Logs2")>
+        Public Overridable Property Logs1 As ICollection(Of Logs) = New HashSet(Of Logs)
+        <ForeignKey("idRelacionado")>
+        Public Overridable Property Logs2 As Logs
+        Public Property LogXML As String
+    End Class
+
+    Partial Public Class logsaccesos
+        <Key>
+        Public Property idLogAcceso As Integer
+    End Class
+
+    Partial Public Class minutas
+        <Key>
+        Public Property idMinuta As Integer
+        Public Property detalleminutas As String
+        <ForeignKey("idDocumento")>
+        Public Overridable Property Documentos As Documentos
+        Public Property idDocumento As Nullable(Of Integer)
+    End Class
+
+    Partial Public Class movimientosbancarios
+        <Key>
+        Public Property idMovimiento As Integer
+        Public Property Conciliado As Boolean
+        <ForeignKey("idExtracto")>
+        Public Overridable Property extractosbancarios As extractosbancarios
+        Public Property FechaOperacion As Date
+        Public Property FechaValor As Date
+        Public Property idConciliacion As Nullable(Of Integer)
+        Public Property idExtracto As Nullable(Of Integer)
+        Public Property Importe As Decimal
+    End Class
+
+    Partial Public Class movimientoscaja
+        <Key>
+        Public Property idMovimiento As Integer
+        <ForeignKey("idAsiento")>
+        Public Overridable Property asientos As asientos
+        Public Property Codigo As String
+        <InverseProperty("movimientoscaja")>
+        Public Overridable Property detallesmovimientoscaja As ICollection(Of detallesmovimientoscaja) = New HashSet(Of detallesmovimientoscaja)
+        Public Property Fecha As Date
+        Public Property FechaContabilizacion As Nullable(Of Date)
+        Public Property idAsiento As Integer
+        Public Property idPago As Nullable(Of Integer)
+        Public Property Importe As Decimal
+        <ForeignKey("idPago")>
+        Public Overridable Property pagostelematicos As pagostelematicos
+    End Class
+
+    Partial Public Class Municipios
+        <Key>
+        Public Property CodigoMunicipio As String
+        Public Property CodigoProvincia As String
+        Public Property contactosmunicipios As String
+        Public Property Nombre As String
+        <ForeignKey("CodigoProvincia")>
+        Public Overridable Property Provincias As Provincias
+    End Class
+
+    Partial Public Class notasvisado
+        <Key>
+        Public Property idNota As Integer
+        Public Property Descripcion As String
+        <ForeignKey("idDocumento")>
+        Public Overridable Property Documentos As Documentos
+        Public Property EsNotaVisadoHP As Boolean
+        Public Property Fecha As Date
+        <NotMapped>
+        Public Property FicheroTMP As String
+        Public Property idCorreoComunicacion As Nullable(Of Integer)
+        Public Property idDocumento As Nullable(Of Integer)
+        Public Property idUsuario As Integer
+        Public Property NumeroNota As Integer
+        Public Property Tipo As Integer
+    End Class
+
+    Partial Public Class OtrosDatos
+        <Key>
+        Public Property idOtrosDatos As Integer
+    End Class
+
+    Partial Public Class pagostelematicos
+        <Key>
+        Public Property idPago As Integer
+        <ForeignKey("idCorreo")>
+        Public Overridable Property Correos As Correos
+        <InverseProperty("pagostelematicos")>
+        Public Overridable Property FacturasEmitidas As ICollection(Of facturasemitidas) = New HashSet(Of facturasemitidas)
+        Public Property idCorreo As Nullable(Of Integer)
+        <InverseProperty("pagostelematicos")>
+        Public Overridable Property MovimientosCaja As ICollection(Of movimientoscaja) = New HashSet(Of movimientoscaja)
+    End Class
+
+    Partial Public Class participanteselecciones
+        <Key>
+        Public Property idParticipante As Integer
+        Public Property CodigoVotoPorCorreo As String
+        <ForeignKey("idColegiado")>
+        Public Overridable Property Colegiados As Colegiados
+        <ForeignKey("idEleccion")>
+        Public Overridable Property elecciones As elecciones
+        Public Property EstadoSolicitudVotoDigital As Integer
+        Public Property FechaHoraRecepcionSobre As Nullable(Of Date)
+        Public Property FechaSolicitudVotoPorCorreo As Nullable(Of Date)
+        Public Property idColegiado As Integer
+        Public Property idEleccion As Integer
+        Public Property idSolicitud As Nullable(Of Integer)
+        Public Property idSolicitudElectronica As Nullable(Of Integer)
+        Public Property PersonaQueEntregaVoto As String
+        Public Property SolicitaRecogidaDocumentacionPresencial As String
+        <ForeignKey("idSolicitud")>
+        Public Overridable Property solicitudesvotosporcorreo As solicitudesvotosporcorreo
+        Public Property SolicitudVotoPorCorreoCorrecta As String
+        Public Property SolicitudVotoPresencial As String
+        Public Property VerificacionDigitalForzada As String
+    End Class
+
+    Partial Public Class partidosjudiciales
+        <Key>
+        Public Property idPartidoJudicial As Integer
+        Public Property Nombre As String
+    End Class
+
+    Partial Public Class permisos
+        <Key>
+        Public Property idPermiso As Integer
+        <InverseProperty("permisos")>
+        Public Overridable Property autorizacionesgrupos As ICollection(Of autorizacionesgrupos) = New HashSet(Of autorizacionesgrupos)
+        <InverseProperty("permisos")>
+        Public Overridable Property autorizacionesusuarios As ICollection(Of autorizacionesusuarios) = New HashSet(Of autorizacionesusuarios)
+        Public Property CodigoPermiso As String
+        Public Property Descripcion As String
+        Public Property idTipo As Nullable(Of Integer)
+    End Class
+
+    Partial Public Class Personas
+        <Key>
+        Public Property idPersona As Integer
+        Public Property Apellidos As String
+        Public Property ApellidosNombre As String
+        Public Property CodigoCertificado As String
+        Public Property CorreoElectronico As String
+        Public Property DocumentoIdentidad As Byte()
+        Public Property FechaAlta As Date
+        Public Property FechaBaja As Nullable(Of Date)
+        <NotMapped>
+        Public Property FechaBajaUsuarioTMP As Date
+        <NotMapped>
+        Public Property idGrupoTMP As Integer
+        Public Property idUsuario As Integer
+        Public Property Nombre As String
+        <InverseProperty("Personas")>
+        Public Overridable Property PersonasDepartamento As ICollection(Of PersonasDepartamento) = New HashSet(Of PersonasDepartamento)
+        Public Property ReceptorHabitualRegistroEntrada As String
+        Public Property ReceptorRegistroEntrada As String
+        <ForeignKey("idUsuario")>
+        Public Overridable Property usuarios As usuarios
+        <NotMapped>
+        Public Property UsuarioTMP As String
+    End Class
+
+    Partial Public Class PersonasDepartamento
+        <Key>
+        Public Property idPersonaDepartamento As Integer
+        Public Property idDepartamento As Nullable(Of Integer)
+        Public Property idPersona As Integer
+        <ForeignKey("idPersona")>
+        Public Overridable Property Personas As Personas
+    End Class
+
+    Partial Public Class plantillas
+        <Key>
+        Public Property idPlantilla As Integer
+        Public Property Codigo As String
+        Public Property Descripcion As String
+        <ForeignKey("idGrupo")>
+        Public Overridable Property Enumeraciones As Enumeraciones
+        <ForeignKey("idFichero")>
+        Public Overridable Property Ficheros As Ficheros
+        Public Property idFichero As Nullable(Of Integer)
+        Public Property idGrupo As Nullable(Of Integer)
+        Public Property idPermiso As Nullable(Of Integer)
+        <ForeignKey("idPermiso")>
+        Public Overridable Property permisos As permisos
+        Public Property TipoListado As String
+    End Class
+
+    Partial Public Class plantillastiposactuacionestramites
+        <Key>
+        Public Property idPlantillaTipoActuacion As Integer
+        Public Property Fichero As String
+        Public Property idTipoActuacion As Nullable(Of Integer)
+        <ForeignKey("idTipoActuacion")>
+        Public Overridable Property tiposactuacionestramites As tiposactuacionestramites
+    End Class
+
+    Partial Public Class preciosreferencia
+        <Key>
+        Public Property idPrecio As Integer
+        Public Property Anno As Integer
+        Public Property AnnoPrecio As Integer
+        Public Property Codigo As String
+        Public Property CodigoDescripcion As String
+        Public Property Descripcion As String
+        Public Property EsGrupo As Boolean
+        Public Property idPadre As Nullable(Of Integer)
+        <InverseProperty("preciosreferencia2")>
+        Public Overridable Property preciosreferencia1 As ICollection(Of preciosreferencia) = New HashSet(Of preciosreferencia)
+        <ForeignKey("idPadre")>
+        Public Overridable Property preciosreferencia2 As preciosreferencia
+    End Class
+
+    Partial Public Class procesos
+        <Key>
+        Public Property idProceso As Integer
+        Public Property Accion As String
+        <ForeignKey("idFichero")>
+        Public Overridable Property Ficheros As Ficheros
+        Public Property idFichero As Nullable(Of Integer)
+    End Class
+
+    Partial Public Class Propiedades
+        <Key>
+        Public Property idPropiedad As Integer
+        <ForeignKey("idDocumento")>
+        Public Overridable Property Documentos As Documentos
+        <ForeignKey("idEntidad")>
+        Public Overridable Property Entidades As Entidades
+        Public Property idDocumento As Integer
+        Public Property idEntidad As Integer
+        Public Property Participacion As Decimal
+    End Class
+
+    Partial Public Class proveedores
+        <Key>
+        Public Property idProveedor As Integer
+        Public Property CIF As String
+        Public Property CuentaContable As String
+        Public Property RazonSocial As String
+    End Class
+
+    Partial Public Class Provincias
+        <Key>
+        Public Property CodigoProvincia As String
+        Public Property Nombre As String
+    End Class
+
+    Partial Public Class publicaciones
+        <Key>
+        Public Property idPublicacion As Integer
+        Public Property Altura As String
+        <InverseProperty("publicaciones")>
+        Public Overridable Property categoriaspublicaciones As ICollection(Of categoriaspublicaciones) = New HashSet(Of categoriaspublicaciones)
+        Public Property Codigo As String
+        Public Property ContieneHijos As String
+        Public Property Descripcion As String
+        Public Property EsPrivada As Boolean
+        Public Property Fecha As Date
+        Public Property FechaCreacion As Date
+        Public Property FechaInicio As Date
+        <ForeignKey("idFicheroImagen")>
+        Public Overridable Property FicheroImagen As Ficheros
+        <ForeignKey("idFichero")>
+        Public Overridable Property Ficheros As Ficheros
+        Public Property FormaOrdenacion As String
+        Public Property idFichero As Nullable(Of Integer)
+        Public Property idFicheroHTML As Nullable(Of Integer)
+        Public Property idFicheroImagen As Nullable(Of Integer)
+        Public Property idFicheroMultimedia As Nullable(Of Integer)
+        Public Property idPublicacionPadre As Nullable(Of Integer)
+        Public Property idUsuario As Integer
+        Public Property NombreFichero As String
+        Public Property Orden As Integer
+        Public Property PosicionTitulo As String
+        Public Property Prioridad As Integer
+        <InverseProperty("publicaciones2")>
+        Public Overridable Property publicaciones1 As ICollection(Of publicaciones) = New HashSet(Of publicaciones)
+        <ForeignKey("idPublicacionPadre")>
+        Public Overridable Property publicaciones2 As publicaciones
+        <NotMapped>
+        Public Property RutaCompletaFicheroExternoTMP As String
+        Public Property Tamano As String
+        Public Property Tipo As Integer
+        Public Property Titulo As String
+        Public Property urlExterna As String
+        <ForeignKey("idUsuario")>
+        Public Overridable Property usuarios As usuarios
+    End Class
+
+    Partial Public Class registroencadenado
+        <Key>
+        Public Property idRegistro As Integer
+    End Class
+
+    Partial Public Class RegistroEntrada
+        <Key>
+        Public Property idRegistroEntrada As Integer
+        <InverseProperty("RegistroEntrada")>
+        Public Overridable Property archivosadjuntosre As ICollection(Of archivosadjuntosre) = New HashSet(Of archivosadjuntosre)
+        <ForeignKey("idColegiado")>
+        Public Overridable Property Colegiados As Colegiados
+        Public Property Confidencial As Boolean
+        Public Property Contenido As String
+        <InverseProperty("RegistroEntrada")>
+        Public Overridable Property DestinatariosRegEnt As ICollection(Of DestinatariosRegEnt) = New HashSet(Of DestinatariosRegEnt)
+        Public Property EmailAcuseRecibo As String
+        <ForeignKey("idComunicante")>
+        Public Overridable Property Entidades As Entidades
+        Public Property ErrorEnRegistro As String
+        Public Property Expone As String
+        Public Property FechaAnulacion As Nullable(Of Date)
+        Public Property FechaDocumento As Date
+        Public Property FechaEntrada As Date
+        Public Property FechaError As Nullable(Of Date)
+        Public Property FechaPreparacion As Nullable(Of Date)
+        Public Property FechaRegistro As Nullable(Of Date)
+        Public Property FechaUltimaModificacion As Date
+        Public Property idColegiado As Nullable(Of Integer)
+        Public Property idComunicante As Nullable(Of Integer)
+        Public Property idRegistroAlQueAnula As Integer
+        Public Property idRegistroCorregido As Nullable(Of Integer)
+        Public Property idTipoRegistroEntrada As Integer
+        Public Property idTramite As Nullable(Of Integer)
+        Public Property idUsuarioModificador As Integer
+        Public Property idUsuarioRegistro As Integer
+        Public Property ipUsuarioModificador As String
+        Public Property NumeroRegistro As String
+        Public Property PosicionSello As String
+        Public Property RecibidoPorVentanillaUnica As String
+        Public Property SHA256FicheroPendienteFirma As String
+        Public Property SHA256RegistroAnterior As String
+        Public Property Solicita As String
+        Public Property Telefono As String
+        Public Property Tipo As Integer
+        <ForeignKey("idTramite")>
+        Public Overridable Property tramites As tramites
+        Public Property Ubicacion As String
+        <ForeignKey("idUsuarioRegistro")>
+        Public Overridable Property usuarios As usuarios
+        Public Property Version As Nullable(Of Integer)
+    End Class
+
+    Partial Public Class RegistroSalida
+        <Key>
+        Public Property idRegistroSalida As Integer
+        <ForeignKey("idColegiado")>
+        Public Overridable Property Colegiados As Colegiados
+        Public Property Confidencial As Boolean
+        Public Property Contenido As String
+        <ForeignKey("idCorreo")>
+        Public Overridable Property Correos As Correos
+        <ForeignKey("idEntidad")>
+        Public Overridable Property Entidades As Entidades
+        Public Property ErrorEnRegistro As String
+        Public Property FechaAnulacion As Nullable(Of Date)
+        Public Property FechaCreacion As Date
+        Public Property FechaDocumento As Date
+        Public Property FechaError As Date
+        Public Property FechaPreparacion As Nullable(Of Date)
+        Public Property FechaRegistro As Nullable(Of Date)
+        Public Property FechaUltimaModificacion As Date
+        Public Property FechaValidacion As Nullable(Of Date)
+        Public Property idAgrupacion As Nullable(Of Integer)
+        Public Property idColegiado As Nullable(Of Integer)
+        Public Property idCorreo As Nullable(Of Integer)
+        Public Property idDepartamento As Integer
+        Public Property idDepartamento_Nulable As Integer
+        Public Property idEntidad As Nullable(Of Integer)
+        Public Property idPersona As Nullable(Of Integer)
+        Public Property idRegistroAlQueAnula As Nullable(Of Integer)
+        Public Property idRegistroCorregido As Nullable(Of Integer)
+        Public Property idTipoRegistroSalida As Integer
+        Public Property idTramite As Nullable(Of Integer)
+        Public Property idUsuario As Nullable(Of Integer)
+        Public Property idUsuarioModificador As Integer
+        Public Property ipUsuarioModificador As String
+        Public Property NumeroRegistro As String
+        <ForeignKey("idRegistroAlQueAnula")>
+        Public Overridable Property RegistroAlQueAnula As RegistroSalida
+        Public Property SHA256FicheroPendienteFirma As String
+        Public Property SHA256RegistroAnterior As String
+        <ForeignKey("idTramite")>
+        Public Overridable Property tramites As tramites
+        Public Property Ubicacion As String
+        <ForeignKey("idUsuario")>
+        Public Overridable Property usuarios As usuarios
+        <InverseProperty("RegistroSalida")>
+        Public Overridable Property ValidadoresRegistroSalida As ICollection(Of ValidadoresRegistroSalida) = New HashSet(Of ValidadoresRegistroSalida)
+    End Class
+
+    Partial Public Class registrosestadisticoscolegiados
+        <Key>
+        Public Property idRegistro As Integer
+        Public Property Fecha As Date
+    End Class
+
+    Partial Public Class registrosverifactu
+        <Key>
+        Public Property idRegistro As Integer
+        Public Property Estado As Integer
+        <ForeignKey("idFactura")>
+        Public Overridable Property facturasemitidas As facturasemitidas
+        Public Property FechaGeneracion As Date
+        Public Property idBloque As Integer
+        Public Property idFactura As Integer
+        Public Property idRegistroCorreccion As Nullable(Of Integer)
+        Public Property Operacion As String
+    End Class
+
+    Partial Public Class seriesfacturas
+        <Key>
+        Public Property idSerie As Integer
+        Public Property CantidadCifras As Integer
+        Public Property Codigo As String
+        Public Property Descripcion As String
+        Public Property EsPrefactura As Boolean
+        Public Property ExportarAHP As String
+        Public Property idSerieRectificativa As Nullable(Of Integer)
+        Public Property NumeroInicial As Integer
+        Public Property Prefijo As String
+        Public Property Separador As String
+        <InverseProperty("seriesfacturas2")>
+        Public Overridable Property seriesfacturas1 As ICollection(Of seriesfacturas) = New HashSet(Of seriesfacturas)
+        <ForeignKey("idSerieRectificativa")>
+        Public Overridable Property seriesfacturas2 As seriesfacturas
+        Public Property Tipo As Integer
+    End Class
+
+    Partial Public Class Sesiones
+        <Key>
+        Public Property idSesion As Integer
+        Public Property DescripcionRegistro As String
+        Public Property Equipo As String
+        Public Property FechaBloqueo As Date
+        Public Property idRegistro As String
+        Public Property idUsuario As Integer
+        Public Property Tabla As String
+        Public Property Version As Integer
+    End Class
+
+    Partial Public Class situacionestramites
+        <Key>
+        Public Property idSituacion As Integer
+        Public Property Codigo As String
+    End Class
+
+    Partial Public Class Sociedades
+        <Key>
+        Public Property idSociedad As Integer
+        Public Property AltaDefinitiva As Nullable(Of Date)
+        Public Property AltaProvisional As Nullable(Of Date)
+        <InverseProperty("Sociedades")>
+        Public Overridable Property Asociados As ICollection(Of Asociados) = New HashSet(Of Asociados)
+        Public Property avisossociedades As String
+        Public Property Baja As Boolean
+        Public Property CodigoPostal As String
+        Public Property CodigoPostal1 As String
+        Public Property CodigoPostal2 As String
+        Public Property CodigoPostal3 As String
+        Public Property CodigoPostal4 As String
+        Public Property Domicilio As String
+        Public Property Domicilio1 As String
+        Public Property Domicilio2 As String
+        Public Property Domicilio3 As String
+        Public Property Domicilio4 As String
+        Public Property Email As String
+        Public Property Email1 As String
+        Public Property Email2 As String
+        Public Property Email3 As String
+        Public Property Email4 As String
+        Public Property FechaFinVigencia As Date
+        Public Property FechaInicioVigencia As Date
+        Public Property idCiaSeguro As Integer
+        Public Property idColegioResidencia As Integer
+        Public Property idTipoDireccion1 As Integer
+        Public Property idTipoDireccion2 As Integer
+        Public Property idTipoDireccion3 As Integer
+        Public Property idTipoDireccion4 As Integer
+        Public Property idTipoDomicilio As Nullable(Of Integer)
+        Public Property idTipoDomicilio1 As Integer
+        Public Property idTipoDomicilio2 As Integer
+        Public Property idTipoDomicilio3 As Integer
+        Public Property idTipoDomicilio4 As Integer
+        Public Property Nacion1 As String
+        Public Property Nacion2 As String
+        Public Property Nacion3 As String
+        Public Property Nacion4 As String
+        Public Property NIF As String
+        Public Property NumeroRegistro As String
+        Public Property PendienteValidacion As Boolean
+        Public Property Poblacion As String
+        Public Property Poblacion1 As String
+        Public Property Poblacion2 As String
+        Public Property Poblacion3 As String
+        Public Property Poblacion4 As String
+        Public Property Provincia As String
+        Public Property Provincia1 As String
+        Public Property Provincia2 As String
+        Public Property Provincia3 As String
+        Public Property Provincia4 As String
+        Public Property RazonSocial As String
+        Public Property Telefono1 As String
+        Public Property Telefono11 As String
+        Public Property Telefono12 As String
+        Public Property Telefono13 As String
+        Public Property Telefono14 As String
+        Public Property Telefono2 As String
+        Public Property Telefono21 As String
+        Public Property Telefono22 As String
+        Public Property Telefono23 As String
+        Public Property Telefono24 As String
+    End Class
+
+    Partial Public Class solicitudesvotosporcorreo
+        <Key>
+        Public Property idSolicitud As Integer
+        Public Property CIFFirmantePDF As String
+        <ForeignKey("idEleccion")>
+        Public Overridable Property elecciones As elecciones
+        Public Property Estado As Integer
+        Public Property FechaHoraComprobacion As Date
+        <ForeignKey("idFicheroOCSP")>
+        Public Overridable Property Ficheros As Ficheros
+        <ForeignKey("idFicheroPDF")>
+        Public Overridable Property Ficheros1 As Ficheros
+        Public Property FirmaCorrecta As Boolean
+        Public Property idEleccion As Integer
+        Public Property idFicheroOCSP As Nullable(Of Integer)
+        Public Property idFicheroPDF As Nullable(Of Integer)
+        Public Property idUsuario As Integer
+        Public Property Mensajes As String
+        Public Property NombreFichero As String
+        Public Property SHA256FicheroPDF As String
+        Public Property SolicitaRecogidaDocumentacionPresencial As String
+        Public Property TextoOCSP As String
+    End Class
+
+    Partial Public Class suscripciones
+        <Key>
+        Public Property idSuscripcion As Integer
+        <ForeignKey("idColegiado")>
+        Public Overridable Property Colegiados As Colegiados
+        Public Property idColegiado As Nullable(Of Integer)
+        Public Property idTipoCategoria As Integer
+        <ForeignKey("idTipoCategoria")>
+        Public Overridable Property TiposCategoriasPublicacionesWeb As TiposCategoriasPublicacionesWeb
+    End Class
+
+    Partial Public Class tablas
+        <Key>
+        Public Property idTabla As Integer
+        Public Property Codigo As String
+        Public Property valorestablas As String
+    End Class
+
+    Partial Public Class talones
+        <Key>
+        Public Property idTalon As Integer
+        <ForeignKey("idAsiento")>
+        Public Overridable Property asientos As asientos
+        <ForeignKey("idCaja")>
+        Public Overridable Property cajas As cajas
+        Public Property Contrapartida As String
+        <ForeignKey("idFactura")>
+        Public Overridable Property FacturasRecibidas As FacturasRecibidas
+        Public Property Fecha As Date
+        Public Property FechaContabilizacion As Nullable(Of Date)
+        Public Property idAsiento As Integer
+        Public Property idCaja As Nullable(Of Integer)
+        Public Property idFactura As Nullable(Of Integer)
+        Public Property idFacturaRecibida As Integer
+        Public Property idProveedor As Nullable(Of Integer)
+        Public Property idRegistroSalida As Integer
+        Public Property Importe As Decimal
+        Public Property NumeroTalon As String
+        <ForeignKey("idProveedor")>
+        Public Overridable Property proveedores As proveedores
+        Public Property RazonSocial As String
+    End Class
+
+    Partial Public Class tiposactuacionestramites
+        <Key>
+        Public Property idTipoActuacion As Integer
+        Public Property Aplicacion As String
+        Public Property Codigo As String
+        Public Property CodigoDescripcion As String
+        <ForeignKey("idEstado")>
+        Public Overridable Property estadostramites As estadostramites
+        Public Property EstadoTramite As Boolean
+        Public Property idEstado As Nullable(Of Integer)
+        <InverseProperty("tiposactuacionestramites")>
+        Public Overridable Property plantillastiposactuacionestramites As ICollection(Of plantillastiposactuacionestramites) = New HashSet(Of plantillastiposactuacionestramites)
+        Public Property SoloAutomatica As String
+        Public Property tiposactuacionestramitessiguientes As String
+    End Class
+
+    Partial Public Class tiposactuacionestramitessiguientes
+        <Key>
+        Public Property idTipoActuacionSiguiente As Integer
+    End Class
+
+    Partial Public Class TiposCategoriasPublicacionesWeb
+        <Key>
+        Public Property idTipoCategoria As Integer
+        Public Property Descripcion As String
+        Public Property visibleWeb As Boolean
+    End Class
+
+    Partial Public Class TiposDocumentos
+        <Key>
+        Public Property idTipoDocumento As Integer
+        Public Property Codigo As String
+        Public Property FormulaCalculo As String
+        Public Property idGrupoTrabajo As Integer
+        Public Property Orden As Integer
+    End Class
+
+    Partial Public Class tiposdocumentosSOLDEREL
+        <Key>
+        Public Property idTipoDocumentosSOLDEREL As Integer
+        Public Property desglosetiposdocumentoscoas As String
+    End Class
+
+    Partial Public Class tiposgestionestramites
+        <Key>
+        Public Property idTipoGestion As Integer
+        Public Property Descripcion As String
+        Public Property GestionAutomatica As String
+    End Class
+
+    Partial Public Class tiposnotasvisado
+        <Key>
+        Public Property idTipoNota As Integer
+        Public Property Descripcion As String
+        <ForeignKey("idFichero")>
+        Public Overridable Property Ficheros As Ficheros
+        <ForeignKey("idGrupoNota")>
+        Public Overridable Property gruposnotasvisado As gruposnotasvisado
+        Public Property idFichero As Nullable(Of Integer)
+        Public Property idGrupoNota As Nullable(Of Integer)
+    End Class
+
+    Partial Public Class TiposRegistroEntrada
+        <Key>
+        Public Property idTipoRegistroEntrada As Integer
+        Public Property Descripcion As String
+        <InverseProperty("TiposRegistroEntrada")>
+        Public Overridable Property DestinatariosTipoRegEnt As ICollection(Of DestinatariosTipoRegEnt) = New HashSet(Of DestinatariosTipoRegEnt)
+        Public Property Email As String
+        <ForeignKey("idComunicante")>
+        Public Overridable Property Entidades As Entidades
+        Public Property FechaAlta As Date
+        Public Property FechaBaja As Nullable(Of Date)
+        Public Property idColegiado As Integer
+        Public Property idComunicante As Nullable(Of Integer)
+        Public Property Tipo As Integer
+    End Class
+
+    Partial Public Class TiposRegistroSalida
+        <Key>
+        Public Property idTipoRegistroSalida As Integer
+        Public Property Asunto As String
+        <ForeignKey("idColegiado")>
+        Public Overridable Property Colegiados As Colegiados
+        Public Property Contenido As String
+        Public Property Cuerpo As String
+        Public Property Descripcion As String
+        <ForeignKey("idEntidad")>
+        Public Overridable Property Entidades As Entidades
+        Public Property FechaAlta As Date
+        Public Property FechaBaja As Nullable(Of Date)
+        Public Property idAgrupacion As Integer
+        Public Property idColegiado As Integer
+        Public Property idDepartamento As Nullable(Of Integer)
+        Public Property idEntidad As Nullable(Of Integer)
+        Public Property idPersona As Integer
+        Public Property Ubicacion As String
+        <InverseProperty("TiposRegistroSalida")>
+        Public Overridable Property ValidadoresTiposRegistroSalida As ICollection(Of ValidadoresTiposRegistroSalida) = New HashSet(Of ValidadoresTiposRegistroSalida)
+    End Class
+
+    Partial Public Class Trabajos
+        <Key>
+        Public Property idTrabajo As Integer
+        <InverseProperty("Trabajos")>
+        Public Overridable Property Documentos As ICollection(Of Documentos) = New HashSet(Of Documentos)
+        <ForeignKey("idEnumeracion")>
+        Public Overridable Property Enumeraciones As Enumeraciones
+        Public Property idEnumeracion As Nullable(Of Integer)
+        Public Property idPersonaAsignada As Nullable(Of Integer)
+        Public Property idTipoActuacion As Integer
+        Public Property idTramitacion As Nullable(Of Integer)
+        Public Property NTL As String
+        Public Property NumeroExpediente As String
+        <ForeignKey("idTramitacion")>
+        Public Overridable Property tramitacioneslicencias As tramitacioneslicencias
+    End Class
+
+    Partial Public Class tramitacioneslicencias
+        <Key>
+        Public Property idTramitacion As Integer
+        Public Property idFactura As Nullable(Of Integer)
+        Public Property idTipoActuacion As Nullable(Of Integer)
+        Public Property idTipoUltimaGestion As Integer
+        Public Property idTramite As Integer
+        Public Property ImporteTasas As Decimal
+        Public Property RequiereSupervisionVisado As Boolean
+        <ForeignKey("idTipoActuacion")>
+        Public Overridable Property tiposactuacionestramites As tiposactuacionestramites
+        <InverseProperty("tramitacioneslicencias")>
+        Public Overridable Property Trabajos As ICollection(Of Trabajos) = New HashSet(Of Trabajos)
+        <ForeignKey("idTramite")>
+        Public Overridable Property tramites As tramites
+    End Class
+
+    Partial Public Class tramites
+        <Key>
+        Public Property idTramite As Integer
+        <InverseProperty("tramites")>
+        Public Overridable Property comunicacionesinternas As ICollection(Of comunicacionesinternas) = New HashSet(Of comunicacionesinternas)
+        Public Property ConsultaAArchivo As String
+        <InverseProperty("tramites")>
+        Public Overridable Property consultasaarchivo As ICollection(Of consultasaarchivo) = New HashSet(Of consultasaarchivo)
+        Public Property DatosConsultaArchivo As String
+        Public Property Descripcion As String
+        Public Property Estado As Integer
+        Public Property FechaApertura As Date
+        Public Property FechaCierre As Nullable(Of Date)
+        <InverseProperty("tramites")>
+        Public Overridable Property gestionestramites As ICollection(Of gestionestramites) = New HashSet(Of gestionestramites)
+        Public Property RefrescaCamposSoloLectura As String
+        <InverseProperty("tramites")>
+        Public Overridable Property RegistroEntrada As ICollection(Of RegistroEntrada) = New HashSet(Of RegistroEntrada)
+        Public Property RegistroEntradaConsultaArchivo As String
+        <InverseProperty("tramites")>
+        Public Overridable Property RegistroSalida As ICollection(Of RegistroSalida) = New HashSet(Of RegistroSalida)
+        Public Property ReiniciaArchivosAdjuntosES As String
+        Public Property ReiniciaRegistrosESC As String
+        Public Property RellenaComunicantes As String
+        Public Property RellenaDestinatariosSOLDEREL As String
+        Public Property Tipo As Integer
+        Public Property Trabajo As String
+        <InverseProperty("tramites")>
+        Public Overridable Property tramitacioneslicencias As ICollection(Of tramitacioneslicencias) = New HashSet(Of tramitacioneslicencias)
+    End Class
+
+    Partial Public Class usosdesglosedocumentos
+        <Key>
+        Public Property idUso As Integer
+    End Class
+
+    Partial Public Class usuarios
+        <Key>
+        Public Property idUsuario As Integer
+        Public Property FechaBaja As Date
+        <ForeignKey("idGrupo")>
+        Public Overridable Property gruposusuarios As gruposusuarios
+        Public Property idGrupo As Integer
+        Public Property Nombre As String
+        <InverseProperty("usuarios")>
+        Public Overridable Property Personas As ICollection(Of Personas) = New HashSet(Of Personas)
+        Public Property SHA1Passwd As String
+        Public Property Usuario As String
+    End Class
+
+    Partial Public Class V_Colegiados_DP
+        <Key>
+        Public Property idColegiado As Integer
+    End Class
+
+    Partial Public Class v_CorreosReducidos
+        <Key>
+        Public Property idCorreo As Integer
+        Public Property FechaCreacion As Date
+    End Class
+
+    Partial Public Class v_ficherosreducidos
+        <Key>
+        Public Property idFichero As Integer
+        Public Property FechaCreacion As Date
+        Public Property idTipo As Integer
+    End Class
+
+    Partial Public Class v_sociedadesextendidas
+        <Key>
+        Public Property idSociedad As Integer
+    End Class
+
+    Partial Public Class ValidadoresRegistroSalida
+        <Key>
+        Public Property idValidador As Integer
+        Public Property FechaValidacion As Date
+        <ForeignKey("idFirmante")>
+        Public Overridable Property FirmantesRegistro As FirmantesRegistro
+        Public Property idFirmante As Integer
+        Public Property idIP As Nullable(Of Integer)
+        Public Property idRegistroSalida As Nullable(Of Integer)
+        <ForeignKey("idIP")>
+        Public Overridable Property ip As ip
+        <ForeignKey("idRegistroSalida")>
+        Public Overridable Property RegistroSalida As RegistroSalida
+    End Class
+
+    Partial Public Class ValidadoresTiposRegistroSalida
+        <Key>
+        Public Property idValidador As Integer
+        Public Property idFirmante As Integer
+        Public Property idTipoRegistroSalida As Nullable(Of Integer)
+        <ForeignKey("idTipoRegistroSalida")>
+        Public Overridable Property TiposRegistroSalida As TiposRegistroSalida
+    End Class
+
+    Partial Public Class valorestablas
+        <Key>
+        Public Property idValor As Integer
+    End Class
+
+    Partial Public Class vf_peticionesverifactureducidas
+        <Key>
+        Public Property idPeticion As Integer
+    End Class
+
+End Namespace

@@ -1,0 +1,29 @@
+' Working replacement of tsWPF's Permisos, written from its callers in VelreRex: the rights a user
+' has on a screen (bdCOASVD.permisos.ObtienePermisos fills them) and the rules the screens apply.
+Namespace tsWPF
+
+    Public Class Permisos
+        Public Property Consultar As Boolean
+        Public Property Nuevos As Boolean
+        Public Property Modificar As Boolean
+        Public Property Eliminar As Boolean
+        Public Property Exportar As Boolean
+        Public Property Impresion As Boolean
+        Public Property Otros As Boolean
+
+        ''' <summary>
+        ''' A record not saved yet needs the right to create (Nuevos); a stored one needs the right
+        ''' to change it (Modificar). Without Consultar nothing is saved.
+        ''' </summary>
+        Public Function PermiteGuardar(RegistroNuevo As Boolean) As Boolean
+            If Not Consultar Then Return False
+            Return If(RegistroNuevo, Nuevos, Modificar)
+        End Function
+
+        ''' <summary>Only a stored record can be deleted, and only with the right to delete.</summary>
+        Public Function PermiteEliminar(RegistroNuevo As Boolean) As Boolean
+            Return Consultar AndAlso Eliminar AndAlso Not RegistroNuevo
+        End Function
+    End Class
+
+End Namespace

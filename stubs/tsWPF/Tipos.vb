@@ -1,0 +1,123 @@
+' Working replacement of tsWPF's small types, written from their callers in VelreRex: the actions
+' and templates a screen offers on its toolbar, validation errors, saved grid layouts, the answers
+' of the start dialogs and the progress of a long task.
+Namespace tsWPF
+
+    ''' <summary>An entry of the screen's action list (ContenedorAplicacion.cbAcciones); EjecutarAccion receives idAccion.</summary>
+    Public Class Accion
+        Public Property idAccion As Integer
+        Public Property Descripcion As String
+    End Class
+
+    ''' <summary>A printable template offered in ContenedorAplicacion.cbPlantillaAImprimir; ImprimirPlantilla receives idPlantilla.</summary>
+    Public Class Plantilla
+        Public Property idPlantilla As Integer
+        Public Property Descripcion As String
+    End Class
+
+    ''' <summary>A saved grid layout offered by dxwDiseñoColumnas.</summary>
+    Public Class DiseñoGuardado
+        Public Property idDiseño As Integer?
+        Public Property Descripcion As String
+        Public Property TodosLosUsuarios As Boolean
+    End Class
+
+    ''' <summary>What the layout function (Diseño delegate) is asked to do with a grid layout.</summary>
+    Public Enum OperacionDiseñoEnum
+        ''' <summary>Returns the user's stored layout, Nothing when there is none.</summary>
+        DiseñoPorDefecto
+        ''' <summary>Lets the user pick a stored layout and returns it.</summary>
+        ViewDialogLoad
+        ''' <summary>Stores the current layout as the user's default.</summary>
+        ViewDialogoOk
+        ''' <summary>Stores the current layout under a name.</summary>
+        ViewDialogoSaveAs
+        ''' <summary>Removes the user's default layout.</summary>
+        EliminaDiseño
+    End Enum
+
+    ''' <summary>Answer of a start dialog of a screen (dxwInicioDiario, dxwiniciocuentas).</summary>
+    Public Enum RespuestaInicioAplicacion
+        Buscar
+        BusquedaAvanzada
+        NuevoRegistro
+        OtrasOpciones
+    End Enum
+
+    ''' <summary>State of a record screen hosted by ApCabLin.</summary>
+    Public Enum EstadosCablin
+        Cargando
+        Cargado
+        Mostrando
+        Nuevo
+        Añadiendo
+        Editando
+        Modificado
+        Modificacion
+    End Enum
+
+    ''' <summary>How tsInputBox shows its text box.</summary>
+    Public Enum InputBoxMultilineMode
+        Linea
+        Memo
+    End Enum
+
+    ''' <summary>A step of a long task reported to a progress delegate.</summary>
+    Public Class TareaProgreso
+        Public Property id As Integer
+        Public Property Tipo As Integer
+        Public Property Descripcion As String
+        Public Property Progreso As Integer
+        Public Property FechaInicio As Date
+    End Class
+
+    ''' <summary>
+    ''' A validation error of a field. Clave identifies it (screens use "validando-" and the field
+    ''' name) so that the next validation of the same field can remove it.
+    ''' </summary>
+    Public Class ErrorValidacion
+        Public ReadOnly Property Clave As String
+        Public ReadOnly Property Control As Object
+        Public ReadOnly Property Mensaje As String
+        Public ReadOnly Property Excepcion As Exception
+        Public ReadOnly Property Tipo As DevExpress.XtraEditors.DXErrorProvider.ErrorType
+
+        Public Sub New(Clave As String, Control As Object, Mensaje As String, Excepcion As Exception, Tipo As DevExpress.XtraEditors.DXErrorProvider.ErrorType)
+            Me.Clave = Clave
+            Me.Control = Control
+            Me.Mensaje = Mensaje
+            Me.Excepcion = Excepcion
+            Me.Tipo = Tipo
+        End Sub
+    End Class
+
+    ''' <summary>The validation errors pending on a screen; a screen with errors is not saved.</summary>
+    Public Class ListaErroresValidacion
+        Private ReadOnly _Errores As New Dictionary(Of String, ErrorValidacion)(StringComparer.OrdinalIgnoreCase)
+
+        ''' <summary>Adds the error, replacing an earlier one with the same key.</summary>
+        Public Sub AgregaError(ev As ErrorValidacion)
+            _Errores(If(ev.Clave, "")) = ev
+        End Sub
+
+        Public Sub EliminaError(Clave As String)
+            _Errores.Remove(If(Clave, ""))
+        End Sub
+
+        Public Sub Limpia()
+            _Errores.Clear()
+        End Sub
+
+        Public ReadOnly Property Count As Integer
+            Get
+                Return _Errores.Count
+            End Get
+        End Property
+
+        ''' <summary>The messages of the pending errors, one a line.</summary>
+        Public Function Mensajes() As String
+            Return String.Join(vbCrLf, _Errores.Values.Select(Function(x) x.Mensaje))
+        End Function
+    End Class
+
+End Namespace
