@@ -48,7 +48,7 @@ Public Class dxwRegistrosEntrada
         Close()
     End Sub
 
-    Private Sub gc_MouseDoubleClick(sender As Object, e As MouseButtonEventArgs)
+    Private Sub gc_MouseDoubleClick(sender As Object, e As MouseButtonEventArgs) Handles gcRegistroEntrada.MouseDoubleClick
         ' Double-click goes through the same empty-selection check as the accept button.
         btAceptar_Click(Nothing, Nothing)
     End Sub

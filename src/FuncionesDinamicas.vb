@@ -85,11 +85,11 @@ Public Class FuncionesDinamicas
 
     ''' <summary>
     ''' Lock handling is attached only for ucTrabajoTramitacionGUMA, ucGrupoEnumeraciones and
-    ''' ucDocumentoRegistro; every other screen opens without a lock function.
+    ''' ucDocumento; every other screen opens without a lock function.
     ''' </summary>
     Public Shared Sub AbrirApEnPestaña(uc As tsWPF.tsUserControl, OtrosParametros As String)
         If Not (uc.GetType IsNot GetType(ucTrabajoTramitacionGUMA) AndAlso uc.GetType IsNot GetType(ucGrupoEnumeraciones)) _
-            OrElse uc.GetType Is GetType(ucDocumentoRegistro) Then
+            OrElse uc.GetType Is GetType(ucDocumento) Then
             uc.AbreAplicacionEnPestaña(dwi.grupodoc, Nothing, AddressOf Comun.Diseño, AddressOf Comun.ErrorNoControladoAp, OtrosParametros, AddressOf FuncionBloqueo, True)
         Else
             uc.AbreAplicacionEnPestaña(dwi.grupodoc, Nothing, AddressOf Comun.Diseño, AddressOf Comun.ErrorNoControladoAp, OtrosParametros, Nothing, True)

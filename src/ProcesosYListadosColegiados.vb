@@ -2,6 +2,7 @@ Imports System.Data.Odbc
 Imports bdCOASVD
 Imports InformesSOLDEREL
 Imports tsl5.Extensiones
+Imports bdCOASVD.Utilidades
 
 Public Class ProcesosYListadosColegiados
 

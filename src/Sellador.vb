@@ -203,7 +203,7 @@ Public Class Sellador
     Private SolicitudCancelacion As Boolean
     Private Sub FAsincronaPrueba()
         Try
-            TareaAcancelar = Threading.Thread.CurrentThread
+            TareaAcancelar = Thread.CurrentThread
             CreaPasoActual("Experando")
             For i As Integer = 1 To 100
                 Dim AmbitoTarea = 100 / TotalPasos
@@ -211,14 +211,14 @@ Public Class Sellador
                 tpActual.Progreso = i
                 tpActual.Descripcion = "Esperando " & i.ToString & " (" & ProgresoTotal.ToString & " %)"
                 _dlgProgreso(ProgresoTotal, tpActual)
-                Threading.Thread.Sleep(20)
+                Thread.Sleep(20)
             Next
         Catch ex As Exception
             Throw New Exception(ex.Message, ex)
         End Try
     End Sub
     Private Sub FExtraerPDFdeZIP()
-        TareaAcancelar = Threading.Thread.CurrentThread
+        TareaAcancelar = Thread.CurrentThread
         CreaPasoActual("Extrayendo PDF de ZIP")
         Dim DelegadoProgreso As BaseArchiver.OnOverallProgressDelegate = AddressOf ProgresoZip
 
@@ -227,7 +227,7 @@ Public Class Sellador
         tsZIP.zip.ExtraeDeZip(FicheroZIPTemporal, Path.ChangeExtension(DocumentoADescargar, ".pdf"), FicheroPDFTemporal, DelegadoProgreso)
     End Sub
     Private Function FExtraerZIP() As Boolean
-        TareaAcancelar = Threading.Thread.CurrentThread
+        TareaAcancelar = Thread.CurrentThread
         CreaPasoActual("Extrayendo ZIP de Fichero Firmado")
         Dim progreso As New ProgresoPKICOAS(AddressOf DelegadoProgresoExtraccionZIP)
         ' FechaEnvio is never null here because the constructor only selects files that have it.

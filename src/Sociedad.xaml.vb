@@ -29,50 +29,6 @@ Partial Public Class ucSociedad
 
 #Region "Campos de control"
 
-    Friend WithEvents contenido As Global.System.Windows.Controls.Grid
-    Friend WithEvents LayoutControl1 As Global.DevExpress.Xpf.LayoutControl.LayoutControl
-    Friend WithEvents lgDetalle As Global.DevExpress.Xpf.LayoutControl.LayoutGroup
-    Friend WithEvents tbTelefonoTomador As Global.DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents teRazonSocial As Global.DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents teRepresentante As Global.DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents cbProvinciaResidencia As Global.DevExpress.Xpf.Editors.ComboBoxEdit
-    Friend WithEvents beCodigoPostal As Global.DevExpress.Xpf.Editors.ButtonEdit
-    Friend WithEvents cbTipoDomicilio As Global.DevExpress.Xpf.Editors.ComboBoxEdit
-    Friend WithEvents tslPoblacion As Global.tsWPF.tsLayoutItem
-    Friend WithEvents beCodigoPostal1 As Global.DevExpress.Xpf.Editors.ButtonEdit
-    Friend WithEvents cbTipoDomicilio1 As Global.DevExpress.Xpf.Editors.ComboBoxEdit
-    Friend WithEvents cbTipoDireccion1 As Global.DevExpress.Xpf.Editors.ComboBoxEdit
-    Friend WithEvents beCodigoPostal2 As Global.DevExpress.Xpf.Editors.ButtonEdit
-    Friend WithEvents cbTipoDomicilio2 As Global.DevExpress.Xpf.Editors.ComboBoxEdit
-    Friend WithEvents cbTipoDireccion2 As Global.DevExpress.Xpf.Editors.ComboBoxEdit
-    Friend WithEvents beCodigoPostal3 As Global.DevExpress.Xpf.Editors.ButtonEdit
-    Friend WithEvents cbTipoDomicilio3 As Global.DevExpress.Xpf.Editors.ComboBoxEdit
-    Friend WithEvents cbTipoDireccion3 As Global.DevExpress.Xpf.Editors.ComboBoxEdit
-    Friend WithEvents beCodigoPostal4 As Global.DevExpress.Xpf.Editors.ButtonEdit
-    Friend WithEvents cbTipoDomicilio4 As Global.DevExpress.Xpf.Editors.ComboBoxEdit
-    Friend WithEvents cbTipoDireccion4 As Global.DevExpress.Xpf.Editors.ComboBoxEdit
-    Friend WithEvents DXTabPersonal1 As Global.DevExpress.Xpf.Core.DXTabControl
-    Friend WithEvents gcColegiados As Global.tsWPF.tsGridControl
-    Friend WithEvents tvColegiados As Global.tsWPF.tsTableView
-    Friend WithEvents cbTipoCol As Global.DevExpress.Xpf.Editors.Settings.ComboBoxEditSettings
-    Friend WithEvents gcNIFCol As Global.tsWPF.tsGridColumn
-    Friend WithEvents biBuscarColegiado As Global.DevExpress.Xpf.Editors.Settings.ButtonEditSettings
-    Friend WithEvents cbCargoCol As Global.DevExpress.Xpf.Editors.Settings.ComboBoxEditSettings
-    Friend WithEvents gcOtrosSocios As Global.tsWPF.tsGridControl
-    Friend WithEvents tvOtrosProfesionales As Global.tsWPF.tsTableView
-    Friend WithEvents cbTipoOSoc As Global.DevExpress.Xpf.Editors.Settings.ComboBoxEditSettings
-    Friend WithEvents gcNIFOtros As Global.tsWPF.tsGridColumn
-    Friend WithEvents cbCargoOSoc As Global.DevExpress.Xpf.Editors.Settings.ComboBoxEditSettings
-    Friend WithEvents cbProfesion As Global.DevExpress.Xpf.Editors.Settings.ComboBoxEditSettings
-    Friend WithEvents teInscReg As Global.DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents cbCiaSeguro As Global.DevExpress.Xpf.Editors.ComboBoxEdit
-    Friend WithEvents gcAvisos As Global.tsWPF.tsGridControl
-    Friend WithEvents tvAvisos As Global.tsWPF.tsTableView
-    Friend WithEvents cbCodigoMunicipio As Global.DevExpress.Xpf.Editors.Settings.ComboBoxEditSettings
-    Friend WithEvents biBuscarMunicipio As Global.DevExpress.Xpf.Editors.ButtonInfo
-    Friend WithEvents gcCIFPropiedad As Global.tsWPF.tsGridColumn
-    Friend WithEvents gcLogs As Global.tsWPF.tsGridControl
-    Friend WithEvents tvLogs As Global.tsWPF.tsTableView
 
 #End Region
 

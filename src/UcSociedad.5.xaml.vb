@@ -1,13 +1,6 @@
 Partial Public Class ucSociedad
     Inherits tsWPF.tsUserControl
-    Implements Global.System.Windows.Markup.IComponentConnector
 
-    ''' <summary>
-    ''' Set to True on the first InitializeComponent call so the XAML is loaded only once per
-    ''' instance. It is set before LoadComponent, so a repeated call made during loading returns
-    ''' early instead of loading the markup again.
-    ''' </summary>
-    Private _contentLoaded As Boolean
 
 
 #Region "Eventos"
@@ -84,22 +77,5 @@ Partial Public Class ucSociedad
 
 #End Region
 
-    '''<summary>
-    '''InitializeComponent
-    '''</summary>
-    <Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
-     Global.System.CodeDom.Compiler.GeneratedCodeAttribute("PresentationBuildTasks", "4.0.0.0")>  _
-    Public Sub InitializeComponent() Implements Global.System.Windows.Markup.IComponentConnector.InitializeComponent
-        If _contentLoaded Then
-            Return
-        End If
-        _contentLoaded = true
-        Dim resourceLocater As Global.System.Uri = New Global.System.Uri("/VelreRex;component/secretaria/ucsociedad.xaml", Global.System.UriKind.Relative)
-
-        #ExternalSource("..\..\Secretaria\UcSociedad.xaml",1)
-        Global.System.Windows.Application.LoadComponent(Me, resourceLocater)
-
-        #End ExternalSource
-    End Sub
 
 End Class

@@ -1,4 +1,4 @@
-Imports VelreRex.bdCOASVD
+Imports bdCOASVD
 Imports DevExpress.Xpf.Grid
 Imports tsWPF
 Imports System.Windows

@@ -2,6 +2,7 @@ Imports System.Windows
 Imports DevExpress.Xpf.Core
 Imports DevExpress.Xpf.Grid
 Imports tsWPF
+Imports bdCOASVD.Utilidades
 
 Public Class dxwRegistrosSalida
     Private _bd As bdCOASVD.COASVDEntities
@@ -39,7 +40,7 @@ Public Class dxwRegistrosSalida
         Close()
     End Sub
 
-    Private Sub gc_MouseDoubleClick(sender As Object, e As Input.MouseButtonEventArgs)
+    Private Sub gc_MouseDoubleClick(sender As Object, e As Input.MouseButtonEventArgs) Handles gcRegistrosSalida.MouseDoubleClick
         ' Reuses the accept handler so a double click passes the same empty-selection check.
         btAceptar_Click(Nothing, Nothing)
     End Sub

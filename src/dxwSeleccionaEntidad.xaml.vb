@@ -1,5 +1,5 @@
 Imports DevExpress.Xpf.Grid
-Imports VelreRex.bdCOASVD
+Imports bdCOASVD
 Imports tsWPF
 Imports System.Windows
 Imports System.Windows.Input

@@ -4,6 +4,7 @@ Imports DX = DevExpress.Xpf
 Imports System.Windows
 Imports tsWPF
 Imports tsl5.Datos
+Imports VelreRex.FuncionesDinamicas
 
 Public Class ucAgrupacion
     Implements IApCabLin

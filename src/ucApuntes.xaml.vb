@@ -6,7 +6,7 @@ Imports System.Linq.Dynamic
 Imports System.Windows
 Imports DevExpress.Xpf.Grid
 
-Public Class ucApuntes
+Partial Public Class ucApuntes
     Inherits tsWPF.tsUserControl
 
 

@@ -145,7 +145,7 @@ Public Class ucAvisos
         teBusqueda.SelectAll()
 
     End Sub
-    Private Sub cbIncluirTodos_Checked(sender As Object, e As RoutedEventArgs)
+    Private Sub cbIncluirTodos_Checked(sender As Object, e As RoutedEventArgs) Handles cbIncluirTodos.Checked
 
         ' Only empty dates are filled: today becomes the end, and 1 January of the current year
         ' becomes the start.

@@ -161,15 +161,31 @@ Partial Public Class ucBalanceExplotacion
     End Function
 
     Private Sub Nuevo() Handles MyBase.BotonNuevoPulsado
-        Dim Ap As ucCuenta = FuncionesDinamicas.AbrirApEnPestaña(New ucCuenta(Nothing), OtrosParametros)
+        FuncionesDinamicas.AbrirApEnPestaña(New ucCuenta(Nothing), OtrosParametros)
     End Sub
     Private Sub ApLineas_Enlazar(Celda As GR.EditGridCellData, Defecto As Boolean) Handles MyBase.Enlazar
         Dim idc As Integer = CType(gc.CurrentItem, bdCOASVD.cuentas).idCuenta
 
         Dim ap As New ucCuenta(idc)
 
-        Dim ApC As ucCuenta = FuncionesDinamicas.AbrirApEnPestaña(New ucCuenta(idc), OtrosParametros)
+        FuncionesDinamicas.AbrirApEnPestaña(New ucCuenta(idc), OtrosParametros)
     End Sub
+    ''' <summary>
+    ''' The Importe total is the result of the period: income minus expenses.
+    ''' </summary>
+    Private Sub Gc_CustomSummary(sender As Object, e As CustomSummaryEventArgs)
+        Select Case e.SummaryProcess
+            Case CustomSummaryProcess.Start
+                TotalGastos = 0
+                TotalIngresos = 0
+            Case CustomSummaryProcess.Calculate
+                Dim c As CuentaBalanceExplotacion = e.Row
+                If c.Grupo = "GASTOS" Then TotalGastos += c.Importe Else TotalIngresos += c.Importe
+            Case CustomSummaryProcess.Finalize
+                e.TotalValue = TotalIngresos - TotalGastos
+        End Select
+    End Sub
+
     Private Sub BtBuscar_Click(sender As Object, e As RoutedEventArgs)
 
         ObtieneApuntesAsync(bd, False)

@@ -139,9 +139,8 @@ Partial Public Class ucColegiado
             Dim dxwf As New dxwAgregarNuevoMunicipio("")
             If dxwf.ShowDialog Then
                 Dim ff = (From x In bd.Municipios Where x.CodigoMunicipio = dxwf._CodigoMunicipio).First
-                ' Here the postal code field is set to the new municipality's code, the same value
-                ' used to look up town and province.
-                ra.CodigoPostal1 = dxwf._CodigoMunicipio
+                ' The postal code comes from the dialog; town and province from the new municipality.
+                ra.CodigoPostal1 = dxwf._CodigoPostal
                 ra.Poblacion1 = ff.Nombre
                 ra.Provincia1 = ff.Provincias.Nombre
             End If
@@ -153,7 +152,7 @@ Partial Public Class ucColegiado
             Dim dxwf As New dxwAgregarNuevoMunicipio("")
             If dxwf.ShowDialog Then
                 Dim ff = (From x In bd.Municipios Where x.CodigoMunicipio = dxwf._CodigoMunicipio).First
-                ra.CodigoPostal2 = dxwf._CodigoMunicipio
+                ra.CodigoPostal2 = dxwf._CodigoPostal
                 ra.Poblacion2 = ff.Nombre
                 ra.Provincia2 = ff.Provincias.Nombre
             End If
@@ -165,7 +164,7 @@ Partial Public Class ucColegiado
             Dim dxwf As New dxwAgregarNuevoMunicipio("")
             If dxwf.ShowDialog Then
                 Dim ff = (From x In bd.Municipios Where x.CodigoMunicipio = dxwf._CodigoMunicipio).First
-                ra.CodigoPostal3 = dxwf._CodigoMunicipio
+                ra.CodigoPostal3 = dxwf._CodigoPostal
                 ra.Poblacion3 = ff.Nombre
                 ra.Provincia3 = ff.Provincias.Nombre
             End If
@@ -177,7 +176,7 @@ Partial Public Class ucColegiado
             Dim dxwf As New dxwAgregarNuevoMunicipio("")
             If dxwf.ShowDialog Then
                 Dim ff = (From x In bd.Municipios Where x.CodigoMunicipio = dxwf._CodigoMunicipio).First
-                ra.CodigoPostal4 = dxwf._CodigoMunicipio
+                ra.CodigoPostal4 = dxwf._CodigoPostal
                 ra.Poblacion4 = ff.Nombre
                 ra.Provincia4 = ff.Provincias.Nombre
             End If
@@ -189,7 +188,7 @@ Partial Public Class ucColegiado
             Dim dxwf As New dxwAgregarNuevoMunicipio("")
             If dxwf.ShowDialog Then
                 Dim ff = (From x In bd.Municipios Where x.CodigoMunicipio = dxwf._CodigoMunicipio).First
-                ra.CodigoPostal = dxwf._CodigoMunicipio
+                ra.CodigoPostal = dxwf._CodigoPostal
                 ra.Poblacion = ff.Nombre
                 ra.Provincia = ff.Provincias.Nombre
             End If

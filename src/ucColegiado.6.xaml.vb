@@ -19,6 +19,15 @@ Imports DevExpress.Xpf.Docking
 Partial Public Class ucColegiado
     Inherits tsWPF.tsUserControl
 
+    ''' <summary>
+    ''' The record on screen (ra), under the name the validations below use.
+    ''' </summary>
+    Private ReadOnly Property Colegiado As Colegiados
+        Get
+            Return ra
+        End Get
+    End Property
+
 #Region "Validaciones"
 
     ''' <summary>

@@ -41,7 +41,7 @@ Partial Public Class ucColegiado
         End Select
     End Sub
 
-    Private Sub BiBuscarSubtipo_Click(sender As Object, e As RoutedEventArgs)
+    Private Sub BiBuscarSubtipo_Click(sender As Object, e As RoutedEventArgs) Handles biBuscarSubtipo.Click
         Try
             If gcExpediente.CurrentItem Is Nothing Then Exit Sub
 
@@ -67,7 +67,7 @@ Partial Public Class ucColegiado
                 If det.ShowDialog Then
                     Dim tip As Enumeraciones
                     ' Assumes the dialog's selection is an idEnumeracion present in lTiposInf.
-                    tip = lTiposInf.First(Function(x) x.idEnumeracion = det.Combo1.EditValue)
+                    tip = lTiposInf.First(Function(x) x.idEnumeracion = det.Enumeracion.idEnumeracion)
                     der.idSubtipo = tip.idEnumeracion
                     ' Also written to the open editor so that posting it does not restore the
                     ' previous subtype.
@@ -101,7 +101,7 @@ Partial Public Class ucColegiado
                 tvAvisos.ActiveEditor.EditValue = dlg.CodigoMunicipio
             End If
             tvAvisos.PostEditor()
-            tvExpediente.CloseEditor()
+            tvAvisos.CloseEditor()
             gcAvisos.RefreshRow(tvAvisos.FocusedRowHandle)
         End If
 
@@ -230,7 +230,7 @@ Partial Public Class ucColegiado
 #End Region
 
 
-    Private Sub biCancelarSubTipo_Click(sender As Object, e As RoutedEventArgs)
+    Private Sub biCancelarSubTipo_Click(sender As Object, e As RoutedEventArgs) Handles biCancelarSubTipo.Click
         Try
             If gcExpediente.CurrentItem Is Nothing Then Exit Sub
 

@@ -31,7 +31,7 @@ Partial Public Class ucColegiado
                         autenticador = WCFInterno.CreaAutenticador(1, _urlNR.Split(":")(1).Substring(2))
                         ' Whatever pref holds after CompruebaCertificados is the value passed on
                         ' to GenContrato.
-                        VdRemoto.GenContrato(autenticador, ra.NumeroColegiado, ra.NIF, ra.Nombre, ra.Apellidos, ra.Email, Utilidades.Usuario.Usuario, ip, buffer, pref)
+                        VdRemoto.GenContrato(autenticador, ra.NumeroColegiado, ra.NIF, ra.Nombre, ra.Apellidos, ra.Email, Utilidades.Usuario.Usuario, bd.ip, buffer, pref)
                         Dim carpetaFichero As String = $"{RutaTemporal}{ra.NumeroColegiado}.pdf"
                         Dim saveFileDialog As New Microsoft.Win32.SaveFileDialog() With {.FileName = carpetaFichero, .Filter = "Fichero pdf | *.pdf", .DefaultExt = "pdf"}
                         With saveFileDialog
@@ -62,10 +62,10 @@ Partial Public Class ucColegiado
                         Dim certValidoUltimo As ServicioWCFInterno.Certificado = certsVigentes.OrderByDescending(Function(x) x.FechaInicioValidez).FirstOrDefault
                         If certValidoUltimo IsNot Nothing Then
                             If DXMessageBox.Show($"Atención, se va a solicitar la revocación del certificado con ID: {certValidoUltimo.CERT_ID} ¿Desea continuar?", "¡Atención!", MessageBoxButton.YesNo) = MessageBoxResult.Yes Then
-                                Dim WcfInterno As ServicioWCFInterno.BrineTorClient = WCFInterno.ObtieneBrineTor()
-                                Dim autenticador As Byte() = WCFInterno.ObtieneAutenticador(WcfInterno, TipoServicio.GestionCertificados)
+                                Dim wci As ServicioWCFInterno.BrineTorClient = WCFInterno.ObtieneBrineTor()
+                                Dim autenticador As Byte() = WCFInterno.ObtieneAutenticador(wci, TipoServicio.GestionCertificados)
                                 ' Every request made from here gives the same fixed reason.
-                                WcfInterno.GeneraPeticionRevocacion(autenticador, ra.NIF, certValidoUltimo.CERT_ID, "CLAVE COMPROMETIDA")
+                                wci.GeneraPeticionRevocacion(autenticador, ra.NIF, certValidoUltimo.CERT_ID, "CLAVE COMPROMETIDA")
 
                                 DXMessageBox.Show("Petición de revocación realizada correctamente")
                             End If
@@ -218,7 +218,7 @@ Partial Public Class ucColegiado
         End If
 
     End Sub
-    Private Sub btAEAmbitosPJ_Click(sender As Object, e As RoutedEventArgs)
+    Private Sub btAEAmbitosPJ_Click(sender As Object, e As RoutedEventArgs) Handles btAEAmbitosPJ.Click
         Dim todos As List(Of partidosjudiciales) = (From x In bd.partidosjudiciales Order By x.Nombre).ToList
         Dim dph As datosperitos = gcDPJudiciales.CurrentItem
         ' The member's current districts are passed in so the dialog opens with them already
@@ -244,7 +244,7 @@ Partial Public Class ucColegiado
             gcPartidosJudiciales.ItemsSource = dph.datospartidosjudiciales.ToList
         End If
     End Sub
-    Private Sub btAEAmbitosPT_Click(sender As Object, e As RoutedEventArgs)
+    Private Sub btAEAmbitosPT_Click(sender As Object, e As RoutedEventArgs) Handles btAEAmbitosPT.Click
         Dim todos As List(Of partidosjudiciales) = (From x In bd.partidosjudiciales Order By x.Nombre).ToList
         Dim dph As datosperitos = gcDPTasadores.CurrentItem
         Dim partidos = (From x In dph.datospartidosjudiciales Where x.datosperitos.idColegiado = ra.idColegiado Select x.partidosjudiciales).ToList()
@@ -283,11 +283,11 @@ Partial Public Class ucColegiado
     ''' <summary>
     ''' Checking and unchecking both reload the invoices through the same method.
     ''' </summary>
-    Private Sub cbPendientesPago_Checked(sender As Object, e As RoutedEventArgs)
+    Private Sub cbPendientesPago_Checked(sender As Object, e As RoutedEventArgs) Handles cbPendientesPago.Checked
         EstableceItemsSourceFras()
     End Sub
 
-    Private Sub cbPendientesPago_Unchecked(sender As Object, e As RoutedEventArgs)
+    Private Sub cbPendientesPago_Unchecked(sender As Object, e As RoutedEventArgs) Handles cbPendientesPago.Unchecked
         EstableceItemsSourceFras()
     End Sub
 End Class

@@ -7,10 +7,8 @@ Imports DevExpress.Xpf.Editors
 Imports DevExpress.Xpf.Editors.Settings
 Imports tsWPF.Comun
 
-<Microsoft.VisualBasic.CompilerServices.DesignerGenerated>
 Partial Public Class ucColegiado
     Inherits tsWPF.tsUserControl
-    Implements IComponentConnector, IStyleConnector
 
     Private _idColegiado As Integer?
 
@@ -77,76 +75,6 @@ Partial Public Class ucColegiado
 
     Dim nifA As String
 
-    Friend WithEvents contenido As System.Windows.Controls.Grid
-    Friend WithEvents Foto As ImageEdit
-    Friend WithEvents lgDatos As LayoutGroup
-    Friend WithEvents liNumeroColegiado As tsWPF.tsLayoutItem
-    Friend WithEvents cbTipoColegiado As ComboBoxEdit
-    Friend WithEvents cbSexo As ComboBoxEdit
-    Friend WithEvents cbColegio As ComboBoxEdit
-    Friend WithEvents beCodigoPostal As ButtonEdit
-    Friend WithEvents cbTipoDomicilio As ComboBoxEdit
-    Friend WithEvents tslPoblacion As tsWPF.tsLayoutItem
-    Friend WithEvents teDomicilio As TextEdit
-    Friend WithEvents beCodigoPostal1 As ButtonEdit
-    Friend WithEvents cbTipoDomicilio1 As ComboBoxEdit
-    Friend WithEvents teDomicilio1 As TextEdit
-    Friend WithEvents cbTipoDireccion1 As ComboBoxEdit
-    Friend WithEvents beCodigoPostal2 As ButtonEdit
-    Friend WithEvents cbTipoDomicilio2 As ComboBoxEdit
-    Friend WithEvents teDomicilio2 As TextEdit
-    Friend WithEvents cbTipoDireccion2 As ComboBoxEdit
-    Friend WithEvents beCodigoPostal3 As ButtonEdit
-    Friend WithEvents cbTipoDomicilio3 As ComboBoxEdit
-    Friend WithEvents teDomicilio3 As TextEdit
-    Friend WithEvents cbTipoDireccion3 As ComboBoxEdit
-    Friend WithEvents beCodigoPostal4 As ButtonEdit
-    Friend WithEvents cbTipoDomicilio4 As ComboBoxEdit
-    Friend WithEvents teDomicilio4 As TextEdit
-    Friend WithEvents cbTipoDireccion4 As ComboBoxEdit
-    Friend WithEvents cbCausaBaja As ComboBoxEdit
-    Friend WithEvents cbPaisNacimiento As ComboBoxEdit
-    Friend WithEvents cbNacionalidadNacimiento As ComboBoxEdit
-    Friend WithEvents cbNacionalidadActual As ComboBoxEdit
-    Friend WithEvents cbCiaSeguro As ComboBoxEdit
-    Friend WithEvents cbCamposPublicos As ComboBoxEdit
-    Friend WithEvents gcExpediente As tsWPF.tsGridControl
-    Friend WithEvents tvExpediente As tsWPF.tsTableView
-    Friend WithEvents cbTipo As ComboBoxEditSettings
-    Friend WithEvents cbSubtipo As ComboBoxEditSettings
-    Friend WithEvents biBuscarSubtipo As ButtonInfo
-    Friend WithEvents biCancelarSubTipo As ButtonInfo
-    Friend WithEvents gcAvisos As tsWPF.tsGridControl
-    Friend WithEvents tvAvisos As tsWPF.tsTableView
-    Friend WithEvents cbCodigoMunicipio As ComboBoxEditSettings
-    Friend WithEvents biBuscarMunicipio As ButtonInfo
-    Friend WithEvents gcCIFPropiedad As tsWPF.tsGridColumn
-    Friend WithEvents gcCertificados As tsWPF.tsGridControl
-    Friend WithEvents tvCertificados As tsWPF.tsTableView
-    Friend WithEvents Firma As ImageEdit
-    Friend WithEvents FirmaCompleta As ImageEdit
-    Friend WithEvents tiSuscripciones As DXTabItem
-    Friend WithEvents gcSuscripciones As tsWPF.tsGridControl
     Friend WithEvents tvSuscripciones As tsWPF.tsTableView
-    Friend WithEvents gcDPJudiciales As tsWPF.tsGridControl
-    Friend WithEvents tvDPJudiciales As tsWPF.tsTableView
-    Friend WithEvents gcPartidosJudiciales As tsWPF.tsGridControl
-    Friend WithEvents tvPartidosJudiciales As tsWPF.tsTableView
-    Friend WithEvents gcDPTasadores As tsWPF.tsGridControl
-    Friend WithEvents tvDPTasadores As tsWPF.tsTableView
-    Friend WithEvents gcPartidosJudicialesTas As tsWPF.tsGridControl
-    Friend WithEvents tvPartidosJudicialesTas As tsWPF.tsTableView
-    Friend WithEvents gcDPTerceros As tsWPF.tsGridControl
-    Friend WithEvents tvDPTerceros As tsWPF.tsTableView
-    Friend WithEvents cbPendientesPago As CheckEdit
-    Friend WithEvents gcFacturasEmitidas As tsWPF.tsGridControl
-    Friend WithEvents tvFacturasEmitidas As tsWPF.tsTableView
-    Friend WithEvents gcLogs As tsWPF.tsGridControl
-    Friend WithEvents tvLogs As tsWPF.tsTableView
 
-    ''' <summary>
-    ''' This flag guards InitializeComponent so the XAML content is connected only once per
-    ''' instance.
-    ''' </summary>
-    Private _contentLoaded As Boolean
 End Class

@@ -1,9 +1,10 @@
 Imports tsWPF
+Imports tsWPF.Comun
 Imports System.Data.Entity
 Imports bdCOASVD
 Public Class ucColegiadoTMP
     Inherits tsWPF.tsUserControl
-    Private bd As COASVD.COASVDEntities
+    Private bd As COASVDEntities
     Friend _idColegiado As Nullable(Of Integer)
     ''' <summary>
     ''' Passing no id opens the screen for a new member.
@@ -60,7 +61,7 @@ Public Class ucColegiadoTMP
     Public Overrides Sub Cargado()
 
     End Sub
-    Public Overrides Function EstableceDCPrincipal(Optional Background As Boolean = False, Optional FuerzaNuevo As Boolean = False, Optional Refrescar As Boolean = False) As tsWPF.EstadosAplicacion
+    Public Overrides Function EstableceDCPrincipal(Optional Background As Boolean = False, Optional FuerzaNuevo As Boolean = False, Optional Refrescar As Boolean = False) As tsWPF.Comun.EstadosAplicacion
 
         Dim Estado As EstadosAplicacion
         Dim Colegiado As Colegiados
@@ -110,9 +111,9 @@ Public Class ucColegiadoTMP
     End Function
 
 
-    Private Sub ucColegiado_EstadoCambiado(ByVal EstadoAnterior As tsWPF.EstadosAplicacion, ByVal EstadoNuevo As tsWPF.EstadosAplicacion) Handles MyBase.EstadoCambiado
+    Private Sub ucColegiado_EstadoCambiado(ByVal EstadoAnterior As tsWPF.Comun.EstadosAplicacion, ByVal EstadoNuevo As tsWPF.Comun.EstadosAplicacion) Handles MyBase.EstadoCambiado
         Select Case EstadoNuevo
-            Case tsWPF.EstadosAplicacion.Modificar
+            Case tsWPF.Comun.EstadosAplicacion.Modificar
                 Dim Colegiado As Colegiados = CType(DataContext, Colegiados)
 
         End Select
@@ -122,11 +123,11 @@ Public Class ucColegiadoTMP
         Dim Colegiado As Colegiados = CType(DataContext, Colegiados)
 
         Select Case CType(Celda.View, DevExpress.Xpf.Grid.TableView).Name.ToLower
-            Case "gcregistrosentrada"
+            Case "tvregistrosentrada"
                 Dim Entrada = CType(gcRegistrosEntrada.CurrentItem, RegistroEntrada)
                 Dim id As Integer = Entrada.idRegistroEntrada
-                Dim x As New ucRegistroEntrada
-                x.idRegistroEntrada = Entrada.idRegistroEntrada
+                Dim x As New ucRegistroEnt(id, Nothing)
+                AbrirApEnPestaña(x, OtrosParametros)
         End Select
     End Sub
 

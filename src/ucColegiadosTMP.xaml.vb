@@ -2,6 +2,8 @@ Imports System.Threading.Tasks
 Imports System.Linq.Dynamic
 Imports bdCOASVD
 Imports tsWPF
+Imports tsWPF.Comun
+Imports tsWPF.Utilidades
 Imports DevExpress.Xpf.Core
 
 Public Class ucColegiadosTMP
@@ -98,8 +100,8 @@ Public Class ucColegiadosTMP
         Return bd
     End Function
 
-    Public Overrides Function ObtienePermisos() As Permisos
-        Dim p As Permisos = bdCOASVD.permisos.ObtienePermisos(bd, "AP.ADMINISTRADORES", dsc.idUsuario)
+    Public Overrides Function ObtienePermisos() As tsWPF.Permisos
+        Dim p As tsWPF.Permisos = bdCOASVD.permisos.ObtienePermisos(bd, "AP.ADMINISTRADORES", dsc.idUsuario)
         ' Deleting and creating members stay off whatever the loaded permissions allow.
         With p
             .Eliminar = False

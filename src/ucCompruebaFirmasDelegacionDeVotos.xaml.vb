@@ -443,7 +443,7 @@ Public Class ucCompruebaFirmasDelegacionDeVotos
                 TextoOCSP = TextoOCSP & "Íntegros certificado y respuesta OCSP: " & IntegrosOCSP & vbCrLf & If(IntegrosOCSP, "", "Mensaje de integridad:" & vbCrLf & UtilsCert.Indent(mensaparaOCSP, 4, "", True) & vbCrLf) & vbCrLf
             End If
 
-            If info1.EstadoRevoc <> UtilsCert.EstadoCompRevoc.NoRevocado Then Throw New PKICOAS.TSException("No se puede confiar en el certificado. Estado de revocación: " & UtilsCert.EstadoRevocToString(info1.EstadoRevoc), "COMPROBANDO_FIRMAS_PDF.COMPROBANDO_REVOCACION", Nothing)
+            If info1.EstadoRevoc <> UtilsCert.EstadoRevocEnum.NoRevocado Then Throw New PKICOAS.TSException("No se puede confiar en el certificado. Estado de revocación: " & UtilsCert.EstadoRevocToString(info1.EstadoRevoc), "COMPROBANDO_FIRMAS_PDF.COMPROBANDO_REVOCACION", Nothing)
 
             Dim msj1 As String = ""
             If Not UtilsCert.ValidoCertSinRevoc(bcerFirmante, cadenaCertificacionBin, FechaReferencia.ToUniversalTime, msj1) Then Throw New PKICOAS.TSException("Certificado Inválido: " & msj1, "COMPROBANDO_FIRMAS_PDF.CERTIFICADO_INVALIDO", Nothing)
@@ -522,7 +522,7 @@ Public Class ucCompruebaFirmasDelegacionDeVotos
                         TextoOCSP = TextoOCSP & "Íntegros certificado y respuesta OCSP: " & IntegrosOCSP & vbCrLf & If(IntegrosOCSP, "", "Mensaje de integridad:" & vbCrLf & UtilsCert.Indent(mensaparaOCSP, 4, "", True) & vbCrLf) & vbCrLf
                     End If
 
-                    If info1.EstadoRevoc <> UtilsCert.EstadoCompRevoc.NoRevocado Then Throw New PKICOAS.TSException("No se puede confiar en el certificado. Estado de revocación: " & UtilsCert.EstadoRevocToString(info1.EstadoRevoc), "COMPROBANDO_FIRMAS_PDF.COMPROBANDO_REVOCACION", Nothing)
+                    If info1.EstadoRevoc <> UtilsCert.EstadoRevocEnum.NoRevocado Then Throw New PKICOAS.TSException("No se puede confiar en el certificado. Estado de revocación: " & UtilsCert.EstadoRevocToString(info1.EstadoRevoc), "COMPROBANDO_FIRMAS_PDF.COMPROBANDO_REVOCACION", Nothing)
 
                     Dim msj1 As String = ""
                     If Not UtilsCert.ValidoCertSinRevoc(bcerFirmante, cadenaCertificacionBin, FechaReferencia.ToUniversalTime, msj1) Then Throw New PKICOAS.TSException("Certificado Inválido: " & msj1, "COMPROBANDO_FIRMAS_PDF.CERTIFICADO_INVALIDO", Nothing)
@@ -584,7 +584,7 @@ Public Class ucCompruebaFirmasDelegacionDeVotos
                         TextoOCSP = TextoOCSP & "Íntegros certificado y respuesta OCSP: " & IntegrosOCSP & vbCrLf & If(IntegrosOCSP, "", "Mensaje de integridad:" & vbCrLf & UtilsCert.Indent(mensaparaOCSP, 4, "", True) & vbCrLf) & vbCrLf
                     End If
 
-                    If info2.EstadoRevoc <> UtilsCert.EstadoCompRevoc.NoRevocado Then Throw New PKICOAS.TSException("No se puede confiar en el certificado. Estado de revocación: " & UtilsCert.EstadoRevocToString(info2.EstadoRevoc), "COMPROBANDO_FIRMAS_PDF.COMPROBANDO_REVOCACION", Nothing)
+                    If info2.EstadoRevoc <> UtilsCert.EstadoRevocEnum.NoRevocado Then Throw New PKICOAS.TSException("No se puede confiar en el certificado. Estado de revocación: " & UtilsCert.EstadoRevocToString(info2.EstadoRevoc), "COMPROBANDO_FIRMAS_PDF.COMPROBANDO_REVOCACION", Nothing)
 
                     Dim msj2 As String = ""
                     If Not UtilsCert.ValidoCertSinRevoc(bcerFirmante, cadenaCertificacionBin, FechaReferencia.ToUniversalTime, msj2) Then Throw New PKICOAS.TSException("Certificado Inválido: " & msj2, "COMPROBANDO_FIRMAS_PDF.CERTIFICADO_INVALIDO", Nothing)
@@ -620,7 +620,7 @@ Public Class ucCompruebaFirmasDelegacionDeVotos
         End If
         '22/03/2023 ------Obtenemos OCSP
         Dim infoRevocActual As UtilsCert.InfoRevoc = UtilsCert.ConsultarInfoRevoc(acFnmtUsuariosBin, raizFnmtBin, True, Nothing, Nothing, True, Nothing, 15, 4, 3000, Nothing, Nothing, Nothing)
-        If infoRevocActual.EstadoRevoc <> UtilsCert.EstadoCompRevoc.NoRevocado Then
+        If infoRevocActual.EstadoRevoc <> UtilsCert.EstadoRevocEnum.NoRevocado Then
             Throw New Exception("No se puede confiar en la AC FNMT Usuarios." & vbCrLf & "Estado de revocación: " & UtilsCert.EstadoRevocToString(infoRevocActual.EstadoRevoc) & vbCrLf & infoRevocActual.MsjEstadoRevoc)
         End If
 
@@ -629,7 +629,7 @@ Public Class ucCompruebaFirmasDelegacionDeVotos
         End If
         '22/03/2023 ------Obtenemos OCSP
         Dim infoRevocAcNo As UtilsCert.InfoRevoc = UtilsCert.ConsultarInfoRevoc(acFnmtRepresentacionBin, raizFnmtBin, True, Nothing, Nothing, True, Nothing, 15, 4, 3000, Nothing, Nothing, Nothing)
-        If infoRevocAcNo.EstadoRevoc <> UtilsCert.EstadoCompRevoc.NoRevocado Then
+        If infoRevocAcNo.EstadoRevoc <> UtilsCert.EstadoRevocEnum.NoRevocado Then
             Throw New Exception("No se puede confiar en la AC FNMT Representación." & vbCrLf & "Estado de revocación: " & UtilsCert.EstadoRevocToString(infoRevocAcNo.EstadoRevoc) & vbCrLf & infoRevocAcNo.MsjEstadoRevoc)
         End If
 

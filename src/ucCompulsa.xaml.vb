@@ -304,7 +304,7 @@ Public Class ucCompulsa
                     Throw New Exception("El fichero descargado no coincide con el guardado")
                 End If
             End If
-            Diagnostics.Process.Start(RutaFicheroLocal)
+            Process.Start(RutaFicheroLocal)
         Catch ex As PKICOAS.TSException
             DXMessageBox.Show(ex.Message, "Atención")
         Catch ex As Exception

@@ -17,7 +17,7 @@ Partial Public Class ucComunicacionInterna
     ''' idComunicacion Nothing with no idLog means a new record; idLog shows that history entry;
     ''' idTramite links a new record to a case file.
     ''' </summary>
-    Public Sub New(idComunicacion As Integer?, Optional idLog As Integer? = Nothing, Optional idTramite As Integer? = Nothing)
+    Public Sub New(Optional idComunicacion As Integer? = Nothing, Optional idLog As Integer? = Nothing, Optional idTramite As Integer? = Nothing)
         MyBase.New()
 
         _idComunicacion = idComunicacion

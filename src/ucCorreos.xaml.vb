@@ -122,7 +122,7 @@ Public Class ucCorreos
         Return bd
     End Function
 
-    Public Overrides Function ObtienePermisos() As Permisos
+    Public Overrides Function ObtienePermisos() As tsWPF.Permisos
         Return bdCOASVD.permisos.ObtienePermisos(bd, "AP.ADMINISTRATIVOS", bdCOASVD.Utilidades.idUsuario)
     End Function
 

@@ -16,6 +16,7 @@ Imports System.Data.SqlClient
 Imports bdOficinaConcursos
 Imports System.Linq
 Imports DevExpress.Xpf.Docking
+Imports System.Windows.Media
 
 Public Class ucCuenta
 	Inherits tsUserControl
@@ -111,7 +112,7 @@ Public Class ucCuenta
 	End Function
 
 	Public Overrides Function ObtienePermisos() As tsWPF.Permisos
-		Return permisos.ObtienePermisos(bd, "AP.CONTABILIDAD", Utilidades.dsc.idUsuario, "C:\jalberen.tfs\Clientes\SOLDEREL\VelreRex\Contabilidad\ucCuenta.xaml.vb")
+		Return bdCOASVD.permisos.ObtienePermisos(bd, "AP.CONTABILIDAD", Utilidades.dsc.idUsuario, "C:\jalberen.tfs\Clientes\SOLDEREL\VelreRex\Contabilidad\ucCuenta.xaml.vb")
 	End Function
 	Private Sub ucCuenta_ValidarControl(sender As Object, e As DevExpress.Xpf.Editors.ValidationEventArgs, ByRef ev As tsWPF.ErrorValidacion, ByRef ValorOriginalCambiado As Object) Handles Me.ValidarControl
 		Try

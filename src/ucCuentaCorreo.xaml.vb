@@ -63,7 +63,7 @@ Public Class ucCuentaCorreo
     End Function
 
     Public Function ObtienePermisos() As tsWPF.Permisos Implements tsWPF.IApCabLin.ObtienePermisos
-        Return permisos.ObtienePermisos(bd, "AP.ADMINISTRATIVOS", idUsuario)
+        Return bdCOASVD.permisos.ObtienePermisos(bd, "AP.ADMINISTRATIVOS", idUsuario)
     End Function
 
     Public Function ObtieneTituloPestaña() As String Implements tsWPF.IApCabLin.ObtieneTituloPestaña

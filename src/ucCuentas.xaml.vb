@@ -207,7 +207,7 @@ Public Class ucCuentas
 
     End Sub
 
-    Private Sub CbNivelBA_EditValueChanged(sender As Object, e As DevExpress.Xpf.Editors.EditValueChangedEventArgs)
+    Private Sub CbNivelBA_EditValueChanged(sender As Object, e As DevExpress.Xpf.Editors.EditValueChangedEventArgs) Handles cbNivelBA.EditValueChanged
 
         Dim Nivel As Integer = e.NewValue
         gcGrupo1.Visible = Nivel > 1

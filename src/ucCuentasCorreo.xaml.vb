@@ -78,7 +78,7 @@ Public Class ucCuentasCorreo
     End Function
 
     Public Function ObtienePermisos() As tsWPF.Permisos Implements tsWPF.IApLineas.ObtienePermisos
-        Return permisos.ObtienePermisos(bd, "AP.ADMINISTRATIVOS", idUsuario)
+        Return bdCOASVD.permisos.ObtienePermisos(bd, "AP.ADMINISTRATIVOS", idUsuario)
     End Function
 
     Public Function ObtieneRejilla() As tsWPF.tsGridControl Implements tsWPF.IApLineas.ObtieneRejilla

@@ -19,8 +19,6 @@ Partial Class ucDeclaracionesResponsables
         Me.ContenedorAplicacion.siEstado.IsVisible = False
     End Sub
 
-    Friend WithEvents gc As tsWPF.tsGridControl
-    Friend WithEvents tv As tsWPF.tsTableView
 
     Public Overrides Function EstableceDCPrincipal(Optional Background As Boolean = False, Optional FuerzaNuevo As Boolean = False, Optional Refrescar As Boolean = False) As tsWPF.Comun.EstadosAplicacion
         ' Not awaited, so this returns before the grid is filled.

@@ -8,8 +8,6 @@ Imports DevExpress.Xpf.Core
 Partial Public Class ucDocumento
     Inherits tsUserControl
 
-    Public WithEvents btVisualizarExt As System.Windows.Controls.Button
-
     ''' <summary>
     ''' Loads the document in _idDocumento into the screen and binds every list. Returns Editar when
     ''' an existing document was loaded; it returns Nothing when FuerzaNuevo is set or there is no

@@ -165,7 +165,7 @@ Partial Public Class ucDocumento
                                 edit.ShowDialog()
                             End If
                     End Select
-                Case "tvficheroscoas"
+                Case "tvficherossolderel"
                     Dim oficheroscolegio As FicherosColegio = gcFicherosColegio.CurrentItem
                     Select Case Celda.Column.FieldName.ToLower
                         Case "verdocumento"
@@ -257,10 +257,6 @@ Partial Public Class ucDocumento
         RefrescaUC(True)
     End Sub
 
-    Public WithEvents btIniciarSF As System.Windows.Controls.Button
-    Public WithEvents ProgresoGeneral As DevExpress.Xpf.Editors.ProgressBarEdit
-    Public WithEvents btCancelar As System.Windows.Controls.Button
-
     Private Sub uc_EstadoCambiado(EstadoAnterior As tsWPF.Comun.EstadosAplicacion, EstadoNuevo As tsWPF.Comun.EstadosAplicacion) Handles Me.EstadoCambiado
         Try
             Select Case EstadoNuevo
@@ -285,6 +281,7 @@ Partial Public Class ucDocumento
                         VisualizadorPDF.DocumentSource = Nothing
                         lbProgreso.Content = ""
                         ProgresoGeneral.EditValue = 0
+                        YaSellado = False
                     End If
                     ' An unassigned work is given to the current person and saved at once.
                     ' SaveChanges commits every pending change in the shared context, not only

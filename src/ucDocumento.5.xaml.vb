@@ -200,7 +200,8 @@ Partial Public Class ucDocumento
         Application.Current.Dispatcher.Invoke(
              New Action(
              Sub()
-
+                 ProgresoGeneral.EditValue = ProgresoTotal
+                 lbProgreso.Content = tp.Descripcion
              End Sub))
 
     End Sub
@@ -208,7 +209,7 @@ Partial Public Class ucDocumento
 
 #End Region
 
-    Private Sub btCancelar_Click(sender As Object, e As RoutedEventArgs)
+    Private Sub btCancelar_Click(sender As Object, e As RoutedEventArgs) Handles btCancelar.Click
         ' Either job may not exist, so each is cancelled only if present.
         If sd IsNot Nothing Then
             sd.Cancelar()
@@ -219,7 +220,7 @@ Partial Public Class ucDocumento
         End If
     End Sub
 
-    Private Sub btVisualizarExt_Click(sender As Object, e As RoutedEventArgs)
+    Private Sub btVisualizarExt_Click(sender As Object, e As RoutedEventArgs) Handles btVisualizarExt.Click
 
         Try
 

@@ -152,9 +152,9 @@ Public Class ucDocumentos
 
 
     End Function
-    Public Overrides Function ObtienePermisos() As Permisos
+    Public Overrides Function ObtienePermisos() As tsWPF.Permisos
 
-        ObtienePermisos = permisos.ObtienePermisos(bd, "AP.VISADO", Utilidades.dsc.idUsuario, "C:\jalberen.tfs\Clientes\SOLDEREL\VelreRex\Visado\ucDocumentos.xaml.vb")
+        ObtienePermisos = bdCOASVD.permisos.ObtienePermisos(bd, "AP.VISADO", Utilidades.dsc.idUsuario, "C:\jalberen.tfs\Clientes\SOLDEREL\VelreRex\Visado\ucDocumentos.xaml.vb")
 
         ' This screen never deletes or creates documents, whatever the stored permission says.
         ObtienePermisos.Eliminar = False

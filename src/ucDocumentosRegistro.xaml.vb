@@ -139,7 +139,7 @@ Public Class ucDocumentosRegistro
 		' does not matter.
 		Select Case celda.Column.FieldName.ToLower
 			Case "numeroexpedientedocumento", "nrl"
-				FuncionesDinamicas.AbrirApEnPestaña(New ucDocumentoRegistro(dc.idTrabajo, dc.idDocumento), OtrosParametros)
+				FuncionesDinamicas.AbrirApEnPestaña(New ucDocumento(dc.idTrabajo, dc.idDocumento), OtrosParametros)
 		End Select
 	End Sub
 

@@ -706,7 +706,7 @@ Public Class ucEjercicioContable
     Private Sub EstableceEstiloGrupo(rg As CellRange)
         With rg.BeginUpdateFormatting
             .Font.Bold = True
-            .Fill.BackgroundColor = Drawing.Color.LightCyan
+            .Fill.BackgroundColor = System.Drawing.Color.LightCyan
             .Borders.BottomBorder.LineStyle = BorderLineStyle.DashDot
             .Borders.TopBorder.LineStyle = BorderLineStyle.DashDot
             .Borders.LeftBorder.LineStyle = BorderLineStyle.DashDot

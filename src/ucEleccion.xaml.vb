@@ -1065,7 +1065,7 @@ Public Class ucEleccion
                     TextoOCSP &= vbCrLf
                 End If
                 ' Any revocation state other than valid throws.
-                If infoRevoc.EstadoRevoc <> UtilsCert.EstadoRevocCert.Valido Then
+                If infoRevoc.EstadoRevoc <> UtilsCert.EstadoRevocEnum.NoRevocado Then
                     Throw New PKICOAS.TSException("No se puede confiar en el certificado. Estado de revocación: " & UtilsCert.EstadoRevocToString(infoRevoc.EstadoRevoc), "COMPROBANDO_FIRMAS_PDF.COMPROBANDO_REVOCACION")
                 End If
                 ' A valid single signature still leaves this message. An expired certificate
@@ -1145,7 +1145,7 @@ Public Class ucEleccion
                         End If
                         TextoOCSP &= vbCrLf
                     End If
-                    If infoRevoc.EstadoRevoc <> UtilsCert.EstadoRevocCert.Valido Then
+                    If infoRevoc.EstadoRevoc <> UtilsCert.EstadoRevocEnum.NoRevocado Then
                         Throw New PKICOAS.TSException("No se puede confiar en el certificado. Estado de revocación: " & UtilsCert.EstadoRevocToString(infoRevoc.EstadoRevoc), "COMPROBANDO_FIRMAS_PDF.COMPROBANDO_REVOCACION")
                     End If
 
@@ -1221,7 +1221,7 @@ Public Class ucEleccion
         End If
         'Comprobar que no está revocado
         Dim infoRevoc As UtilsCert.InfoRevoc = UtilsCert.ConsultarInfoRevoc(acFnmtUsuariosBin, raizFnmtBin)
-        If infoRevoc.EstadoRevoc <> UtilsCert.EstadoRevocCert.Valido Then
+        If infoRevoc.EstadoRevoc <> UtilsCert.EstadoRevocEnum.NoRevocado Then
             Throw New Exception("No se puede confiar en la AC FNMT Usuarios." & vbCrLf &
                                 "Estado de revocación: " & UtilsCert.EstadoRevocToString(infoRevoc.EstadoRevoc) & vbCrLf &
                                 infoRevoc.MsjEstadoRevoc)
@@ -1232,7 +1232,7 @@ Public Class ucEleccion
         End If
         'Comprobar que no está revocado
         infoRevoc = UtilsCert.ConsultarInfoRevoc(acFnmtRepresentacionBin, raizFnmtBin)
-        If infoRevoc.EstadoRevoc <> UtilsCert.EstadoRevocCert.Valido Then
+        If infoRevoc.EstadoRevoc <> UtilsCert.EstadoRevocEnum.NoRevocado Then
             Throw New Exception("No se puede confiar en la AC FNMT Representación." & vbCrLf &
                                 "Estado de revocación: " & UtilsCert.EstadoRevocToString(infoRevoc.EstadoRevoc) & vbCrLf &
                                 infoRevoc.MsjEstadoRevoc)

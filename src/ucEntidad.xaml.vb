@@ -45,15 +45,15 @@ Public Class ucEntidad : Implements IApCabLin
         apCL = ApCabLin
     End Sub
 
-    Public Function ObtieneContexto(dcn As tsl5.Datos.DatosConexionCliente) As Data.Objects.ObjectContext Implements IApCabLin.ObtieneContexto
+    Public Function ObtieneContexto(dcn As tsl5.Datos.DatosConexionCliente) As System.Data.Objects.ObjectContext Implements IApCabLin.ObtieneContexto
         ' Every other member reads bd, so this must run before permissions, data loading or
         ' validation. Until then bd is Nothing.
         bd = Utilidades.NuevoContextoCOASVD(False, Nothing, Nothing)
         Return bd
     End Function
 
-    Public Function ObtienePermisos() As Permisos Implements IApCabLin.ObtienePermisos
-        Return permisos.ObtienePermisos(bd, "AP.ADMINISTRATIVOS", Utilidades.idUsuario)
+    Public Function ObtienePermisos() As tsWPF.Permisos Implements IApCabLin.ObtienePermisos
+        Return bdCOASVD.permisos.ObtienePermisos(bd, "AP.ADMINISTRATIVOS", Utilidades.idUsuario)
     End Function
 
 

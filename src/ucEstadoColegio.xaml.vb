@@ -127,7 +127,7 @@ Public Class ucEstadoColegio
         End Select
     End Sub
 
-    Private Sub BiBuscarEstado_Click(sender As Object, e As RoutedEventArgs)
+    Private Sub BiBuscarEstado_Click(sender As Object, e As RoutedEventArgs) Handles BiBuscarEstado.Click
 
     End Sub
 

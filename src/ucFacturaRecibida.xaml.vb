@@ -239,7 +239,7 @@ Public Class ucFacturaRecibida
         End Select
     End Sub
 
-    Private Sub BiBuscarProducto_Click(sender As Object, e As RoutedEventArgs)
+    Private Sub BiBuscarProducto_Click(sender As Object, e As RoutedEventArgs) Handles biBuscarProducto.Click
 
     End Sub
 
@@ -256,7 +256,7 @@ Public Class ucFacturaRecibida
         End If
     End Sub
 
-    Private Sub BiBuscarProveedor_Click(sender As Object, e As RoutedEventArgs)
+    Private Sub BiBuscarProveedor_Click(sender As Object, e As RoutedEventArgs) Handles biBuscarProveedor.Click
 
     End Sub
 

@@ -122,8 +122,8 @@ Public Class ucFirmanteRegistro
         Dim c As FirmantesRegistro = apCL.DataContext
         Return c.idFirmante.ToString
     End Function
-    Public Function ObtienePermisos() As Permisos Implements IApCabLin.ObtienePermisos
-        Dim p As Permisos = permisos.ObtienePermisos(bd, "AP.ADMINISTRATIVOS", Utilidades.idUsuario, "C:\jalberen.tfs\Clientes\SOLDEREL\VelreRex\ucFirmanteRegistro.xaml.vb")
+    Public Function ObtienePermisos() As tsWPF.Permisos Implements IApCabLin.ObtienePermisos
+        Dim p As tsWPF.Permisos = bdCOASVD.permisos.ObtienePermisos(bd, "AP.ADMINISTRATIVOS", Utilidades.idUsuario, "C:\jalberen.tfs\Clientes\SOLDEREL\VelreRex\ucFirmanteRegistro.xaml.vb")
         ' Signers can never be deleted from this screen, whatever the user's permissions.
         p.Eliminar = False
         Return p

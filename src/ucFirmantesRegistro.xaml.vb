@@ -8,19 +8,19 @@ Public Class ucFirmantesRegistro
     Private bd As COASVDEntities
 
 
-    Public Overloads ReadOnly Property Titulo As String Implements tsWPF.IApCabLin.Titulo
+    Public Overloads ReadOnly Property Titulo As String Implements tsWPF.IApLineas.Titulo
         Get
             Return "Firmantes Registro"
         End Get
     End Property
 
-    Public Overloads ReadOnly Property NombreTablaBase As String Implements tsWPF.IApCabLin.NombreTablaBase
+    Public Overloads ReadOnly Property NombreTablaBase As String Implements tsWPF.IApLineas.NombreTablaBase
         Get
             Return "FirmantesRegistro"
         End Get
     End Property
 
-    Public Sub EstableceDataContext(ByRef DataContext As Object, Optional Background As Boolean = False) Implements tsWPF.IApCabLin.EstableceDataContext
+    Public Sub EstableceDataContext(ByRef DataContext As Object, Optional Background As Boolean = False) Implements tsWPF.IApLineas.EstableceDataContext
         Try
             Dim r As List(Of bdCOASVD.FirmantesRegistro)
             If cbIncluirBajas.IsChecked Then
@@ -42,7 +42,7 @@ Public Class ucFirmantesRegistro
         End Try
     End Sub
 
-    Public Sub Nuevo() Implements tsWPF.IApCabLin.Nuevo
+    Public Sub Nuevo() Implements tsWPF.IApLineas.Nuevo
         Dim uc As New ucFirmanteRegistro
         Dim vent As dxwInicio = Window.GetWindow(Me)
         tsWPF.ApCabLin.AbrirUcCL(uc, vent.grupodoc, , ApLineas.dcfg, ApLineas.dcn, Nothing, ApLineas.dsc, ApLineas.OtrosParametros)

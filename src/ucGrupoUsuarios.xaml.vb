@@ -50,7 +50,7 @@ Public Class ucGrupoUsuarios
     End Function
 
     Public Function ObtienePermisos() As tsWPF.Permisos Implements IApCabLin.ObtienePermisos
-        Return permisos.ObtienePermisos(bd, "AP.ADMINISTRADORES", Utilidades.idUsuario, "C:\jalberen.tfs\Clientes\SOLDEREL\VelreRex\ucGrupoUsuarios.xaml.vb")
+        Return bdCOASVD.permisos.ObtienePermisos(bd, "AP.ADMINISTRADORES", Utilidades.idUsuario, "C:\jalberen.tfs\Clientes\SOLDEREL\VelreRex\ucGrupoUsuarios.xaml.vb")
     End Function
 
     Public Function ObtieneTituloPestaña() As String Implements IApCabLin.ObtieneTituloPestaña

@@ -33,7 +33,7 @@ Public Class ucGruposEnumeraciones
                 Function(x)
                     ' A group with no idPermiso is shown to every user. Otherwise the user must
                     ' hold Modificar on that group's own right.
-                    Return x.idPermiso Is Nothing OrElse permisos.ObtienePermisos(bd, x.idPermiso, ApLineas.dsc.idUsuario).Modificar
+                    Return x.idPermiso Is Nothing OrElse bdCOASVD.permisos.ObtienePermisos(bd, x.idPermiso, ApLineas.dsc.idUsuario).Modificar
                 End Function
             ).ToList
             DataContext = lst
@@ -72,7 +72,7 @@ Public Class ucGruposEnumeraciones
     Public Function ObtienePermisos() As tsWPF.Permisos Implements IApLineas.ObtienePermisos
         ' This right gates the whole screen. The per-group rights above only narrow which rows are
         ' listed.
-        Return permisos.ObtienePermisos(bd, "AP.ENUMERACIONES", ApLineas.dsc.idUsuario, "C:\jalberen.tfs\Clientes\SOLDEREL\VelreRex\ucGruposEnumeraciones.xaml.vb")
+        Return bdCOASVD.permisos.ObtienePermisos(bd, "AP.ENUMERACIONES", ApLineas.dsc.idUsuario, "C:\jalberen.tfs\Clientes\SOLDEREL\VelreRex\ucGruposEnumeraciones.xaml.vb")
     End Function
 
     Public Function ObtieneCampoIndice() As String Implements IApLineas.ObtieneCampoIndice

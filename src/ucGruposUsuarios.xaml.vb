@@ -1,6 +1,7 @@
 Imports tsWPF
 Imports bdCOASVD
 Imports DevExpress.Xpf.Grid
+Imports VelreRex.FuncionesDinamicas
 
 ''' <summary>
 ''' Lists every user group and opens each in the header/lines editor.
@@ -66,7 +67,7 @@ Public Class ucGruposUsuarios
 
     Public Function ObtienePermisos() As tsWPF.Permisos Implements IApLineas.ObtienePermisos
         ' Checks Utilidades.idUsuario, not the user held by ApLineas.
-        Return permisos.ObtienePermisos(bd, "AP.ADMINISTRADORES", Utilidades.idUsuario, "C:\jalberen.tfs\Clientes\SOLDEREL\VelreRex\ucGruposUsuarios.xaml.vb")
+        Return bdCOASVD.permisos.ObtienePermisos(bd, "AP.ADMINISTRADORES", Utilidades.idUsuario, "C:\jalberen.tfs\Clientes\SOLDEREL\VelreRex\ucGruposUsuarios.xaml.vb")
     End Function
 
     Public Function ObtieneCampoIndice() As String Implements IApLineas.ObtieneCampoIndice

@@ -12,6 +12,7 @@ Imports tsWPF
 Imports System.Linq.Dynamic
 Imports DevExpress.Xpf.Editors
 Imports DevExpress.Xpf.Grid.Themes
+Imports DevExpress.Xpf.Core
 
 Public Class ucInformeContables
     Inherits tsUserControl

@@ -166,7 +166,7 @@ Public Class ucInscripcionPeritosYForenses
                 ' Only the registration on screen is printed; the list exists because
                 ' ImprimirPlantilla takes a list.
                 ralista.Add(ra)
-                Comun.ImprimirPlantilla(bd, idplantilla, ralista)
+                Comun.ImprimirPlantilla(bd, idplantilla, ralista, False, 1)
         End Select
     End Sub
 

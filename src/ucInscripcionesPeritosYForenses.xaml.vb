@@ -65,7 +65,7 @@ Public Class ucInscripcionesPeritosYForenses
         Return bd
     End Function
 
-    Public Overrides Function ObtienePermisos() As Permisos
+    Public Overrides Function ObtienePermisos() As tsWPF.Permisos
         Dim p = bdCOASVD.permisos.ObtienePermisos(bd, "AP.COLEGIADOS", bdCOASVD.Utilidades.idUsuario)
         ' Deletion is turned off here whatever the user's permissions allow.
         p.Eliminar = False

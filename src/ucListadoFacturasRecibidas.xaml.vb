@@ -143,7 +143,7 @@ Public Class ucListadoFacturasRecibidas
         tabla.Add("Cabecera", cadTipoFac & " " & "desde" & " " & Inicio.Value.ToString("dd/MMMM/yyyy") &
                                         " " & "al" & " " & Fin.Value.ToString("dd/MMMM/yyyy"))
 
-        ImprimirPlantilla(bd, idPlantilla, ListaFacturas, False, 1, tabla)
+        Comun.ImprimirPlantilla(bd, idPlantilla, ListaFacturas, False, 1, tabla)
 
     End Sub
 

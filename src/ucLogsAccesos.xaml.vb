@@ -156,7 +156,7 @@ Reintento:
                 Dim Campos() As String = {"Usuario", "NombreUsuario", "IP"}
 
                 Dim Expresión As String = tsWPF.Utilidades.Varias.GeneraExpresionBusqueda(TextoBusqueda, , , Campos, , Parámetros, , "and")
-                logsaccesosLocal = logsaccesosLocal.Where(Expresión, Parámetros).ToList()
+                logsaccesosLocal = logsaccesosLocal.AsQueryable.Where(Expresión, Parámetros).ToList()
 
 
             End If

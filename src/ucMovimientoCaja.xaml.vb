@@ -76,8 +76,8 @@ Public Class ucMovimientoCaja
         End If
 
     End Sub
-    Public Overrides Function ObtienePermisos() As Permisos
-        ObtienePermisos = permisos.ObtienePermisos(bd, "AP.CONTAPAR", Utilidades.dsc.idUsuario, "C:\jalberen.tfs\Clientes\Cliente\VelreRex\Contabilidad\ucMovimientoCaja.xaml.vb")
+    Public Overrides Function ObtienePermisos() As tsWPF.Permisos
+        ObtienePermisos = bdCOASVD.permisos.ObtienePermisos(bd, "AP.CONTAPAR", Utilidades.dsc.idUsuario, "C:\jalberen.tfs\Clientes\Cliente\VelreRex\Contabilidad\ucMovimientoCaja.xaml.vb")
 
         ' Whatever AP.CONTAPAR grants, creating, editing and deleting are switched off, so
         ' this screen only ever shows a movement.

@@ -152,7 +152,7 @@ Reintentar:
                 ' A one-element array is passed as the parameter list for the dynamic Where
                 ' expression.
                 Dim CamposAdic() As Object = New Object(0) {}
-                Dim ExpresionBusqueda As String = Varias.GeneraExpresionBusqueda(TextoBusqueda, New String() {"Importe"}, New String() {"Codigo"}, , , "and")
+                Dim ExpresionBusqueda As String = tsWPF.Utilidades.Varias.GeneraExpresionBusqueda(TextoBusqueda, New String() {"Importe"}, New String() {"Codigo"}, , , "and")
                 qr = qr.Where(ExpresionBusqueda, CamposAdic)
 
             End If
@@ -240,7 +240,7 @@ Reintentar:
                                             .idUsuario = idUsuario
                                         End With
 
-                                        For Each DM In m.detallesmovimientoscaja
+                                        For Each DM As bdCOASVD.detallesmovimientoscaja In m.detallesmovimientoscaja
                                             Dim d As New apuntes
                                             With d
                                                 .asientos = A

@@ -1,6 +1,7 @@
 Imports DevExpress.Xpf.Grid
 Imports DevExpress.Xpf.Editors
 Imports tsWPF
+Imports tsWPF.Comun
 Imports tsl5
 Imports tsl5.Extensiones
 Imports bdCOASVD
@@ -82,8 +83,8 @@ Public Class ucMunicipio
         bd = Utilidades.NuevoContextoCOASVD
         Return bd
     End Function
-    Public Overrides Function ObtienePermisos() As Permisos
-        ObtienePermisos = permisos.ObtienePermisos(bd, "AP.CPP", Utilidades.idUsuario)
+    Public Overrides Function ObtienePermisos() As tsWPF.Permisos
+        ObtienePermisos = bdCOASVD.permisos.ObtienePermisos(bd, "AP.CPP", Utilidades.idUsuario)
         ' Delete and create are always off on this screen, whatever the stored permissions grant.
         ObtienePermisos.Eliminar = False
         ObtienePermisos.Nuevos = False

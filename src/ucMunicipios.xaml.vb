@@ -155,10 +155,7 @@ reintento:
         Dim codigoMunicipio As String = CType(gc.CurrentItem, Municipios).CodigoMunicipio
         Select Case Celda.Column.FieldName.ToLower
             Case "codigomunicipio"
-                ' CodigoMunicipio must be numeric or CInt throws. Leading zeros are lost, e.g.
-                ' "00123" opens "123".
-                Dim idMunicipio As Integer = CInt(CType(gc.CurrentItem, Municipios).CodigoMunicipio)
-                FuncionesDinamicas.AbrirApEnPestaña(New ucMunicipio(CStr(idMunicipio)), OtrosParametros)
+                FuncionesDinamicas.AbrirApEnPestaña(New ucMunicipio(codigoMunicipio), OtrosParametros)
         End Select
     End Sub
 

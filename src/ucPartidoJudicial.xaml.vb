@@ -152,7 +152,7 @@ Public Class ucPartidoJudicial
         Dim lista = New List(Of bdCOASVD.PartidoJudicialInscripcion)
         ' The template gets a one-item list because it prints this district only.
         lista.Add(ra.RellenaPartidoJudicialInscripcion(insc))
-        ImprimirPlantilla(bd, idPlantilla, lista, False, 1, Nothing)
+        Comun.ImprimirPlantilla(bd, idPlantilla, lista, False, 1, Nothing)
 
     End Sub
 End Class

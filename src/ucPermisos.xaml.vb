@@ -2,6 +2,7 @@ Imports tsWPF
 Imports DevExpress.Xpf.Grid
 Imports bdCOASVD
 Imports DevExpress.Xpf.Docking
+Imports VelreRex.FuncionesDinamicas
 
 
 Partial Public Class ucPermisos

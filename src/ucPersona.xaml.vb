@@ -26,7 +26,7 @@ Public Class ucPersona
     Dim DatosEstablecidos As Boolean
     Dim ra As Personas
 
-    Private Sub CambiarContrasenna_Click(sender As Object, e As Windows.RoutedEventArgs)
+    Private Sub CambiarContrasenna_Click(sender As Object, e As Windows.RoutedEventArgs) Handles CambiarContrasenna.Click
 
     End Sub
 
@@ -136,7 +136,7 @@ Public Class ucPersona
 
     End Function
 
-    Private Sub btRotar_Click(sender As Object, e As Windows.RoutedEventArgs)
+    Private Sub btRotar_Click(sender As Object, e As Windows.RoutedEventArgs) Handles btRotar.Click
         Dim r As Personas = apCL.DataContext
     End Sub
 

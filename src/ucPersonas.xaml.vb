@@ -54,7 +54,7 @@ Public Class ucPersonas
     Private Sub Nuevo() Handles MyBase.BotonNuevoPulsado
         Dim up As New ucPersona
         Dim v As dxwInicio = Window.GetWindow(Me)
-        AbrirUcCL(up, v.grupodoc, Nothing, dcfg, dcn, , dsc)
+        ApCabLin.AbrirUcCL(up, v.grupodoc, Nothing, dcfg, dcn, , dsc)
     End Sub
 
     Public Overrides Function EstableceDCPrincipal(Optional Background As Boolean = False,
@@ -79,7 +79,7 @@ Public Class ucPersonas
         Return bd
     End Function
 
-    Public Overrides Function ObtienePermisos() As Permisos
+    Public Overrides Function ObtienePermisos() As tsWPF.Permisos
         Dim p = bdcoasvd.permisos.ObtienePermisos(bd, "AP.ADMINISTRATIVOS", idUsuario)
         ' Deleting is turned off here whatever the stored permissions allow.
         p.Eliminar = False
@@ -168,7 +168,7 @@ Inicio:
 
                 Dim v As dxwInicio = Window.GetWindow(Me)
 
-                AbrirUcCL(up, v.grupodoc, Nothing, dcfg, dcn, , dsc, , idPersona)
+                ApCabLin.AbrirUcCL(up, v.grupodoc, Nothing, dcfg, dcn, , dsc, , idPersona)
         End Select
     End Sub
 

@@ -1,5 +1,6 @@
 Option Strict Off
 Imports System.Windows
+Imports System.Data.Entity
 Imports System.Windows.Controls
 Imports DevExpress.Xpf.Editors
 Imports DevExpress.Xpf.Grid

@@ -6,6 +6,7 @@ Imports DevExpress.Xpf.Core
 Imports DevExpress.Xpf.LayoutControl
 Imports DevExpress.Xpf.Grid
 Imports tsWPF
+Imports tsWPF.Comun
 Imports System.Collections.Generic
 Imports System.Text
 Imports FluentFTP

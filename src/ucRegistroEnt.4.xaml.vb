@@ -206,7 +206,7 @@ Partial Public Class ucRegistroEnt
                             Dim listaDepDestinatarios As List(Of DepDestinatarioRegEnt) = DirectCast(Me.gcDepDestinatarios.ItemsSource, List(Of DepDestinatarioRegEnt))
                             Dim i As Integer = 0
                             For Each ddest As DepDestinatarioRegEnt In listaDepDestinatarios
-                                Dim handle As Integer = Me.gcDestinatarios.GetRowHandleByListIndex(i)
+                                Dim handle As Integer = Me.gcDepDestinatarios.GetRowHandleByListIndex(i)
                                 Me.gcDepDestinatarios.UnselectItem(handle)
 
 

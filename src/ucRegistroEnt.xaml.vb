@@ -14,43 +14,6 @@ Partial Public Class ucRegistroEnt : Inherits tsWPF.tsUserControl
     Dim bd As COASVDEntities
     Dim Ents As List(Of EntidadReducida)
 
-    Friend WithEvents contenido As System.Windows.Controls.Grid
-    Friend WithEvents beTramite As DevExpress.Xpf.Editors.ButtonEdit
-    Friend WithEvents btiNuevoTramite As DevExpress.Xpf.Editors.ButtonInfo
-    Friend WithEvents btiVerTramite As DevExpress.Xpf.Editors.ButtonInfo
-    Friend WithEvents btiDesasignarTramite As DevExpress.Xpf.Editors.ButtonInfo
-    Friend WithEvents cbClase As DevExpress.Xpf.Editors.TextEdit
-    Friend WithEvents cbConfidencial As tsWPF.tsLayoutItem
-    Friend WithEvents cbTipo As DevExpress.Xpf.Editors.ComboBoxEdit
-    Friend WithEvents cbPosicion As DevExpress.Xpf.Editors.ComboBoxEdit
-    Friend WithEvents lgDatosDestinatario As DevExpress.Xpf.LayoutControl.LayoutGroup
-    Friend WithEvents cbColegiado As DevExpress.Xpf.Editors.ComboBoxEdit
-    Friend WithEvents cbEntidad As DevExpress.Xpf.Editors.ComboBoxEdit
-    Friend WithEvents btBuscarEntidad As DevExpress.Xpf.Editors.ButtonInfo
-    Friend WithEvents liAsunto As tsWPF.tsLayoutItem
-    Friend WithEvents liExpone As tsWPF.tsLayoutItem
-    Friend WithEvents liSolicita As tsWPF.tsLayoutItem
-    Friend WithEvents gcFicheros As tsWPF.tsGridControl
-    Friend WithEvents tvFicheros As tsWPF.tsTableView
-    Friend WithEvents tiConsultaAArchivo As DevExpress.Xpf.Core.DXTabItem
-    Friend WithEvents beCodigoPostal As DevExpress.Xpf.Editors.ButtonEdit
-    Friend WithEvents cbTipoDomicilio As DevExpress.Xpf.Editors.ComboBoxEdit
-    Friend WithEvents tslPoblacion As tsWPF.tsLayoutItem
-    Friend WithEvents beCodigoPostalF As DevExpress.Xpf.Editors.ButtonEdit
-    Friend WithEvents cbTipoDomicilioF As DevExpress.Xpf.Editors.ComboBoxEdit
-    Friend WithEvents tslPoblacionF As tsWPF.tsLayoutItem
-    Friend WithEvents tiDepartamentos As DevExpress.Xpf.Core.DXTabItem
-    Friend WithEvents gcDepDestinatarios As tsWPF.tsGridControl
-    Friend WithEvents tvDepDestinatarios As tsWPF.tsTableView
-    Friend WithEvents tiPersonal As DevExpress.Xpf.Core.DXTabItem
-    Friend WithEvents gcDestinatarios As tsWPF.tsGridControl
-    Friend WithEvents tvDestinatarios As tsWPF.tsTableView
-    Friend WithEvents gcEnvD As tsWPF.tsGridColumn
-    Friend WithEvents hlRetistroCorregido As System.Windows.Documents.Hyperlink
-    Friend WithEvents hlRetistroAnulado As System.Windows.Documents.Hyperlink
-    Friend WithEvents gcLogs As tsWPF.tsGridControl
-    Friend WithEvents tvLogs As tsWPF.tsTableView
-
 
     ''' <summary>
     ''' This identifies the open screen. A new entry is keyed by its case, if any. A saved one is

@@ -23,6 +23,7 @@ Imports DevExpress.Mvvm
 Imports SelladoPdf
 Imports IVisadoDigitalRemoto
 Imports System.IO
+Imports VelreRex.FuncionesDinamicas
 
 ''' <summary>
 ''' Outgoing-register screen hosted by ApCabLin; with idLog set it shows a stored snapshot

@@ -95,7 +95,7 @@ Public Class ucRegistrosEntrada
         Return bd
     End Function
 
-    Public Overrides Function ObtienePermisos() As Permisos
+    Public Overrides Function ObtienePermisos() As tsWPF.Permisos
         Dim ret = bdCOASVD.permisos.ObtienePermisos(bd, "AP.REGISTROENTRADA", bdCOASVD.Utilidades.dsc.idUsuario)
         ' Deletion is switched off here whatever the stored permissions allow.
         ret.Eliminar = False
@@ -110,7 +110,7 @@ Public Class ucRegistrosEntrada
 
         Dim intentos As Integer = 0
 
-        Dim ConsultaTotal As Boolean = permisos.ObtienePermisos(bd, "TODOS_REG_ES", Utilidades.dsc.idUsuario).Consultar
+        Dim ConsultaTotal As Boolean = bdCOASVD.permisos.ObtienePermisos(bd, "TODOS_REG_ES", Utilidades.dsc.idUsuario).Consultar
 ' Background loads retry from here after a failure, up to three times, so a fourth consecutive
 ' failure is thrown. Foreground loads throw on the first failure.
 reintento:

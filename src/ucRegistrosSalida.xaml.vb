@@ -9,6 +9,7 @@ Imports System.Data.Objects.DataClasses
 Imports System.Data.Entity
 Imports System.Threading.Tasks
 Imports System.Linq.Dynamic
+Imports VelreRex.FuncionesDinamicas
 Public Class ucRegistrosSalida
 
 #Region "Propiedades"

@@ -45,7 +45,7 @@ Partial Public Class ucSociedad
 			' First throws if no municipality has this code. A missing Provincias makes the
 			' province assignment fail.
 			Dim curMunicipio = bd.Municipios.First(Function(x) x.CodigoMunicipio = Codigo)
-			ra.CodigoPostal3 = Codigo
+			ra.CodigoPostal3 = d._CodigoPostal
 			ra.Poblacion3 = curMunicipio.Nombre
 			ra.Provincia3 = curMunicipio.Provincias.Nombre
 		End If
@@ -61,7 +61,7 @@ Partial Public Class ucSociedad
 		If d.ShowDialog Then
 			Codigo = d._CodigoMunicipio
 			Dim curMunicipio = bd.Municipios.First(Function(x) x.CodigoMunicipio = Codigo)
-			ra.CodigoPostal4 = Codigo
+			ra.CodigoPostal4 = d._CodigoPostal
 			ra.Poblacion4 = curMunicipio.Nombre
 			ra.Provincia4 = curMunicipio.Provincias.Nombre
 		End If

@@ -25,6 +25,15 @@ Imports System.Runtime
 Partial Public Class ucSociedad
     Inherits tsUserControl
 
+    ''' <summary>
+    ''' The firm on screen (ra), under the name the validations below use.
+    ''' </summary>
+    Private ReadOnly Property UsuarioCreandoSociedad As bdCOASVD.Sociedades
+        Get
+            Return ra
+        End Get
+    End Property
+
 #Region " Propiedades "
 
 #End Region

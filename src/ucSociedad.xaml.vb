@@ -13,6 +13,7 @@ Imports DevExpress.Xpf.Scheduler
 Imports Microsoft.Web.WebView2.Wpf
 Imports tsl5
 Imports tsWPF
+Imports tsWPF.Comun
 
 #End Region
 
@@ -22,9 +23,7 @@ Partial Public Class ucSociedad
 #Region "Variables Privadas"
 
 
-	Private Property blColegiados As BindingList(Of Asociados)
 
-	Private Property blOtrosSocios As BindingList(Of Asociados)
 
 #End Region
 
@@ -271,8 +270,8 @@ Partial Public Class ucSociedad
         If frm.ShowDialog Then
             Dim OrtMunicipio = bd.Municipios.First(Function(x) x.CodigoMunicipio = frm._CodigoMunicipio)
 
-            ' The new municipality's code is stored as the postal code.
-            ra.CodigoPostal = frm._CodigoMunicipio
+            ' The postal code comes from the dialog; town and province from the new municipality.
+            ra.CodigoPostal = frm._CodigoPostal
             ra.Poblacion = OrtMunicipio.Nombre
             ra.Provincia = OrtMunicipio.Provincias.Nombre
         End If
@@ -288,7 +287,7 @@ Partial Public Class ucSociedad
         If frm.ShowDialog Then
             Dim OrtMunicipio = bd.Municipios.First(Function(x) x.CodigoMunicipio = frm._CodigoMunicipio)
 
-            ra.CodigoPostal1 = frm._CodigoMunicipio
+            ra.CodigoPostal1 = frm._CodigoPostal
             ra.Poblacion1 = OrtMunicipio.Nombre
             ra.Provincia1 = OrtMunicipio.Provincias.Nombre
         End If
@@ -304,7 +303,7 @@ Partial Public Class ucSociedad
         If frm.ShowDialog Then
             Dim OrtMunicipio = bd.Municipios.First(Function(x) x.CodigoMunicipio = frm._CodigoMunicipio)
 
-            ra.CodigoPostal2 = frm._CodigoMunicipio
+            ra.CodigoPostal2 = frm._CodigoPostal
             ra.Poblacion2 = OrtMunicipio.Nombre
             ra.Provincia2 = OrtMunicipio.Provincias.Nombre
         End If

@@ -127,7 +127,7 @@ Partial Public Class ucTalon
 
     End Sub
 
-    Public Overrides Function ObtienePermisos() As Permisos
+    Public Overrides Function ObtienePermisos() As tsWPF.Permisos
         ' Permissions come from the "AP.CONTAPAR" entry. Only its read rights are kept, because
         ' new, modify and delete are always forced off below.
         Dim permisosval = bdCOASVD.permisos.ObtienePermisos(bd, "AP.CONTAPAR", bdCOASVD.Utilidades.dsc.idUsuario)

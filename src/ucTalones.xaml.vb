@@ -240,7 +240,7 @@ Public Class ucTalones
                                         a.Fecha = dxwFechaCont.Fecha
                                         a.idEjercicio = ej.idEjercicio
                                         a.Importe = talon.Importe
-                                        a.Tipo = TiposAsientos.Talones
+                                        a.Tipo = bdCOASVD.TiposAsientos.Talones
                                         a.EstableceNumeroAsiento(bd)
                                         a.FechaIntroduccion = ahora
                                         a.idUsuario = bdCOASVD.Utilidades.idUsuario

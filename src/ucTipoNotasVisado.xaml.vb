@@ -86,7 +86,7 @@ Public Class ucTipoNotasVisado
         Return bd
     End Function
 
-    Public Overrides Function ObtienePermisos() As Permisos
+    Public Overrides Function ObtienePermisos() As tsWPF.Permisos
         Return bdCOASVD.permisos.ObtienePermisos(bd, "AP.VISADO", dsc.idUsuario, "C:\jalberen.tfs\Clientes\SOLDEREL\VelreRex\Visado\ucTipoNotasVisado.xaml.vb")
     End Function
 

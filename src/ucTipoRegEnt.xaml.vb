@@ -11,7 +11,6 @@ Imports tsWPF
 ''' </summary>
 Public Class ucTipoRegEnt
     Inherits tsUserControl
-    Implements System.Windows.Markup.IComponentConnector
 
     Private _idTipoRegistro As Integer?
 
@@ -52,8 +51,6 @@ Public Class ucTipoRegEnt
     Public Overrides Sub EstableceDataContextSecundarios(Optional ByVal Background As Boolean = False)
         ObtieneDatosAuxiliares(Background)
     End Sub
-
-    Private _contentLoaded As Boolean
 
     Private Function ObtieneEntidades() As List(Of bdCOASVD.EntidadReducida)
         ' Only entities flagged EsComunicante can be picked as sender, sorted by RazonSocial.
@@ -105,18 +102,6 @@ Public Class ucTipoRegEnt
     Public Overrides Sub Cargado()
 
     End Sub
-
-    Friend WithEvents contenido As System.Windows.Controls.Grid
-    Friend WithEvents cbClase As DevExpress.Xpf.Editors.ComboBoxEdit
-    Friend WithEvents lgDatosDestinatario As DevExpress.Xpf.LayoutControl.LayoutGroup
-    Friend WithEvents cbColegiado As DevExpress.Xpf.Editors.ComboBoxEdit
-    Friend WithEvents cbEntidad As DevExpress.Xpf.Editors.ComboBoxEdit
-    Friend WithEvents btBuscarEntidad As DevExpress.Xpf.Editors.ButtonInfo
-    Friend WithEvents gcDepDestinatarios As tsGridControl
-    Friend WithEvents tvDepDestinatarios As tsTableView
-    Friend WithEvents gcDestinatarios As tsGridControl
-    Friend WithEvents tvDestinatarios As tsTableView
-    Friend WithEvents gcEnvD As tsGridColumn
 
 
     Dim ra As bdCOASVD.TiposRegistroEntrada
@@ -296,78 +281,6 @@ Public Class ucTipoRegEnt
                     ra.Entidades = Nothing
                 End If
         End Select
-    End Sub
-
-    <Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), Global.System.CodeDom.Compiler.GeneratedCodeAttribute("PresentationBuildTasks", "4.0.0.0")> _
-    Public Sub InitializeComponent() Implements System.Windows.Markup.IComponentConnector.InitializeComponent
-        If _contentLoaded Then
-            Return
-        End If
-        _contentLoaded = True
-        Dim resourceLocater As System.Uri = New System.Uri("/VelreRex;component/registro/uctiporegent.xaml", System.UriKind.Relative)
-
-        System.Windows.Application.LoadComponent(Me, resourceLocater)
-    End Sub
-
-    <Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), Global.System.CodeDom.Compiler.GeneratedCodeAttribute("PresentationBuildTasks", "4.0.0.0"), Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Never)> _
-    Sub System_Windows_Markup_IComponentConnector_Connect(ByVal connectionId As Integer, ByVal target As Object) Implements System.Windows.Markup.IComponentConnector.Connect
-        If (connectionId = 1) Then
-
-            Me.contenido = CType(target, System.Windows.Controls.Grid)
-            Return
-        End If
-        If (connectionId = 2) Then
-
-            Me.cbClase = CType(target, DevExpress.Xpf.Editors.ComboBoxEdit)
-            Return
-        End If
-        If (connectionId = 3) Then
-
-            Me.lgDatosDestinatario = CType(target, DevExpress.Xpf.LayoutControl.LayoutGroup)
-            Return
-        End If
-        If (connectionId = 4) Then
-
-            Me.cbColegiado = CType(target, DevExpress.Xpf.Editors.ComboBoxEdit)
-            Return
-        End If
-        If (connectionId = 5) Then
-
-            Me.cbEntidad = CType(target, DevExpress.Xpf.Editors.ComboBoxEdit)
-            Return
-        End If
-        If (connectionId = 6) Then
-
-            Me.btBuscarEntidad = CType(target, DevExpress.Xpf.Editors.ButtonInfo)
-            AddHandler Me.btBuscarEntidad.Click, New System.Windows.RoutedEventHandler(AddressOf Me.btBuscarEntidad_Click)
-            Return
-        End If
-        If (connectionId = 7) Then
-
-            Me.gcDepDestinatarios = CType(target, tsGridControl)
-            Return
-        End If
-        If (connectionId = 8) Then
-
-            Me.tvDepDestinatarios = CType(target, tsWPF.tsTableView)
-            Return
-        End If
-        If (connectionId = 9) Then
-
-            Me.gcDestinatarios = CType(target, tsGridControl)
-            Return
-        End If
-        If (connectionId = 10) Then
-
-            Me.tvDestinatarios = CType(target, tsWPF.tsTableView)
-            Return
-        End If
-        If (connectionId = 11) Then
-
-            Me.gcEnvD = CType(target, tsWPF.tsGridColumn)
-            Return
-        End If
-        Me._contentLoaded = True
     End Sub
 
     Public Async Sub ObtieneDatosAuxiliares(ByVal Background As Boolean)

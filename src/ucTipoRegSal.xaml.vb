@@ -128,7 +128,7 @@ Public Class ucTipoRegSal
             Next
             ' Only signatories without a link get one, so nothing is duplicated. Example: linked
             ' {1,2} and selected {2,3} deletes 1, adds 3 and keeps 2.
-            For Each val In Validadores
+            For Each val As FirmantesRegistro In Validadores
                 If Not Tipo.ValidadoresTiposRegistroSalida.Any(Function(x) x.idFirmante = val.idFirmante) Then
                     Dim rl As New ValidadoresTiposRegistroSalida
                     rl.idFirmante = val.idFirmante

@@ -87,7 +87,7 @@ Public Class ucTiposDocumentosSOLDEREL
         Me.bd = Utilidades.NuevoContextoCOASVD(False, Nothing, Nothing)
         Return Me.bd
     End Function
-    Public Overrides Function ObtienePermisos() As Permisos
+    Public Overrides Function ObtienePermisos() As tsWPF.Permisos
         Dim permisos1 = permisos.ObtienePermisos(Me.bd, "AP.ADMINISTRADORES", Utilidades.idUsuario)
         Return permisos1
     End Function

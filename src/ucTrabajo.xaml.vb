@@ -130,7 +130,7 @@ Public Class ucTrabajo
                     Dim d = DirectCast(gcDocs.CurrentItem, bdCOASVD.Documentos)
                     If ra.idTipoActuacion = 3 Then
                         'GMU
-                        AbrirApEnPestaña(New ucDocumentoRegistro(ra.idTrabajo, d.idDocumento),
+                        AbrirApEnPestaña(New ucDocumento(ra.idTrabajo, d.idDocumento),
                                          OtrosParametros)
                     Else
                         AbrirApEnPestaña(New ucDocumento(ra.idTrabajo, d.idDocumento),

@@ -86,7 +86,7 @@ Partial Public Class ucTrabajoTramitacionGUMA
         Return bd
     End Function
 
-    Public Overrides Function ObtienePermisos() As Permisos
+    Public Overrides Function ObtienePermisos() As tsWPF.Permisos
         ' Delete and new are always disabled here, whatever the stored permissions grant.
         ObtienePermisos = bdCOASVD.permisos.ObtienePermisos(bd, "AP.VISADOGUMA", bdCOASVD.Utilidades.idUsuario)
         ObtienePermisos.Eliminar = False

@@ -65,7 +65,7 @@ Partial Public Class ucTrabajosTramitacionGUMA
                     ' Dynamic LINQ filters the already loaded list in memory, and terms are joined
                     ' with "and", so every term must match.
                     Dim Condicion As String = tsWPF.Utilidades.Varias.GeneraExpresionBusqueda(TextoBusqueda, OtrosCampos, CamposBusquedaAplicacion, Nothing, Nothing, "and")
-                    ListadoTrabajos = ListadoTrabajos.Where(Condicion, argumento).ToList
+                    ListadoTrabajos = ListadoTrabajos.AsQueryable.Where(Condicion, argumento).ToList
 
                 End If
 

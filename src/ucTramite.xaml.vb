@@ -80,7 +80,7 @@ Public Class ucTramite
     ''' A log id opens a saved snapshot and a case id opens that case. Entry or exit ids start a new
     ''' case linked to those registry entries.
     ''' </summary>
-    Sub New(ByVal idTramite As Integer?, ByVal idRegistroEntrada As Integer?, ByVal idRegistroSalida As Integer?, ByVal idLog As Integer?)
+    Sub New(Optional ByVal idTramite As Integer? = Nothing, Optional ByVal idRegistroEntrada As Integer? = Nothing, Optional ByVal idRegistroSalida As Integer? = Nothing, Optional ByVal idLog As Integer? = Nothing)
         MyBase.New()
         _idTramite = idTramite
         _idRegistroEntrada = idRegistroEntrada
@@ -245,7 +245,7 @@ Public Class ucTramite
                             ' Exit entries open through AbrirUcCL with the id passed as a
                             ' parameter, while the other types receive their id in the
                             ' constructor.
-                            AbrirUcCL(apcont, dxwi.grupodoc, Nothing, dcfg, dcn, 0, dsc, Comun.OtrosParametros, idRegistro, True)
+                            FuncionesDinamicas.AbrirUcCL(apcont, dxwi.grupodoc, Nothing, dcfg, dcn, 0, dsc, Comun.OtrosParametros, idRegistro, True)
                         Case "COMUNICACIÓN INTERNA"
                             Dim apcont = New ucComunicacionInterna(idRegistro, Nothing, Nothing)
                             AbrirApEnPestaña(apcont, OtrosParametros)
@@ -393,7 +393,7 @@ Public Class ucTramite
                     If Guardar(Nothing, Nothing, False, True, 0) Then Exit Sub
                     Dim apcont = New ucRegistroSalida(ra.idTramite)
                     Dim dxwi As dxwInicio = CType(System.Windows.Window.GetWindow(Me), dxwInicio)
-                    AbrirUcCL(apcont, dxwi.grupodoc, Nothing, dcfg, dcn, 0, dsc, Comun.OtrosParametros, Nothing, True)
+                    FuncionesDinamicas.AbrirUcCL(apcont, dxwi.grupodoc, Nothing, dcfg, dcn, 0, dsc, Comun.OtrosParametros, Nothing, True)
                 Case 2
                     If Guardar(Nothing, Nothing, False, True, 0) Then Exit Sub
                     Dim apcont = New ucComunicacionInterna(Nothing, Nothing, ra.idTramite)
@@ -432,7 +432,7 @@ Public Class ucTramite
         Try
             ' A random temporary name avoids clashing with a copy already open in a viewer. The
             ' exit-entry viewers use fixed names and delete the old copy first instead.
-            Dim archivodestino As String = ObtieneFicheroAleatorio(Comun.RutaTemporal, "pdf")
+            Dim archivodestino As String = tsl5.Utilidades.ObtieneFicheroAleatorio(Comun.RutaTemporal, "pdf")
 
             Dim NombreArchivo As String = ""
             Dim sufijo As String = ""

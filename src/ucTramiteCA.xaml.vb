@@ -23,7 +23,7 @@ Public Class ucTramiteCA
     ''' shows a saved snapshot. Otherwise a tramite id opens that record, and with no tramite id a
     ''' new record is built, optionally linked to one entry and/or one exit record.
     ''' </summary>
-    Sub New(idTramite As Integer?, idRegistroEntrada As Integer?, idRegistroSalida As Integer?, idLog As Integer?)
+    Sub New(idTramite As Integer?, Optional idRegistroEntrada As Integer? = Nothing, Optional idRegistroSalida As Integer? = Nothing, Optional idLog As Integer? = Nothing)
 
         ' Llamada necesaria para el diseñador.
         _idTramite = idTramite
@@ -341,7 +341,7 @@ Public Class ucTramiteCA
                     Select Case Tipo
 
                         Case "ENTRADA"
-                            Dim tr As New ucRegistroEnt(idRegistro,,)
+                            Dim tr As New ucRegistroEnt(idRegistro, Nothing, Nothing)
                             FuncionesDinamicas.AbrirApEnPestaña(tr, OtrosParametros)
 
                         Case "SALIDA"
@@ -583,7 +583,7 @@ Public Class ucTramiteCA
                 Case 3
                     'Añadir Registro de Entrada
                     If Not Me.Guardar(Nothing, Nothing, False, True, 0) Then
-                        Dim l As New ucRegistroEnt(,, ra.idTramite)
+                        Dim l As New ucRegistroEnt(Nothing, Nothing, ra.idTramite)
                         FuncionesDinamicas.AbrirApEnPestaña(l, "")
                     End If
                 Case 4 'ADJUNTAR REGISTROS EXISTENTES DE SALIDA AL TRÁMITE
@@ -942,7 +942,7 @@ Public Class ucTramiteCA
             Case "visualizado"
                 ' VistoPor holds a leading count, a space and the rest of the text. Checking "2 de
                 ' 5" gives "3 de 5" and unchecking it gives "1 de 5".
-                Dim t() As String = registroEs.VistoPor.Split(" ", 2)
+                Dim t() As String = registroEs.VistoPor.Split(New Char() {" "c}, 2)
                 If registroEs.Visualizado Then
                     registroEs.VistoPor = (CType(t(0), Integer) + 1).ToString & " " & t(1)
                 Else

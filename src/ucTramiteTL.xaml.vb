@@ -1,4 +1,5 @@
 Imports tsWPF
+Imports tsWPF.Comun
 Imports tsl5
 Imports bdCOASVD
 Imports System.Data.Objects
@@ -36,7 +37,7 @@ Public Class ucTramiteTL
     ''' stored in that log, never the live row. The entry and exit ids only matter when a new case
     ''' is created.
     ''' </summary>
-    Public Sub New(idTramite As Integer?, idRegistroEntrada As Integer?, idRegistroSalida As Integer?, idLog As Integer?)
+    Public Sub New(idTramite As Integer?, Optional idRegistroEntrada As Integer? = Nothing, Optional idRegistroSalida As Integer? = Nothing, Optional idLog As Integer? = Nothing)
         MyBase.New()
         _idTramite = idTramite
         _idRegistroEntrada = idRegistroEntrada
@@ -148,8 +149,8 @@ Public Class ucTramiteTL
                         Dim logres = (From x In bd.Logs Where x.idRelacionado = log.idLog And x.Aplicacion = "REGISTROSALIDA").FirstOrDefault
                         If logres IsNot Nothing Then
                             Dim rs = DirectCast(tsl5.Utilidades.deserializar(logres.LogXML, GetType(List(Of RegistroSalida))), List(Of RegistroSalida))
-                            For Each res In rs
-                                ra.RegistroSalida.Add(res)
+                            For Each rsal In rs
+                                ra.RegistroSalida.Add(rsal)
                             Next
                         End If
 
@@ -239,10 +240,10 @@ Public Class ucTramiteTL
             Select Case Celda.Column.FieldName.ToLower
                 Case "nrl", "numeroexpedientedocumento"
                     Dim doc As Documentos = gcDocs.CurrentItem
-                    ' Jobs with idTipoActuacion 3 open their documents in ucDocumentoRegistro. All
+                    ' Jobs with idTipoActuacion 3 open their documents in ucDocumento. All
                     ' other jobs use ucDocumento.
                     If tl.Trabajos.idTipoActuacion = 3 Then
-                        AbrirApEnPestaña(New ucDocumentoRegistro(tl.idTrabajo, doc.idDocumento), OtrosParametros)
+                        AbrirApEnPestaña(New ucDocumento(tl.idTrabajo, doc.idDocumento), OtrosParametros)
                     Else
                         AbrirApEnPestaña(New ucDocumento(tl.idTrabajo, doc.idDocumento), OtrosParametros)
                     End If

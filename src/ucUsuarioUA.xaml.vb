@@ -118,7 +118,7 @@ Partial Public Class ucUsuarioUA
     End Function
 
     Public Overrides Function ObtienePermisos() As tsWPF.Permisos
-        Return permisos.ObtienePermisos(bdC, "AP.PLANEAMIENTO", Utilidades.idUsuario, "C:\jalberen.tfs\Clientes\SOLDEREL\VelreRex\ucUsuarioUA.xaml.vb")
+        Return bdCOASVD.permisos.ObtienePermisos(bdC, "AP.PLANEAMIENTO", Utilidades.idUsuario, "C:\jalberen.tfs\Clientes\SOLDEREL\VelreRex\ucUsuarioUA.xaml.vb")
     End Function
 
 

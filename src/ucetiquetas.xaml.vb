@@ -1,6 +1,7 @@
 Imports System.ComponentModel
 Imports System.Windows.Controls
 Imports tsWPF
+Imports tsWPF.Comun
 
 
 Public Class ucEtiquetas
@@ -19,7 +20,7 @@ Public Class ucEtiquetas
         GridBusqueda = gcEtiquetas
     End Sub
 
-    Public Overrides Function EstableceDCPrincipal(Optional Background As Boolean = False, Optional FuerzaNuevo As Boolean = False, Optional Refrescar As Boolean = False) As tsWPF.EstadosAplicacion
+    Public Overrides Function EstableceDCPrincipal(Optional Background As Boolean = False, Optional FuerzaNuevo As Boolean = False, Optional Refrescar As Boolean = False) As tsWPF.Comun.EstadosAplicacion
         ' Relies on bd from ObtieneBD. Each call builds a new BindingList, and WithEvents moves
         ' the AddingNew handler to it.
         blEtiquetas = Obtienebl(Of bdOficinaConcursos.etiquetas)((From x In bd.etiquetas Order By x.Descripcion).ToList)
@@ -61,7 +62,7 @@ Public Class ucEtiquetas
     Public Overrides Function ObtienePermisos() As tsWPF.Permisos
         ' Permissions are read for the competitions office module and the current user, through
         ' bdc.
-        Dim permisos = VelreRex.Comun.ObtienePermisos(Me.bdc, "AP.OFICINACONCURSOS", bdCOASVD.Utilidades.idUsuario)
+        Dim permisos = bdCOASVD.permisos.ObtienePermisos(Me.bdc, "AP.OFICINACONCURSOS", bdCOASVD.Utilidades.idUsuario)
         Return permisos
     End Function
 

@@ -77,7 +77,6 @@ Namespace My
         ''' Provides strongly-typed access to all Windows.
         ''' </summary>
         <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Never)> _
-        <Global.Microsoft.VisualBasic.MyGroupCollection("System.Windows.Window", "Create__Instance__", "Dispose__Instance__", "My.MyWpfExtenstionModule.Windows")> _
         Friend NotInheritable Class MyWindows
             ''' <summary>
             ''' Used to prevent infinite recursion when instantiating the default instance of a singleton form.

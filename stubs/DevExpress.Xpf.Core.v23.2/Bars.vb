@@ -40,15 +40,6 @@ Namespace DevExpress.Xpf.Bars
                 SetValue(GlyphProperty, value)
             End Set
         End Property
-        Public Shared ReadOnly LargeGlyphProperty As DependencyProperty = DependencyProperty.Register("LargeGlyph", GetType(ImageSource), GetType(BarItem))
-        Public Property LargeGlyph As ImageSource
-            Get
-                Return CType(GetValue(LargeGlyphProperty), ImageSource)
-            End Get
-            Set(value As ImageSource)
-                SetValue(LargeGlyphProperty, value)
-            End Set
-        End Property
         Public Shared ReadOnly IsVisibleProperty As DependencyProperty = DependencyProperty.Register("IsVisible", GetType(Boolean), GetType(BarItem), New PropertyMetadata(True))
         Public Property IsVisible As Boolean
             Get
@@ -58,25 +49,15 @@ Namespace DevExpress.Xpf.Bars
                 SetValue(IsVisibleProperty, value)
             End Set
         End Property
-        Public Property Hint As Object
         Public Property Description As Object
-        Public Property KeyGesture As KeyGesture
-        Public Property CommandTarget As IInputElement
-        Public Property GlyphSize As GlyphSize
-        Public Property BarItemDisplayMode As BarItemDisplayMode
         Public Property Alignment As BarItemAlignment
-        Public Property ContentTemplate As DataTemplate
-        Public Property GlyphAlignment As Dock
         Public Event ItemClick As ItemClickEventHandler
-        Public Event ItemDoubleClick As ItemClickEventHandler
         Public Sub PerformClick()
             RaiseEvent ItemClick(Me, New ItemClickEventArgs(Me, Nothing))
         End Sub
     End Class
     Public Class BarButtonItem
         Inherits BarItem
-        Public Property ActAsDropDown As Boolean
-        Public Property PopupControl As Object
     End Class
     Public Class BarCheckItem
         Inherits BarButtonItem
@@ -90,23 +71,17 @@ Namespace DevExpress.Xpf.Bars
             End Set
         End Property
         Public Property GroupIndex As Integer
-        Public Property IsThreeState As Boolean
-        Public Property AllowUncheckInGroup As Boolean
         Public Event CheckedChanged As ItemClickEventHandler
     End Class
     Public Class BarStaticItem
         Inherits BarItem
         Public Property ShowBorder As Boolean = True
-        Public Property AutoSizeMode As BarItemAutoSizeMode
-        Public Property ContentAlignment As HorizontalAlignment
     End Class
     <ContentProperty("Items")>
     Public Class BarSubItem
         Inherits BarItem
         Public ReadOnly Property Items As ObservableCollection(Of Object) = New ObservableCollection(Of Object)()
         Public ReadOnly Property ItemLinks As BarItemLinkCollection = New BarItemLinkCollection()
-        Public Event Popup As EventHandler
-        Public Event CloseUp As EventHandler
     End Class
     Public Class BarEditItem
         Inherits BarItem
@@ -121,36 +96,12 @@ Namespace DevExpress.Xpf.Bars
         End Property
         Public Property EditSettings As DevExpress.Xpf.Editors.Settings.BaseEditSettings
         Public Property EditWidth As Double = Double.NaN
-        Public Property EditHeight As Double = Double.NaN
-        Public Property EditStyle As Style
         Public Event EditValueChanged As RoutedEventHandler
     End Class
-    Public Class BarItemSeparator
-        Inherits BarItem
-    End Class
-    Public Class BarSplitButtonItem
-        Inherits BarButtonItem
-    End Class
-    Public Enum GlyphSize
-        [Default]
-        Small
-        Large
-        Custom
-    End Enum
-    Public Enum BarItemDisplayMode
-        [Default]
-        Content
-        ContentAndGlyph
-    End Enum
     Public Enum BarItemAlignment
         [Default]
         Near
         Far
-    End Enum
-    Public Enum BarItemAutoSizeMode
-        None
-        Content
-        Fill
     End Enum
     Public Class BarItemLinkBase
         Inherits FrameworkContentElement
@@ -166,19 +117,13 @@ Namespace DevExpress.Xpf.Bars
     Public Class BarCheckItemLink
         Inherits BarButtonItemLink
     End Class
-    Public Class BarStaticItemLink
-        Inherits BarItemLink
-    End Class
-    Public Class BarSubItemLink
-        Inherits BarItemLink
-    End Class
-    Public Class BarItemLinkSeparator
-        Inherits BarItemLinkBase
-    End Class
     Public Class BarItemLinkCollection
         Inherits ObservableCollection(Of BarItemLinkBase)
     End Class
     Public Class BarItemCollection
+        Inherits ObservableCollection(Of Object)
+    End Class
+    Public Class CommonBarItemCollection
         Inherits ObservableCollection(Of Object)
     End Class
     Public Class ItemClickEventArgs
@@ -214,13 +159,6 @@ Namespace DevExpress.Xpf.Bars
         End Property
         Public Property DockInfo As BarDockInfo = New BarDockInfo()
         Public Property UseWholeRow As DevExpress.Utils.DefaultBoolean
-        Public Property IsMainMenu As Boolean
-        Public Property IsStatusBar As Boolean
-        Public Property AllowCustomizationMenu As Boolean = True
-        Public Property ShowDragWidget As Boolean = True
-        Public Property AllowQuickCustomization As DevExpress.Utils.DefaultBoolean
-        Public Property GlyphSize As GlyphSize
-        Public Property BarItemDisplayMode As BarItemDisplayMode
         Public ReadOnly Property ItemLinks As BarItemLinkCollection = New BarItemLinkCollection()
     End Class
     Public Class BarDockInfo
@@ -228,7 +166,6 @@ Namespace DevExpress.Xpf.Bars
         Public Property ContainerType As BarContainerType
         Public Property Row As Integer
         Public Property Column As Integer
-        Public Property ContainerName As String
         Public Property Offset As Double
     End Class
     Public Enum BarContainerType
@@ -247,17 +184,6 @@ Namespace DevExpress.Xpf.Bars
         Public ReadOnly Property Bars As BarCollection = New BarCollection()
         Public ReadOnly Property Items As BarItemCollection = New BarItemCollection()
         Public Property CreateStandardLayout As Boolean
-        Public Property AllowCustomization As Boolean = True
-        Public Property AllowQuickCustomization As Boolean = True
-        Public Property ToolbarGlyphSize As GlyphSize
-        Public Property MenuGlyphSize As GlyphSize
-        Public Shared ReadOnly DXContextMenuProperty As DependencyProperty = DependencyProperty.RegisterAttached("DXContextMenu", GetType(Object), GetType(BarManager))
-        Public Shared Function GetDXContextMenu(element As DependencyObject) As Object
-            Return CType(element.GetValue(DXContextMenuProperty), Object)
-        End Function
-        Public Shared Sub SetDXContextMenu(element As DependencyObject, value As Object)
-            element.SetValue(DXContextMenuProperty, value)
-        End Sub
         Public Event ItemClick As ItemClickEventHandler
     End Class
     <ContentProperty("Items")>
@@ -272,18 +198,8 @@ Namespace DevExpress.Xpf.Bars
         Public ReadOnly Property Items As BarItemCollection = New BarItemCollection()
         Public ReadOnly Property ItemLinks As BarItemLinkCollection = New BarItemLinkCollection()
         Public Property Caption As String
-        Public Property ShowDragWidget As Boolean = True
         Public Property UseWholeRow As Boolean
-        Public Property AllowCustomizationMenu As Boolean = True
         Public Property Orientation As Orientation
-    End Class
-    <ContentProperty("Items")>
-    Public Class MainMenuControl
-        Inherits ToolBarControl
-    End Class
-    <ContentProperty("Items")>
-    Public Class StatusBarControl
-        Inherits ToolBarControl
     End Class
     Public Class ButtonGroup
         Inherits ItemsControl
@@ -291,10 +207,8 @@ Namespace DevExpress.Xpf.Bars
     <ContentProperty("Items")>
     Public Class PopupMenu
         Inherits System.Windows.Controls.Primitives.Popup
-        Public ReadOnly Property Items As BarItemCollection = New BarItemCollection()
+        Public ReadOnly Property Items As CommonBarItemCollection = New CommonBarItemCollection()
         Public ReadOnly Property ItemLinks As BarItemLinkCollection = New BarItemLinkCollection()
-        Public Property ItemsDisplayMode As BarItemDisplayMode
-        Public Property MultiColumnGlyphSize As GlyphSize
         Public Event Opening As System.ComponentModel.CancelEventHandler
         Public Sub ShowPopup(control As UIElement)
             PlacementTarget = control
@@ -303,8 +217,5 @@ Namespace DevExpress.Xpf.Bars
         Public Sub ClosePopup()
             IsOpen = False
         End Sub
-    End Class
-    Public Class PopupControlContainer
-        Inherits System.Windows.Controls.Primitives.Popup
     End Class
 End Namespace

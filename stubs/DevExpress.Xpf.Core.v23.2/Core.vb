@@ -2,14 +2,32 @@
 ' and its libraries use; members keep state, events can be raised, nothing else.
 
 Namespace DevExpress.Xpf.Core
+    <MarkupExtensionReturnType(GetType(ImageSource))>
+    Public Class SvgImageSourceExtension
+        Inherits MarkupExtension
+        Public Property Uri As Uri
+        Public Property Size As Size
+        Public Overrides Function ProvideValue(serviceProvider As IServiceProvider) As Object
+            Return Nothing
+        End Function
+    End Class
+    <MarkupExtensionReturnType(GetType(ImageSource))>
+    Public Class DXImageExtension
+        Inherits MarkupExtension
+        Public Property Image As String
+        Public Sub New()
+        End Sub
+        Public Sub New(image As String)
+            Me.Image = image
+        End Sub
+        Public Overrides Function ProvideValue(serviceProvider As IServiceProvider) As Object
+            Return Nothing
+        End Function
+    End Class
     Public Class DXWindow
         Inherits Window
         Public Property SaveWindowPosition As Boolean
         Public Property ShowIcon As Boolean = True
-        Public Property ShowTitle As Boolean = True
-    End Class
-    Public Class ThemedWindow
-        Inherits DXWindow
     End Class
     Public Class DXMessageBox
         Public Shared Function Show(messageBoxText As String) As MessageBoxResult
@@ -49,33 +67,36 @@ Namespace DevExpress.Xpf.Core
         ManualOnly
     End Enum
     Public Interface ISplashScreen
-         Sub Progress(value As Double)
-         Sub Progress(value As Double, maxValue As Double)
-         Sub CloseSplashScreen()
-         Sub SetProgressState(isIndeterminate As Boolean)
+        Sub Progress(value As Double)
+        Sub Progress(value As Double, maxValue As Double)
+        Sub CloseSplashScreen()
+        Sub SetProgressState(isIndeterminate As Boolean)
     End Interface
     Public Class DXSplashScreen
-        Public Shared Property State As Object
-        Public Shared Property SplashScreenType As Type
         Private Shared _isActive As Boolean
+        Private Shared _state As Object
+        Private Shared _splashScreenType As Type
         Public Shared ReadOnly Property IsActive As Boolean
             Get
                 Return _isActive
             End Get
         End Property
-        Public Shared Sub Show(Of T)(Optional startupLocation As WindowStartupLocation = WindowStartupLocation.CenterScreen, Optional owner As Object = Nothing, Optional closingMode As SplashScreenClosingMode = SplashScreenClosingMode.Default)
-            SplashScreenType = GetType(T)
+        Public Shared Sub Show(Of T)(Optional windowStartupLocation As WindowStartupLocation = WindowStartupLocation.CenterScreen, Optional owner As Object = Nothing, Optional closingMode As SplashScreenClosingMode = SplashScreenClosingMode.Default)
+            _splashScreenType = GetType(T)
             _isActive = True
         End Sub
+        Public Shared Sub Show(Of T)(startupLocation As WindowStartupLocation?, Optional owner As Object = Nothing, Optional closingMode As SplashScreenClosingMode = SplashScreenClosingMode.Default)
+            Show(Of T)(startupLocation.GetValueOrDefault(WindowStartupLocation.CenterScreen), owner, closingMode)
+        End Sub
         Public Shared Sub Show(splashScreenType As Type)
-            DXSplashScreen.SplashScreenType = splashScreenType
+            _splashScreenType = splashScreenType
             _isActive = True
         End Sub
         Public Shared Sub Close()
             _isActive = False
         End Sub
         Public Shared Sub SetState(state As Object)
-            DXSplashScreen.State = state
+            _state = state
         End Sub
         Public Shared Sub Progress(value As Double, Optional maxValue As Double = 100)
         End Sub
@@ -88,33 +109,15 @@ Namespace DevExpress.Xpf.Core
         Public Shared Sub SetThemeName(element As DependencyObject, value As String)
             element.SetValue(ThemeNameProperty, value)
         End Sub
-        Public Shared Property ApplicationThemeName As String
-    End Class
-    Public Class ApplicationThemeHelper
-        Public Shared Property ApplicationThemeName As String
-        Public Shared Property UseLegacyDefaultTheme As Boolean
     End Class
     Public Class Theme
         Public Shared ReadOnly Property VS2019DarkName As String = "VS2019Dark"
-        Public Shared ReadOnly Property Office2016BlackSEName As String = "Office2016BlackSE"
-        Public Shared ReadOnly Property Office2019ColorfulName As String = "Office2019Colorful"
     End Class
     Public Class DXTabControl
         Inherits TabControl
-        Public Property SelectedTabItem As DXTabItem
-        Public Event SelectionChanged As TabControlSelectionChangedEventHandler
     End Class
-    Public Class TabControlSelectionChangedEventArgs
-        Inherits RoutedEventArgs
-        Public Property NewSelectedIndex As Integer
-        Public Property OldSelectedIndex As Integer
-        Public Property NewSelectedItem As Object
-        Public Property OldSelectedItem As Object
-    End Class
-    Public Delegate Sub TabControlSelectionChangedEventHandler(sender As Object, e As TabControlSelectionChangedEventArgs)
     Public Class DXTabItem
         Inherits TabItem
-        Public Property AllowHide As DevExpress.Utils.DefaultBoolean
         Public Property Glyph As ImageSource
     End Class
     Public Class SimpleButton
@@ -137,18 +140,10 @@ Namespace DevExpress.Xpf.Core
     End Enum
     Public Class LoadingDecorator
         Inherits Decorator
-        Public Property IsSplashScreenShown As Boolean?
-        Public Property SplashScreenTemplate As DataTemplate
-        Public Property OwnerLock As LoadingDecoratorLockMode
     End Class
-    Public Enum LoadingDecoratorLockMode
-        None
-        Full
-        InputOnly
-    End Enum
     <ContentProperty("Choices")>
     Public Class MultiDataTemplate
-        Inherits DataTemplate
+        Inherits DataTemplateSelector
         Public ReadOnly Property Choices As Collection(Of DataTemplateChoice) = New Collection(Of DataTemplateChoice)()
     End Class
     Public Class DataTemplateChoice
@@ -226,28 +221,6 @@ Namespace DevExpress.Xpf.Core
             element.SetValue(VerticalScrollBarVisibilityProperty, value)
         End Sub
     End Class
-    <MarkupExtensionReturnType(GetType(ImageSource))>
-    Public Class DXImageExtension
-        Inherits MarkupExtension
-        Public Property Image As String
-        Public Sub New()
-        End Sub
-        Public Sub New(image As String)
-            Me.Image = image
-        End Sub
-        Public Overrides Function ProvideValue(serviceProvider As IServiceProvider) As Object
-            Return Nothing
-        End Function
-    End Class
-    <MarkupExtensionReturnType(GetType(ImageSource))>
-    Public Class SvgImageSourceExtension
-        Inherits MarkupExtension
-        Public Property Uri As Uri
-        Public Property Size As Size
-        Public Overrides Function ProvideValue(serviceProvider As IServiceProvider) As Object
-            Return Nothing
-        End Function
-    End Class
     Public Class DXThemeResourceKey
         Inherits ResourceKey
         Public Property ThemeKey As String
@@ -257,5 +230,70 @@ Namespace DevExpress.Xpf.Core
                 Return GetType(DXThemeResourceKey).Assembly
             End Get
         End Property
+    End Class
+End Namespace
+
+Namespace DevExpress.Xpf.Core.ConditionalFormatting
+    Public Class Format
+        Inherits Freezable
+        Public Shared ReadOnly BackgroundProperty As DependencyProperty = DependencyProperty.Register("Background", GetType(Brush), GetType(Format))
+        Public Property Background As Brush
+            Get
+                Return CType(GetValue(BackgroundProperty), Brush)
+            End Get
+            Set(value As Brush)
+                SetValue(BackgroundProperty, value)
+            End Set
+        End Property
+        Public Shared ReadOnly ForegroundProperty As DependencyProperty = DependencyProperty.Register("Foreground", GetType(Brush), GetType(Format))
+        Public Property Foreground As Brush
+            Get
+                Return CType(GetValue(ForegroundProperty), Brush)
+            End Get
+            Set(value As Brush)
+                SetValue(ForegroundProperty, value)
+            End Set
+        End Property
+        Public Property FontWeight As FontWeight?
+        Public Property FontStyle As FontStyle?
+        Public Property FontSize As Double?
+        Public Property TextDecorations As TextDecorationCollection
+        Public Property Icon As ImageSource
+        Protected Overrides Function CreateInstanceCore() As Freezable
+            Return New Format()
+        End Function
+    End Class
+End Namespace
+
+Namespace DevExpress.Xpf.Utils
+    Public Class StreamHelper
+        Public Shared Function CopyAllBytes(stream As System.IO.Stream) As Byte()
+            Using ms As New System.IO.MemoryStream()
+                stream.CopyTo(ms)
+                Return ms.ToArray()
+            End Using
+        End Function
+    End Class
+End Namespace
+
+Namespace DevExpress.Xpf.DXBinding
+    <MarkupExtensionReturnType(GetType(Object))>
+    Public Class EditBindingExtension
+        Inherits MarkupExtension
+        Public Property Path As String
+        Public Property Mode As BindingMode
+        Public Property Converter As IValueConverter
+        Public Overrides Function ProvideValue(serviceProvider As IServiceProvider) As Object
+            Return Nothing
+        End Function
+    End Class
+    Public Class BindingHelper
+        Public Shared ReadOnly PropertyBindingsProperty As DependencyProperty = DependencyProperty.RegisterAttached("PropertyBindings", GetType(String), GetType(BindingHelper))
+        Public Shared Function GetPropertyBindings(element As DependencyObject) As String
+            Return CType(element.GetValue(PropertyBindingsProperty), String)
+        End Function
+        Public Shared Sub SetPropertyBindings(element As DependencyObject, value As String)
+            element.SetValue(PropertyBindingsProperty, value)
+        End Sub
     End Class
 End Namespace

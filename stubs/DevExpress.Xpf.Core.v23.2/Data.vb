@@ -25,6 +25,9 @@ Namespace DevExpress.Data
         [Boolean]
         [Object]
     End Enum
+End Namespace
+
+Namespace DevExpress.XtraGrid
     Public Enum ColumnSortMode
         [Default]
         Value
@@ -41,18 +44,6 @@ Namespace DevExpress.Data.Filtering
         [Like]
         Equals
     End Enum
-    Public Class CriteriaOperator
-        Public Property Text As String
-        Public Shared Function Parse(criteria As String, ParamArray parameters As Object()) As CriteriaOperator
-            Return New CriteriaOperator() With {.Text = criteria}
-        End Function
-        Public Shared Overloads Function ToString(criteria As CriteriaOperator) As String
-            Return If(criteria Is Nothing, Nothing, criteria.Text)
-        End Function
-        Public Overrides Function ToString() As String
-            Return Text
-        End Function
-    End Class
 End Namespace
 
 Namespace DevExpress.Utils
@@ -60,12 +51,6 @@ Namespace DevExpress.Utils
         [True]
         [False]
         [Default]
-    End Enum
-    Public Enum HorzAlignment
-        [Default]
-        Near
-        Center
-        Far
     End Enum
 End Namespace
 

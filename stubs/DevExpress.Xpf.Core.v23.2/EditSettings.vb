@@ -2,6 +2,19 @@
 ' and its libraries use; members keep state, events can be raised, nothing else.
 
 Namespace DevExpress.Xpf.Editors.Settings
+    <MarkupExtensionReturnType(GetType(ComboBoxEditSettings))>
+    Public Class ComboBoxEditSettingsExtension
+        Inherits MarkupExtension
+        Public Property DisplayMember As String
+        Public Property ValueMember As String
+        Public Property AutoComplete As Boolean
+        Public Property IsTextEditable As Boolean?
+        Public Property ItemsSource As Object
+        Public Property Name As String
+        Public Overrides Function ProvideValue(serviceProvider As IServiceProvider) As Object
+            Return New ComboBoxEditSettings() With {.DisplayMember = DisplayMember, .ValueMember = ValueMember, .AutoComplete = AutoComplete, .IsTextEditable = IsTextEditable, .ItemsSource = ItemsSource}
+        End Function
+    End Class
     Public Class BaseEditSettings
         Inherits FrameworkContentElement
         Public Shared ReadOnly StyleSettingsProperty As DependencyProperty = DependencyProperty.Register("StyleSettings", GetType(DevExpress.Xpf.Editors.BaseEditStyleSettings), GetType(BaseEditSettings))
@@ -17,7 +30,6 @@ Namespace DevExpress.Xpf.Editors.Settings
         Public Property HorizontalContentAlignment As EditSettingsHorizontalAlignment
         Public Property AllowNullInput As Boolean = True
         Public Property NullText As String
-        Public Property NullValue As Object
         Public Property ValidateOnTextInput As Boolean = True
         Public Property ValidateOnEnterKeyPressed As Boolean
         Public Property DisplayTemplate As ControlTemplate
@@ -37,17 +49,15 @@ Namespace DevExpress.Xpf.Editors.Settings
         Public Property Mask As String
         Public Property MaskType As DevExpress.Xpf.Editors.MaskType
         Public Property MaskUseAsDisplayFormat As Boolean
-        Public Property MaskCulture As System.Globalization.CultureInfo
         Public Property MaxLength As Integer
         Public Property TextWrapping As TextWrapping
         Public Property AcceptsReturn As Boolean
         Public Property CharacterCasing As CharacterCasing
-        Public Property HighlightedTextCriteria As Object
     End Class
     <ContentProperty("Buttons")>
     Public Class ButtonEditSettings
         Inherits TextEditSettings
-        Public ReadOnly Property Buttons As DevExpress.Xpf.Editors.ButtonInfoCollection = New DevExpress.Xpf.Editors.ButtonInfoCollection()
+        Public Property Buttons As DevExpress.Xpf.Editors.ButtonInfoCollection = New DevExpress.Xpf.Editors.ButtonInfoCollection()
         Public Property AllowDefaultButton As Boolean?
         Public Property IsTextEditable As Boolean?
         Public Property ButtonKind As DevExpress.Xpf.Editors.ButtonKind
@@ -79,26 +89,11 @@ Namespace DevExpress.Xpf.Editors.Settings
         Public Property IncrementalFiltering As Boolean?
         Public Property ItemTemplate As DataTemplate
         Public Property SeparatorString As String = ", "
-        Public Property ApplyItemTemplateToSelectedItem As Boolean
         Public Property FilterCondition As DevExpress.Data.Filtering.FilterCondition?
         Public ReadOnly Property Items As DevExpress.Xpf.Editors.ListItemCollection = New DevExpress.Xpf.Editors.ListItemCollection()
-        Public Event ProcessNewValue As DevExpress.Xpf.Editors.ProcessNewValueEventHandler
     End Class
     Public Class ComboBoxEditSettings
         Inherits LookUpEditSettingsBase
-    End Class
-    <MarkupExtensionReturnType(GetType(ComboBoxEditSettings))>
-    Public Class ComboBoxEditSettingsExtension
-        Inherits MarkupExtension
-        Public Property DisplayMember As String
-        Public Property ValueMember As String
-        Public Property AutoComplete As Boolean
-        Public Property IsTextEditable As Boolean?
-        Public Property ItemsSource As Object
-        Public Property Name As String
-        Public Overrides Function ProvideValue(serviceProvider As IServiceProvider) As Object
-            Return New ComboBoxEditSettings() With {.DisplayMember = DisplayMember, .ValueMember = ValueMember, .AutoComplete = AutoComplete, .IsTextEditable = IsTextEditable, .ItemsSource = ItemsSource}
-        End Function
     End Class
     Public Class DateEditSettings
         Inherits PopupBaseEditSettings
@@ -109,8 +104,6 @@ Namespace DevExpress.Xpf.Editors.Settings
         Inherits TextEditSettings
         Public Property MinValue As Decimal?
         Public Property MaxValue As Decimal?
-        Public Property Increment As Decimal = 1D
-        Public Property IsFloatValue As Boolean
     End Class
     Public Class CheckEditSettings
         Inherits BaseEditSettings
@@ -124,53 +117,6 @@ Namespace DevExpress.Xpf.Editors.Settings
             End Set
         End Property
         Public Property Content As Object
-        Public Property IsThreeState As Boolean
-        Public Property ClickMode As ClickMode
-    End Class
-    Public Class MemoEditSettings
-        Inherits PopupBaseEditSettings
-        Public Property MemoTextWrapping As TextWrapping
-        Public Property ShowIcon As Boolean = True
-        Public Property MemoVerticalScrollBarVisibility As ScrollBarVisibility
-    End Class
-    Public Class ImageEditSettings
-        Inherits BaseEditSettings
-        Public Property Stretch As Stretch = Stretch.Uniform
-        Public Property ShowMenu As Boolean = True
-    End Class
-    Public Class PopupImageEditSettings
-        Inherits PopupBaseEditSettings
-    End Class
-    Public Class HyperlinkEditSettings
-        Inherits BaseEditSettings
-        Public Property NavigationUrlFormat As String
-        Public Property AllowAutoNavigate As Boolean = True
-    End Class
-    Public Class ProgressBarEditSettings
-        Inherits BaseEditSettings
-        Public Property Minimum As Double
-        Public Property Maximum As Double = 100.0
-    End Class
-    Public Class PasswordBoxEditSettings
-        Inherits TextEditSettings
-    End Class
-    Public Class ListBoxEditSettings
-        Inherits BaseEditSettings
-        Public Shared ReadOnly ItemsSourceProperty As DependencyProperty = DependencyProperty.Register("ItemsSource", GetType(Object), GetType(ListBoxEditSettings))
-        Public Property ItemsSource As Object
-            Get
-                Return CType(GetValue(ItemsSourceProperty), Object)
-            End Get
-            Set(value As Object)
-                SetValue(ItemsSourceProperty, value)
-            End Set
-        End Property
-        Public Property DisplayMember As String
-        Public Property ValueMember As String
-        Public Property SelectionMode As SelectionMode
-    End Class
-    Public Class ColorEditSettings
-        Inherits BaseEditSettings
     End Class
     Public Class CurrencyEditSettings
         Inherits TextEditSettings

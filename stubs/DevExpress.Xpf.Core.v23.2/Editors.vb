@@ -2,6 +2,25 @@
 ' and its libraries use; members keep state, events can be raised, nothing else.
 
 Namespace DevExpress.Xpf.Editors
+    Public Class CommandBindingExtension
+        Inherits MarkupExtension
+        Public Property Command As Object
+        Public Property CommandParameter As Object
+        Public Overrides Function ProvideValue(serviceProvider As IServiceProvider) As Object
+            Return Nothing
+        End Function
+    End Class
+    <MarkupExtensionReturnType(GetType(IEnumerable))>
+    Public Class EnumItemsSourceExtension
+        Inherits MarkupExtension
+        Public Property EnumType As Type
+        Public Property UseNumericEnumValue As Boolean
+        Public Property SplitNames As Boolean = True
+        Public Property NameConverter As IValueConverter
+        Public Overrides Function ProvideValue(serviceProvider As IServiceProvider) As Object
+            Return Nothing
+        End Function
+    End Class
     Public Class BaseEdit
         Inherits Control
         Public Shared ReadOnly EditValueProperty As DependencyProperty = DependencyProperty.Register("EditValue", GetType(Object), GetType(BaseEdit))
@@ -51,39 +70,27 @@ Namespace DevExpress.Xpf.Editors
         End Property
         Public Property ValidateOnTextInput As Boolean = True
         Public Property ValidateOnEnterKeyPressed As Boolean
-        Public Property InvalidValueBehavior As InvalidValueBehavior
         Public Property DisplayFormatString As String
-        Public Property ShowNullText As Boolean = True
         Public Property AllowNullInput As Boolean = True
-        Public Property NullValue As Object
         Public Property EditTemplate As ControlTemplate
         Public Property DisplayTemplate As ControlTemplate
-        Public Property EditMode As EditMode
         Public Property Header As Object
         Public Property Label As Object
         Public Property LabelPosition As Dock
         Public Property MenuCustomizations As Object
-        Public Property ShowErrorToolTip As Boolean = True
-        Public Property ValidationError As BaseValidationError
         Public Property HasValidationError As Boolean
         Public Property AcceptsIllegalValue As Boolean
-        Public Property EditCore As Control
         Public ReadOnly Property DisplayText As String = ""
         Public Event EditValueChanged As EditValueChangedEventHandler
-        Public Event EditValueChanging As EditValueChangingEventHandler
         Public Event Validate As ValidationEventHandler
         Public Function DoValidate() As Boolean
             Return True
         End Function
-        Public Sub ClearError()
-        End Sub
-        Public Sub SetInplaceEditingProvider(provider As Object)
-        End Sub
     End Class
     Public Class TextEditBase
         Inherits BaseEdit
         Public Shared ReadOnly TextProperty As DependencyProperty = DependencyProperty.Register("Text", GetType(String), GetType(TextEditBase))
-        Public Property Text As String
+        Public Property [Text] As String
             Get
                 Return CType(GetValue(TextProperty), String)
             End Get
@@ -98,12 +105,8 @@ Namespace DevExpress.Xpf.Editors
         Public Property CharacterCasing As CharacterCasing
         Public Property HorizontalScrollBarVisibility As ScrollBarVisibility
         Public Property VerticalScrollBarVisibility As ScrollBarVisibility
-        Public Property SelectionStart As Integer
-        Public Property SelectionLength As Integer
-        Public Property SelectedText As String
-        Public Property CaretIndex As Integer
+        Public Property EditText As String
         Public Property ShowValidationIcon As Boolean = True
-        Public Property SelectAllOnGotFocus As Boolean
         Public Property SelectAllOnFocus As Boolean
         Public Property SelectAllOnMouseUp As Boolean
         Public Sub SelectAll()
@@ -134,14 +137,8 @@ Namespace DevExpress.Xpf.Editors
         Public Property MaskType As MaskType
         Public Property MaskUseAsDisplayFormat As Boolean
         Public Property UseMaskAsDisplayFormat As Boolean
-        Public Property MaskCulture As System.Globalization.CultureInfo
-        Public Property MaskShowPlaceHolders As Boolean = True
-        Public Property MaskSaveLiteral As Boolean = True
-        Public Property MaskPlaceHolder As Char = "_"c
-        Public Property MaskAutoComplete As AutoCompleteType
         Public Property AutoHeight As Boolean
         Public Property IsTextEditable As Boolean = True
-        Public Property MaxLines As Integer
     End Class
     <ContentProperty("Buttons")>
     Public Class ButtonEdit
@@ -165,22 +162,13 @@ Namespace DevExpress.Xpf.Editors
     Public Class PopupBaseEdit
         Inherits ButtonEdit
         Public Property PopupWidth As Double = Double.NaN
-        Public Property PopupHeight As Double = Double.NaN
         Public Property PopupMaxHeight As Double = Double.PositiveInfinity
-        Public Property PopupMinWidth As Double
-        Public Property PopupMaxWidth As Double = Double.PositiveInfinity
         Public Property ShowSizeGrip As Boolean = True
         Public Property IsPopupOpen As Boolean
         Public Property IsPopupAutoWidth As Boolean = True
         Public Property PopupSizeMode As PopupSizeMode
         Public Property PopupContainerStyle As Style
         Public Property PopupContainerTemplate As ControlTemplate
-        Public Property PopupContentTemplate As ControlTemplate
-        Public Property PopupFooterButtons As PopupFooterButtons?
-        Public Event PopupOpening As OpenPopupEventHandler
-        Public Event PopupOpened As RoutedEventHandler
-        Public Event PopupClosing As ClosingPopupEventHandler
-        Public Event PopupClosed As ClosePopupEventHandler
         Public Sub ShowPopup()
             IsPopupOpen = True
         End Sub
@@ -208,15 +196,6 @@ Namespace DevExpress.Xpf.Editors
                 SetValue(SelectedItemProperty, value)
             End Set
         End Property
-        Public Shared ReadOnly SelectedIndexProperty As DependencyProperty = DependencyProperty.Register("SelectedIndex", GetType(Integer), GetType(LookUpEditBase), New PropertyMetadata(-1))
-        Public Property SelectedIndex As Integer
-            Get
-                Return CType(GetValue(SelectedIndexProperty), Integer)
-            End Get
-            Set(value As Integer)
-                SetValue(SelectedIndexProperty, value)
-            End Set
-        End Property
         Public Property DisplayMember As String
         Public Property ValueMember As String
         Public Property AutoComplete As Boolean
@@ -233,20 +212,10 @@ Namespace DevExpress.Xpf.Editors
         Public Property AllowEditing As Boolean = True
         Public Property IsTextEditMode As Boolean
         Public Property DropDownRows As Integer
-        Public Property AllowItemHighlighting As Boolean
-        Public Property ApplyItemTemplateToSelectedItem As Boolean
         Public Property DxValueConverter As IValueConverter
         Public Property TextBoxStyle As Style
-        Public Property AllowRejectUnknownValues As Boolean
         Public ReadOnly Property Items As ListItemCollection = New ListItemCollection()
         Public ReadOnly Property SelectedItems As ObservableCollection(Of Object) = New ObservableCollection(Of Object)()
-        Public Event ProcessNewValue As ProcessNewValueEventHandler
-        Public Event SelectedIndexChanged As RoutedEventHandler
-        Public Function GetItemFromValue(value As Object) As Object
-            Return Nothing
-        End Function
-        Public Sub RefreshItems()
-        End Sub
     End Class
     Public Class ComboBoxEdit
         Inherits LookUpEditBase
@@ -272,37 +241,10 @@ Namespace DevExpress.Xpf.Editors
         End Property
         Public Property MinValue As DateTime?
         Public Property MaxValue As DateTime?
-        Public Property ShowToday As Boolean = True
-        Public Property ShowClearButton As Boolean = True
-        Public Property ShowWeekNumbers As Boolean
-        Public Property AllowRoundOutOfRangeValue As Boolean
-    End Class
-    Public Class SpinEdit
-        Inherits ButtonEdit
-        Public Shared ReadOnly ValueProperty As DependencyProperty = DependencyProperty.Register("Value", GetType(Decimal), GetType(SpinEdit))
-        Public Property Value As Decimal
-            Get
-                Return CType(GetValue(ValueProperty), Decimal)
-            End Get
-            Set(value As Decimal)
-                SetValue(ValueProperty, value)
-            End Set
-        End Property
-        Public Property MinValue As Decimal?
-        Public Property MaxValue As Decimal?
-        Public Property Increment As Decimal = 1D
-        Public Property IsFloatValue As Boolean
-        Public Property AllowRoundOutOfRangeValue As Boolean
-        Public Event Spin As SpinEventHandler
     End Class
     Public Class MemoEdit
         Inherits PopupBaseEdit
-        Public Property MemoTextWrapping As TextWrapping
-        Public Property MemoAcceptsReturn As Boolean = True
-        Public Property MemoAcceptsTab As Boolean
         Public Property ShowIcon As Boolean = True
-        Public Property MemoVerticalScrollBarVisibility As ScrollBarVisibility
-        Public Property MemoHorizontalScrollBarVisibility As ScrollBarVisibility
     End Class
     Public Class PasswordBoxEdit
         Inherits TextEditBase
@@ -315,10 +257,6 @@ Namespace DevExpress.Xpf.Editors
                 SetValue(PasswordProperty, value)
             End Set
         End Property
-        Public Property PasswordChar As Char = "*"c
-        Public Property ShowCapsLockWarningToolTip As Boolean
-        Public Property ShowPasswordButtonVisibility As Visibility
-        Public Event PasswordChanged As RoutedEventHandler
     End Class
     Public Class CheckEdit
         Inherits BaseEdit
@@ -340,14 +278,10 @@ Namespace DevExpress.Xpf.Editors
                 SetValue(ContentProperty, value)
             End Set
         End Property
-        Public Property IsThreeState As Boolean
-        Public Property ContentTemplate As DataTemplate
-        Public Property CheckEditBoxStyle As Style
         Public Property Command As ICommand
         Public Property CommandParameter As Object
         Public Event Checked As RoutedEventHandler
         Public Event Unchecked As RoutedEventHandler
-        Public Event Indeterminate As RoutedEventHandler
     End Class
     Public Class ListBoxEdit
         Inherits BaseEdit
@@ -369,27 +303,14 @@ Namespace DevExpress.Xpf.Editors
                 SetValue(SelectedItemProperty, value)
             End Set
         End Property
-        Public Shared ReadOnly SelectedIndexProperty As DependencyProperty = DependencyProperty.Register("SelectedIndex", GetType(Integer), GetType(ListBoxEdit), New PropertyMetadata(-1))
-        Public Property SelectedIndex As Integer
-            Get
-                Return CType(GetValue(SelectedIndexProperty), Integer)
-            End Get
-            Set(value As Integer)
-                SetValue(SelectedIndexProperty, value)
-            End Set
-        End Property
         Public Property DisplayMember As String
         Public Property ValueMember As String
         Public Property SelectionMode As SelectionMode
         Public Property AllowMultipleSelection As Boolean
         Public Property ItemTemplate As DataTemplate
-        Public Property ItemsPanel As ItemsPanelTemplate
         Public ReadOnly Property Items As ListItemCollection = New ListItemCollection()
         Public ReadOnly Property SelectedItems As ObservableCollection(Of Object) = New ObservableCollection(Of Object)()
-        Public Event SelectedIndexChanged As RoutedEventHandler
         Public Sub SelectAll()
-        End Sub
-        Public Sub UnSelectAll()
         End Sub
     End Class
     Public Class ImageEdit
@@ -407,10 +328,6 @@ Namespace DevExpress.Xpf.Editors
         Public Property ShowMenu As Boolean = True
         Public Property Stretch As Stretch = Stretch.Uniform
         Public Property MenuTemplate As ControlTemplate
-        Public Property ShowLoadDialogOnClickMode As ShowLoadDialogOnClickMode
-        Public Property ShowMenuMode As ShowMenuMode
-        Public Property ImageEffect As System.Windows.Media.Effects.Effect
-        Public Event ImageChanged As RoutedEventHandler
         Public Sub Clear()
         End Sub
         Public Sub Load()
@@ -418,39 +335,12 @@ Namespace DevExpress.Xpf.Editors
         Public Sub Save()
         End Sub
     End Class
-    Public Enum ShowLoadDialogOnClickMode
-        Auto
-        Always
-        Never
-        Empty
-    End Enum
-    Public Enum ShowMenuMode
-        Hover
-        Always
-    End Enum
     Public Class ImageEditToolButton
         Inherits Button
-        Public Property ExecuteCommandOnClick As Boolean
     End Class
     Public Class ColorEdit
         Inherits BaseEdit
         Public Shared ReadOnly ColorProperty As DependencyProperty = DependencyProperty.Register("Color", GetType(Color), GetType(ColorEdit))
-        Public Property Color As Color
-            Get
-                Return CType(GetValue(ColorProperty), Color)
-            End Get
-            Set(value As Color)
-                SetValue(ColorProperty, value)
-            End Set
-        End Property
-        Public Property ShowDefaultColorButton As Boolean = True
-        Public Property ShowNoColorButton As Boolean
-        Public Property ShowMoreColorsButton As Boolean = True
-        Public Property DefaultColor As Color
-    End Class
-    Public Class PopupColorEdit
-        Inherits PopupBaseEdit
-        Public Shared ReadOnly ColorProperty As DependencyProperty = DependencyProperty.Register("Color", GetType(Color), GetType(PopupColorEdit))
         Public Property Color As Color
             Get
                 Return CType(GetValue(ColorProperty), Color)
@@ -471,40 +361,14 @@ Namespace DevExpress.Xpf.Editors
                 SetValue(ValueProperty, value)
             End Set
         End Property
-        Public Property Minimum As Double
         Public Property Maximum As Double = 100.0
-        Public Property SmallStep As Double = 1.0
-        Public Property LargeStep As Double = 10.0
     End Class
     Public Class ProgressBarEdit
-        Inherits RangeBaseEdit
-        Public Property IsPercent As Boolean
-        Public Property ContentDisplayMode As ContentDisplayMode
-    End Class
-    Public Enum ContentDisplayMode
-        None
-        Value
-        Content
-    End Enum
-    Public Class TrackBarEdit
         Inherits RangeBaseEdit
     End Class
     Public Class SearchControl
         Inherits Control
-        Public Shared ReadOnly SearchTextProperty As DependencyProperty = DependencyProperty.Register("SearchText", GetType(String), GetType(SearchControl))
-        Public Property SearchText As String
-            Get
-                Return CType(GetValue(SearchTextProperty), String)
-            End Get
-            Set(value As String)
-                SetValue(SearchTextProperty, value)
-            End Set
-        End Property
         Public Property NullText As String
-        Public Property ShowMRUButton As Boolean
-        Public Property ShowFindButton As Boolean
-        Public Property ShowClearButton As Boolean = True
-        Public Property FilterCriteria As DevExpress.Data.Filtering.CriteriaOperator
     End Class
     Public Class ButtonInfoBase
         Inherits FrameworkContentElement
@@ -554,7 +418,6 @@ Namespace DevExpress.Xpf.Editors
             End Set
         End Property
         Public Property IsDefaultButton As Boolean
-        Public Property IsLeft As Boolean
         Public Property Width As Double = Double.NaN
         Public Property Height As Double = Double.NaN
         Public Property HorizontalContentAlignment As HorizontalAlignment
@@ -589,10 +452,7 @@ Namespace DevExpress.Xpf.Editors
                 SetValue(ContentProperty, value)
             End Set
         End Property
-        Public Property CommandTarget As IInputElement
         Public Property Glyph As ImageSource
-        Public Property ContentTemplate As DataTemplate
-        Public Property ClickMode As ClickMode
         Public Property IsDoubleClickEnabled As Boolean
         Public Event Click As RoutedEventHandler
         Public Sub RaiseClick()
@@ -604,11 +464,6 @@ Namespace DevExpress.Xpf.Editors
         Public Property ButtonKind As ButtonKind
         Public Property IsChecked As Boolean?
         Public Property GroupName As String
-    End Class
-    Public Class SpinButtonInfo
-        Inherits ButtonInfoBase
-        Public Event SpinUpClick As RoutedEventHandler
-        Public Event SpinDownClick As RoutedEventHandler
     End Class
     Public Class ButtonInfoCollection
         Inherits ObservableCollection(Of ButtonInfoBase)
@@ -661,12 +516,6 @@ Namespace DevExpress.Xpf.Editors
         TimeOnly
         TimeOnlyAdvancingCaret
     End Enum
-    Public Enum AutoCompleteType
-        [Default]
-        None
-        Strong
-        Optimistic
-    End Enum
     Public Enum EditorPlacement
         None
         EditBox
@@ -676,23 +525,9 @@ Namespace DevExpress.Xpf.Editors
         Content
         Fixed
     End Enum
-    Public Enum PopupFooterButtons
-        None
-        OkCancel
-        Close
-    End Enum
     Public Enum IncrementalFilteringMode
         StartsWith
         Contains
-    End Enum
-    Public Enum InvalidValueBehavior
-        WaitForValidValue
-        AllowLeaveEditor
-    End Enum
-    Public Enum EditMode
-        Standalone
-        InplaceActive
-        InplaceInactive
     End Enum
     Public Class EditValueChangedEventArgs
         Inherits RoutedEventArgs
@@ -705,12 +540,7 @@ Namespace DevExpress.Xpf.Editors
         Public Sub New()
         End Sub
     End Class
-    Public Class EditValueChangingEventArgs
-        Inherits EditValueChangedEventArgs
-        Public Property IsCancel As Boolean
-    End Class
     Public Delegate Sub EditValueChangedEventHandler(sender As Object, e As EditValueChangedEventArgs)
-    Public Delegate Sub EditValueChangingEventHandler(sender As Object, e As EditValueChangingEventArgs)
     Public Class ValidationEventArgs
         Inherits RoutedEventArgs
         Public Property Value As Object
@@ -718,57 +548,13 @@ Namespace DevExpress.Xpf.Editors
         Public Property ErrorContent As Object
         Public Property ErrorType As DevExpress.XtraEditors.DXErrorProvider.ErrorType = DevExpress.XtraEditors.DXErrorProvider.ErrorType.Default
         Public Property Culture As System.Globalization.CultureInfo
-        Public Property UpdateSource As UpdateEditorSource
         Public Sub SetError(errorContent As Object, Optional errorType As DevExpress.XtraEditors.DXErrorProvider.ErrorType = DevExpress.XtraEditors.DXErrorProvider.ErrorType.Default)
             IsValid = False
             Me.ErrorContent = errorContent
             Me.ErrorType = errorType
         End Sub
     End Class
-    Public Enum UpdateEditorSource
-        DoValidate
-        EnterKeyPressed
-        LostFocus
-        TextInput
-        ValueChanging
-    End Enum
     Public Delegate Sub ValidationEventHandler(sender As Object, e As ValidationEventArgs)
-    Public Class BaseValidationError
-        Public Property ErrorContent As Object
-        Public Property ErrorType As DevExpress.XtraEditors.DXErrorProvider.ErrorType
-        Public Property Exception As Exception
-    End Class
-    Public Class ProcessNewValueEventArgs
-        Inherits RoutedEventArgs
-        Public Property DisplayText As String
-    End Class
-    Public Delegate Sub ProcessNewValueEventHandler(sender As DependencyObject, e As ProcessNewValueEventArgs)
-    Public Class OpenPopupEventArgs
-        Inherits RoutedEventArgs
-        Public Property Cancel As Boolean
-    End Class
-    Public Delegate Sub OpenPopupEventHandler(sender As Object, e As OpenPopupEventArgs)
-    Public Class ClosingPopupEventArgs
-        Inherits RoutedEventArgs
-        Public Property Cancel As Boolean
-        Public Property EditValue As Object
-    End Class
-    Public Delegate Sub ClosingPopupEventHandler(sender As Object, e As ClosingPopupEventArgs)
-    Public Class ClosePopupEventArgs
-        Inherits RoutedEventArgs
-        Public Property CloseMode As PopupCloseMode
-        Public Property EditValue As Object
-    End Class
-    Public Delegate Sub ClosePopupEventHandler(sender As Object, e As ClosePopupEventArgs)
-    Public Enum PopupCloseMode
-        Normal
-        Cancel
-    End Enum
-    Public Class SpinEventArgs
-        Inherits RoutedEventArgs
-        Public Property IsSpinUp As Boolean
-    End Class
-    Public Delegate Sub SpinEventHandler(sender As Object, e As SpinEventArgs)
     Public Class BaseEditStyleSettings
         Inherits DependencyObject
     End Class
@@ -799,40 +585,13 @@ Namespace DevExpress.Xpf.Editors
     Public Class RadioComboBoxStyleSettings
         Inherits ComboBoxStyleSettings
     End Class
-    Public Class TokenComboBoxStyleSettings
-        Inherits ComboBoxStyleSettings
-    End Class
     Public Class ListBoxEditStyleSettings
         Inherits BaseEditStyleSettings
     End Class
     Public Class CheckedListBoxEditStyleSettings
         Inherits ListBoxEditStyleSettings
     End Class
-    Public Class RadioListBoxEditStyleSettings
-        Inherits ListBoxEditStyleSettings
-    End Class
-    <MarkupExtensionReturnType(GetType(IEnumerable))>
-    Public Class EnumItemsSourceExtension
-        Inherits MarkupExtension
-        Public Property EnumType As Type
-        Public Property UseNumericEnumValue As Boolean
-        Public Property SplitNames As Boolean = True
-        Public Property NameConverter As IValueConverter
-        Public Overrides Function ProvideValue(serviceProvider As IServiceProvider) As Object
-            Return Nothing
-        End Function
-    End Class
-    Public Class CommandBindingExtension
-        Inherits MarkupExtension
-        Public Property Command As Object
-        Public Property CommandParameter As Object
-        Public Overrides Function ProvideValue(serviceProvider As IServiceProvider) As Object
-            Return Nothing
-        End Function
-    End Class
 End Namespace
 
 Namespace DevExpress.Xpf.Editors.Validation
-    Public Class ValidationHelper
-    End Class
 End Namespace

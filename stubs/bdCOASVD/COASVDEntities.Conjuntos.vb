@@ -26,9 +26,19 @@ Namespace bdCOASVD
                 Return Conjunto(Of apuntesmodelo)()
             End Get
         End Property
+        Public ReadOnly Property archivosadjuntosci As ObjectSet(Of archivosadjuntosci)
+            Get
+                Return Conjunto(Of archivosadjuntosci)()
+            End Get
+        End Property
         Public ReadOnly Property archivosadjuntosre As ObjectSet(Of archivosadjuntosre)
             Get
                 Return Conjunto(Of archivosadjuntosre)()
+            End Get
+        End Property
+        Public ReadOnly Property ArqInter As ObjectSet(Of ArqInter)
+            Get
+                Return Conjunto(Of ArqInter)()
             End Get
         End Property
         Public ReadOnly Property asambleas As ObjectSet(Of asambleas)
@@ -79,6 +89,11 @@ Namespace bdCOASVD
         Public ReadOnly Property clavescaja As ObjectSet(Of clavescaja)
             Get
                 Return Conjunto(Of clavescaja)()
+            End Get
+        End Property
+        Public ReadOnly Property CodigosPostales As ObjectSet(Of CodigosPostales)
+            Get
+                Return Conjunto(Of CodigosPostales)()
             End Get
         End Property
         Public ReadOnly Property Colegiados As ObjectSet(Of Colegiados)
@@ -321,11 +336,6 @@ Namespace bdCOASVD
                 Return Conjunto(Of InventarioArchivo)()
             End Get
         End Property
-        Public ReadOnly Property ip As ObjectSet(Of ip)
-            Get
-                Return Conjunto(Of ip)()
-            End Get
-        End Property
         Public ReadOnly Property liquidaciones As ObjectSet(Of liquidaciones)
             Get
                 Return Conjunto(Of liquidaciones)()
@@ -361,9 +371,9 @@ Namespace bdCOASVD
                 Return Conjunto(Of Municipios)()
             End Get
         End Property
-        Public ReadOnly Property OtrosDatos As ObjectSet(Of OtrosDatos)
+        Public ReadOnly Property notificaciones As ObjectSet(Of notificaciones)
             Get
-                Return Conjunto(Of OtrosDatos)()
+                Return Conjunto(Of notificaciones)()
             End Get
         End Property
         Public ReadOnly Property pagostelematicos As ObjectSet(Of pagostelematicos)
@@ -396,9 +406,19 @@ Namespace bdCOASVD
                 Return Conjunto(Of PersonasDepartamento)()
             End Get
         End Property
+        Public ReadOnly Property peticionesverifactu As ObjectSet(Of peticionesverifactu)
+            Get
+                Return Conjunto(Of peticionesverifactu)()
+            End Get
+        End Property
         Public ReadOnly Property plantillas As ObjectSet(Of plantillas)
             Get
                 Return Conjunto(Of plantillas)()
+            End Get
+        End Property
+        Public ReadOnly Property plantillastiposactuacionestramites As ObjectSet(Of plantillastiposactuacionestramites)
+            Get
+                Return Conjunto(Of plantillastiposactuacionestramites)()
             End Get
         End Property
         Public ReadOnly Property preciosreferencia As ObjectSet(Of preciosreferencia)
@@ -449,6 +469,11 @@ Namespace bdCOASVD
         Public ReadOnly Property seriesfacturas As ObjectSet(Of seriesfacturas)
             Get
                 Return Conjunto(Of seriesfacturas)()
+            End Get
+        End Property
+        Public ReadOnly Property servicioscoas As ObjectSet(Of servicioscoas)
+            Get
+                Return Conjunto(Of servicioscoas)()
             End Get
         End Property
         Public ReadOnly Property situacionestramites As ObjectSet(Of situacionestramites)
@@ -549,6 +574,11 @@ Namespace bdCOASVD
         Public ReadOnly Property v_CorreosReducidos As ObjectSet(Of v_CorreosReducidos)
             Get
                 Return Conjunto(Of v_CorreosReducidos)()
+            End Get
+        End Property
+        Public ReadOnly Property v_documentos_completos As ObjectSet(Of v_documentos_completos)
+            Get
+                Return Conjunto(Of v_documentos_completos)()
             End Get
         End Property
         Public ReadOnly Property v_ficherosreducidos As ObjectSet(Of v_ficherosreducidos)

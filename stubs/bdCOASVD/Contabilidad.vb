@@ -153,3 +153,99 @@ Namespace bdCOASVD
     End Class
 
 End Namespace
+
+Namespace bdCOASVD
+
+    Partial Public Class apuntes
+        ' Debit and credit of the lines of this line's account dated before Fecha (the balance brought forward).
+        Public Function DebeAnterior(bd As COASVDEntities, Fecha As Date) As Decimal
+            Dim id = idCuenta
+            Return bd.apuntes.Where(Function(x) x.idCuenta = id AndAlso x.asientos.Fecha < Fecha).Select(Function(x) CType(x.Debe, Decimal?)).Sum().GetValueOrDefault()
+        End Function
+        Public Function HaberAnterior(bd As COASVDEntities, Fecha As Date) As Decimal
+            Dim id = idCuenta
+            Return bd.apuntes.Where(Function(x) x.idCuenta = id AndAlso x.asientos.Fecha < Fecha).Select(Function(x) CType(x.Haber, Decimal?)).Sum().GetValueOrDefault()
+        End Function
+    End Class
+
+    ' The bank reconciliation at a date of the ledger account of a bank: the book balance, the lines
+    ' and bank movements not reconciled yet, and the bank balance they explain.
+    Public Class InformeConciliacionBancaria
+        Public Property CuentaContable As String
+        Public Property Fecha As Date
+        Public Property SaldoContable As Decimal
+        Public Property ApuntesPendientes As List(Of apuntes)
+        Public Property MovimientosPendientes As List(Of movimientosbancarios)
+        Public Property TotalApuntesPendientes As Decimal
+        Public Property TotalMovimientosPendientes As Decimal
+        Public Property SaldoBanco As Decimal
+
+        Public Sub New(bd As COASVDEntities, CuentaContable As String, Fecha As Date)
+            Dim hasta = Fecha.Date.AddDays(1)
+            Dim apuntes = bd.apuntes.Where(Function(x) x.cuentas.NumeroCuenta = CuentaContable AndAlso x.asientos.Fecha < hasta).ToList()
+            Dim movimientos = bd.movimientosbancarios.Where(Function(x) x.extractosbancarios.cajas.CuentaContable = CuentaContable AndAlso x.FechaOperacion < hasta AndAlso Not x.Conciliado).ToList()
+            Calcula(CuentaContable, Fecha, apuntes, movimientos)
+        End Sub
+
+        Public Sub New(CuentaContable As String, Fecha As Date, Apuntes As IEnumerable(Of apuntes), Movimientos As IEnumerable(Of movimientosbancarios))
+            Calcula(CuentaContable, Fecha, Apuntes, Movimientos)
+        End Sub
+
+        ' Book balance = debit - credit of every line; the bank balance adds the bank movements not
+        ' booked and takes away the lines the bank has not shown yet.
+        Private Sub Calcula(Cuenta As String, Dia As Date, Apuntes As IEnumerable(Of apuntes), Movimientos As IEnumerable(Of movimientosbancarios))
+            CuentaContable = Cuenta
+            Fecha = Dia
+            SaldoContable = Apuntes.Sum(Function(x) x.Debe - x.Haber)
+            ApuntesPendientes = Apuntes.Where(Function(x) Not x.Conciliado).ToList()
+            MovimientosPendientes = Movimientos.Where(Function(x) Not x.Conciliado).ToList()
+            TotalApuntesPendientes = ApuntesPendientes.Sum(Function(x) x.Debe - x.Haber)
+            TotalMovimientosPendientes = MovimientosPendientes.Sum(Function(x) x.Importe)
+            SaldoBanco = SaldoContable - TotalApuntesPendientes + TotalMovimientosPendientes
+        End Sub
+    End Class
+
+    ' The annual statement of operations with third parties (model 347): the clients and suppliers
+    ' whose invoices of the year add up to more than the threshold, with their quarterly amounts.
+    Public Class Modelo347
+        Public Const Umbral As Decimal = 3005.06D
+
+        Public Class Declarado
+            Public Property NIF As String
+            Public Property Nombre As String
+            ' A: purchases (suppliers), B: sales (clients).
+            Public Property Clave As String
+            Public Property Importe As Decimal
+            Public Property Trimestres As Decimal() = New Decimal(3) {}
+        End Class
+
+        ' The parties of one key above the threshold, from (tax id, name, date, amount) of their invoices.
+        Public Shared Function Agrupa(Clave As String, Facturas As IEnumerable(Of Tuple(Of String, String, Date, Decimal))) As List(Of Declarado)
+            Return Facturas.Where(Function(f) Not String.IsNullOrWhiteSpace(f.Item1)).GroupBy(Function(f) f.Item1.Trim().ToUpperInvariant()).Select(Function(g)
+                Dim d As New Declarado With {.NIF = g.Key, .Nombre = g.First().Item2, .Clave = Clave, .Importe = g.Sum(Function(f) f.Item4)}
+                For Each f In g
+                    d.Trimestres((f.Item3.Month - 1) \ 3) += f.Item4
+                Next
+                Return d
+            End Function).Where(Function(d) Math.Abs(d.Importe) > Umbral).OrderBy(Function(d) d.NIF).ToList()
+        End Function
+
+        ' Writes the statement of the year to Fichero, one line per party: NIF;name;key;total;Q1;Q2;Q3;Q4.
+        Public Shared Sub GeneraFichero347(bd As COASVDEntities, Fichero As String, Año As Integer)
+            Dim desde = New Date(Año, 1, 1), hasta = desde.AddYears(1)
+            Dim ventas = bd.facturasemitidas.Where(Function(x) x.FechaFactura >= desde AndAlso x.FechaFactura < hasta).
+                Select(Function(x) New With {x.NIF, x.RazonSocial, x.FechaFactura, x.TotalFactura}).ToList().
+                Select(Function(x) Tuple.Create(x.NIF, x.RazonSocial, x.FechaFactura.Value, x.TotalFactura))
+            Dim compras = bd.FacturasRecibidas.Where(Function(x) x.FechaFactura >= desde AndAlso x.FechaFactura < hasta AndAlso x.proveedores IsNot Nothing).
+                Select(Function(x) New With {x.proveedores.CIF, x.proveedores.RazonSocial, x.FechaFactura, x.TotalFactura}).ToList().
+                Select(Function(x) Tuple.Create(x.CIF, x.RazonSocial, x.FechaFactura, x.TotalFactura))
+            Dim lineas = Agrupa("A", compras).Concat(Agrupa("B", ventas)).Select(Function(d) String.Join(";", {d.NIF, d.Nombre, d.Clave, Formato(d.Importe)}.Concat(d.Trimestres.Select(AddressOf Formato))))
+            IO.File.WriteAllLines(Fichero, {"NIF;Nombre;Clave;Importe;Trimestre1;Trimestre2;Trimestre3;Trimestre4"}.Concat(lineas), Text.Encoding.UTF8)
+        End Sub
+
+        Private Shared Function Formato(d As Decimal) As String
+            Return d.ToString("0.00", Globalization.CultureInfo.InvariantCulture)
+        End Function
+    End Class
+
+End Namespace

@@ -38,15 +38,18 @@ Namespace bdCOASVD
         <ForeignKey("idAsiento")>
         Public Overridable Property asientos As asientos
         Public Property Concepto As String
+        <NotMapped>
+        Public Property ConciliacionActual_TMP As conciliacionesbancarias
+        <ForeignKey("idConciliacion")>
+        Public Overridable Property conciliacionesbancarias As conciliacionesbancarias
         Public Property Conciliado As Boolean
+        Public Property ConciliadoEn As Boolean
         <ForeignKey("idCuenta")>
         Public Overridable Property cuentas As cuentas
         Public Property Debe As Decimal
-        Public Property DebeAnterior As Decimal
         <NotMapped>
         Public Property DescripcionCuentaTmp As String
         Public Property Haber As Decimal
-        Public Property HaberAnterior As Decimal
         Public Property idAsiento As Integer
         Public Property idConciliacion As Nullable(Of Integer)
         Public Property idCuenta As Integer
@@ -115,6 +118,8 @@ Namespace bdCOASVD
         Public Property idEntidad As Nullable(Of Integer)
         Public Property idSdad As Integer
         Public Property idTipoIntervencion As Integer
+        <NotMapped>
+        Public Property NIFSdadTmp As String
         Public Property PorcentajeCOOSS As Decimal
         Public Property PorcentajeDIREEJEC As Decimal
         Public Property PorcentajeDIREOBRA As Decimal
@@ -181,7 +186,7 @@ Namespace bdCOASVD
         Public Property idColegiado As Nullable(Of Integer)
         Public Property idEntidad As Nullable(Of Integer)
         Public Property idSociedad As Integer
-        Public Property NIF_TMP As String
+        Public Property idTipo As Integer
         <ForeignKey("idSociedad")>
         Public Overridable Property Sociedades As Sociedades
     End Class
@@ -224,8 +229,13 @@ Namespace bdCOASVD
         <Key>
         Public Property idAviso As Integer
         Public Property CodigoMunicipio As String
+        <ForeignKey("idColegiado")>
+        Public Overridable Property Colegiados As Colegiados
         Public Property Fecha As Date
+        Public Property idColegiado As Nullable(Of Integer)
         Public Property idTrabajo As Integer
+        <ForeignKey("CodigoMunicipio")>
+        Public Overridable Property Municipios As Municipios
         <NotMapped>
         Public Property NumeroExpedienteTmp As String
         <ForeignKey("idTrabajo")>
@@ -235,6 +245,8 @@ Namespace bdCOASVD
     Partial Public Class avisoscolegiados
         <Key>
         Public Property idAvisoColegiado As Integer
+        Public Property CifPropiedad As String
+        Public Property CodigoMunicipio As String
         <ForeignKey("idColegiado")>
         Public Overridable Property Colegiados As Colegiados
         Public Property idColegiado As Nullable(Of Integer)
@@ -269,15 +281,30 @@ Namespace bdCOASVD
     Partial Public Class calculoscostesvisado
         <Key>
         Public Property idCalculo As Integer
+        Public Property Coste As Decimal
+        Public Property CosteBruto As Decimal
+        Public Property Deduccion As Decimal
+        Public Property Descripcion As String
+        <InverseProperty("calculoscostesvisado")>
+        Public Overridable Property desglosedocumentos As ICollection(Of desglosedocumentos) = New HashSet(Of desglosedocumentos)
         <ForeignKey("idDocumento")>
         Public Overridable Property Documentos As Documentos
-        Public Property DtoReduccionReforma As String
+        Public Property DtoReduccionReforma As Nullable(Of Decimal)
+        Public Property GradoComplejidad As Nullable(Of Integer)
+        Public Property GradoReforma As Nullable(Of Integer)
+        Public Property GradoReformado As Nullable(Of Integer)
+        Public Property GradoReformaDSU As Nullable(Of Integer)
         Public Property idDocumento As Integer
+        Public Property idTipoDocumentoSOLDEREL As Nullable(Of Integer)
+        Public Property TipoVivienda As Nullable(Of Integer)
     End Class
 
     Partial Public Class categoriaspublicaciones
         <Key>
-        Public Property idCategoria As Integer
+        Public Property idCategoriaPublicacion As Integer
+        <ForeignKey("idCategoria")>
+        Public Overridable Property Enumeraciones As Enumeraciones
+        Public Property idCategoria As Nullable(Of Integer)
         Public Property idPublicacion As Nullable(Of Integer)
         <ForeignKey("idPublicacion")>
         Public Overridable Property publicaciones As publicaciones
@@ -303,7 +330,7 @@ Namespace bdCOASVD
         Public Property CIF As String
         Public Property Codigo As String
         Public Property CodigoPersonal As String
-        Public Property ContenedorClaves As String
+        Public Property ContenedorClaves As Byte()
         Public Property FechaCaducidad As Date
         Public Property FechaValidez As Date
         Public Property Tipo As Integer
@@ -349,6 +376,8 @@ Namespace bdCOASVD
         Public Property CodigoMunicipio As String
         Public Property CodigoPostal As String
         Public Property DescripcionAdicional As String
+        <ForeignKey("CodigoMunicipio")>
+        Public Overridable Property Municipios As Municipios
     End Class
 
     Partial Public Class Colaboradores
@@ -368,7 +397,6 @@ Namespace bdCOASVD
         Public Property idColegiado As Integer
         Public Property [Alias] As String
         Public Property Apellidos As String
-        Public Property ApellidosNombreNumeroColegiado As String
         <InverseProperty("Colegiados")>
         Public Overridable Property avisoscolegiados As ICollection(Of avisoscolegiados) = New HashSet(Of avisoscolegiados)
         Public Property ClaveServidorFTP As String
@@ -387,14 +415,18 @@ Namespace bdCOASVD
         Public Property Domicilio2 As String
         Public Property Domicilio3 As String
         Public Property Domicilio4 As String
+        Public Property Domicilio_Público As Boolean
         Public Property DomicilioCompleto As String
         Public Property Email As String
         Public Property Email1 As String
         Public Property Email2 As String
         Public Property Email3 As String
         Public Property Email4 As String
+        Public Property Email_Público As Boolean
         <ForeignKey("idTipoColegiado")>
         Public Overridable Property Enumeraciones1 As Enumeraciones
+        <ForeignKey("idTipoDomicilio")>
+        Public Overridable Property Enumeraciones9 As Enumeraciones
         Public Property EsFuncionario As Boolean
         <InverseProperty("Colegiados")>
         Public Overridable Property expedientescolegiados As ICollection(Of expedientescolegiados) = New HashSet(Of expedientescolegiados)
@@ -413,6 +445,8 @@ Namespace bdCOASVD
         Public Overridable Property FicheroFirmaC As Ficheros
         <ForeignKey("idFicheroFoto")>
         Public Overridable Property FicheroFoto As Ficheros
+        Public Property IBANCobros As String
+        Public Property IBANPagos As String
         Public Property idCausaBaja As Nullable(Of Integer)
         Public Property idCiaSeguro As Integer
         Public Property idColegioResidencia As Integer
@@ -421,15 +455,15 @@ Namespace bdCOASVD
         Public Property idFicheroFoto As Nullable(Of Integer)
         Public Property idNacionalidadActual As Integer
         Public Property idTipoColegiado As Nullable(Of Integer)
-        Public Property idTipoDireccion1 As Integer
-        Public Property idTipoDireccion2 As Integer
-        Public Property idTipoDireccion3 As Integer
-        Public Property idTipoDireccion4 As Integer
-        Public Property idTipoDomicilio As Integer
-        Public Property idTipoDomicilio1 As Integer
-        Public Property idTipoDomicilio2 As Integer
-        Public Property idTipoDomicilio3 As Integer
-        Public Property idTipoDomicilio4 As Integer
+        Public Property idTipoDireccion1 As Nullable(Of Integer)
+        Public Property idTipoDireccion2 As Nullable(Of Integer)
+        Public Property idTipoDireccion3 As Nullable(Of Integer)
+        Public Property idTipoDireccion4 As Nullable(Of Integer)
+        Public Property idTipoDomicilio As Nullable(Of Integer)
+        Public Property idTipoDomicilio1 As Nullable(Of Integer)
+        Public Property idTipoDomicilio2 As Nullable(Of Integer)
+        Public Property idTipoDomicilio3 As Nullable(Of Integer)
+        Public Property idTipoDomicilio4 As Nullable(Of Integer)
         Public Property LugarNacimiento As String
         Public Property ModalidadSeguro As String
         Public Property Nacion As String
@@ -460,18 +494,20 @@ Namespace bdCOASVD
         Public Property SKEY As String
         <InverseProperty("Colegiados")>
         Public Overridable Property suscripciones As ICollection(Of suscripciones) = New HashSet(Of suscripciones)
+        Public Property Telefono1 As String
         Public Property Telefono11 As String
         Public Property Telefono12 As String
         Public Property Telefono13 As String
         Public Property Telefono14 As String
+        Public Property Telefono1_Público As Boolean
         Public Property Telefono2 As String
         Public Property Telefono21 As String
         Public Property Telefono22 As String
         Public Property Telefono23 As String
         Public Property Telefono24 As String
+        Public Property Telefono2_Público As Boolean
         Public Property TelefonoMovil As String
-        Public Property TelefonoMovil_Publico As String
-        Public Property TipoColegiado As String
+        Public Property TelefonoMovil_Publico As Boolean
         Public Property TipoPassword As String
     End Class
 
@@ -495,6 +531,7 @@ Namespace bdCOASVD
         Public Property idComunicacion As Integer
         <InverseProperty("comunicacionesinternas")>
         Public Overridable Property archivosadjuntosci As ICollection(Of archivosadjuntosci) = New HashSet(Of archivosadjuntosci)
+        Public Property Asunto As String
         <InverseProperty("comunicacionesinternas")>
         Public Overridable Property destinatarioscomunicacioninterna As ICollection(Of destinatarioscomunicacioninterna) = New HashSet(Of destinatarioscomunicacioninterna)
         Public Property Fecha As Date
@@ -516,6 +553,8 @@ Namespace bdCOASVD
         <Key>
         Public Property idConcepto As Integer
         Public Property Codigo As String
+        Public Property CuentaContable As String
+        Public Property Descripcion As String
         Public Property PorcentajeIva As Decimal
     End Class
 
@@ -541,6 +580,8 @@ Namespace bdCOASVD
         Public Overridable Property Colegiados As Colegiados
         <InverseProperty("Consultas")>
         Public Overridable Property documentosconsultas As ICollection(Of documentosconsultas) = New HashSet(Of documentosconsultas)
+        Public Property emailNoColegiado As String
+        Public Property FechaFin As Nullable(Of Date)
         Public Property FechaInicio As Date
         Public Property idColegiado As Nullable(Of Integer)
         Public Property idDepartamento As Integer
@@ -548,8 +589,14 @@ Namespace bdCOASVD
         Public Property idUsuario As Nullable(Of Integer)
         Public Property ListaDocumentosExtendidos As String
         Public Property NombreNoColegiado As String
+        Public Property OrganismoNoColegiado As String
+        Public Property Solucionado As String
+        Public Property Telefono1NoColegiado As String
+        Public Property Telefono2NoColegiado As String
+        Public Property textoconsulta As String
         Public Property TextoSolucion As String
         Public Property TipoConsulta As Integer
+        Public Property urgente As Boolean
         <ForeignKey("idUsuario")>
         Public Overridable Property usuarios As usuarios
     End Class
@@ -557,6 +604,8 @@ Namespace bdCOASVD
     Partial Public Class consultasaarchivo
         <Key>
         Public Property idConsultaArchivo As Integer
+        Public Property CIFFactura As String
+        Public Property CIFRepresentante As String
         Public Property CodigoMunicipio As String
         Public Property CodigoMunicipioFactura As String
         Public Property CodigoPostal As String
@@ -581,8 +630,11 @@ Namespace bdCOASVD
         Public Property idConsulta As Integer
         <ForeignKey("idCorreo")>
         Public Overridable Property Correos As Correos
+        Public Property Estado As Integer
+        Public Property FechaEstado As Date
         Public Property idColegiado As Nullable(Of Integer)
         Public Property idCorreo As Nullable(Of Integer)
+        Public Property idDepartamento As Nullable(Of Integer)
         Public Property idPersonaAsignada As Nullable(Of Integer)
     End Class
 
@@ -603,6 +655,7 @@ Namespace bdCOASVD
         Public Property Estado As Integer
         Public Property FechaCreacion As Date
         Public Property FechaEnvio As Nullable(Of Date)
+        Public Property FechaEstado As Date
         Public Property FechaProgramada As Nullable(Of Date)
         <ForeignKey("idFichero")>
         Public Overridable Property Ficheros As Ficheros
@@ -621,7 +674,7 @@ Namespace bdCOASVD
         <Key, Column(Order:=1)>
         Public Property Numero_CRL As Integer
         Public Property Codigo As String
-        Public Property Contenedor_CRL As String
+        Public Property Contenedor_CRL As Byte()
         Public Property Fecha_Creacion As Date
         Public Property Fecha_Proxima_Actualizacion As Date
         Public Property Tipo_Contenido As String
@@ -752,12 +805,18 @@ Namespace bdCOASVD
         Public Property idFicheroOCSP As Nullable(Of Integer)
         Public Property idFicheroPDF As Nullable(Of Integer)
         Public Property Mensajes As String
+        Public Property NombreColegiadoRepresentadoPDF As String
         Public Property NombreColegiadoRepresentadoSOLDEREL As String
+        Public Property NombreColegiadoRepresentantePDF As String
         Public Property NombreColegiadoRepresentanteSOLDEREL As String
+        Public Property NombreFichero As String
+        Public Property NumeroColegiadoRepresentadoPDF As String
         Public Property NumeroColegiadoRepresentadoSOLDEREL As String
+        Public Property NumeroColegiadoRepresentantePDF As String
         Public Property NumeroColegiadoRepresentanteSOLDEREL As String
         Public Property RegistroManual As Boolean
         Public Property SHA256FicheroPDF As String
+        Public Property TextoOCSP As String
     End Class
 
     Partial Public Class Departamentos
@@ -774,6 +833,7 @@ Namespace bdCOASVD
         Public Property idDepartamentoPadre As Nullable(Of Integer)
         Public Property Nombre As String
         Public Property VisibleEnCitas As Boolean
+        Public Property VisibleEnConsultasLlamadas As Boolean
     End Class
 
     Partial Public Class desglosedocumentos
@@ -781,7 +841,20 @@ Namespace bdCOASVD
         Public Property idDesglose As Integer
         <ForeignKey("idCalculo")>
         Public Overridable Property calculoscostesvisado As calculoscostesvisado
+        Public Property CReal As Decimal
+        Public Property Descripcion As String
+        Public Property GradoComplejidad As Nullable(Of Integer)
+        Public Property GradoReforma As Nullable(Of Integer)
         Public Property idCalculo As Nullable(Of Integer)
+        Public Property idPrecioReferencia As Nullable(Of Integer)
+        Public Property idTipoDocumento As Nullable(Of Integer)
+        Public Property Metros As Decimal
+        <ForeignKey("idPrecioReferencia")>
+        Public Overridable Property preciosreferencia As preciosreferencia
+        <ForeignKey("idTipoDocumento")>
+        Public Overridable Property TiposDocumentos As TiposDocumentos
+        <InverseProperty("desglosedocumentos")>
+        Public Overridable Property usosdesglosedocumentos As ICollection(Of usosdesglosedocumentos) = New HashSet(Of usosdesglosedocumentos)
     End Class
 
     Partial Public Class desglosetiposdocumentoscoas
@@ -796,6 +869,7 @@ Namespace bdCOASVD
         Public Overridable Property comunicacionesinternas As comunicacionesinternas
         <ForeignKey("idDepartamento")>
         Public Overridable Property Departamentos As Departamentos
+        Public Property FechaVistoDepartamento As Nullable(Of Date)
         Public Property idComunicacion As Nullable(Of Integer)
         Public Property idDepartamento As Nullable(Of Integer)
         Public Property idPersona As Nullable(Of Integer)
@@ -809,12 +883,16 @@ Namespace bdCOASVD
         Public Property CorreoElectronico As String
         <ForeignKey("idCorreo")>
         Public Overridable Property Correos As Correos
+        <ForeignKey("idDepartamento")>
+        Public Overridable Property Departamentos As Departamentos
         Public Property EnviarACorreoDirecto As String
-        Public Property FechaVistoDepartamento As Date
+        Public Property FechaVistoDepartamento As Nullable(Of Date)
         Public Property idCorreo As Nullable(Of Integer)
         Public Property idDepartamento As Nullable(Of Integer)
-        Public Property idPersona As Integer
+        Public Property idPersona As Nullable(Of Integer)
         Public Property idRegistroEntrada As Nullable(Of Integer)
+        <ForeignKey("idPersona")>
+        Public Overridable Property Personas As Personas
         <ForeignKey("idRegistroEntrada")>
         Public Overridable Property RegistroEntrada As RegistroEntrada
     End Class
@@ -825,6 +903,7 @@ Namespace bdCOASVD
         <ForeignKey("idDepartamento")>
         Public Overridable Property Departamentos As Departamentos
         Public Property EnviarACorreoDirecto As String
+        Public Property idComunicante As Integer
         Public Property idDepartamento As Nullable(Of Integer)
         Public Property idPersona As Nullable(Of Integer)
         Public Property idTipoRegistroEntrada As Nullable(Of Integer)
@@ -842,8 +921,13 @@ Namespace bdCOASVD
     Partial Public Class detallesfacturasemitidas
         <Key>
         Public Property idDetalle As Integer
+        Public Property Cantidad As Decimal
+        <ForeignKey("idConcepto")>
+        Public Overridable Property conceptosfacturas As conceptosfacturas
+        Public Property Descripcion As String
         <ForeignKey("idFactura")>
         Public Overridable Property facturasemitidas As facturasemitidas
+        Public Property idConcepto As Nullable(Of Integer)
         Public Property idFactura As Nullable(Of Integer)
         Public Property Importe As Decimal
         Public Property PorcentajeIVA As Decimal
@@ -852,10 +936,12 @@ Namespace bdCOASVD
     Partial Public Class DetallesFacturasRecibidas
         <Key>
         Public Property idDetalle As Integer
+        Public Property CuentaGastos As String
         <ForeignKey("idFactura")>
         Public Overridable Property FacturasRecibidas As FacturasRecibidas
         Public Property idConcepto As Integer
         Public Property idFactura As Nullable(Of Integer)
+        Public Property Importe As Decimal
         Public Property PorcentajeIVA As Decimal
     End Class
 
@@ -900,10 +986,13 @@ Namespace bdCOASVD
         Public Overridable Property facturasemitidas As ICollection(Of facturasemitidas) = New HashSet(Of facturasemitidas)
         Public Property FechaCreacion As Date
         Public Property FechaEntrada As Nullable(Of Date)
+        Public Property FechaTramitacionGUMA As Nullable(Of Date)
         <InverseProperty("Documentos")>
         Public Overridable Property FicherosColegiados As ICollection(Of FicherosColegiados) = New HashSet(Of FicherosColegiados)
         <InverseProperty("Documentos")>
         Public Overridable Property FicherosColegio As ICollection(Of FicherosColegio) = New HashSet(Of FicherosColegio)
+        <InverseProperty("Documentos")>
+        Public Overridable Property gestionesdocumentos As ICollection(Of gestionesdocumentos) = New HashSet(Of gestionesdocumentos)
         <InverseProperty("Documentos")>
         Public Overridable Property historicosestados As ICollection(Of historicosestados) = New HashSet(Of historicosestados)
         Public Property idDocumentoRef1 As Nullable(Of Integer)
@@ -911,8 +1000,9 @@ Namespace bdCOASVD
         Public Property idEstado As Integer
         Public Property idEstadoActual As Nullable(Of Integer)
         Public Property idTipoDocumento As Nullable(Of Integer)
+        Public Property idTipoDocumentoSOLDEREL As Nullable(Of Integer)
         Public Property idTrabajo As Integer
-        Public Property ImportePagado As Decimal
+        Public Property ImportePagado As Nullable(Of Decimal)
         <InverseProperty("Documentos")>
         Public Overridable Property minutas As ICollection(Of minutas) = New HashSet(Of minutas)
         <InverseProperty("Documentos")>
@@ -921,7 +1011,8 @@ Namespace bdCOASVD
         Public Property NumeroExpedienteDocumento As String
         <InverseProperty("Documentos")>
         Public Overridable Property Propiedades As ICollection(Of Propiedades) = New HashSet(Of Propiedades)
-        Public Property registroencadenado As String
+        <InverseProperty("Documentos")>
+        Public Overridable Property registroencadenado As ICollection(Of registroencadenado) = New HashSet(Of registroencadenado)
         <ForeignKey("idTipoDocumento")>
         Public Overridable Property TiposDocumentos As TiposDocumentos
         <ForeignKey("idTrabajo")>
@@ -943,6 +1034,12 @@ Namespace bdCOASVD
     Partial Public Class ejercicioscontables
         <Key>
         Public Property idEjercicio As Integer
+        <ForeignKey("idAsientoApertura")>
+        Public Overridable Property AsientoApertura As asientos
+        <ForeignKey("idAsientoRegularizacion")>
+        Public Overridable Property AsientoRegularizacion As asientos
+        <InverseProperty("ejercicioscontables")>
+        Public Overridable Property asientos As ICollection(Of asientos) = New HashSet(Of asientos)
         <InverseProperty("ejercicioscontables")>
         Public Overridable Property cuentas As ICollection(Of cuentas) = New HashSet(Of cuentas)
         Public Property Descripcion As String
@@ -950,6 +1047,8 @@ Namespace bdCOASVD
         Public Property FechaCierre As Nullable(Of Date)
         Public Property FechaFin As Date
         Public Property FechaInicio As Date
+        Public Property idAsientoApertura As Nullable(Of Integer)
+        Public Property idAsientoRegularizacion As Nullable(Of Integer)
     End Class
 
     Partial Public Class elecciones
@@ -978,11 +1077,13 @@ Namespace bdCOASVD
         <InverseProperty("Entidades")>
         Public Overridable Property ArqInter As ICollection(Of ArqInter) = New HashSet(Of ArqInter)
         Public Property CIF As String
+        Public Property CIFRepresentante As String
         Public Property CodigoPostal As String
         <InverseProperty("Entidades")>
         Public Overridable Property Colaboradores As ICollection(Of Colaboradores) = New HashSet(Of Colaboradores)
         Public Property Domicilio As String
         Public Property Email As String
+        Public Property EsAsociado As Nullable(Of Boolean)
         Public Property EsComunicante As Boolean
         Public Property idColegiadoAlta As Nullable(Of Integer)
         Public Property idTipoDomicilio As Integer
@@ -995,6 +1096,7 @@ Namespace bdCOASVD
         Public Overridable Property RegistroEntrada As ICollection(Of RegistroEntrada) = New HashSet(Of RegistroEntrada)
         <InverseProperty("Entidades")>
         Public Overridable Property RegistroSalida As ICollection(Of RegistroSalida) = New HashSet(Of RegistroSalida)
+        Public Property Telefono1 As String
     End Class
 
     Partial Public Class Enumeraciones
@@ -1002,6 +1104,9 @@ Namespace bdCOASVD
         Public Property idEnumeracion As Integer
         Public Property Codigo As String
         Public Property Descripcion As String
+        Public Property EsAgenda As Boolean
+        Public Property EsNoticia As Boolean
+        Public Property Fecha1 As Nullable(Of Date)
         Public Property Fecha2 As Date
         <ForeignKey("idGrupoEnumeracion")>
         Public Overridable Property GruposEnumeraciones As GruposEnumeraciones
@@ -1011,14 +1116,27 @@ Namespace bdCOASVD
         Public Property ValorAlfabetico2 As String
         Public Property ValorAlfabetico3 As String
         Public Property ValorAlfabeticoLargo As String
-        Public Property ValorNumerico1 As Nullable(Of Decimal)
+        Public Property ValorNumerico1 As Nullable(Of Double)
+        Public Property ValorNumerico3 As Nullable(Of Double)
+    End Class
+
+    Partial Public Class estadosap
+        <Key>
+        Public Property idEstadoAP As Integer
+        Public Property Codigo As String
+        Public Property Descripcion As String
+        <ForeignKey("idEstadoColegio")>
+        Public Overridable Property estadoscolegio As estadoscolegio
+        Public Property idEstadoColegio As Integer
     End Class
 
     Partial Public Class estadoscolegio
         <Key>
         Public Property idEstadoColegio As Integer
         Public Property Codigo As String
-        Public Property estadosap As Boolean
+        Public Property Descripcion As String
+        <InverseProperty("estadoscolegio")>
+        Public Overridable Property estadosap As ICollection(Of estadosap) = New HashSet(Of estadosap)
     End Class
 
     Partial Public Class estadostramites
@@ -1026,6 +1144,7 @@ Namespace bdCOASVD
         Public Property idEstado As Integer
         Public Property Codigo As String
         Public Property CodigoDescripcion As String
+        Public Property Descripcion As String
         Public Property estadostramitessiguientes1 As Boolean
         <InverseProperty("estadostramites")>
         Public Overridable Property tiposactuacionestramites As ICollection(Of tiposactuacionestramites) = New HashSet(Of tiposactuacionestramites)
@@ -1061,13 +1180,15 @@ Namespace bdCOASVD
         Public Property Fecha As Nullable(Of Date)
         Public Property FechaFin As Nullable(Of Date)
         Public Property idColegiado As Integer
-        Public Property idSubtipo As Integer
+        Public Property idSubtipo As Nullable(Of Integer)
         Public Property idTipo As Integer
     End Class
 
     Partial Public Class extractosbancarios
         <Key>
         Public Property idExtracto As Integer
+        <ForeignKey("idCaja")>
+        Public Overridable Property cajas As cajas
         Public Property idCaja As Integer
         <InverseProperty("extractosbancarios")>
         Public Overridable Property movimientosbancarios As ICollection(Of movimientosbancarios) = New HashSet(Of movimientosbancarios)
@@ -1093,6 +1214,7 @@ Namespace bdCOASVD
         <ForeignKey("idDocumento")>
         Public Overridable Property Documentos As Documentos
         Public Property Domicilio As String
+        Public Property EstadoVerifactu As Boolean
         <InverseProperty("facturasemitidas2")>
         Public Overridable Property facturasemitidas1 As ICollection(Of facturasemitidas) = New HashSet(Of facturasemitidas)
         <ForeignKey("idFacturaRectificativa")>
@@ -1108,10 +1230,12 @@ Namespace bdCOASVD
         Public Property idPais As Nullable(Of Integer)
         Public Property idSerie As Nullable(Of Integer)
         Public Property idSerieFactura As Integer
+        Public Property idTipo As Integer
         Public Property idTipoDomicilio As Integer
         Public Property ImporteIVA1 As Decimal
         Public Property ImporteIVA2 As Decimal
         Public Property ImporteIVA3 As Decimal
+        Public Property ImportePagado As Decimal
         Public Property Nacion As String
         Public Property NIF As String
         Public Property NumeroFactura As String
@@ -1141,28 +1265,40 @@ Namespace bdCOASVD
         Public Property Codigo As String
         Public Property CodigoMunicipio As String
         Public Property CodigoPostal As String
+        Public Property CuentaContable As String
         <InverseProperty("FacturasRecibidas")>
         Public Overridable Property DetallesFacturasRecibidas As ICollection(Of DetallesFacturasRecibidas) = New HashSet(Of DetallesFacturasRecibidas)
         <InverseProperty("FacturasRecibidas")>
         Public Overridable Property detallesmovimientoscaja As ICollection(Of detallesmovimientoscaja) = New HashSet(Of detallesmovimientoscaja)
+        Public Property Domicilio As String
+        <ForeignKey("idTipo")>
+        Public Overridable Property Enumeraciones As Enumeraciones
         Public Property FechaContabilizacion As Nullable(Of Date)
         Public Property FechaFactura As Date
         Public Property FechaFirmaDigital As Nullable(Of Date)
-        Public Property FechaListoParaFirma As Date
+        Public Property FechaListoParaFirma As Nullable(Of Date)
         Public Property FechaRegistro As Date
-        Public Property FechaVBAdministrativo As Date
+        Public Property FechaVBAdministrativo As Nullable(Of Date)
         Public Property idAsiento As Nullable(Of Integer)
         Public Property idProveedor As Nullable(Of Integer)
-        Public Property idTipo As Integer
+        Public Property idTipo As Nullable(Of Integer)
+        Public Property idTipoDomicilio As Integer
         Public Property idUsuario As Nullable(Of Integer)
         Public Property idUsuarioListoParaFirma As Integer
-        Public Property idUsuarioVBAdministrativo As Integer
+        Public Property idUsuarioVBAdministrativo As Nullable(Of Integer)
+        Public Property IRPF As Decimal
+        Public Property NumeroFactura As Integer
         Public Property Poblacion As String
+        Public Property PorcentajeIRPF As Decimal
         <ForeignKey("idProveedor")>
         Public Overridable Property proveedores As proveedores
         Public Property Provincia As String
+        Public Property RazonSocial As String
         <InverseProperty("FacturasRecibidas")>
         Public Overridable Property talones As ICollection(Of talones) = New HashSet(Of talones)
+        Public Property TotalBaseImponible As Decimal
+        Public Property TotalFactura As Decimal
+        Public Property TotalIVA As Decimal
         <ForeignKey("idUsuario")>
         Public Overridable Property usuarios As usuarios
     End Class
@@ -1170,6 +1306,7 @@ Namespace bdCOASVD
     Partial Public Class Fases
         <Key>
         Public Property idFase As Integer
+        Public Property DescripcionFase As String
     End Class
 
     Partial Public Class fasescostesvisado
@@ -1186,7 +1323,10 @@ Namespace bdCOASVD
         Public Property idTipo As Integer
         Public Property NombreFichero As String
         Public Property Tipo As Integer
-        Public Property TipoFichero As String
+        ''' <summary>Values of Tipo.</summary>
+        Public Enum TipoFichero
+            OficinaConcursosHTML = 1
+        End Enum
     End Class
 
     Partial Public Class FicherosColegiados
@@ -1197,7 +1337,11 @@ Namespace bdCOASVD
         Public Property FechaEnvio As Nullable(Of Date)
         Public Property FechaRechazo As Nullable(Of Date)
         Public Property idDocumento As Nullable(Of Integer)
+        Public Property NombreFichero As String
+        Public Property NombreFicheroDA As String
         Public Property NumeroFichero As Integer
+        Public Property RutaFtp As String
+        Public Property RutaFtpDA As String
     End Class
 
     Partial Public Class FicherosColegio
@@ -1208,16 +1352,18 @@ Namespace bdCOASVD
         <ForeignKey("idTipo")>
         Public Overridable Property Enumeraciones As Enumeraciones
         Public Property idDocumento As Integer
+        Public Property idFicheroAcuseRecibo As Nullable(Of Integer)
         Public Property idTipo As Nullable(Of Integer)
+        Public Property NombreFichero As String
     End Class
 
     Partial Public Class ficherosconfiguracion
         <Key>
         Public Property idFicheroConfiguracion As Integer
         Public Property Codigo As String
-        Public Property Configuracion As String
+        Public Property Configuracion As Byte()
         Public Property Descripcion As String
-        Public Property idUsuario As Integer
+        Public Property idUsuario As Nullable(Of Integer)
         Public Property Tipo As Integer
     End Class
 
@@ -1250,11 +1396,14 @@ Namespace bdCOASVD
     Partial Public Class gestionesdocumentos
         <Key>
         Public Property idGestion As Integer
+        <ForeignKey("idDocumento")>
+        Public Overridable Property Documentos As Documentos
         Public Property FechaConfirmacion As Nullable(Of Date)
         <ForeignKey("idFichero1")>
         Public Overridable Property Ficheros As Ficheros
         <ForeignKey("idFichero2")>
         Public Overridable Property Ficheros1 As Ficheros
+        Public Property idDocumento As Integer
         Public Property idFichero1 As Nullable(Of Integer)
         Public Property idFichero2 As Nullable(Of Integer)
         Public Property idUsuario As Nullable(Of Integer)
@@ -1267,9 +1416,12 @@ Namespace bdCOASVD
         Public Property idGestion As Integer
         Public Property Fecha As Date
         Public Property FechaFinalizacion As Nullable(Of Date)
+        <ForeignKey("idFichero")>
+        Public Overridable Property Ficheros As Ficheros
         <NotMapped>
-        Public Property FicheroTMP As String
+        Public Property FicheroTMP As IO.MemoryStream
         Public Property idAplicacion As Nullable(Of Integer)
+        Public Property idFichero As Nullable(Of Integer)
         Public Property idTipoActuacion As Nullable(Of Integer)
         Public Property idTramite As Nullable(Of Integer)
         <ForeignKey("idTipoActuacion")>
@@ -1296,7 +1448,10 @@ Namespace bdCOASVD
     Partial Public Class gruposnotasvisado
         <Key>
         Public Property idGrupoNota As Integer
+        Public Property Codigo As String
+        Public Property Descripcion As String
         Public Property Grupo As String
+        Public Property idTipoGrupoNota As Nullable(Of Integer)
         <InverseProperty("gruposnotasvisado")>
         Public Overridable Property tiposnotasvisado As ICollection(Of tiposnotasvisado) = New HashSet(Of tiposnotasvisado)
     End Class
@@ -1304,6 +1459,9 @@ Namespace bdCOASVD
     Partial Public Class GruposTrabajo
         <Key>
         Public Property idGrupoTrabajo As Integer
+        Public Property Codigo As String
+        Public Property Descripcion As String
+        Public Property idTipoActuacion As Nullable(Of Integer)
     End Class
 
     Partial Public Class gruposusuarios
@@ -1379,11 +1537,6 @@ Namespace bdCOASVD
         Public Property TipoCalle As String
     End Class
 
-    Partial Public Class ip
-        <Key>
-        Public Property idIP As Integer
-    End Class
-
     Partial Public Class liquidaciones
         <Key>
         Public Property idLiquidacion As Integer
@@ -1391,6 +1544,7 @@ Namespace bdCOASVD
         Public Property FechaContabilizacion As Nullable(Of Date)
         Public Property FechaLiquidacion As Date
         Public Property idAsiento As Nullable(Of Integer)
+        Public Property NumeroLiquidacion As Integer
     End Class
 
     Partial Public Class Logs
@@ -1412,11 +1566,13 @@ Namespace bdCOASVD
     Partial Public Class logsaccesos
         <Key>
         Public Property idLogAcceso As Integer
+        Public Property HoraUtc As Date
     End Class
 
     Partial Public Class minutas
         <Key>
         Public Property idMinuta As Integer
+        Public Property Codigo As String
         Public Property detalleminutas As String
         <ForeignKey("idDocumento")>
         Public Overridable Property Documentos As Documentos
@@ -1426,7 +1582,13 @@ Namespace bdCOASVD
     Partial Public Class movimientosbancarios
         <Key>
         Public Property idMovimiento As Integer
+        Public Property Concepto As String
+        <NotMapped>
+        Public Property ConciliacionActual_TMP As conciliacionesbancarias
+        <ForeignKey("idConciliacion")>
+        Public Overridable Property conciliacionesbancarias As conciliacionesbancarias
         Public Property Conciliado As Boolean
+        Public Property ConciliadoEn As Boolean
         <ForeignKey("idExtracto")>
         Public Overridable Property extractosbancarios As extractosbancarios
         Public Property FechaOperacion As Date
@@ -1446,7 +1608,7 @@ Namespace bdCOASVD
         Public Overridable Property detallesmovimientoscaja As ICollection(Of detallesmovimientoscaja) = New HashSet(Of detallesmovimientoscaja)
         Public Property Fecha As Date
         Public Property FechaContabilizacion As Nullable(Of Date)
-        Public Property idAsiento As Integer
+        Public Property idAsiento As Nullable(Of Integer)
         Public Property idPago As Nullable(Of Integer)
         Public Property Importe As Decimal
         <ForeignKey("idPago")>
@@ -1472,7 +1634,7 @@ Namespace bdCOASVD
         Public Property EsNotaVisadoHP As Boolean
         Public Property Fecha As Date
         <NotMapped>
-        Public Property FicheroTMP As String
+        Public Property FicheroTMP As IO.MemoryStream
         Public Property idCorreoComunicacion As Nullable(Of Integer)
         Public Property idDocumento As Nullable(Of Integer)
         Public Property idUsuario As Integer
@@ -1480,21 +1642,40 @@ Namespace bdCOASVD
         Public Property Tipo As Integer
     End Class
 
-    Partial Public Class OtrosDatos
+    Partial Public Class notificaciones
         <Key>
-        Public Property idOtrosDatos As Integer
+        Public Property idNotificacion As Integer
+        Public Property CIF As String
+        Public Property Estado As Integer
+        Public Property Fecha As Date
+        Public Property idTramite As Integer
+        Public Property idUsuario As Integer
     End Class
 
     Partial Public Class pagostelematicos
         <Key>
         Public Property idPago As Integer
+        Public Property Asunto As String
         <ForeignKey("idCorreo")>
         Public Overridable Property Correos As Correos
+        Public Property De As String
+        Public Property DireccionesCopia As String
+        Public Property DireccionesDestino As String
+        Public Property DirecEmail As String
+        Public Property Estado As Integer
         <InverseProperty("pagostelematicos")>
         Public Overridable Property FacturasEmitidas As ICollection(Of facturasemitidas) = New HashSet(Of facturasemitidas)
+        Public Property FechaCreacion As Date
+        Public Property FechaHora As Date
         Public Property idCorreo As Nullable(Of Integer)
         <InverseProperty("pagostelematicos")>
         Public Overridable Property MovimientosCaja As ICollection(Of movimientoscaja) = New HashSet(Of movimientoscaja)
+        Public Property numExpedienteOrigen As String
+        Public Property OrigenPago As Integer
+        Public Property TipoAplicacion As Integer
+        Public Property TipoDomicilio As String
+        Public Property TipoPago As Integer
+        Public Property TipoTramite As Integer
     End Class
 
     Partial Public Class participanteselecciones
@@ -1505,20 +1686,21 @@ Namespace bdCOASVD
         Public Overridable Property Colegiados As Colegiados
         <ForeignKey("idEleccion")>
         Public Overridable Property elecciones As elecciones
-        Public Property EstadoSolicitudVotoDigital As Integer
         Public Property FechaHoraRecepcionSobre As Nullable(Of Date)
         Public Property FechaSolicitudVotoPorCorreo As Nullable(Of Date)
+        <ForeignKey("idFichero")>
+        Public Overridable Property Ficheros As Ficheros
         Public Property idColegiado As Integer
         Public Property idEleccion As Integer
-        Public Property idSolicitud As Nullable(Of Integer)
+        Public Property idFichero As Nullable(Of Integer)
         Public Property idSolicitudElectronica As Nullable(Of Integer)
         Public Property PersonaQueEntregaVoto As String
-        Public Property SolicitaRecogidaDocumentacionPresencial As String
-        <ForeignKey("idSolicitud")>
+        Public Property SolicitaRecogidaDocumentacionPresencial As Boolean
+        <ForeignKey("idSolicitudElectronica")>
         Public Overridable Property solicitudesvotosporcorreo As solicitudesvotosporcorreo
         Public Property SolicitudVotoPorCorreoCorrecta As String
-        Public Property SolicitudVotoPresencial As String
-        Public Property VerificacionDigitalForzada As String
+        Public Property SolicitudVotoPresencial As Boolean
+        Public Property VerificacionDigitalForzada As Boolean
     End Class
 
     Partial Public Class partidosjudiciales
@@ -1546,18 +1728,21 @@ Namespace bdCOASVD
         Public Property ApellidosNombre As String
         Public Property CodigoCertificado As String
         Public Property CorreoElectronico As String
-        Public Property DocumentoIdentidad As Byte()
+        Public Property CorreoElectronicoDirecto As String
+        Public Property DocumentoIdentidad As String
         Public Property FechaAlta As Date
         Public Property FechaBaja As Nullable(Of Date)
         <NotMapped>
-        Public Property FechaBajaUsuarioTMP As Date
+        Public Property FechaBajaUsuarioTMP As Nullable(Of Date)
+        Public Property Habitual As Boolean
         <NotMapped>
-        Public Property idGrupoTMP As Integer
-        Public Property idUsuario As Integer
+        Public Property idGrupoTMP As Nullable(Of Integer)
+        Public Property idUsuario As Nullable(Of Integer)
         Public Property Nombre As String
         <InverseProperty("Personas")>
         Public Overridable Property PersonasDepartamento As ICollection(Of PersonasDepartamento) = New HashSet(Of PersonasDepartamento)
         Public Property ReceptorHabitualRegistroEntrada As String
+        Public Property ReceptorRegistro As Boolean
         Public Property ReceptorRegistroEntrada As String
         <ForeignKey("idUsuario")>
         Public Overridable Property usuarios As usuarios
@@ -1572,6 +1757,15 @@ Namespace bdCOASVD
         Public Property idPersona As Integer
         <ForeignKey("idPersona")>
         Public Overridable Property Personas As Personas
+    End Class
+
+    Partial Public Class peticionesverifactu
+        <Key>
+        Public Property idPeticion As Integer
+        Public Property FechaHoraPeticion As Date
+        Public Property FechaHoraRespuesta As Nullable(Of Date)
+        Public Property Peticion As Byte()
+        Public Property Respuesta As Byte()
     End Class
 
     Partial Public Class plantillas
@@ -1593,8 +1787,9 @@ Namespace bdCOASVD
 
     Partial Public Class plantillastiposactuacionestramites
         <Key>
-        Public Property idPlantillaTipoActuacion As Integer
-        Public Property Fichero As String
+        Public Property idPlantillasTipoActuacionesTramites As Integer
+        Public Property Descripcion As String
+        Public Property Fichero As Byte()
         Public Property idTipoActuacion As Nullable(Of Integer)
         <ForeignKey("idTipoActuacion")>
         Public Overridable Property tiposactuacionestramites As tiposactuacionestramites
@@ -1609,7 +1804,10 @@ Namespace bdCOASVD
         Public Property CodigoDescripcion As String
         Public Property Descripcion As String
         Public Property EsGrupo As Boolean
+        Public Property FechaFin As Nullable(Of Date)
+        Public Property FechaInicio As Nullable(Of Date)
         Public Property idPadre As Nullable(Of Integer)
+        Public Property Precio As Decimal
         <InverseProperty("preciosreferencia2")>
         Public Overridable Property preciosreferencia1 As ICollection(Of preciosreferencia) = New HashSet(Of preciosreferencia)
         <ForeignKey("idPadre")>
@@ -1620,9 +1818,14 @@ Namespace bdCOASVD
         <Key>
         Public Property idProceso As Integer
         Public Property Accion As String
+        Public Property Descripcion As String
         <ForeignKey("idFichero")>
         Public Overridable Property Ficheros As Ficheros
         Public Property idFichero As Nullable(Of Integer)
+        Public Property idPermiso As Nullable(Of Integer)
+        Public Property idTipo As Integer
+        <ForeignKey("idPermiso")>
+        Public Overridable Property permisos As permisos
     End Class
 
     Partial Public Class Propiedades
@@ -1642,6 +1845,10 @@ Namespace bdCOASVD
         Public Property idProveedor As Integer
         Public Property CIF As String
         Public Property CuentaContable As String
+        Public Property Domicilio As String
+        Public Property idTipoDomicilio As Integer
+        Public Property Poblacion As String
+        Public Property Provincia As String
         Public Property RazonSocial As String
     End Class
 
@@ -1663,7 +1870,9 @@ Namespace bdCOASVD
         Public Property EsPrivada As Boolean
         Public Property Fecha As Date
         Public Property FechaCreacion As Date
+        Public Property FechaFin As Nullable(Of Date)
         Public Property FechaInicio As Date
+        Public Property FechaPublicacion As Nullable(Of Date)
         <ForeignKey("idFicheroImagen")>
         Public Overridable Property FicheroImagen As Ficheros
         <ForeignKey("idFichero")>
@@ -1696,6 +1905,9 @@ Namespace bdCOASVD
     Partial Public Class registroencadenado
         <Key>
         Public Property idRegistro As Integer
+        <ForeignKey("idDocumento")>
+        Public Overridable Property Documentos As Documentos
+        Public Property idDocumento As Integer
     End Class
 
     Partial Public Class RegistroEntrada
@@ -1706,6 +1918,8 @@ Namespace bdCOASVD
         <ForeignKey("idColegiado")>
         Public Overridable Property Colegiados As Colegiados
         Public Property Confidencial As Boolean
+        <InverseProperty("RegistroEntrada")>
+        Public Overridable Property consultasaarchivo As ICollection(Of consultasaarchivo) = New HashSet(Of consultasaarchivo)
         Public Property Contenido As String
         <InverseProperty("RegistroEntrada")>
         Public Overridable Property DestinatariosRegEnt As ICollection(Of DestinatariosRegEnt) = New HashSet(Of DestinatariosRegEnt)
@@ -1736,8 +1950,9 @@ Namespace bdCOASVD
         Public Property SHA256FicheroPendienteFirma As String
         Public Property SHA256RegistroAnterior As String
         Public Property Solicita As String
+        Public Property SolicitaCopiaRegistrada As String
         Public Property Telefono As String
-        Public Property Tipo As Integer
+        Public Property Tipo As Nullable(Of Integer)
         <ForeignKey("idTramite")>
         Public Overridable Property tramites As tramites
         Public Property Ubicacion As String
@@ -1798,6 +2013,11 @@ Namespace bdCOASVD
         <Key>
         Public Property idRegistro As Integer
         Public Property Fecha As Date
+        Public Property NumeroFuncionarios As Nullable(Of Integer)
+        Public Property NumeroHabilitadosTemporales As Nullable(Of Integer)
+        Public Property NumeroJubilados As Nullable(Of Integer)
+        Public Property NumeroNoResidentes As Nullable(Of Integer)
+        Public Property NumeroResidentes As Nullable(Of Integer)
     End Class
 
     Partial Public Class registrosverifactu
@@ -1809,8 +2029,12 @@ Namespace bdCOASVD
         Public Property FechaGeneracion As Date
         Public Property idBloque As Integer
         Public Property idFactura As Integer
+        Public Property idPeticionVerifactu As Nullable(Of Integer)
         Public Property idRegistroCorreccion As Nullable(Of Integer)
+        Public Property idRespuestaVerifactu As Nullable(Of Integer)
         Public Property Operacion As String
+        <ForeignKey("idPeticionVerifactu")>
+        Public Overridable Property peticionesverifactu As peticionesverifactu
     End Class
 
     Partial Public Class seriesfacturas
@@ -1821,7 +2045,9 @@ Namespace bdCOASVD
         Public Property Descripcion As String
         Public Property EsPrefactura As Boolean
         Public Property ExportarAHP As String
+        Public Property FechaBaja As Nullable(Of Date)
         Public Property idSerieRectificativa As Nullable(Of Integer)
+        Public Property NumeroCuentaContable As Integer
         Public Property NumeroInicial As Integer
         Public Property Prefijo As String
         Public Property Separador As String
@@ -1830,6 +2056,16 @@ Namespace bdCOASVD
         <ForeignKey("idSerieRectificativa")>
         Public Overridable Property seriesfacturas2 As seriesfacturas
         Public Property Tipo As Integer
+    End Class
+
+    Partial Public Class servicioscoas
+        <Key>
+        Public Property idServicio As Integer
+        Public Property FechaPago As Nullable(Of Date)
+        Public Property FechaSolicitud As Date
+        Public Property idTramite As Integer
+        Public Property idUsuario As Integer
+        Public Property TipoPago As Integer
     End Class
 
     Partial Public Class Sesiones
@@ -1876,6 +2112,8 @@ Namespace bdCOASVD
         Public Property Email4 As String
         Public Property FechaFinVigencia As Date
         Public Property FechaInicioVigencia As Date
+        Public Property IBANCuota As Decimal
+        Public Property IBANOtro As String
         Public Property idCiaSeguro As Integer
         Public Property idColegioResidencia As Integer
         Public Property idTipoDireccion1 As Integer
@@ -1971,7 +2209,7 @@ Namespace bdCOASVD
         Public Overridable Property FacturasRecibidas As FacturasRecibidas
         Public Property Fecha As Date
         Public Property FechaContabilizacion As Nullable(Of Date)
-        Public Property idAsiento As Integer
+        Public Property idAsiento As Nullable(Of Integer)
         Public Property idCaja As Nullable(Of Integer)
         Public Property idFactura As Nullable(Of Integer)
         Public Property idFacturaRecibida As Integer
@@ -1990,19 +2228,27 @@ Namespace bdCOASVD
         Public Property Aplicacion As String
         Public Property Codigo As String
         Public Property CodigoDescripcion As String
+        Public Property Descripcion As String
+        Public Property estado As Nullable(Of Integer)
         <ForeignKey("idEstado")>
         Public Overridable Property estadostramites As estadostramites
         Public Property EstadoTramite As Boolean
         Public Property idEstado As Nullable(Of Integer)
+        Public Property idSituacion As Nullable(Of Integer)
         <InverseProperty("tiposactuacionestramites")>
         Public Overridable Property plantillastiposactuacionestramites As ICollection(Of plantillastiposactuacionestramites) = New HashSet(Of plantillastiposactuacionestramites)
-        Public Property SoloAutomatica As String
-        Public Property tiposactuacionestramitessiguientes As String
+        Public Property SoloAutomatica As Boolean
+        <InverseProperty("tiposactuacionestramites")>
+        Public Overridable Property tiposactuacionestramitessiguientes As ICollection(Of tiposactuacionestramitessiguientes) = New HashSet(Of tiposactuacionestramitessiguientes)
     End Class
 
     Partial Public Class tiposactuacionestramitessiguientes
-        <Key>
-        Public Property idTipoActuacionSiguiente As Integer
+        <Key, Column(Order:=0)>
+        Public Property idTipoActuacion As Integer
+        <Key, Column(Order:=1)>
+        Public Property idTipoActuacionHijo As Integer
+        <ForeignKey("idTipoActuacion")>
+        Public Overridable Property tiposactuacionestramites As tiposactuacionestramites
     End Class
 
     Partial Public Class TiposCategoriasPublicacionesWeb
@@ -2017,14 +2263,24 @@ Namespace bdCOASVD
         Public Property idTipoDocumento As Integer
         Public Property Codigo As String
         Public Property FormulaCalculo As String
+        <ForeignKey("idGrupoTrabajo")>
+        Public Overridable Property GruposTrabajo As GruposTrabajo
         Public Property idGrupoTrabajo As Integer
-        Public Property Orden As Integer
+        Public Property Orden As Nullable(Of Integer)
+        Public Property RequiereGestionGUMA As Boolean
     End Class
 
     Partial Public Class tiposdocumentosSOLDEREL
         <Key>
         Public Property idTipoDocumentosSOLDEREL As Integer
+        Public Property Anulado As Boolean
+        Public Property ClaseDocumento As Integer
+        Public Property ClaseDocumentoSegunFase As Integer
+        Public Property Descripcion As String
         Public Property desglosetiposdocumentoscoas As String
+        Public Property idFase As Nullable(Of Integer)
+        Public Property Obsoleto As Boolean
+        Public Property TipoSellado As Integer
     End Class
 
     Partial Public Class tiposgestionestramites
@@ -2049,17 +2305,24 @@ Namespace bdCOASVD
     Partial Public Class TiposRegistroEntrada
         <Key>
         Public Property idTipoRegistroEntrada As Integer
+        <ForeignKey("idColegiado")>
+        Public Overridable Property Colegiados As Colegiados
+        Public Property Contenido As String
         Public Property Descripcion As String
         <InverseProperty("TiposRegistroEntrada")>
         Public Overridable Property DestinatariosTipoRegEnt As ICollection(Of DestinatariosTipoRegEnt) = New HashSet(Of DestinatariosTipoRegEnt)
         Public Property Email As String
         <ForeignKey("idComunicante")>
         Public Overridable Property Entidades As Entidades
+        Public Property Expone As String
         Public Property FechaAlta As Date
         Public Property FechaBaja As Nullable(Of Date)
-        Public Property idColegiado As Integer
+        Public Property idColegiado As Nullable(Of Integer)
         Public Property idComunicante As Nullable(Of Integer)
+        Public Property Solicita As String
+        Public Property Telefono As String
         Public Property Tipo As Integer
+        Public Property Ubicacion As String
     End Class
 
     Partial Public Class TiposRegistroSalida
@@ -2076,7 +2339,7 @@ Namespace bdCOASVD
         Public Property FechaAlta As Date
         Public Property FechaBaja As Nullable(Of Date)
         Public Property idAgrupacion As Integer
-        Public Property idColegiado As Integer
+        Public Property idColegiado As Nullable(Of Integer)
         Public Property idDepartamento As Nullable(Of Integer)
         Public Property idEntidad As Nullable(Of Integer)
         Public Property idPersona As Integer
@@ -2088,18 +2351,26 @@ Namespace bdCOASVD
     Partial Public Class Trabajos
         <Key>
         Public Property idTrabajo As Integer
+        <ForeignKey("idColegiado")>
+        Public Overridable Property Colegiados As Colegiados
+        Public Property Descripcion As String
         <InverseProperty("Trabajos")>
         Public Overridable Property Documentos As ICollection(Of Documentos) = New HashSet(Of Documentos)
         <ForeignKey("idEnumeracion")>
         Public Overridable Property Enumeraciones As Enumeraciones
+        Public Property EstadoLOD As Nullable(Of Integer)
+        Public Property FechaArchivo As Nullable(Of Date)
+        Public Property FechaComunicadoCSCAE As Nullable(Of Date)
+        Public Property FechaConfirmadoCSCAE As Nullable(Of Date)
+        Public Property FechaCreacion As Nullable(Of Date)
+        Public Property idColegiado As Nullable(Of Integer)
         Public Property idEnumeracion As Nullable(Of Integer)
+        Public Property idGestionLOD As Nullable(Of Integer)
         Public Property idPersonaAsignada As Nullable(Of Integer)
         Public Property idTipoActuacion As Integer
-        Public Property idTramitacion As Nullable(Of Integer)
+        Public Property Localizacion As String
         Public Property NTL As String
         Public Property NumeroExpediente As String
-        <ForeignKey("idTramitacion")>
-        Public Overridable Property tramitacioneslicencias As tramitacioneslicencias
     End Class
 
     Partial Public Class tramitacioneslicencias
@@ -2108,13 +2379,14 @@ Namespace bdCOASVD
         Public Property idFactura As Nullable(Of Integer)
         Public Property idTipoActuacion As Nullable(Of Integer)
         Public Property idTipoUltimaGestion As Integer
+        Public Property idTrabajo As Nullable(Of Integer)
         Public Property idTramite As Integer
         Public Property ImporteTasas As Decimal
         Public Property RequiereSupervisionVisado As Boolean
         <ForeignKey("idTipoActuacion")>
         Public Overridable Property tiposactuacionestramites As tiposactuacionestramites
-        <InverseProperty("tramitacioneslicencias")>
-        Public Overridable Property Trabajos As ICollection(Of Trabajos) = New HashSet(Of Trabajos)
+        <ForeignKey("idTrabajo")>
+        Public Overridable Property Trabajos As Trabajos
         <ForeignKey("idTramite")>
         Public Overridable Property tramites As tramites
     End Class
@@ -2124,28 +2396,19 @@ Namespace bdCOASVD
         Public Property idTramite As Integer
         <InverseProperty("tramites")>
         Public Overridable Property comunicacionesinternas As ICollection(Of comunicacionesinternas) = New HashSet(Of comunicacionesinternas)
-        Public Property ConsultaAArchivo As String
         <InverseProperty("tramites")>
         Public Overridable Property consultasaarchivo As ICollection(Of consultasaarchivo) = New HashSet(Of consultasaarchivo)
-        Public Property DatosConsultaArchivo As String
         Public Property Descripcion As String
         Public Property Estado As Integer
         Public Property FechaApertura As Date
         Public Property FechaCierre As Nullable(Of Date)
         <InverseProperty("tramites")>
         Public Overridable Property gestionestramites As ICollection(Of gestionestramites) = New HashSet(Of gestionestramites)
-        Public Property RefrescaCamposSoloLectura As String
         <InverseProperty("tramites")>
         Public Overridable Property RegistroEntrada As ICollection(Of RegistroEntrada) = New HashSet(Of RegistroEntrada)
-        Public Property RegistroEntradaConsultaArchivo As String
         <InverseProperty("tramites")>
         Public Overridable Property RegistroSalida As ICollection(Of RegistroSalida) = New HashSet(Of RegistroSalida)
-        Public Property ReiniciaArchivosAdjuntosES As String
-        Public Property ReiniciaRegistrosESC As String
-        Public Property RellenaComunicantes As String
-        Public Property RellenaDestinatariosSOLDEREL As String
         Public Property Tipo As Integer
-        Public Property Trabajo As String
         <InverseProperty("tramites")>
         Public Overridable Property tramitacioneslicencias As ICollection(Of tramitacioneslicencias) = New HashSet(Of tramitacioneslicencias)
     End Class
@@ -2153,15 +2416,24 @@ Namespace bdCOASVD
     Partial Public Class usosdesglosedocumentos
         <Key>
         Public Property idUso As Integer
+        Public Property Coste As Decimal
+        <ForeignKey("idDesglose")>
+        Public Overridable Property desglosedocumentos As desglosedocumentos
+        Public Property idDesglose As Integer
+        Public Property idPrecioReferencia As Nullable(Of Integer)
+        Public Property Metros As Decimal
+        <ForeignKey("idPrecioReferencia")>
+        Public Overridable Property preciosreferencia As preciosreferencia
+        Public Property TipoVivienda As Nullable(Of Integer)
     End Class
 
     Partial Public Class usuarios
         <Key>
         Public Property idUsuario As Integer
-        Public Property FechaBaja As Date
+        Public Property FechaBaja As Nullable(Of Date)
         <ForeignKey("idGrupo")>
         Public Overridable Property gruposusuarios As gruposusuarios
-        Public Property idGrupo As Integer
+        Public Property idGrupo As Nullable(Of Integer)
         Public Property Nombre As String
         <InverseProperty("usuarios")>
         Public Overridable Property Personas As ICollection(Of Personas) = New HashSet(Of Personas)
@@ -2172,6 +2444,8 @@ Namespace bdCOASVD
     Partial Public Class V_Colegiados_DP
         <Key>
         Public Property idColegiado As Integer
+        Public Property ApellidosNombreNumeroColegiado As String
+        Public Property idCausaBaja As Nullable(Of Integer)
     End Class
 
     Partial Public Class v_CorreosReducidos
@@ -2180,9 +2454,26 @@ Namespace bdCOASVD
         Public Property FechaCreacion As Date
     End Class
 
+    Partial Public Class v_documentos_completos
+        <Key>
+        Public Property idDocumento As Integer
+        Public Property Documento As String
+        Public Property FechaEntrada As Nullable(Of Date)
+        Public Property idColegiado As Nullable(Of Integer)
+        Public Property idEstado As Integer
+        Public Property idEstadoActual As Nullable(Of Integer)
+        Public Property idGrupoTrabajo As Nullable(Of Integer)
+        Public Property idTrabajo As Integer
+        Public Property NRL As String
+        Public Property NumeroExpediente As String
+        Public Property NumeroExpedienteDocumento As String
+        Public Property Paralizado As Boolean
+    End Class
+
     Partial Public Class v_ficherosreducidos
         <Key>
         Public Property idFichero As Integer
+        Public Property Descripcion As String
         Public Property FechaCreacion As Date
         Public Property idTipo As Integer
     End Class
@@ -2190,19 +2481,18 @@ Namespace bdCOASVD
     Partial Public Class v_sociedadesextendidas
         <Key>
         Public Property idSociedad As Integer
+        Public Property RazonSocial As String
     End Class
 
     Partial Public Class ValidadoresRegistroSalida
         <Key>
         Public Property idValidador As Integer
-        Public Property FechaValidacion As Date
+        Public Property FechaValidacion As Nullable(Of Date)
         <ForeignKey("idFirmante")>
         Public Overridable Property FirmantesRegistro As FirmantesRegistro
         Public Property idFirmante As Integer
-        Public Property idIP As Nullable(Of Integer)
         Public Property idRegistroSalida As Nullable(Of Integer)
-        <ForeignKey("idIP")>
-        Public Overridable Property ip As ip
+        Public Property ip As String
         <ForeignKey("idRegistroSalida")>
         Public Overridable Property RegistroSalida As RegistroSalida
     End Class
@@ -2224,6 +2514,13 @@ Namespace bdCOASVD
     Partial Public Class vf_peticionesverifactureducidas
         <Key>
         Public Property idPeticion As Integer
+        Public Property FechaHoraPeticion As Date
+    End Class
+
+    ' View whose columns are the mail-merge fields of the licence procedures' documents.
+    Partial Public Class v_tramitacioneslicencias_cc
+        <Key>
+        Public Property idTramite As Integer
     End Class
 
 End Namespace

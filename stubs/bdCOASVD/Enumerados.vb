@@ -56,13 +56,23 @@ Namespace bdCOASVD
             ApertManual = 4
             Asignacion = 5
         End Enum
-        ' The origin stored in asientos.Tipo.
+        ' The origin stored in asientos.Tipo (the same values as bdCOASVD.TiposAsientos, which the
+        ' screens also name without the class).
         Public Enum TiposAsientos
-            Asiento = 0
-            Apertura = 1
-            Talones = 2
+            Asiento = bdCOASVD.TiposAsientos.Asiento
+            Apertura = bdCOASVD.TiposAsientos.Apertura
+            Talones = bdCOASVD.TiposAsientos.Talones
+            Facturas = bdCOASVD.TiposAsientos.Facturas
         End Enum
     End Class
+
+    ' The origin of an entry (asientos.Tipo).
+    Public Enum TiposAsientos
+        Asiento = 0
+        Apertura = 1
+        Talones = 2
+        Facturas = 3
+    End Enum
 
     Partial Public Class RegistroEntrada
         Public Enum TipoRegistroEntradaEnum
@@ -111,12 +121,13 @@ Namespace bdCOASVD
             BottomLeft = 2
             INFERIORDERECHA = 3
         End Enum
+        ' The member data shown in the public guide (the flags X_Público of Colegiados).
         Public Enum CamposPublicosEnum
             Domicilio = 1
             Telefono = 2
-            TelefonoMovil = 3
-            Email = 4
-            PaginaWeb = 5
+            Fax = 3
+            TelefonoMovil = 4
+            Email = 5
         End Enum
         Public Enum TipoPublicacionesEnum
             Fichero = 0
@@ -127,6 +138,11 @@ Namespace bdCOASVD
             Arriba = 0
             Abajo = 1
             Oculto = 2
+        End Enum
+        Public Enum TamañoPublicacionesEnum
+            Pequeño = 0
+            Mediano = 1
+            Grande = 2
         End Enum
         Public Enum AlturaPublicacionesEnum
             Pequeña = 0
@@ -295,6 +311,23 @@ Namespace bdCOASVD
         End Enum
     End Class
 
+    Partial Public Class tiposgestionestramites
+        ' The record a management of a procedure acts on.
+        Public Enum AplicacionGestionesTramitesEnum
+            Tramite = 0
+            RegistroEntrada = 1
+            RegistroSalida = 2
+            Documento = 3
+        End Enum
+        ' What finishing the management does.
+        Public Enum AccionAlFinalizarEnum
+            Ninguna = 0
+            CerrarTramite = 1
+            GenerarNotificacion = 2
+            GenerarRegistroSalida = 3
+        End Enum
+    End Class
+
     Partial Public Class tiposactuacionestramites
         Public Enum AplicacionesEnum
             SINAPLICACION = 0
@@ -361,6 +394,17 @@ Namespace bdCOASVD
             Subsanacion = 1
             AltaPorRechazoPrevio = 2
             Anulacion = 3
+        End Enum
+    End Class
+
+    Partial Public Class facturasemitidas
+        ' Verifactu state of an invoice (its last record's state).
+        Public Enum EstadoVerifactuEnum
+            Pendiente = 0
+            Correcta = 1
+            AceptadaConErrores = 2
+            Incorrecta = 3
+            IncorrectoDesestimado = 4
         End Enum
     End Class
 

@@ -105,10 +105,19 @@ Namespace tsWPF
         End Function
 
         ''' <summary>Dock manager of the tabs opened by AbreAplicacionEnPestaña (screens close their tab through it).</summary>
-        Public Shared dm As DevExpress.Xpf.Docking.DockLayoutManager
+        Public Shared Property dm As DevExpress.Xpf.Docking.DockLayoutManager
+            Get
+                Return CType(_dm, DevExpress.Xpf.Docking.DockLayoutManager)
+            End Get
+            Set(value As DevExpress.Xpf.Docking.DockLayoutManager)
+                _dm = value
+            End Set
+        End Property
+        ''' <summary>Kept as Object so that the states and EsNuevo can be used where WPF does not run.</summary>
+        Private Shared _dm As Object
 
 #Region "Propiedades adjuntas"
-        ''' <summary>Non-zero: every column of the view opens its cell (Enlazar) on double click, not only the link columns.</summary>
+        ''' <summary>Non-zero on a view: a double click on any of its columns opens the cell as a link (Enlazar, Defecto False).</summary>
         Public Shared ReadOnly EnlazarTodasLasColumnasProperty As DependencyProperty = DependencyProperty.RegisterAttached("EnlazarTodasLasColumnas", GetType(Integer), GetType(Comun), New PropertyMetadata(0))
         Public Shared Function GetEnlazarTodasLasColumnas(d As DependencyObject) As Integer
             Return CInt(d.GetValue(EnlazarTodasLasColumnasProperty))
@@ -117,7 +126,7 @@ Namespace tsWPF
             d.SetValue(EnlazarTodasLasColumnasProperty, v)
         End Sub
 
-        ''' <summary>Marks the grid whose current row is the screen's record list (GridSeleccion).</summary>
+        ''' <summary>Marks the screen's main grid (the one whose layout the toolbar stores and restores).</summary>
         Public Shared ReadOnly EsGridControlPrincipalProperty As DependencyProperty = DependencyProperty.RegisterAttached("EsGridControlPrincipal", GetType(Boolean), GetType(Comun), New PropertyMetadata(False))
         Public Shared Function GetEsGridControlPrincipal(d As DependencyObject) As Boolean
             Return CBool(d.GetValue(EsGridControlPrincipalProperty))
@@ -134,7 +143,7 @@ Namespace tsWPF
             d.SetValue(EsVistaPrincipalProperty, v)
         End Sub
 
-        ''' <summary>Non-zero on a view: the Supr key deletes the focused row (tsTableView).</summary>
+        ''' <summary>Non-zero on a view: Supr alone (not only Ctrl+Supr) deletes the focused row of its tsGridControl.</summary>
         Public Shared ReadOnly RegistroEliminadoProperty As DependencyProperty = DependencyProperty.RegisterAttached("RegistroEliminado", GetType(Integer), GetType(Comun), New PropertyMetadata(0))
         Public Shared Function GetRegistroEliminado(d As DependencyObject) As Integer
             Return CInt(d.GetValue(RegistroEliminadoProperty))

@@ -2,13 +2,14 @@
 ' the parameter text a menu entry hands to a screen ("IDAP=...|OPAR=...").
 Namespace tsWPF
 
-    Public Class Rutinas
+    ''' <summary>A module, so that screens importing tsWPF call Ttagi unqualified.</summary>
+    Public Module Rutinas
 
         ''' <summary>
         ''' Value of the tag Tag in Texto, whose entries are "TAG=value" joined by Separador. The tag
         ''' name is matched ignoring case; an absent tag or an empty Texto gives "".
         ''' </summary>
-        Public Shared Function Ttagi(Texto As String, Tag As String, Optional Separador As String = "|") As String
+        Public Function Ttagi(Texto As String, Tag As String, Optional Separador As String = "|") As String
             If String.IsNullOrEmpty(Texto) OrElse String.IsNullOrEmpty(Tag) Then Return ""
             For Each Entrada In Texto.Split(New String() {Separador}, StringSplitOptions.None)
                 Dim i = Entrada.IndexOf("="c)
@@ -19,6 +20,6 @@ Namespace tsWPF
             Return ""
         End Function
 
-    End Class
+    End Module
 
 End Namespace

@@ -39,10 +39,21 @@ Namespace tsWPF
     ''' <summary>Answer of a start dialog of a screen (dxwInicioDiario, dxwiniciocuentas).</summary>
     Public Enum RespuestaInicioAplicacion
         Buscar
+        BusquedaPorDefecto
         BusquedaAvanzada
+        Nuevo
         NuevoRegistro
+        OtrosNuevos
         OtrasOpciones
     End Enum
+
+    ''' <summary>Commands of the screens' toolbar, as EjecutarAccion handlers name them.</summary>
+    Public Class tsDevApplication
+        ''' <summary>Negative, so that they never match the ids of a screen's own actions.</summary>
+        Public Enum AcccionesComandos
+            Guardar = -1
+        End Enum
+    End Class
 
     ''' <summary>State of a record screen hosted by ApCabLin.</summary>
     Public Enum EstadosCablin
@@ -82,7 +93,7 @@ Namespace tsWPF
         Public ReadOnly Property Excepcion As Exception
         Public ReadOnly Property Tipo As DevExpress.XtraEditors.DXErrorProvider.ErrorType
 
-        Public Sub New(Clave As String, Control As Object, Mensaje As String, Excepcion As Exception, Tipo As DevExpress.XtraEditors.DXErrorProvider.ErrorType)
+        Public Sub New(Clave As String, Control As Object, Mensaje As String, Excepcion As Exception, Optional Tipo As DevExpress.XtraEditors.DXErrorProvider.ErrorType = DevExpress.XtraEditors.DXErrorProvider.ErrorType.Critical)
             Me.Clave = Clave
             Me.Control = Control
             Me.Mensaje = Mensaje

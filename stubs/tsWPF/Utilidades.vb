@@ -9,7 +9,8 @@ Imports System.Security
 
 Namespace tsWPF.Utilidades
 
-    Public Class Varias
+    ''' <summary>A module, so that screens importing tsWPF.Utilidades call its functions unqualified.</summary>
+    Public Module Varias
 
         ''' <summary>
         ''' Builds a System.Linq.Dynamic condition from the typed text, with the values written into
@@ -19,7 +20,7 @@ Namespace tsWPF.Utilidades
         ''' The conditions of the words are joined by Operador ("and" or "or"). A text without words,
         ''' or whose words fit no field, gives "".
         ''' </summary>
-        Public Shared Function GeneraExpresionBusqueda(TextoBusqueda As String,
+        Public Function GeneraExpresionBusqueda(TextoBusqueda As String,
                                                        Optional CamposNumericos() As String = Nothing,
                                                        Optional CamposAlfabeticos() As String = Nothing,
                                                        Optional CamposAlfabeticosPorIgualdad() As String = Nothing,
@@ -34,7 +35,7 @@ Namespace tsWPF.Utilidades
         ''' fields that contain the word are CamposTexto and those that equal it CamposPorIgualdad.
         ''' Numbers are read with Cultura (the current culture when Nothing).
         ''' </summary>
-        Public Shared Function GeneraExpresionBusqueda(TextoBusqueda As String,
+        Public Function GeneraExpresionBusqueda(TextoBusqueda As String,
                                                        Optional CamposNumericos As IEnumerable(Of String) = Nothing,
                                                        Optional CamposPorIgualdad As IEnumerable(Of String) = Nothing,
                                                        Optional CamposTexto As IEnumerable(Of String) = Nothing,
@@ -48,7 +49,7 @@ Namespace tsWPF.Utilidades
             Return Expresion
         End Function
 
-        Private Shared Function Genera(Texto As String, Numericos As IEnumerable(Of String), Contiene As IEnumerable(Of String), Igualdad As IEnumerable(Of String), ComienzaPor As IEnumerable(Of String),
+        Private Function Genera(Texto As String, Numericos As IEnumerable(Of String), Contiene As IEnumerable(Of String), Igualdad As IEnumerable(Of String), ComienzaPor As IEnumerable(Of String),
                                        Operador As String, Valores As List(Of Object), Cultura As CultureInfo) As String
             If String.IsNullOrWhiteSpace(Texto) Then Return ""
             Dim Union = If(String.IsNullOrWhiteSpace(Operador), "and", Operador.Trim.ToLowerInvariant)
@@ -96,7 +97,7 @@ Namespace tsWPF.Utilidades
         ''' items' type and one row per item. Numbers are written as numbers, the rest (dates too) as
         ''' text; Nothing leaves the cell empty.
         ''' </summary>
-        Public Shared Function IEnumerableAExcel(Lista As IEnumerable) As Byte()
+        Public Function IEnumerableAExcel(Lista As IEnumerable) As Byte()
             Dim Elementos = Lista.Cast(Of Object).ToList
             Dim Tipo As Type = Nothing
             Dim TipoLista = Lista.GetType.GetInterfaces.Concat({Lista.GetType}).FirstOrDefault(Function(t) t.IsGenericType AndAlso t.GetGenericTypeDefinition Is GetType(IEnumerable(Of )))
@@ -136,7 +137,7 @@ Namespace tsWPF.Utilidades
             End Using
         End Function
 
-        Private Shared Function CeldaXlsx(v As Object) As String
+        Private Function CeldaXlsx(v As Object) As String
             If v Is Nothing Then Return "<c/>"
             Select Case Type.GetTypeCode(v.GetType)
                 Case TypeCode.Byte, TypeCode.SByte, TypeCode.Int16, TypeCode.UInt16, TypeCode.Int32, TypeCode.UInt32,
@@ -146,6 +147,6 @@ Namespace tsWPF.Utilidades
             Return "<c t=""inlineStr""><is><t>" & SecurityElement.Escape(Convert.ToString(v, CultureInfo.CurrentCulture)) & "</t></is></c>"
         End Function
 
-    End Class
+    End Module
 
 End Namespace

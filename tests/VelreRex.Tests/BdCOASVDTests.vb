@@ -1,0 +1,250 @@
+Imports bdCOASVD
+
+''' <summary>The rules of the data model that work on entity objects and lists (no EF context).</summary>
+Public Class BdCOASVDTests
+
+    Private Shared Function Permiso(codigo As String) As permisos
+        Return New permisos With {.idPermiso = codigo.Length, .CodigoPermiso = codigo}
+    End Function
+
+    <Fact>
+    Public Sub ObtienePermisos_ElUsuarioManda_SinoElGrupo()
+        Dim conta = Permiso("AP.CONTABILIDAD"), otro = Permiso("AP.VISADO")
+        Dim u As New usuarios With {.idUsuario = 7, .idGrupo = 2}
+        Dim aug As New List(Of autorizacionesgrupos) From {
+            New autorizacionesgrupos With {.idGrupo = 2, .permisos = conta, .PermitirConsultas = True, .PermitirNuevos = True, .PermitirImpresiones = True},
+            New autorizacionesgrupos With {.idGrupo = 3, .permisos = conta, .PermitirEliminaciones = True},
+            New autorizacionesgrupos With {.idGrupo = 2, .permisos = otro, .PermitirModificaciones = True}}
+        Dim aus As New List(Of autorizacionesusuarios)
+
+        ' Only the group's authorisation of that code counts.
+        Dim p = bdCOASVD.permisos.ObtienePermisos(u, aus, aug, "AP.CONTABILIDAD", 7)
+        Assert.True(p.Consultar AndAlso p.Nuevos AndAlso p.Impresion AndAlso p.Exportar)
+        Assert.False(p.Modificar OrElse p.Eliminar OrElse p.Otros)
+
+        ' The user's own authorisation replaces the group's; another user's does not.
+        aus.Add(New autorizacionesusuarios With {.idUsuario = 7, .permisos = conta, .PermitirConsultas = True, .OtrosPermisos = True})
+        aus.Add(New autorizacionesusuarios With {.idUsuario = 8, .permisos = otro, .PermitirEliminaciones = True})
+        p = bdCOASVD.permisos.ObtienePermisos(u, aus, aug, "AP.CONTABILIDAD", 7)
+        Assert.True(p.Consultar AndAlso p.Otros)
+        Assert.False(p.Nuevos OrElse p.Impresion OrElse p.Exportar)
+
+        ' Unknown code or user: no rights.
+        Assert.False(bdCOASVD.permisos.ObtienePermisos(u, aus, aug, "AP.NADA", 7).Consultar)
+        Assert.False(bdCOASVD.permisos.ObtienePermisos(Nothing, aus, aug, "AP.CONTABILIDAD", 7).Consultar)
+    End Sub
+
+    <Fact>
+    Public Sub SiguienteNumeroFactura_PorSerieYAnno()
+        Dim s As New seriesfacturas With {.Prefijo = "F", .Separador = "/", .CantidadCifras = 4, .NumeroInicial = 1}
+        Dim f = New Date(2024, 5, 2)
+        Assert.Equal("F2024/0001", s.SiguienteNumeroFactura(f, {}))
+        ' Numbers of another year or another format do not count.
+        Assert.Equal("F2024/0013", s.SiguienteNumeroFactura(f, {"F2024/0009", "F2024/0012", "F2023/0400", "R2024/0900", Nothing}))
+        ' The series may start further on.
+        s.NumeroInicial = 50
+        Assert.Equal("F2024/0050", s.SiguienteNumeroFactura(f, {"F2024/0012"}))
+    End Sub
+
+    <Fact>
+    Public Sub Cuentas_NivelesSuperioresYCreacion()
+        Dim ej As New ejercicioscontables With {.idEjercicio = 3}
+        Dim grupo As New cuentas With {.NumeroCuenta = "47", .idEjercicio = 3, .ejercicioscontables = ej}
+        Dim cta = cuentas.NuevaCuenta("4751090000", ej)
+        ej.cuentas.Add(grupo)
+        ej.cuentas.Add(cta)
+        Assert.True(cta.EsCuentaFinal)
+        Assert.False(cuentas.NuevaCuenta("475", ej).EsCuentaFinal)
+        Assert.Equal({1, 2, 3, 4, cuentas.LongitudCuentaFinal}, cuentas.ListadoGruposCuentas())
+        Assert.Equal("475", cta.Grupo3)
+        Assert.Same(grupo, cta.CuentaSuperior2)
+        Assert.Null(cta.CuentaSuperior3)
+        Assert.Throws(Of ArgumentException)(Function() cuentas.NuevaCuenta("47A1", ej))
+
+        cta.PresupuestoEnero = 10
+        cta.PresupuestoDiciembre = 2.5D
+        cta.ActualizaTotalPresupuestado()
+        Assert.Equal(12.5D, cta.TotalPresupuestado)
+    End Sub
+
+    <Fact>
+    Public Sub Asientos_NumeroSiguienteYCuentasDeLasLineas()
+        Assert.Equal(1, asientos.SiguienteNumero({}))
+        Assert.Equal(8, asientos.SiguienteNumero({3, 7, 0}))
+        Dim a As New asientos
+        a.apuntes.Add(New apuntes With {.cuentas = New cuentas With {.NumeroCuenta = "5720000001", .Descripcion = "Banco"}})
+        a.apuntes.Add(New apuntes)
+        a.RellenaCuentaTmp()
+        Assert.Equal("5720000001", a.apuntes.First.NumeroCuentaTmp)
+        Assert.Equal("Banco", a.apuntes.First.DescripcionCuentaTmp)
+        Assert.Equal("", a.apuntes.Last.NumeroCuentaTmp)
+    End Sub
+
+    <Fact>
+    Public Sub CalculoCostes_LineasUsosReduccionYDeduccion()
+        Dim p10 As New preciosreferencia With {.Precio = 10D}, p20 As New preciosreferencia With {.Precio = 20D}
+        Dim t As New Trabajos
+        Dim anterior As New Documentos With {.idDocumento = 1, .ImportePagado = 300D}
+        Dim doc As New Documentos With {.idDocumento = 2, .idDocumentoRef1 = 1, .Trabajos = t}
+        t.Documentos.Add(anterior)
+        t.Documentos.Add(doc)
+        Dim cc As New calculoscostesvisado With {.Documentos = doc}
+
+        ' 100 m2 at 10, medium complexity (1.2), new work: 1200.
+        Dim d1 = CalculoCostesVisado.AgregaTipoDocumentoUso(cc, 5, Nothing, 100, CalculoCostesVisado.GradoComplejidadEnum.Media, CalculoCostesVisado.GradoReformaEnum.Ninguno)
+        d1.preciosreferencia = p10
+        ' A line split in uses takes the uses' surfaces and prices: (10*10 + 5*20) * 0.6 (medium reform) = 120.
+        Dim d2 = CalculoCostesVisado.AgregaTipoDocumentoUso(cc, 5, Nothing, 999, CalculoCostesVisado.GradoComplejidadEnum.Baja, CalculoCostesVisado.GradoReformaEnum.Medio)
+        d2.preciosreferencia = p20
+        d2.usosdesglosedocumentos.Add(New usosdesglosedocumentos With {.Metros = 10D, .preciosreferencia = p10})
+        d2.usosdesglosedocumentos.Add(New usosdesglosedocumentos With {.Metros = 5D, .preciosreferencia = p20})
+        cc.DtoReduccionReforma = 10D
+
+        CalculoCostesVisado.Calcula(cc)
+        Assert.Equal(1200D, d1.CReal)
+        Assert.Equal(120D, d2.CReal)
+        Assert.Equal(1188D, cc.CosteBruto)
+        Assert.Equal(300D, cc.Deduccion)
+        Assert.Equal(888D, cc.Coste)
+
+        ' A copy carries the uses and costs the same.
+        Dim otro As New calculoscostesvisado
+        CalculoCostesVisado.CopiaDesglose(d2, otro)
+        CalculoCostesVisado.Calcula(otro)
+        Assert.Equal(2, otro.desglosedocumentos.First.usosdesglosedocumentos.Count)
+        Assert.Equal(120D, otro.Coste)
+    End Sub
+
+    <Fact>
+    Public Sub Tramites_RegistrosVistosYFicheros()
+        Dim t As New tramites
+        Dim re1 As New RegistroEntrada With {.idRegistroEntrada = 1, .NumeroRegistro = "2024-1", .FechaRegistro = #1/2/2024#, .Version = 1}
+        re1.DestinatariosRegEnt.Add(New DestinatariosRegEnt With {.idDepartamento = 4, .FechaVistoDepartamento = #1/3/2024#})
+        re1.DestinatariosRegEnt.Add(New DestinatariosRegEnt With {.idDepartamento = 5})
+        Dim re2 As New RegistroEntrada With {.idRegistroEntrada = 2, .NumeroRegistro = "2024-2", .FechaRegistro = #1/5/2024#, .Version = 2}
+        re2.archivosadjuntosre.Add(New archivosadjuntosre With {.idArchivo = 20, .NombreArchivo = "a.pdf"})
+        re2.archivosadjuntosre.Add(New archivosadjuntosre With {.idArchivo = 21, .NombreArchivo = "b.pdf"})
+        t.RegistroEntrada.Add(re1)
+        t.RegistroEntrada.Add(re2)
+        t.RegistroSalida.Add(New RegistroSalida With {.idRegistroSalida = 9, .NumeroRegistro = "2024-9", .FechaRegistro = #1/4/2024#})
+
+        Dim l = t.ConstruyeRegistrosESC(New List(Of Integer) From {5})
+        Assert.Equal({2, 9, 1}, l.Select(Function(x) x.idRegistro).ToArray())
+        Dim r1 = l.Last
+        Assert.Equal("1 de 2", r1.VistoPor)
+        Assert.True(r1.PerteneceAlUsuario)
+        Assert.False(r1.Visualizado)
+        r1.Visualizado = True
+        Assert.True(r1.VisualizadoCambiado)
+        r1.Visualizado = False
+        Assert.False(r1.VisualizadoCambiado)
+        Assert.True(t.ConstruyeRegistrosESC(New List(Of Integer) From {4}).Last.Visualizado)
+
+        ' An old entry is one document (its own id); a newer one lists its attachments.
+        Dim f = t.ConstruyeArchivosAdjuntosES()
+        Assert.Equal({20, 21}, f.Where(Function(x) x.idRegistro = 2).Select(Function(x) x.id).ToArray())
+        Assert.Equal(1, f.Single(Function(x) x.idRegistro = 1).id)
+        Assert.Equal(tramites.TipoSalida, f.Single(Function(x) x.id = 9).TipoES)
+
+        ' Applicants without a tax id are each counted.
+        re1.Entidades = New Entidades With {.CIF = " b123 "}
+        re2.Entidades = New Entidades With {.CIF = ""}
+        t.RegistroEntrada.Add(New RegistroEntrada With {.Entidades = New Entidades With {.CIF = "B123"}})
+        t.RegistroEntrada.Add(New RegistroEntrada With {.Colegiados = New Colegiados With {.NIF = Nothing}})
+        Dim cifs = notificaciones.CifsComunicantes(t)
+        Assert.Equal({"B123", "", ""}, cifs.ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub Bloqueos_YEstadoDeVoto()
+        Dim ahora = #3/1/2024 10:00:00 AM#
+        Assert.True(Sesiones.PuedeBloquear(Nothing, 1, ahora))
+        Assert.True(Sesiones.PuedeBloquear(New Sesiones With {.idUsuario = 1, .FechaBloqueo = ahora}, 1, ahora))
+        Assert.False(Sesiones.PuedeBloquear(New Sesiones With {.idUsuario = 2, .FechaBloqueo = ahora.AddHours(-1)}, 1, ahora))
+        Assert.True(Sesiones.PuedeBloquear(New Sesiones With {.idUsuario = 2, .FechaBloqueo = ahora.AddDays(-1)}, 1, ahora))
+
+        Assert.Equal(EstadoSolicitudVotoENUM.SinSolicitud, participanteselecciones.CalculaEstado(False, Nothing, Nothing, False))
+        Assert.Equal(EstadoSolicitudVotoENUM.SolicitadaVotoCorreoPresencial, participanteselecciones.CalculaEstado(True, 4, 3, False))
+        Assert.Equal(EstadoSolicitudVotoENUM.SolicitudFirmadaPendiente, participanteselecciones.CalculaEstado(False, 4, 2, False))
+        Assert.Equal(EstadoSolicitudVotoENUM.SolicitudFirmadaCorrecta, participanteselecciones.CalculaEstado(False, 4, 2, True))
+        Assert.Equal(EstadoSolicitudVotoENUM.SolicitadaVotoDigital, participanteselecciones.CalculaEstado(False, 4, 10, False))
+    End Sub
+
+    <Fact>
+    Public Sub Correos_RemitenteDeLaCuentaYDestinatarioObligatorio()
+        Dim cuenta As New cuentascorreo With {.idCuenta = 3, .CuentaCorreo = "registro@colegio.example"}
+        Dim c = Correos.Nuevo(cuenta, "a@b.example", "Asunto", "Cuerpo", "", "", "", Correos.EstadoCorreoEnum.Pendiente)
+        Assert.Equal(3, c.idcuenta)
+        Assert.Equal("registro@colegio.example", c.Remitente)
+        Assert.Equal(CInt(Correos.EstadoCorreoEnum.Pendiente), c.Estado)
+        Assert.Equal("x@y.example", Correos.Nuevo(cuenta, "", "A", "C", "", "x@y.example", "", Correos.EstadoCorreoEnum.Pendiente).DestinatarioCCO)
+        Assert.Throws(Of ArgumentException)(Function() Correos.Nuevo(cuenta, " ", "A", "C", Nothing, Nothing, "", Correos.EstadoCorreoEnum.Pendiente))
+        Assert.Throws(Of ArgumentNullException)(Function() Correos.Nuevo(Nothing, "a@b.example", "A", "C", "", "", "", Correos.EstadoCorreoEnum.Pendiente))
+    End Sub
+
+    <Fact>
+    Public Sub Colegiados_CamposPublicosYDomicilios()
+        Dim c As New Colegiados With {.CamposPublicosTMP = New List(Of Integer) From {CInt(Estados.CamposPublicosEnum.Domicilio), CInt(Estados.CamposPublicosEnum.Email)}}
+        c.EstableceCamposPublicos()
+        Assert.True(c.Domicilio_Público AndAlso c.Email_Público)
+        Assert.False(c.Telefono1_Público OrElse c.TelefonoMovil_Publico)
+        c.Email_Público = False
+        c.EstableceCamposPublicosTMP()
+        Assert.Equal({CInt(Estados.CamposPublicosEnum.Domicilio)}, c.CamposPublicosTMP.ToArray())
+
+        Colegiados.CodigosEnumeraciones = New Dictionary(Of Integer, String) From {{1, "TDCO.ESTCOR"}, {2, "TDCO.PARTIC"}, {9, "TVIA.CL"}}
+        c.idTipoDireccion1 = 2 : c.Domicilio1 = "Casa"
+        c.idTipoDireccion3 = 1 : c.Domicilio3 = "Estudio" : c.idTipoDomicilio3 = 9 : c.CodigoPostal3 = "41001"
+        c.Domicilio = "Principal"
+        Dim d = c.ObtieneDomicilio("ESTCOR", False)
+        Assert.Equal("Estudio", d.Domicilio)
+        Assert.Equal("CL", d.TipoDomicilio)
+        Assert.Equal("41001", d.CodigoPostal)
+        Assert.Equal("Principal", c.ObtieneDomicilio("OTRO", True).Domicilio)
+        Assert.Null(c.ObtieneDomicilio("OTRO", False).Domicilio)
+    End Sub
+
+    <Fact>
+    Public Sub Modelo347_UmbralYTrimestres()
+        Dim f = {Tuple.Create("b1", "Uno", #2/1/2024#, 2000D), Tuple.Create("B1 ", "Uno", #8/1/2024#, 1500D),
+                 Tuple.Create("B2", "Dos", #3/1/2024#, 3005.06D), Tuple.Create("", "Sin NIF", #3/1/2024#, 9000D)}
+        Dim l = Modelo347.Agrupa("B", f)
+        Dim d = Assert.Single(l)
+        Assert.Equal("B1", d.NIF)
+        Assert.Equal(3500D, d.Importe)
+        Assert.Equal({2000D, 0D, 1500D, 0D}, d.Trimestres)
+    End Sub
+
+    <Fact>
+    Public Sub ConciliacionBancaria_SaldoDelBanco()
+        Dim ap = {New apuntes With {.Debe = 1000D, .Conciliado = True}, New apuntes With {.Haber = 200D, .Conciliado = False}}
+        Dim mv = {New movimientosbancarios With {.Importe = -15D}, New movimientosbancarios With {.Importe = 50D, .Conciliado = True}}
+        Dim inf As New InformeConciliacionBancaria("5720000001", #3/31/2024#, ap, mv)
+        Assert.Equal(800D, inf.SaldoContable)
+        Assert.Equal(-200D, inf.TotalApuntesPendientes)
+        Assert.Equal(-15D, inf.TotalMovimientosPendientes)
+        Assert.Equal(985D, inf.SaldoBanco)
+        Assert.Single(inf.MovimientosPendientes)
+    End Sub
+
+    <Fact>
+    Public Sub Municipios_PrecioVigenteYServidorFTP()
+        Dim m = {New Municipios With {.CodigoMunicipio = "41091", .Nombre = "Sevilla"}, New Municipios With {.CodigoMunicipio = "41038", .Nombre = "Dos Hermanas"},
+                 New Municipios With {.CodigoMunicipio = "41004", .Nombre = "Alcalá de Guadaíra"}}
+        Assert.Equal("41004", COASVDEntities.MunicipioMasCoincidente("alcala de guadaira", m).CodigoMunicipio)
+        Assert.Equal("41038", COASVDEntities.MunicipioMasCoincidente("Dos  Hermanas.", m).CodigoMunicipio)
+        Assert.Equal("ALCALA DE GUADAIRA", COASVDEntities.NormalizaNombre(" Alcalá  de-Guadaíra "))
+
+        Dim años = {New KeyValuePair(Of Integer, Date?)(2023, #1/1/2023#), New KeyValuePair(Of Integer, Date?)(2024, #3/1/2024#)}
+        Assert.Equal(2023, preciosreferencia.AñoEnVigor(años, #2/1/2024#))
+        Assert.Equal(2024, preciosreferencia.AñoEnVigor(años, #3/1/2024#))
+        Assert.Equal(2020, preciosreferencia.AñoEnVigor({}, #6/1/2020#))
+
+        Dim s = Utilidades.ServidorFTPDesdeValores("FTP", New Dictionary(Of String, String) From {{"SERVIDOR", " ftp.local "}, {"PUERTO", "2121"}, {"USUARIO", "u"}, {"SSL", "si"}})
+        Assert.Equal("ftp.local", s.Servidor)
+        Assert.Equal(2121, s.Puerto)
+        Assert.True(s.SSL)
+        Assert.Throws(Of Exception)(Function() Utilidades.ServidorFTPDesdeValores("FTPREGES", New Dictionary(Of String, String)))
+    End Sub
+
+End Class

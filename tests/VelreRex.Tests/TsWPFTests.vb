@@ -1,0 +1,108 @@
+Imports System.IO
+Imports System.Linq.Dynamic
+Imports tsWPF
+Imports tsWPF.Utilidades
+
+Public Class TsWPFTests
+
+    Public Class Fila
+        Public Property idColegiado As Integer
+        Public Property Importe As Decimal
+        Public Property Apellidos As String
+        Public Property Nombre As String
+        Public Property NIF As String
+    End Class
+
+    Private Shared ReadOnly Filas As New List(Of Fila) From {
+        New Fila With {.idColegiado = 25, .Importe = 12.5D, .Apellidos = "García Pérez", .Nombre = "Ana", .NIF = "12345678Z"},
+        New Fila With {.idColegiado = 7, .Importe = 25D, .Apellidos = "Martín García", .Nombre = "Luis", .NIF = "87654321X"},
+        New Fila With {.idColegiado = 8, .Importe = 3D, .Apellidos = "Ruiz", .Nombre = "Ana", .NIF = "11111111H"}}
+
+    Private Shared Function Ids(Expresion As String, Optional Parametros As Object() = Nothing) As Integer()
+        Return Filas.AsQueryable.Where(Expresion, If(Parametros, New Object() {})).Select(Function(f) f.idColegiado).ToArray
+    End Function
+
+    <Fact>
+    Public Sub GeneraExpresionBusqueda_FiltraLaListaComoLasPantallas()
+        ' Each word must match some field; numeric fields only take words that are numbers.
+        Dim e = Varias.GeneraExpresionBusqueda("García 25", {"idColegiado", "Importe"}, {"Apellidos", "Nombre"}, Nothing, Nothing, "and")
+        Assert.Equal({25, 7}, Ids(e))
+        Assert.Equal({25}, Ids(Varias.GeneraExpresionBusqueda("Ana Pérez", Nothing, {"Apellidos", "Nombre"}, Nothing, Nothing, "and")))
+        Assert.Equal({25, 7, 8}, Ids(Varias.GeneraExpresionBusqueda("Ana Luis", Nothing, {"Apellidos", "Nombre"}, Nothing, Nothing, "or")))
+        ' Equality and prefix fields.
+        Assert.Equal({8}, Ids(Varias.GeneraExpresionBusqueda("11111111H", Nothing, Nothing, {"NIF"})))
+        Assert.Empty(Ids(Varias.GeneraExpresionBusqueda("1111", Nothing, Nothing, {"NIF"})))
+        Assert.Equal({7}, Ids(Varias.GeneraExpresionBusqueda("8765", Nothing, Nothing, Nothing, {"NIF"})))
+        ' With parameters the words travel in Parametros (the list and dialog screens' form).
+        Dim p As Object() = Nothing
+        Dim ep = Varias.GeneraExpresionBusqueda("Ana 8", {"idColegiado"}, Nothing, {"Nombre"}, Nothing, p, Nothing, "and")
+        Assert.Equal("(Nombre.Contains(@0)) and (idColegiado = 8 or Nombre.Contains(@1))", ep)
+        Assert.Equal(New Object() {"Ana", "8"}, p)
+        Assert.Equal({8}, Ids(ep, p))
+    End Sub
+
+    <Fact>
+    Public Sub GeneraExpresionBusqueda_CasosLimite()
+        ' No words, or words that fit no field, give no condition (the screens then list everything).
+        Assert.Equal("", Varias.GeneraExpresionBusqueda("   ", {"idColegiado"}, {"Apellidos"}))
+        Assert.Equal("", Varias.GeneraExpresionBusqueda(Nothing, {"idColegiado"}, {"Apellidos"}))
+        Assert.Equal("", Varias.GeneraExpresionBusqueda("Ana", {"idColegiado"}))
+        Dim p As Object() = Nothing
+        Assert.Equal("", Varias.GeneraExpresionBusqueda("", Nothing, Nothing, {"Nombre"}, Nothing, p))
+        Assert.Empty(p)
+        ' A quote in the text stays inside the literal.
+        Dim e = Varias.GeneraExpresionBusqueda("O""Brien", Nothing, {"Apellidos"})
+        Assert.Equal("(Apellidos.Contains(""O""""Brien""))", e)
+        Assert.Empty(Ids(e))
+        ' Decimal numbers are read in the given culture and written invariant.
+        Assert.Equal("(Importe = 12.5)", Varias.GeneraExpresionBusqueda("12,5", {"Importe"}, Nothing, Nothing, Nothing, p, Globalization.CultureInfo.GetCultureInfo("es-ES")))
+        Assert.Throws(Of ArgumentException)(Function() Varias.GeneraExpresionBusqueda("ana", Nothing, {"Nombre"}, Nothing, Nothing, "xor"))
+    End Sub
+
+    <Fact>
+    Public Sub Permisos_GuardarYEliminarSegunDerechosYRegistro()
+        Dim p As New Permisos With {.Consultar = True, .Nuevos = True, .Modificar = False, .Eliminar = True}
+        Assert.True(p.PermiteGuardar(True))
+        Assert.False(p.PermiteGuardar(False))
+        Assert.True(p.PermiteEliminar(False))
+        Assert.False(p.PermiteEliminar(True))
+        p.Consultar = False
+        Assert.False(p.PermiteGuardar(True))
+        Assert.False(p.PermiteEliminar(False))
+    End Sub
+
+    <Fact>
+    Public Sub EsNuevo_ReconoceLosEstadosDeAlta()
+        Assert.True(Comun.EsNuevo(Comun.EstadosAplicacion.Nuevo))
+        Assert.True(Comun.EsNuevo(Comun.EstadosAplicacion.Insertando))
+        Assert.True(Comun.EsNuevo(Comun.EstadosAplicacion.campos_nuevo))
+        Assert.False(Comun.EsNuevo(Comun.EstadosAplicacion.Modificar))
+        Assert.False(Comun.EsNuevo(Comun.EstadosAplicacion.Consulta))
+    End Sub
+
+    <Fact>
+    Public Sub Ttagi_LeeLasEtiquetasDeParametros()
+        Dim t = "CLASE=VelreRex.FuncionesDinamicas|IDAP=RegistrosSalida.2|opar=SOLOPENDIENTES"
+        Assert.Equal("RegistrosSalida.2", Rutinas.Ttagi(t, "IDAP", "|"))
+        Assert.Equal("SOLOPENDIENTES", Rutinas.Ttagi(t, "OPAR"))
+        Assert.Equal("", Rutinas.Ttagi(t, "PAR"))
+        Assert.Equal("", Rutinas.Ttagi(Nothing, "IDAP"))
+        Assert.Equal("x=1", Rutinas.Ttagi("A=x=1;B=2", "A", ";"))
+    End Sub
+
+    <Fact>
+    Public Sub IEnumerableAExcel_EscribeCabeceraYFilas()
+        Dim xlsx = Varias.IEnumerableAExcel(Filas)
+        ' The workbook is a zip; its sheet is read through the framework's ZipArchive.
+        Dim Zip = Activator.CreateInstance(Reflection.Assembly.Load("System.IO.Compression, Version=4.0.0.0, Culture=neutral, PublicKeyToken=b77a5c561934e089").GetType("System.IO.Compression.ZipArchive"), New MemoryStream(xlsx))
+        Dim Hoja As String
+        Using r As New StreamReader(CType(Zip.GetEntry("xl/worksheets/sheet1.xml").Open(), Stream))
+            Hoja = r.ReadToEnd
+        End Using
+        Assert.NotNull(Zip.GetEntry("xl/workbook.xml"))
+        Assert.Contains("<row><c t=""inlineStr""><is><t>idColegiado</t></is></c>", Hoja)
+        Assert.Contains("<c><v>25</v></c><c><v>12.5</v></c><c t=""inlineStr""><is><t>García Pérez</t></is></c>", Hoja)
+        Assert.Equal(4, Text.RegularExpressions.Regex.Matches(Hoja, "<row>").Count)
+    End Sub
+
+End Class
