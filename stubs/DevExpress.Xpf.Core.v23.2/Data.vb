@@ -16,6 +16,22 @@ Namespace DevExpress.Data
         Custom
         None
     End Enum
+    Public Class CustomSummaryEventArgs
+        Inherits EventArgs
+        Public Property SummaryProcess As CustomSummaryProcess
+        Public Property FieldValue As Object
+        Public Property TotalValue As Object
+        Public Property Row As Object
+        Public Property RowHandle As Integer
+        Public Property Item As Object
+        Public Property TotalValueReady As Boolean
+    End Class
+    Public Enum CustomSummaryProcess
+        Start
+        Calculate
+        Finalize
+    End Enum
+    Public Delegate Sub CustomSummaryEventHandler(sender As Object, e As CustomSummaryEventArgs)
     Public Enum UnboundColumnType
         Bound
         [Integer]

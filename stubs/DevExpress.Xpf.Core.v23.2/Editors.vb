@@ -1,4 +1,4 @@
-' Compile-level stand-in for DevExpress editors (DevExpress.Xpf.Editors, .Validation): only the types and members that VelreRex
+' Compile-level stand-in for DevExpress editors (DevExpress.Xpf.Editors): only the types and members that VelreRex
 ' and its libraries use; members keep state, events can be raised, nothing else.
 
 Namespace DevExpress.Xpf.Editors
@@ -591,7 +591,4 @@ Namespace DevExpress.Xpf.Editors
     Public Class CheckedListBoxEditStyleSettings
         Inherits ListBoxEditStyleSettings
     End Class
-End Namespace
-
-Namespace DevExpress.Xpf.Editors.Validation
 End Namespace

@@ -170,9 +170,3 @@ Namespace DevExpress.Xpf.Docking
     End Class
     Public Delegate Sub ItemCancelEventHandler(sender As Object, e As ItemCancelEventArgs)
 End Namespace
-
-Namespace DevExpress.Xpf.Docking.VisualElements
-End Namespace
-
-Namespace DevExpress.Xpf.Docking.Customization
-End Namespace

@@ -143,7 +143,7 @@ Namespace DevExpress.Xpf.Grid
         Public ReadOnly Property GroupSummary As GridSummaryItemCollection = New GridSummaryItemCollection()
         Public Property AutoExpandAllGroups As Boolean
         Public Property StyleSettings As Object
-        Public Event CustomSummary As CustomSummaryEventHandler
+        Public Event CustomSummary As DevExpress.Data.CustomSummaryEventHandler
         Friend Sub AddChild(value As Object)
             If TypeOf value Is DataViewBase Then
                 View = CType(value, DataViewBase)
@@ -230,7 +230,15 @@ Namespace DevExpress.Xpf.Grid
         Public Property MaxWidth As Double = Double.PositiveInfinity
         Public Property FixedWidth As Boolean
         Public Property AllowResizing As Boolean = True
+        Public Shared ReadOnly HorizontalHeaderContentAlignmentProperty As DependencyProperty = DependencyProperty.Register("HorizontalHeaderContentAlignment", GetType(HorizontalAlignment), GetType(BaseColumn))
         Public Property HorizontalHeaderContentAlignment As HorizontalAlignment
+            Get
+                Return CType(GetValue(HorizontalHeaderContentAlignmentProperty), HorizontalAlignment)
+            End Get
+            Set(value As HorizontalAlignment)
+                SetValue(HorizontalHeaderContentAlignmentProperty, value)
+            End Set
+        End Property
         Public Property ShowInColumnChooser As Boolean = True
     End Class
     Public Class ColumnBase
@@ -823,11 +831,6 @@ Namespace DevExpress.Xpf.Grid
         Public Property Column As GridColumn
         Public Property Cell As CellValue
     End Class
-    Public Class CustomSummaryEventArgs
-        Inherits EventArgs
-        Public Property Item As Object
-        Public Property RowHandle As Integer
-    End Class
     Public Class GridSelectionChangedEventArgs
         Inherits RoutedEventArgs
         Public Property Action As System.Collections.Specialized.NotifyCollectionChangedAction
@@ -848,7 +851,6 @@ Namespace DevExpress.Xpf.Grid
     Public Delegate Sub GridRowValidationEventHandler(sender As Object, e As GridRowValidationEventArgs)
     Public Delegate Sub GridCellValidationEventHandler(sender As Object, e As GridCellValidationEventArgs)
     Public Delegate Sub RowEventHandler(sender As Object, e As RowEventArgs)
-    Public Delegate Sub CustomSummaryEventHandler(sender As Object, e As CustomSummaryEventArgs)
     Public Delegate Sub GridSelectionChangedEventHandler(sender As Object, e As GridSelectionChangedEventArgs)
     Public Delegate Sub CanSelectRowEventHandler(sender As Object, e As CanSelectRowEventArgs)
     Public Delegate Sub CanUnselectRowEventHandler(sender As Object, e As CanUnselectRowEventArgs)

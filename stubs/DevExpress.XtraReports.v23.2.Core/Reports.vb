@@ -79,6 +79,3 @@ Namespace DevExpress.XtraReports.Parameters
         Inherits System.Collections.ObjectModel.Collection(Of Parameter)
     End Class
 End Namespace
-
-Namespace DevExpress.XtraReports.UserDesigner
-End Namespace

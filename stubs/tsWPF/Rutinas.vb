@@ -6,18 +6,11 @@ Namespace tsWPF
     Public Module Rutinas
 
         ''' <summary>
-        ''' Value of the tag Tag in Texto, whose entries are "TAG=value" joined by Separador. The tag
-        ''' name is matched ignoring case; an absent tag or an empty Texto gives "".
+        ''' Value of the tag Tag in Texto, whose entries are "TAG=value" joined by Separador (read
+        ''' as tsl5 reads the menu's tags).
         ''' </summary>
         Public Function Ttagi(Texto As String, Tag As String, Optional Separador As String = "|") As String
-            If String.IsNullOrEmpty(Texto) OrElse String.IsNullOrEmpty(Tag) Then Return ""
-            For Each Entrada In Texto.Split(New String() {Separador}, StringSplitOptions.None)
-                Dim i = Entrada.IndexOf("="c)
-                If i > 0 AndAlso String.Equals(Entrada.Substring(0, i).Trim, Tag, StringComparison.OrdinalIgnoreCase) Then
-                    Return Entrada.Substring(i + 1)
-                End If
-            Next
-            Return ""
+            Return tsl5.Utilidades.Ttagi(Texto, Tag, Separador)
         End Function
 
     End Module
