@@ -333,8 +333,8 @@ Namespace bdCOASVD
         Public Property ContenedorClaves As Byte()
         Public Property FechaCaducidad As Date
         Public Property FechaValidez As Date
-        Public Property Tipo As Integer
-        Public Property TipoContenido As String
+        Public Property Tipo As String
+        Public Property TipoContenido As Integer
         Public Property Titulo As String
     End Class
 
@@ -677,7 +677,7 @@ Namespace bdCOASVD
         Public Property Contenedor_CRL As Byte()
         Public Property Fecha_Creacion As Date
         Public Property Fecha_Proxima_Actualizacion As Date
-        Public Property Tipo_Contenido As String
+        Public Property Tipo_Contenido As Integer
         Public Property Titulo As String
     End Class
 

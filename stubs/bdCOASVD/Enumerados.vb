@@ -87,9 +87,12 @@ Namespace bdCOASVD
 
     ' Codes shared by several screens.
     Public Class Estados
+        ' The agenda's labels: 1 an appointment booked by a member, 2 time booked by the department's
+        ' staff, 3 a holiday.
         Public Enum TipoAgenda
-            Persona = 0
-            Departamento = 1
+            Cita_Colegiado = 1
+            Persona = 2
+            Dia_Festivo = 3
         End Enum
         ' ucCompulsa: 1 is collated against the original, any other value an exact copy of the archive.
         Public Enum TipoCompulsa

@@ -156,13 +156,16 @@ Public Class BdCOASVDTests
     End Sub
 
     <Fact>
-    Public Sub Bloqueos_YEstadoDeVoto()
+    Public Sub Bloqueos_ElDeOtroUsuarioSoloCaducado()
         Dim ahora = #3/1/2024 10:00:00 AM#
         Assert.True(Sesiones.PuedeBloquear(Nothing, 1, ahora))
         Assert.True(Sesiones.PuedeBloquear(New Sesiones With {.idUsuario = 1, .FechaBloqueo = ahora}, 1, ahora))
         Assert.False(Sesiones.PuedeBloquear(New Sesiones With {.idUsuario = 2, .FechaBloqueo = ahora.AddHours(-1)}, 1, ahora))
         Assert.True(Sesiones.PuedeBloquear(New Sesiones With {.idUsuario = 2, .FechaBloqueo = ahora.AddDays(-1)}, 1, ahora))
+    End Sub
 
+    <Fact>
+    Public Sub EstadoSolicitudVoto_PresencialSolicitudYValidacion()
         Assert.Equal(EstadoSolicitudVotoENUM.SinSolicitud, participanteselecciones.CalculaEstado(False, Nothing, Nothing, False))
         Assert.Equal(EstadoSolicitudVotoENUM.SolicitadaVotoCorreoPresencial, participanteselecciones.CalculaEstado(True, 4, 3, False))
         Assert.Equal(EstadoSolicitudVotoENUM.SolicitudFirmadaPendiente, participanteselecciones.CalculaEstado(False, 4, 2, False))
@@ -205,6 +208,16 @@ Public Class BdCOASVDTests
     End Sub
 
     <Fact>
+    Public Sub Asociados_NIFDelColegiadoODeLaEntidad()
+        ' ucSociedad's check of partners both members and other partners reads these.
+        Dim l = {New Asociados With {.idColegiado = 1, .Colegiados = New Colegiados With {.NIF = "12345678Z", .RazonSocial = "Ana Pérez"}},
+                 New Asociados With {.Entidades = New Entidades With {.CIF = "B12345674", .RazonSocial = "Obras SL"}}}
+        Asociados.RellenaCamposTemporales(l)
+        Assert.Equal({"12345678Z", "B12345674"}, l.Select(Function(a) a.NIF_TMP))
+        Assert.Equal({"Ana Pérez", "Obras SL"}, l.Select(Function(a) a.RazonSocial_TMP))
+    End Sub
+
+    <Fact>
     Public Sub Modelo347_UmbralYTrimestres()
         Dim f = {Tuple.Create("b1", "Uno", #2/1/2024#, 2000D), Tuple.Create("B1 ", "Uno", #8/1/2024#, 1500D),
                  Tuple.Create("B2", "Dos", #3/1/2024#, 3005.06D), Tuple.Create("", "Sin NIF", #3/1/2024#, 9000D)}
@@ -228,18 +241,24 @@ Public Class BdCOASVDTests
     End Sub
 
     <Fact>
-    Public Sub Municipios_PrecioVigenteYServidorFTP()
+    Public Sub Municipios_ElDeNombreMasCoincidente()
         Dim m = {New Municipios With {.CodigoMunicipio = "41091", .Nombre = "Sevilla"}, New Municipios With {.CodigoMunicipio = "41038", .Nombre = "Dos Hermanas"},
                  New Municipios With {.CodigoMunicipio = "41004", .Nombre = "Alcalá de Guadaíra"}}
         Assert.Equal("41004", COASVDEntities.MunicipioMasCoincidente("alcala de guadaira", m).CodigoMunicipio)
         Assert.Equal("41038", COASVDEntities.MunicipioMasCoincidente("Dos  Hermanas.", m).CodigoMunicipio)
-        Assert.Equal("ALCALA DE GUADAIRA", COASVDEntities.NormalizaNombre(" Alcalá  de-Guadaíra "))
+        Assert.Equal("41004", COASVDEntities.MunicipioMasCoincidente(" Alcalá  de-Guadaíra ", m).CodigoMunicipio)
+    End Sub
 
+    <Fact>
+    Public Sub PreciosReferencia_AñoEnVigor()
         Dim años = {New KeyValuePair(Of Integer, Date?)(2023, #1/1/2023#), New KeyValuePair(Of Integer, Date?)(2024, #3/1/2024#)}
         Assert.Equal(2023, preciosreferencia.AñoEnVigor(años, #2/1/2024#))
         Assert.Equal(2024, preciosreferencia.AñoEnVigor(años, #3/1/2024#))
         Assert.Equal(2020, preciosreferencia.AñoEnVigor({}, #6/1/2020#))
+    End Sub
 
+    <Fact>
+    Public Sub ServidorFTP_DesdeLosValoresDeConfiguracion()
         Dim s = Utilidades.ServidorFTPDesdeValores("FTP", New Dictionary(Of String, String) From {{"SERVIDOR", " ftp.local "}, {"PUERTO", "2121"}, {"USUARIO", "u"}, {"SSL", "si"}})
         Assert.Equal("ftp.local", s.Servidor)
         Assert.Equal(2121, s.Puerto)

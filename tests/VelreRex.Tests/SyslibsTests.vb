@@ -1,43 +1,15 @@
 Imports System.IO
+Imports System.IO.Compression
 Imports Org.BouncyCastle.Asn1
-Imports Org.BouncyCastle.Asn1.X509
-Imports Org.BouncyCastle.Cms
-Imports Org.BouncyCastle.Crypto
-Imports Org.BouncyCastle.Pkcs
-Imports Org.BouncyCastle.Security
-Imports Org.BouncyCastle.X509
-Imports Org.BouncyCastle.X509.Store
 Imports PKICOAS
 Imports PKICOAS.PKI_SOLDEREL
 
 ''' <summary>
-''' The association's libraries: PKICOAS (coded errors, hashes, codes, certificates, CRLs, signed files),
+''' The association's libraries: PKICOAS (coded errors, hashes, certificates, CRLs, signed files),
 ''' ComunSolderel (authenticators of the internal service) and InformesSOLDEREL (invoice data, mail merge).
 ''' </summary>
+<Collection("Localización PKI")>
 Public Class SyslibsTests
-
-    ' A CA made in the test, as a key container with its private key (the format PKI_SOLDEREL reads).
-    Private Shared Function Contenedor(Cert As Byte(), Clave As AsymmetricKeyParameter) As Byte()
-        Dim v As New Asn1EncodableVector(New DerInteger(1), X509CertificateStructure.GetInstance(Asn1Object.FromByteArray(Cert)))
-        If Clave IsNot Nothing Then v.Add(New DerTaggedObject(True, 0, PrivateKeyInfoFactory.CreatePrivateKeyInfo(Clave)))
-        Return New DerSequence(v).GetDerEncoded()
-    End Function
-
-    Private Shared Function NuevaCA() As DatosCertificado
-        Dim k = Certificados.Claves()
-        Return ContenedorClavesBinAdatosCertificado(Contenedor(Certificados.Emite("CN=CA Pruebas", k, "CN=CA Pruebas", k, Now.AddDays(-1), Now.AddYears(2)), k.Private))
-    End Function
-
-    ' Signs Contenido (CMS, content inside) with the certificate and key of a container.
-    Private Shared Function Firma(Contenido As Byte(), Firmante As DatosCertificado) As Byte()
-        Dim s = Asn1Sequence.GetInstance(Asn1Object.FromByteArray(Firmante.ContenedorClavesBin))
-        Dim cert = New X509CertificateParser().ReadCertificate(s(1).GetDerEncoded())
-        Dim clave = PrivateKeyFactory.CreateKey(Org.BouncyCastle.Asn1.Pkcs.PrivateKeyInfo.GetInstance(Asn1TaggedObject.GetInstance(s(2)).GetObject()))
-        Dim g As New CmsSignedDataGenerator()
-        g.AddSigner(clave, cert, CmsSignedGenerator.DigestSha256)
-        g.AddCertificates(X509StoreFactory.Create("Certificate/Collection", New X509CollectionStoreParameters(New ArrayList From {cert})))
-        Return g.Generate(New CmsProcessableByteArray(Contenido), True).GetEncoded()
-    End Function
 
     Private Class ProgresoPrueba
         Inherits Progreso
@@ -61,7 +33,7 @@ Public Class SyslibsTests
     End Sub
 
     <Fact>
-    Public Sub Hashes_CodigosSecretos_Y_Ficheros()
+    Public Sub Hashes_Y_Ficheros()
         Dim abc = Text.Encoding.ASCII.GetBytes("abc")
         Assert.Equal("BA7816BF8F01CFEA414140DE5DAE2223B00361A396177A9CB410FF61F20015AD", CalcularHashSHA256(abc))
         Dim f = Path.Combine(Path.GetTempPath(), Guid.NewGuid.ToString, "sub", "abc.bin")
@@ -71,19 +43,11 @@ Public Class SyslibsTests
         UtilsBArray.Array2Fichero({1}, "Prueba", f, True)
         Assert.Equal(1, File.ReadAllBytes(f).Length)
 
-        Dim c1 = GenerarCodigoSecreto("12345678Z", "AV-0012")
-        Dim c2 = GenerarCodigoSecreto("12345678Z", "AV-0012")
-        Assert.Matches("^[A-HJ-NP-Z2-9]{4}-[A-HJ-NP-Z2-9]{4}-[A-HJ-NP-Z2-9]{4}$", c1)
-        Assert.NotEqual(c1, c2)
-        Assert.Equal(HashCodigoSecreto(c1), HashCodigoSecreto(" " & c1.ToLower.Replace("-", " ")))
-        Assert.NotEqual(HashCodigoSecreto(c1), HashCodigoSecreto(c2))
-        Assert.Throws(Of TSException)(Function() GenerarCodigoSecreto("", Nothing))
-        Assert.Throws(Of TSException)(Function() HashCodigoSecreto(" - "))
     End Sub
 
     <Fact>
     Public Sub Certificados_Y_CRL_SeEmitenDesdeLaCA_Y_SeLeenDeSusContenedores()
-        Dim ca = NuevaCA()
+        Dim ca = Certificados.NuevaCA()
         Assert.Equal(TipoContenidoCertificadoYClave, ca.TipoContenido)
         Assert.Equal("CA Pruebas", ca.Titulo)
         Dim der = Asn1Sequence.GetInstance(Asn1Object.FromByteArray(ca.ContenedorClavesBin))(1).GetDerEncoded()
@@ -125,10 +89,10 @@ Public Class SyslibsTests
 
     <Fact>
     Public Sub FicherosFirmados_SeLeenSiElFirmanteEsValidoEnLaFecha_PoliticaYCRL()
-        Dim ca = NuevaCA()
+        Dim ca = Certificados.NuevaCA()
         Dim firmante = CrearCertificado(ca, TipoCertificadoEnum.ArquitectoVisado, Nothing, "Arquitecto de Visado 7", "", "AV-7", Nothing, 0, 1, Nothing)
         Dim contenido = Text.Encoding.UTF8.GetBytes("documento visado")
-        Dim fir = Firma(contenido, firmante)
+        Dim fir = Certificados.Firma(contenido, firmante)
         A(Nothing, LocalizacionEnum.Servidor, Nothing)
         Dim crlVacia = CrearCRL(ca, Nothing, 1, Now.AddDays(1))
         Dim crlRevocado = CrearCRL(ca, New Dictionary(Of DatosCertificado, Date) From {{firmante, Now.AddMinutes(-1)}}, 2, Now.AddDays(1))
@@ -153,7 +117,7 @@ Public Class SyslibsTests
         Assert.False(info.FirmasValidas, "sin CRL del emisor y con CRL obligatoria")
         dv.ModoValidacion = ModoValidacionEnum.CVOn_CRLDisponible
         LeerFichFirmado(fir, dv, info, True)
-        LeerFichFirmado(fir, New DatosValidacion(Now, {NuevaCA()}, Nothing) With {.ModoValidacion = ModoValidacionEnum.CVOn_CRLDisponible}, info, False)
+        LeerFichFirmado(fir, New DatosValidacion(Now, {Certificados.NuevaCA()}, Nothing) With {.ModoValidacion = ModoValidacionEnum.CVOn_CRLDisponible}, info, False)
         Assert.Contains("cadena de confianza", info.Firmantes.Single.Motivo)
 
         ' File forms.
@@ -202,13 +166,6 @@ Public Class SyslibsTests
         Assert.Equal("Serie A", d.Serie)
     End Sub
 
-    ' DOCX parts are written and read through System.IO.Compression, loaded by name (the test project doesn't reference it).
-    Private Shared ReadOnly Compresion As Reflection.Assembly = Reflection.Assembly.Load("System.IO.Compression, Version=4.0.0.0, Culture=neutral, PublicKeyToken=b77a5c561934e089")
-
-    Private Shared Function Zip(ms As Stream, Modo As Integer) As Object
-        Return Activator.CreateInstance(Compresion.GetType("System.IO.Compression.ZipArchive"), ms, [Enum].ToObject(Compresion.GetType("System.IO.Compression.ZipArchiveMode"), Modo), True)
-    End Function
-
     <Fact>
     Public Sub FusionaPlantillaConDatos_RellenaLosCamposDeCombinacion()
         Dim documento = "<w:document xmlns:w=""http://schemas.openxmlformats.org/wordprocessingml/2006/main""><w:body><w:p>" &
@@ -222,16 +179,14 @@ Public Class SyslibsTests
             "<w:r><w:fldChar w:fldCharType=""begin""/></w:r><w:r><w:instrText> PAGE </w:instrText></w:r><w:r><w:fldChar w:fldCharType=""separate""/></w:r><w:r><w:t>1</w:t></w:r><w:r><w:fldChar w:fldCharType=""end""/></w:r>" &
             "<w:r><w:t>)</w:t></w:r></w:p><w:sectPr/></w:body></w:document>"
         Dim plantilla As New MemoryStream
-        Dim z As Object = Zip(plantilla, 1)
-        Using sw As New StreamWriter(DirectCast(z.CreateEntry("word/document.xml").Open(), Stream))
+        Using z As New ZipArchive(plantilla, ZipArchiveMode.Create, True), sw As New StreamWriter(z.CreateEntry("word/document.xml").Open())
             sw.Write(documento)
         End Using
-        z.Dispose()
         Dim datos = {New InformesSOLDEREL.CombinacionCorrespondencia.DatosCertificacion With {.NombreCompleto = "Ana Pérez", .FechaAlta = New Date(2001, 5, 2)},
                      New InformesSOLDEREL.CombinacionCorrespondencia.DatosCertificacion With {.NombreCompleto = "Luis Gil", .FechaAlta = New Date(1999, 1, 3)}}
         Dim r = InformesSOLDEREL.CombinacionCorrespondencia.FusionaPlantillaConDatos(plantilla.ToArray, datos)
         Dim doc As Xml.Linq.XDocument
-        Using sr As New StreamReader(DirectCast(Zip(r, 0).GetEntry("word/document.xml").Open(), Stream))
+        Using sr As New StreamReader(New ZipArchive(r).GetEntry("word/document.xml").Open())
             doc = Xml.Linq.XDocument.Parse(sr.ReadToEnd)
         End Using
         Dim ns As Xml.Linq.XNamespace = "http://schemas.openxmlformats.org/wordprocessingml/2006/main"

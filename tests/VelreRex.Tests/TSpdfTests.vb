@@ -1,4 +1,5 @@
 Imports System.IO
+Imports System.IO.Compression
 Imports System.Text
 Imports ComponentAce.Compression.Archiver
 Imports Org.BouncyCastle.Cms
@@ -144,16 +145,14 @@ Public Class TSpdfTests
     Public Sub ExtraeDeZip_EscribeLaEntradaYAvisaDelAvance()
         Dim zipF = Path.GetTempFileName, destino = Path.GetTempFileName
         Dim contenido = Enumerable.Range(0, 200000).Select(Function(i) CByte(i Mod 251)).ToArray
-        ' ZipArchive late bound: the test project has no reference to System.IO.Compression.
-        Dim tipo = Type.GetType("System.IO.Compression.ZipArchive, System.IO.Compression, Version=4.0.0.0, Culture=neutral, PublicKeyToken=b77a5c561934e089", True)
-        Dim a As Object = Activator.CreateInstance(tipo, File.Create(zipF), [Enum].Parse(tipo.Assembly.GetType("System.IO.Compression.ZipArchiveMode"), "Create"))
-        Using s As Stream = a.CreateEntry("otro.txt").Open
-            s.WriteByte(1)
+        Using a As New ZipArchive(File.Create(zipF), ZipArchiveMode.Create)
+            Using s = a.CreateEntry("otro.txt").Open
+                s.WriteByte(1)
+            End Using
+            Using s = a.CreateEntry("dir/NRL_007.pdf").Open
+                s.Write(contenido, 0, contenido.Length)
+            End Using
         End Using
-        Using s As Stream = a.CreateEntry("dir/NRL_007.pdf").Open
-            s.Write(contenido, 0, contenido.Length)
-        End Using
-        a.Dispose()
         Dim d As BaseArchiver.OnOverallProgressDelegate = AddressOf Avance
         tsZIP.zip.ExtraeDeZip(zipF, "nrl_007.PDF", destino, d)
         Assert.Equal(contenido, File.ReadAllBytes(destino))

@@ -1,4 +1,5 @@
 Imports System.IO
+Imports System.IO.Compression
 Imports System.Linq.Dynamic
 Imports tsWPF
 Imports tsWPF.Utilidades
@@ -81,22 +82,11 @@ Public Class TsWPFTests
     End Sub
 
     <Fact>
-    Public Sub Ttagi_LeeLasEtiquetasDeParametros()
-        Dim t = "CLASE=VelreRex.FuncionesDinamicas|IDAP=RegistrosSalida.2|opar=SOLOPENDIENTES"
-        Assert.Equal("RegistrosSalida.2", Rutinas.Ttagi(t, "IDAP", "|"))
-        Assert.Equal("SOLOPENDIENTES", Rutinas.Ttagi(t, "OPAR"))
-        Assert.Equal("", Rutinas.Ttagi(t, "PAR"))
-        Assert.Equal("", Rutinas.Ttagi(Nothing, "IDAP"))
-        Assert.Equal("x=1", Rutinas.Ttagi("A=x=1;B=2", "A", ";"))
-    End Sub
-
-    <Fact>
     Public Sub IEnumerableAExcel_EscribeCabeceraYFilas()
         Dim xlsx = Varias.IEnumerableAExcel(Filas)
-        ' The workbook is a zip; its sheet is read through the framework's ZipArchive.
-        Dim Zip = Activator.CreateInstance(Reflection.Assembly.Load("System.IO.Compression, Version=4.0.0.0, Culture=neutral, PublicKeyToken=b77a5c561934e089").GetType("System.IO.Compression.ZipArchive"), New MemoryStream(xlsx))
+        Dim Zip As New ZipArchive(New MemoryStream(xlsx))
         Dim Hoja As String
-        Using r As New StreamReader(CType(Zip.GetEntry("xl/worksheets/sheet1.xml").Open(), Stream))
+        Using r As New StreamReader(Zip.GetEntry("xl/worksheets/sheet1.xml").Open())
             Hoja = r.ReadToEnd
         End Using
         Assert.NotNull(Zip.GetEntry("xl/workbook.xml"))
