@@ -98,15 +98,28 @@ Namespace bdCOASVD
     End Class
 
     Partial Public Class asientos
-        ' Gives a new entry the next number of its exercise (entries already numbered keep theirs).
+        ' Gives a new entry the next number of its diary (Tipo) in its exercise, written as the program writes
+        ' them: diary, ".", a 7-digit serial and "_" with the year's two digits ("03.2400001_24"); the serials
+        ' of a year start at its two digits times 100000 plus one. Entries already numbered keep theirs.
         Public Sub EstableceNumeroAsiento(bd As COASVDEntities)
-            If NumeroAsiento > 0 Then Return
-            Dim idEj = idEjercicio
-            Dim guardados = bd.asientos.Where(Function(x) x.idEjercicio = idEj).Select(Function(x) x.NumeroAsiento).DefaultIfEmpty(0).Max()
+            If Not String.IsNullOrEmpty(NumeroAsiento) Then Return
+            Dim idEj = idEjercicio, diario = Tipo
+            Dim guardados = bd.asientos.Where(Function(x) x.idEjercicio = idEj AndAlso x.Tipo = diario).Select(Function(x) x.NumeroAsiento).ToList()
             Dim pendientes = bd.ObjectStateManager.GetObjectStateEntries(EntityState.Added).Select(Function(x) TryCast(x.Entity, asientos)).
-                Where(Function(x) x IsNot Nothing AndAlso x IsNot Me AndAlso x.idEjercicio = idEj).Select(Function(x) x.NumeroAsiento)
-            NumeroAsiento = SiguienteNumero(pendientes.Concat({guardados}))
+                Where(Function(x) x IsNot Nothing AndAlso x IsNot Me AndAlso x.idEjercicio = idEj AndAlso x.Tipo = diario).Select(Function(x) x.NumeroAsiento)
+            Dim anno = Fecha.Year Mod 100
+            Dim serie = SiguienteNumero(guardados.Concat(pendientes).Select(AddressOf SerieAsiento).Concat({anno * 100000}))
+            NumeroAsiento = diario.ToString.PadLeft(2, "0"c) & "." & serie.ToString.PadLeft(7, "0"c) & "_" & anno.ToString
         End Sub
+
+        ' The serial of an entry number ("03.2400001_24" gives 2400001); 0 when it has none.
+        Private Shared Function SerieAsiento(Numero As String) As Integer
+            Dim n As Integer
+            If Numero Is Nothing Then Return 0
+            Dim i = Numero.IndexOf("."c), j = Numero.IndexOf("_"c)
+            If i < 0 OrElse j <= i OrElse Not Integer.TryParse(Numero.Substring(i + 1, j - i - 1), n) Then Return 0
+            Return n
+        End Function
 
         ' One more than the highest number given.
         Public Shared Function SiguienteNumero(Numeros As IEnumerable(Of Integer)) As Integer

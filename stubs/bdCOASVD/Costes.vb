@@ -69,8 +69,7 @@ Namespace bdCOASVD
                 d.CReal = CosteLinea(d)
                 bruto += d.CReal
             Next
-            Dim dto = If(cc.DtoReduccionReforma, 0D)
-            cc.CosteBruto = Math.Round(bruto * (1D - dto / 100D), 2)
+            cc.CosteBruto = Math.Round(bruto * (1D - cc.DtoReduccionReforma / 100D), 2)
             cc.Deduccion = 0D
             Dim doc = cc.Documentos
             If doc IsNot Nothing AndAlso doc.Trabajos IsNot Nothing Then

@@ -43,7 +43,7 @@ Namespace bdCOASVD
         <ForeignKey("idConciliacion")>
         Public Overridable Property conciliacionesbancarias As conciliacionesbancarias
         Public Property Conciliado As Boolean
-        Public Property ConciliadoEn As Boolean
+        Public Property ConciliadoEn As String
         <ForeignKey("idCuenta")>
         Public Overridable Property cuentas As cuentas
         Public Property Debe As Decimal
@@ -163,7 +163,7 @@ Namespace bdCOASVD
         <InverseProperty("asientos")>
         Public Overridable Property movimientoscaja As ICollection(Of movimientoscaja) = New HashSet(Of movimientoscaja)
         Public Property NombreFichero As String
-        Public Property NumeroAsiento As Integer
+        Public Property NumeroAsiento As String
         <InverseProperty("asientos")>
         Public Overridable Property talones As ICollection(Of talones) = New HashSet(Of talones)
         Public Property Tipo As Integer
@@ -233,7 +233,7 @@ Namespace bdCOASVD
         Public Overridable Property Colegiados As Colegiados
         Public Property Fecha As Date
         Public Property idColegiado As Nullable(Of Integer)
-        Public Property idTrabajo As Integer
+        Public Property idTrabajo As Nullable(Of Integer)
         <ForeignKey("CodigoMunicipio")>
         Public Overridable Property Municipios As Municipios
         <NotMapped>
@@ -289,7 +289,7 @@ Namespace bdCOASVD
         Public Overridable Property desglosedocumentos As ICollection(Of desglosedocumentos) = New HashSet(Of desglosedocumentos)
         <ForeignKey("idDocumento")>
         Public Overridable Property Documentos As Documentos
-        Public Property DtoReduccionReforma As Nullable(Of Decimal)
+        Public Property DtoReduccionReforma As Decimal
         Public Property GradoComplejidad As Nullable(Of Integer)
         Public Property GradoReforma As Nullable(Of Integer)
         Public Property GradoReformado As Nullable(Of Integer)
@@ -342,8 +342,8 @@ Namespace bdCOASVD
         <Key>
         Public Property idCita As Integer
         Public Property Asunto As String
-        Public Property CanceladoPorSOLDEREL As String
-        Public Property CitaTelefonica As String
+        Public Property CanceladoPorSOLDEREL As Boolean
+        Public Property CitaTelefonica As Boolean
         <ForeignKey("idColegiado")>
         Public Overridable Property Colegiados As Colegiados
         <ForeignKey("idDepartamento")>
@@ -490,7 +490,7 @@ Namespace bdCOASVD
         Public Property Provincia4 As String
         Public Property ProvinciaResidencia As String
         Public Property RazonSocial As String
-        Public Property Sexo As String
+        Public Property Sexo As Integer
         Public Property SKEY As String
         <InverseProperty("Colegiados")>
         Public Overridable Property suscripciones As ICollection(Of suscripciones) = New HashSet(Of suscripciones)
@@ -508,7 +508,7 @@ Namespace bdCOASVD
         Public Property Telefono2_Público As Boolean
         Public Property TelefonoMovil As String
         Public Property TelefonoMovil_Publico As Boolean
-        Public Property TipoPassword As String
+        Public Property TipoPassword As Integer
     End Class
 
     Partial Public Class compulsas
@@ -590,7 +590,7 @@ Namespace bdCOASVD
         Public Property ListaDocumentosExtendidos As String
         Public Property NombreNoColegiado As String
         Public Property OrganismoNoColegiado As String
-        Public Property Solucionado As String
+        Public Property Solucionado As Boolean
         Public Property Telefono1NoColegiado As String
         Public Property Telefono2NoColegiado As String
         Public Property textoconsulta As String
@@ -672,7 +672,7 @@ Namespace bdCOASVD
         <Key, Column(Order:=0)>
         Public Property CERT_ID As String
         <Key, Column(Order:=1)>
-        Public Property Numero_CRL As Integer
+        Public Property Numero_CRL As Long
         Public Property Codigo As String
         Public Property Contenedor_CRL As Byte()
         Public Property Fecha_Creacion As Date
@@ -885,7 +885,7 @@ Namespace bdCOASVD
         Public Overridable Property Correos As Correos
         <ForeignKey("idDepartamento")>
         Public Overridable Property Departamentos As Departamentos
-        Public Property EnviarACorreoDirecto As String
+        Public Property EnviarACorreoDirecto As Boolean
         Public Property FechaVistoDepartamento As Nullable(Of Date)
         Public Property idCorreo As Nullable(Of Integer)
         Public Property idDepartamento As Nullable(Of Integer)
@@ -902,7 +902,7 @@ Namespace bdCOASVD
         Public Property idDestinatario As Integer
         <ForeignKey("idDepartamento")>
         Public Overridable Property Departamentos As Departamentos
-        Public Property EnviarACorreoDirecto As String
+        Public Property EnviarACorreoDirecto As Boolean
         Public Property idComunicante As Integer
         Public Property idDepartamento As Nullable(Of Integer)
         Public Property idPersona As Nullable(Of Integer)
@@ -1107,7 +1107,7 @@ Namespace bdCOASVD
         Public Property EsAgenda As Boolean
         Public Property EsNoticia As Boolean
         Public Property Fecha1 As Nullable(Of Date)
-        Public Property Fecha2 As Date
+        Public Property Fecha2 As Nullable(Of Date)
         <ForeignKey("idGrupoEnumeracion")>
         Public Overridable Property GruposEnumeraciones As GruposEnumeraciones
         Public Property idGrupoEnumeracion As Nullable(Of Integer)
@@ -1181,7 +1181,7 @@ Namespace bdCOASVD
         Public Property FechaFin As Nullable(Of Date)
         Public Property idColegiado As Integer
         Public Property idSubtipo As Nullable(Of Integer)
-        Public Property idTipo As Integer
+        Public Property idTipo As Nullable(Of Integer)
     End Class
 
     Partial Public Class extractosbancarios
@@ -1214,7 +1214,7 @@ Namespace bdCOASVD
         <ForeignKey("idDocumento")>
         Public Overridable Property Documentos As Documentos
         Public Property Domicilio As String
-        Public Property EstadoVerifactu As Boolean
+        Public Property EstadoVerifactu As Integer
         <InverseProperty("facturasemitidas2")>
         Public Overridable Property facturasemitidas1 As ICollection(Of facturasemitidas) = New HashSet(Of facturasemitidas)
         <ForeignKey("idFacturaRectificativa")>
@@ -1231,7 +1231,7 @@ Namespace bdCOASVD
         Public Property idSerie As Nullable(Of Integer)
         Public Property idSerieFactura As Integer
         Public Property idTipo As Integer
-        Public Property idTipoDomicilio As Integer
+        Public Property idTipoDomicilio As Nullable(Of Integer)
         Public Property ImporteIVA1 As Decimal
         Public Property ImporteIVA2 As Decimal
         Public Property ImporteIVA3 As Decimal
@@ -1244,7 +1244,7 @@ Namespace bdCOASVD
         Public Overridable Property pagostelematicos As pagostelematicos
         Public Property Poblacion As String
         Public Property PorcentajeIRPF As Decimal
-        Public Property PorcentajeIVA1 As Decimal
+        Public Property PorcentajeIVA1 As Nullable(Of Decimal)
         Public Property PorcentajeIVA2 As Decimal
         Public Property PorcentajeIVA3 As Decimal
         Public Property Provincia As String
@@ -1287,7 +1287,7 @@ Namespace bdCOASVD
         Public Property idUsuarioListoParaFirma As Integer
         Public Property idUsuarioVBAdministrativo As Nullable(Of Integer)
         Public Property IRPF As Decimal
-        Public Property NumeroFactura As Integer
+        Public Property NumeroFactura As String
         Public Property Poblacion As String
         Public Property PorcentajeIRPF As Decimal
         <ForeignKey("idProveedor")>
@@ -1364,7 +1364,7 @@ Namespace bdCOASVD
         Public Property Configuracion As Byte()
         Public Property Descripcion As String
         Public Property idUsuario As Nullable(Of Integer)
-        Public Property Tipo As Integer
+        Public Property Tipo As String
     End Class
 
     Partial Public Class Fiestas
@@ -1390,7 +1390,7 @@ Namespace bdCOASVD
         <ForeignKey("idPersona")>
         Public Overridable Property Personas As Personas
         <NotMapped>
-        Public Property SeleccionadoTMP As String
+        Public Property SeleccionadoTMP As Boolean
     End Class
 
     Partial Public Class gestionesdocumentos
@@ -1506,8 +1506,8 @@ Namespace bdCOASVD
         Public Overridable Property datosperitos As ICollection(Of datosperitos) = New HashSet(Of datosperitos)
         Public Property DescripcionTipo As String
         Public Property FechaCreacion As Date
-        Public Property FinPlazoInscripcion As String
-        Public Property InicioPlazoInscripcion As String
+        Public Property FinPlazoInscripcion As Date
+        Public Property InicioPlazoInscripcion As Date
         Public Property Tipo As Integer
     End Class
 
@@ -1520,8 +1520,8 @@ Namespace bdCOASVD
         Public Property ApellidosArquitecto4 As String
         Public Property ApellidosArquitecto5 As String
         Public Property ApellidosArquitecto6 As String
-        Public Property FechaSalidaDeDocumentos As Date
-        Public Property FechaVisado As Date
+        Public Property FechaSalidaDeDocumentos As Nullable(Of Date)
+        Public Property FechaVisado As Nullable(Of Date)
         Public Property NCLI As String
         Public Property NombreArquitecto1 As String
         Public Property NombreArquitecto2 As String
@@ -1588,7 +1588,7 @@ Namespace bdCOASVD
         <ForeignKey("idConciliacion")>
         Public Overridable Property conciliacionesbancarias As conciliacionesbancarias
         Public Property Conciliado As Boolean
-        Public Property ConciliadoEn As Boolean
+        Public Property ConciliadoEn As String
         <ForeignKey("idExtracto")>
         Public Overridable Property extractosbancarios As extractosbancarios
         Public Property FechaOperacion As Date
@@ -1698,7 +1698,7 @@ Namespace bdCOASVD
         Public Property SolicitaRecogidaDocumentacionPresencial As Boolean
         <ForeignKey("idSolicitudElectronica")>
         Public Overridable Property solicitudesvotosporcorreo As solicitudesvotosporcorreo
-        Public Property SolicitudVotoPorCorreoCorrecta As String
+        Public Property SolicitudVotoPorCorreoCorrecta As Boolean
         Public Property SolicitudVotoPresencial As Boolean
         Public Property VerificacionDigitalForzada As Boolean
     End Class
@@ -1741,9 +1741,9 @@ Namespace bdCOASVD
         Public Property Nombre As String
         <InverseProperty("Personas")>
         Public Overridable Property PersonasDepartamento As ICollection(Of PersonasDepartamento) = New HashSet(Of PersonasDepartamento)
-        Public Property ReceptorHabitualRegistroEntrada As String
+        Public Property ReceptorHabitualRegistroEntrada As Boolean
         Public Property ReceptorRegistro As Boolean
-        Public Property ReceptorRegistroEntrada As String
+        Public Property ReceptorRegistroEntrada As Boolean
         <ForeignKey("idUsuario")>
         Public Overridable Property usuarios As usuarios
         <NotMapped>
@@ -1861,11 +1861,11 @@ Namespace bdCOASVD
     Partial Public Class publicaciones
         <Key>
         Public Property idPublicacion As Integer
-        Public Property Altura As String
+        Public Property Altura As Integer
         <InverseProperty("publicaciones")>
         Public Overridable Property categoriaspublicaciones As ICollection(Of categoriaspublicaciones) = New HashSet(Of categoriaspublicaciones)
         Public Property Codigo As String
-        Public Property ContieneHijos As String
+        Public Property ContieneHijos As Boolean
         Public Property Descripcion As String
         Public Property EsPrivada As Boolean
         Public Property Fecha As Date
@@ -1877,7 +1877,7 @@ Namespace bdCOASVD
         Public Overridable Property FicheroImagen As Ficheros
         <ForeignKey("idFichero")>
         Public Overridable Property Ficheros As Ficheros
-        Public Property FormaOrdenacion As String
+        Public Property FormaOrdenacion As Integer
         Public Property idFichero As Nullable(Of Integer)
         Public Property idFicheroHTML As Nullable(Of Integer)
         Public Property idFicheroImagen As Nullable(Of Integer)
@@ -1886,7 +1886,7 @@ Namespace bdCOASVD
         Public Property idUsuario As Integer
         Public Property NombreFichero As String
         Public Property Orden As Integer
-        Public Property PosicionTitulo As String
+        Public Property PosicionTitulo As Integer
         Public Property Prioridad As Integer
         <InverseProperty("publicaciones2")>
         Public Overridable Property publicaciones1 As ICollection(Of publicaciones) = New HashSet(Of publicaciones)
@@ -1894,7 +1894,7 @@ Namespace bdCOASVD
         Public Overridable Property publicaciones2 As publicaciones
         <NotMapped>
         Public Property RutaCompletaFicheroExternoTMP As String
-        Public Property Tamano As String
+        Public Property Tamano As Integer
         Public Property Tipo As Integer
         Public Property Titulo As String
         Public Property urlExterna As String
@@ -1945,12 +1945,12 @@ Namespace bdCOASVD
         Public Property idUsuarioRegistro As Integer
         Public Property ipUsuarioModificador As String
         Public Property NumeroRegistro As String
-        Public Property PosicionSello As String
-        Public Property RecibidoPorVentanillaUnica As String
+        Public Property PosicionSello As Integer
+        Public Property RecibidoPorVentanillaUnica As Boolean
         Public Property SHA256FicheroPendienteFirma As String
         Public Property SHA256RegistroAnterior As String
         Public Property Solicita As String
-        Public Property SolicitaCopiaRegistrada As String
+        Public Property SolicitaCopiaRegistrada As Boolean
         Public Property Telefono As String
         Public Property Tipo As Nullable(Of Integer)
         <ForeignKey("idTramite")>
@@ -1976,7 +1976,7 @@ Namespace bdCOASVD
         Public Property FechaAnulacion As Nullable(Of Date)
         Public Property FechaCreacion As Date
         Public Property FechaDocumento As Date
-        Public Property FechaError As Date
+        Public Property FechaError As Nullable(Of Date)
         Public Property FechaPreparacion As Nullable(Of Date)
         Public Property FechaRegistro As Nullable(Of Date)
         Public Property FechaUltimaModificacion As Date
@@ -2032,7 +2032,7 @@ Namespace bdCOASVD
         Public Property idPeticionVerifactu As Nullable(Of Integer)
         Public Property idRegistroCorreccion As Nullable(Of Integer)
         Public Property idRespuestaVerifactu As Nullable(Of Integer)
-        Public Property Operacion As String
+        Public Property Operacion As Integer
         <ForeignKey("idPeticionVerifactu")>
         Public Overridable Property peticionesverifactu As peticionesverifactu
     End Class
@@ -2044,10 +2044,10 @@ Namespace bdCOASVD
         Public Property Codigo As String
         Public Property Descripcion As String
         Public Property EsPrefactura As Boolean
-        Public Property ExportarAHP As String
+        Public Property ExportarAHP As Boolean
         Public Property FechaBaja As Nullable(Of Date)
         Public Property idSerieRectificativa As Nullable(Of Integer)
-        Public Property NumeroCuentaContable As Integer
+        Public Property NumeroCuentaContable As String
         Public Property NumeroInicial As Integer
         Public Property Prefijo As String
         Public Property Separador As String
@@ -2094,7 +2094,7 @@ Namespace bdCOASVD
         <InverseProperty("Sociedades")>
         Public Overridable Property Asociados As ICollection(Of Asociados) = New HashSet(Of Asociados)
         Public Property avisossociedades As String
-        Public Property Baja As Boolean
+        Public Property Baja As Nullable(Of Boolean)
         Public Property CodigoPostal As String
         Public Property CodigoPostal1 As String
         Public Property CodigoPostal2 As String
@@ -2110,21 +2110,21 @@ Namespace bdCOASVD
         Public Property Email2 As String
         Public Property Email3 As String
         Public Property Email4 As String
-        Public Property FechaFinVigencia As Date
+        Public Property FechaFinVigencia As Nullable(Of Date)
         Public Property FechaInicioVigencia As Date
-        Public Property IBANCuota As Decimal
+        Public Property IBANCuota As String
         Public Property IBANOtro As String
         Public Property idCiaSeguro As Integer
-        Public Property idColegioResidencia As Integer
-        Public Property idTipoDireccion1 As Integer
-        Public Property idTipoDireccion2 As Integer
-        Public Property idTipoDireccion3 As Integer
-        Public Property idTipoDireccion4 As Integer
+        Public Property idColegioResidencia As Nullable(Of Integer)
+        Public Property idTipoDireccion1 As Nullable(Of Integer)
+        Public Property idTipoDireccion2 As Nullable(Of Integer)
+        Public Property idTipoDireccion3 As Nullable(Of Integer)
+        Public Property idTipoDireccion4 As Nullable(Of Integer)
         Public Property idTipoDomicilio As Nullable(Of Integer)
-        Public Property idTipoDomicilio1 As Integer
-        Public Property idTipoDomicilio2 As Integer
-        Public Property idTipoDomicilio3 As Integer
-        Public Property idTipoDomicilio4 As Integer
+        Public Property idTipoDomicilio1 As Nullable(Of Integer)
+        Public Property idTipoDomicilio2 As Nullable(Of Integer)
+        Public Property idTipoDomicilio3 As Nullable(Of Integer)
+        Public Property idTipoDomicilio4 As Nullable(Of Integer)
         Public Property Nacion1 As String
         Public Property Nacion2 As String
         Public Property Nacion3 As String
@@ -2175,7 +2175,7 @@ Namespace bdCOASVD
         Public Property Mensajes As String
         Public Property NombreFichero As String
         Public Property SHA256FicheroPDF As String
-        Public Property SolicitaRecogidaDocumentacionPresencial As String
+        Public Property SolicitaRecogidaDocumentacionPresencial As Boolean
         Public Property TextoOCSP As String
     End Class
 
@@ -2225,14 +2225,14 @@ Namespace bdCOASVD
     Partial Public Class tiposactuacionestramites
         <Key>
         Public Property idTipoActuacion As Integer
-        Public Property Aplicacion As String
+        Public Property Aplicacion As Integer
         Public Property Codigo As String
         Public Property CodigoDescripcion As String
         Public Property Descripcion As String
         Public Property estado As Nullable(Of Integer)
         <ForeignKey("idEstado")>
         Public Overridable Property estadostramites As estadostramites
-        Public Property EstadoTramite As Boolean
+        Public Property EstadoTramite As Integer
         Public Property idEstado As Nullable(Of Integer)
         Public Property idSituacion As Nullable(Of Integer)
         <InverseProperty("tiposactuacionestramites")>
@@ -2287,7 +2287,7 @@ Namespace bdCOASVD
         <Key>
         Public Property idTipoGestion As Integer
         Public Property Descripcion As String
-        Public Property GestionAutomatica As String
+        Public Property GestionAutomatica As Boolean
     End Class
 
     Partial Public Class tiposnotasvisado

@@ -321,7 +321,7 @@ Namespace bdCOASVD
             Dim l As New List(Of Clientes)
             l.AddRange(bd.Colegiados.Where(Function(x) x.FechaBaja Is Nothing).Select(Function(x) New With {x.idColegiado, x.NIF, x.RazonSocial, x.Domicilio, x.CodigoPostal, x.Poblacion, x.Provincia}).ToList().
                        Select(Function(x) New Clientes With {.id = x.idColegiado, .Tipo = TipoClienteENUM.Colegiado, .CIF = x.NIF, .RazonSocial = x.RazonSocial, .Domicilio = x.Domicilio, .CodigoPostal = x.CodigoPostal, .Poblacion = x.Poblacion, .Provincia = x.Provincia}))
-            l.AddRange(bd.Sociedades.Where(Function(x) Not x.Baja).Select(Function(x) New With {x.idSociedad, x.NIF, x.RazonSocial, x.Domicilio, x.CodigoPostal, x.Poblacion, x.Provincia}).ToList().
+            l.AddRange(bd.Sociedades.Where(Function(x) Not x.Baja.HasValue OrElse Not x.Baja.Value).Select(Function(x) New With {x.idSociedad, x.NIF, x.RazonSocial, x.Domicilio, x.CodigoPostal, x.Poblacion, x.Provincia}).ToList().
                        Select(Function(x) New Clientes With {.id = x.idSociedad, .Tipo = TipoClienteENUM.Sociedad, .CIF = x.NIF, .RazonSocial = x.RazonSocial, .Domicilio = x.Domicilio, .CodigoPostal = x.CodigoPostal, .Poblacion = x.Poblacion, .Provincia = x.Provincia}))
             l.AddRange(bd.Entidades.Select(Function(x) New With {x.idEntidad, x.CIF, x.RazonSocial, x.Domicilio, x.CodigoPostal, x.Poblacion, x.Provincia}).ToList().
                        Select(Function(x) New Clientes With {.id = x.idEntidad, .Tipo = TipoClienteENUM.Entidad, .CIF = x.CIF, .RazonSocial = x.RazonSocial, .Domicilio = x.Domicilio, .CodigoPostal = x.CodigoPostal, .Poblacion = x.Poblacion, .Provincia = x.Provincia}))

@@ -288,6 +288,8 @@ Namespace tsWPF
                 If docPanel Is Nothing Then docPanel = New DocumentPanel
                 docPanel.Caption = If(Caption, DescripcionRegistro)
                 docPanel.Content = ContenedorAplicacion
+                ' A menu entry's IDAP names the tab, so one screen type can stand in several tabs.
+                If Rutinas.Ttagi(OtrosParametros, "IDAP") <> "" Then docPanel.Tag = Rutinas.Ttagi(OtrosParametros, "IDAP")
                 AñadePestaña(Grupo, docPanel)
                 If Comun.dm IsNot Nothing Then AddHandler Comun.dm.DockItemClosing, AddressOf PestañaCerrando
                 If Not Inicia() Then Exit Sub
@@ -363,9 +365,11 @@ Namespace tsWPF
                 If Panel Is Excepto Then Continue For
                 Dim uc = AplicacionDe(Panel)
                 If String.Equals(CStr(Panel.Tag), IdAplicacion, StringComparison.OrdinalIgnoreCase) Then Return Panel
+                ' The type's name finds only a tab that no IDAP names.
                 If uc IsNot Nothing AndAlso (String.Equals(uc.idRegistroAplicacionActual, IdAplicacion, StringComparison.OrdinalIgnoreCase) OrElse
-                                             String.Equals(uc.GetType.FullName, IdAplicacion, StringComparison.OrdinalIgnoreCase) OrElse
-                                             String.Equals(uc.GetType.Name, IdAplicacion, StringComparison.OrdinalIgnoreCase)) Then Return Panel
+                                             Rutinas.Ttagi(uc.OtrosParametros, "IDAP") = "" AndAlso
+                                             (String.Equals(uc.GetType.FullName, IdAplicacion, StringComparison.OrdinalIgnoreCase) OrElse
+                                              String.Equals(uc.GetType.Name, IdAplicacion, StringComparison.OrdinalIgnoreCase))) Then Return Panel
             Next
             Return Nothing
         End Function
