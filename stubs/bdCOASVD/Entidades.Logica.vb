@@ -288,4 +288,17 @@ Namespace bdCOASVD
             End Get
         End Property
     End Class
+    Partial Public Class Consultas
+        ' The documents linked to the enquiry, as the document lists show them.
+        <NotMapped> Public ReadOnly Property ListaDocumentosExtendidos As List(Of DocumentosExtendidos)
+            Get
+                Return documentosconsultas.Select(Function(d) d.Documentos).Select(Function(x) New DocumentosExtendidos With {
+                    .idDocumento = x.idDocumento, .idTrabajo = x.idTrabajo, .NRL = x.NRL, .NumeroExpedienteDocumento = x.NumeroExpedienteDocumento,
+                    .Documento = x.Documento, .NumeroExpediente = x.Trabajos?.NumeroExpediente, .FechaEntrada = x.FechaEntrada, .idEstado = x.idEstado,
+                    .idEstadoActual = x.idEstadoActual, .EstadoSOLDEREL = x.estadoscolegio?.Descripcion, .idColegiado = x.Trabajos?.idColegiado,
+                    .ImportePagado = x.ImportePagado}).ToList()
+            End Get
+        End Property
+    End Class
+
 End Namespace

@@ -255,6 +255,9 @@ Namespace bdCOASVD
     Partial Public Class avisossociedades
         <Key>
         Public Property idAvisoSociedad As Integer
+        Public Property idSociedad As Integer
+        <ForeignKey("idSociedad")>
+        Public Overridable Property Sociedades As Sociedades
     End Class
 
     Partial Public Class cajas
@@ -577,25 +580,24 @@ Namespace bdCOASVD
         <Key>
         Public Property idConsulta As Integer
         <ForeignKey("idColegiado")>
-        Public Overridable Property Colegiados As Colegiados
+        Public Overridable Property colegiados As Colegiados
         <InverseProperty("Consultas")>
         Public Overridable Property documentosconsultas As ICollection(Of documentosconsultas) = New HashSet(Of documentosconsultas)
         Public Property emailNoColegiado As String
         Public Property FechaFin As Nullable(Of Date)
         Public Property FechaInicio As Date
         Public Property idColegiado As Nullable(Of Integer)
-        Public Property idDepartamento As Integer
-        Public Property idPersonaAsignada As Integer
+        Public Property iddepartamento As Integer
+        Public Property idpersonaasignada As Integer
         Public Property idUsuario As Nullable(Of Integer)
-        Public Property ListaDocumentosExtendidos As String
         Public Property NombreNoColegiado As String
         Public Property OrganismoNoColegiado As String
-        Public Property Solucionado As Boolean
+        Public Property solucionado As Boolean
         Public Property Telefono1NoColegiado As String
         Public Property Telefono2NoColegiado As String
         Public Property textoconsulta As String
         Public Property TextoSolucion As String
-        Public Property TipoConsulta As Integer
+        Public Property tipoconsulta As Integer
         Public Property urgente As Boolean
         <ForeignKey("idUsuario")>
         Public Overridable Property usuarios As usuarios
@@ -641,6 +643,9 @@ Namespace bdCOASVD
     Partial Public Class contactosmunicipios
         <Key>
         Public Property idContacto As Integer
+        Public Property CodigoMunicipio As String
+        <ForeignKey("CodigoMunicipio")>
+        Public Overridable Property Municipios As Municipios
     End Class
 
     Partial Public Class Correos
@@ -860,6 +865,9 @@ Namespace bdCOASVD
     Partial Public Class desglosetiposdocumentoscoas
         <Key>
         Public Property idDesglose As Integer
+        Public Property idTipoDocumentosSOLDEREL As Integer
+        <ForeignKey("idTipoDocumentosSOLDEREL")>
+        Public Overridable Property tiposdocumentosSOLDEREL As tiposdocumentosSOLDEREL
     End Class
 
     Partial Public Class destinatarioscomunicacioninterna
@@ -1145,14 +1153,20 @@ Namespace bdCOASVD
         Public Property Codigo As String
         Public Property CodigoDescripcion As String
         Public Property Descripcion As String
-        Public Property estadostramitessiguientes1 As Boolean
+        <InverseProperty("estadostramites")>
+        Public Overridable Property estadostramitessiguientes1 As ICollection(Of estadostramitessiguientes) = New HashSet(Of estadostramitessiguientes)
         <InverseProperty("estadostramites")>
         Public Overridable Property tiposactuacionestramites As ICollection(Of tiposactuacionestramites) = New HashSet(Of tiposactuacionestramites)
     End Class
 
+    ' The states that may follow a state (idEstadoSiguiente) in the licence procedures.
     Partial Public Class estadostramitessiguientes
-        <Key>
+        <Key, Column(Order:=0)>
+        Public Property idEstado As Integer
+        <Key, Column(Order:=1)>
         Public Property idEstadoSiguiente As Integer
+        <ForeignKey("idEstado")>
+        Public Overridable Property estadostramites As estadostramites
     End Class
 
     Partial Public Class excepcioneshorariosdepartamentos
@@ -1282,7 +1296,7 @@ Namespace bdCOASVD
         Public Property idAsiento As Nullable(Of Integer)
         Public Property idProveedor As Nullable(Of Integer)
         Public Property idTipo As Nullable(Of Integer)
-        Public Property idTipoDomicilio As Integer
+        Public Property IdTipoDomicilio As Integer
         Public Property idUsuario As Nullable(Of Integer)
         Public Property idUsuarioListoParaFirma As Integer
         Public Property idUsuarioVBAdministrativo As Nullable(Of Integer)
@@ -1619,7 +1633,8 @@ Namespace bdCOASVD
         <Key>
         Public Property CodigoMunicipio As String
         Public Property CodigoProvincia As String
-        Public Property contactosmunicipios As String
+        <InverseProperty("Municipios")>
+        Public Overridable Property contactosmunicipios As ICollection(Of contactosmunicipios) = New HashSet(Of contactosmunicipios)
         Public Property Nombre As String
         <ForeignKey("CodigoProvincia")>
         Public Overridable Property Provincias As Provincias
@@ -1818,7 +1833,7 @@ Namespace bdCOASVD
         <Key>
         Public Property idProceso As Integer
         Public Property Accion As String
-        Public Property Descripcion As String
+        Public Property descripcion As String
         <ForeignKey("idFichero")>
         Public Overridable Property Ficheros As Ficheros
         Public Property idFichero As Nullable(Of Integer)
@@ -2093,7 +2108,8 @@ Namespace bdCOASVD
         Public Property AltaProvisional As Nullable(Of Date)
         <InverseProperty("Sociedades")>
         Public Overridable Property Asociados As ICollection(Of Asociados) = New HashSet(Of Asociados)
-        Public Property avisossociedades As String
+        <InverseProperty("Sociedades")>
+        Public Overridable Property avisossociedades As ICollection(Of avisossociedades) = New HashSet(Of avisossociedades)
         Public Property Baja As Nullable(Of Boolean)
         Public Property CodigoPostal As String
         Public Property CodigoPostal1 As String
@@ -2194,7 +2210,8 @@ Namespace bdCOASVD
         <Key>
         Public Property idTabla As Integer
         Public Property Codigo As String
-        Public Property valorestablas As String
+        <InverseProperty("tablas")>
+        Public Overridable Property valorestablas As ICollection(Of valorestablas) = New HashSet(Of valorestablas)
     End Class
 
     Partial Public Class talones
@@ -2277,7 +2294,8 @@ Namespace bdCOASVD
         Public Property ClaseDocumento As Integer
         Public Property ClaseDocumentoSegunFase As Integer
         Public Property Descripcion As String
-        Public Property desglosetiposdocumentoscoas As String
+        <InverseProperty("tiposdocumentosSOLDEREL")>
+        Public Overridable Property desglosetiposdocumentoscoas As ICollection(Of desglosetiposdocumentoscoas) = New HashSet(Of desglosetiposdocumentoscoas)
         Public Property idFase As Nullable(Of Integer)
         Public Property Obsoleto As Boolean
         Public Property TipoSellado As Integer
@@ -2509,6 +2527,9 @@ Namespace bdCOASVD
     Partial Public Class valorestablas
         <Key>
         Public Property idValor As Integer
+        Public Property idTabla As Integer
+        <ForeignKey("idTabla")>
+        Public Overridable Property tablas As tablas
     End Class
 
     Partial Public Class vf_peticionesverifactureducidas
