@@ -1,6 +1,7 @@
 ' Working replacement of bdCOASVD's entity classes (POCO, mapped by EF 5's DbModelBuilder to the
 ' tables and views of the same name), written from their uses in VelreRex. Generated layout: one class
 ' per entity, its key, scalar columns, and navigation properties (Overridable for lazy loading).
+Imports System.Collections.ObjectModel
 Namespace bdCOASVD
 
     Partial Public Class acciones
@@ -136,7 +137,7 @@ Namespace bdCOASVD
         <Key>
         Public Property idAsamblea As Integer
         <InverseProperty("asambleas")>
-        Public Overridable Property delegacionesvotos As ICollection(Of delegacionesvotos) = New HashSet(Of delegacionesvotos)
+        Public Overridable Property delegacionesvotos As ICollection(Of delegacionesvotos) = New ObservableCollection(Of delegacionesvotos)
         Public Property Descripcion As String
         Public Property FechaAsamblea As Date
         Public Property FechaReferencia As Date
@@ -148,24 +149,24 @@ Namespace bdCOASVD
         <Key>
         Public Property idAsiento As Integer
         <InverseProperty("asientos")>
-        Public Overridable Property apuntes As ICollection(Of apuntes) = New HashSet(Of apuntes)
+        Public Overridable Property apuntes As ICollection(Of apuntes) = New ObservableCollection(Of apuntes)
         <ForeignKey("idEjercicio")>
         Public Overridable Property ejercicioscontables As ejercicioscontables
         <InverseProperty("asientos")>
-        Public Overridable Property facturasemitidas As ICollection(Of facturasemitidas) = New HashSet(Of facturasemitidas)
+        Public Overridable Property facturasemitidas As ICollection(Of facturasemitidas) = New ObservableCollection(Of facturasemitidas)
         <InverseProperty("asientos")>
-        Public Overridable Property FacturasRecibidas As ICollection(Of FacturasRecibidas) = New HashSet(Of FacturasRecibidas)
+        Public Overridable Property FacturasRecibidas As ICollection(Of FacturasRecibidas) = New ObservableCollection(Of FacturasRecibidas)
         Public Property Fecha As Date
         Public Property FechaIntroduccion As Date
         Public Property idEjercicio As Integer
         Public Property idUsuario As Integer
         Public Property Importe As Decimal
         <InverseProperty("asientos")>
-        Public Overridable Property movimientoscaja As ICollection(Of movimientoscaja) = New HashSet(Of movimientoscaja)
+        Public Overridable Property movimientoscaja As ICollection(Of movimientoscaja) = New ObservableCollection(Of movimientoscaja)
         Public Property NombreFichero As String
         Public Property NumeroAsiento As String
         <InverseProperty("asientos")>
-        Public Overridable Property talones As ICollection(Of talones) = New HashSet(Of talones)
+        Public Overridable Property talones As ICollection(Of talones) = New ObservableCollection(Of talones)
         Public Property Tipo As Integer
     End Class
 
@@ -173,7 +174,7 @@ Namespace bdCOASVD
         <Key>
         Public Property idAsientoModelo As Integer
         <InverseProperty("asientosmodelos")>
-        Public Overridable Property apuntesmodelo As ICollection(Of apuntesmodelo) = New HashSet(Of apuntesmodelo)
+        Public Overridable Property apuntesmodelo As ICollection(Of apuntesmodelo) = New ObservableCollection(Of apuntesmodelo)
     End Class
 
     Partial Public Class Asociados
@@ -264,7 +265,7 @@ Namespace bdCOASVD
         <Key>
         Public Property idCaja As Integer
         <InverseProperty("cajas")>
-        Public Overridable Property cajasautorizadas As ICollection(Of cajasautorizadas) = New HashSet(Of cajasautorizadas)
+        Public Overridable Property cajasautorizadas As ICollection(Of cajasautorizadas) = New ObservableCollection(Of cajasautorizadas)
         Public Property CuentaContable As String
         Public Property Descripcion As String
         Public Property IBAN As String
@@ -289,7 +290,7 @@ Namespace bdCOASVD
         Public Property Deduccion As Decimal
         Public Property Descripcion As String
         <InverseProperty("calculoscostesvisado")>
-        Public Overridable Property desglosedocumentos As ICollection(Of desglosedocumentos) = New HashSet(Of desglosedocumentos)
+        Public Overridable Property desglosedocumentos As ICollection(Of desglosedocumentos) = New ObservableCollection(Of desglosedocumentos)
         <ForeignKey("idDocumento")>
         Public Overridable Property Documentos As Documentos
         Public Property DtoReduccionReforma As Decimal
@@ -318,7 +319,7 @@ Namespace bdCOASVD
         Public Property idCelda As Integer
         Public Property Columna As String
         <InverseProperty("celdasinformescontables")>
-        Public Overridable Property cuentasceldasinformescontables As ICollection(Of cuentasceldasinformescontables) = New HashSet(Of cuentasceldasinformescontables)
+        Public Overridable Property cuentasceldasinformescontables As ICollection(Of cuentasceldasinformescontables) = New ObservableCollection(Of cuentasceldasinformescontables)
         Public Property Fila As String
         Public Property Hoja As String
         Public Property idInforme As Nullable(Of Integer)
@@ -401,7 +402,7 @@ Namespace bdCOASVD
         Public Property [Alias] As String
         Public Property Apellidos As String
         <InverseProperty("Colegiados")>
-        Public Overridable Property avisoscolegiados As ICollection(Of avisoscolegiados) = New HashSet(Of avisoscolegiados)
+        Public Overridable Property avisoscolegiados As ICollection(Of avisoscolegiados) = New ObservableCollection(Of avisoscolegiados)
         Public Property ClaveServidorFTP As String
         Public Property CodigoPaisCSCAE As String
         Public Property CodigoPostal As String
@@ -411,7 +412,7 @@ Namespace bdCOASVD
         Public Property CodigoPostal4 As String
         Public Property CodigoProvinciaResidencia As String
         <InverseProperty("Colegiados")>
-        Public Overridable Property datosperitos As ICollection(Of datosperitos) = New HashSet(Of datosperitos)
+        Public Overridable Property datosperitos As ICollection(Of datosperitos) = New ObservableCollection(Of datosperitos)
         Public Property DirectorioFTP As String
         Public Property Domicilio As String
         Public Property Domicilio1 As String
@@ -432,7 +433,7 @@ Namespace bdCOASVD
         Public Overridable Property Enumeraciones9 As Enumeraciones
         Public Property EsFuncionario As Boolean
         <InverseProperty("Colegiados")>
-        Public Overridable Property expedientescolegiados As ICollection(Of expedientescolegiados) = New HashSet(Of expedientescolegiados)
+        Public Overridable Property expedientescolegiados As ICollection(Of expedientescolegiados) = New ObservableCollection(Of expedientescolegiados)
         Public Property FechaAltaDefinitiva As Nullable(Of Date)
         Public Property FechaAltaProvisional As Date
         Public Property FechaAltaSeguro As Date
@@ -496,7 +497,7 @@ Namespace bdCOASVD
         Public Property Sexo As Integer
         Public Property SKEY As String
         <InverseProperty("Colegiados")>
-        Public Overridable Property suscripciones As ICollection(Of suscripciones) = New HashSet(Of suscripciones)
+        Public Overridable Property suscripciones As ICollection(Of suscripciones) = New ObservableCollection(Of suscripciones)
         Public Property Telefono1 As String
         Public Property Telefono11 As String
         Public Property Telefono12 As String
@@ -533,10 +534,10 @@ Namespace bdCOASVD
         <Key>
         Public Property idComunicacion As Integer
         <InverseProperty("comunicacionesinternas")>
-        Public Overridable Property archivosadjuntosci As ICollection(Of archivosadjuntosci) = New HashSet(Of archivosadjuntosci)
+        Public Overridable Property archivosadjuntosci As ICollection(Of archivosadjuntosci) = New ObservableCollection(Of archivosadjuntosci)
         Public Property Asunto As String
         <InverseProperty("comunicacionesinternas")>
-        Public Overridable Property destinatarioscomunicacioninterna As ICollection(Of destinatarioscomunicacioninterna) = New HashSet(Of destinatarioscomunicacioninterna)
+        Public Overridable Property destinatarioscomunicacioninterna As ICollection(Of destinatarioscomunicacioninterna) = New ObservableCollection(Of destinatarioscomunicacioninterna)
         Public Property Fecha As Date
         Public Property idPersonaOrigen As Integer
         Public Property idTramite As Nullable(Of Integer)
@@ -582,7 +583,7 @@ Namespace bdCOASVD
         <ForeignKey("idColegiado")>
         Public Overridable Property colegiados As Colegiados
         <InverseProperty("Consultas")>
-        Public Overridable Property documentosconsultas As ICollection(Of documentosconsultas) = New HashSet(Of documentosconsultas)
+        Public Overridable Property documentosconsultas As ICollection(Of documentosconsultas) = New ObservableCollection(Of documentosconsultas)
         Public Property emailNoColegiado As String
         Public Property FechaFin As Nullable(Of Date)
         Public Property FechaInicio As Date
@@ -690,7 +691,7 @@ Namespace bdCOASVD
         <Key>
         Public Property idCuenta As Integer
         <InverseProperty("cuentas")>
-        Public Overridable Property apuntes As ICollection(Of apuntes) = New HashSet(Of apuntes)
+        Public Overridable Property apuntes As ICollection(Of apuntes) = New ObservableCollection(Of apuntes)
         Public Property DebeAbril As Decimal
         Public Property DebeAgosto As Decimal
         Public Property DebeDiciembre As Decimal
@@ -781,7 +782,7 @@ Namespace bdCOASVD
         <ForeignKey("idColegiado")>
         Public Overridable Property Colegiados As Colegiados
         <InverseProperty("datosperitos")>
-        Public Overridable Property datospartidosjudiciales As ICollection(Of datospartidosjudiciales) = New HashSet(Of datospartidosjudiciales)
+        Public Overridable Property datospartidosjudiciales As ICollection(Of datospartidosjudiciales) = New ObservableCollection(Of datospartidosjudiciales)
         Public Property FechaInscripcion As Date
         Public Property idColegiado As Integer
         Public Property idInscripcion As Integer
@@ -828,11 +829,11 @@ Namespace bdCOASVD
         <Key>
         Public Property idDepartamento As Integer
         <InverseProperty("Departamentos")>
-        Public Overridable Property citasprevias As ICollection(Of citasprevias) = New HashSet(Of citasprevias)
+        Public Overridable Property citasprevias As ICollection(Of citasprevias) = New ObservableCollection(Of citasprevias)
         Public Property Codigo As String
         Public Property email As String
         <InverseProperty("Departamentos")>
-        Public Overridable Property excepcioneshorariosdepartamentos As ICollection(Of excepcioneshorariosdepartamentos) = New HashSet(Of excepcioneshorariosdepartamentos)
+        Public Overridable Property excepcioneshorariosdepartamentos As ICollection(Of excepcioneshorariosdepartamentos) = New ObservableCollection(Of excepcioneshorariosdepartamentos)
         Public Property HoraFinCitas As Nullable(Of Date)
         Public Property HoraInicioCitas As Nullable(Of Date)
         Public Property idDepartamentoPadre As Nullable(Of Integer)
@@ -859,7 +860,7 @@ Namespace bdCOASVD
         <ForeignKey("idTipoDocumento")>
         Public Overridable Property TiposDocumentos As TiposDocumentos
         <InverseProperty("desglosedocumentos")>
-        Public Overridable Property usosdesglosedocumentos As ICollection(Of usosdesglosedocumentos) = New HashSet(Of usosdesglosedocumentos)
+        Public Overridable Property usosdesglosedocumentos As ICollection(Of usosdesglosedocumentos) = New ObservableCollection(Of usosdesglosedocumentos)
     End Class
 
     Partial Public Class desglosetiposdocumentoscoas
@@ -982,27 +983,27 @@ Namespace bdCOASVD
         <Key>
         Public Property idDocumento As Integer
         <InverseProperty("Documentos")>
-        Public Overridable Property ArqInter As ICollection(Of ArqInter) = New HashSet(Of ArqInter)
+        Public Overridable Property ArqInter As ICollection(Of ArqInter) = New ObservableCollection(Of ArqInter)
         <InverseProperty("Documentos")>
-        Public Overridable Property calculoscostesvisado As ICollection(Of calculoscostesvisado) = New HashSet(Of calculoscostesvisado)
+        Public Overridable Property calculoscostesvisado As ICollection(Of calculoscostesvisado) = New ObservableCollection(Of calculoscostesvisado)
         <InverseProperty("Documentos")>
-        Public Overridable Property Colaboradores As ICollection(Of Colaboradores) = New HashSet(Of Colaboradores)
+        Public Overridable Property Colaboradores As ICollection(Of Colaboradores) = New ObservableCollection(Of Colaboradores)
         Public Property Documento As String
         <ForeignKey("idEstadoActual")>
         Public Overridable Property estadoscolegio As estadoscolegio
         <InverseProperty("Documentos")>
-        Public Overridable Property facturasemitidas As ICollection(Of facturasemitidas) = New HashSet(Of facturasemitidas)
+        Public Overridable Property facturasemitidas As ICollection(Of facturasemitidas) = New ObservableCollection(Of facturasemitidas)
         Public Property FechaCreacion As Date
         Public Property FechaEntrada As Nullable(Of Date)
         Public Property FechaTramitacionGUMA As Nullable(Of Date)
         <InverseProperty("Documentos")>
-        Public Overridable Property FicherosColegiados As ICollection(Of FicherosColegiados) = New HashSet(Of FicherosColegiados)
+        Public Overridable Property FicherosColegiados As ICollection(Of FicherosColegiados) = New ObservableCollection(Of FicherosColegiados)
         <InverseProperty("Documentos")>
-        Public Overridable Property FicherosColegio As ICollection(Of FicherosColegio) = New HashSet(Of FicherosColegio)
+        Public Overridable Property FicherosColegio As ICollection(Of FicherosColegio) = New ObservableCollection(Of FicherosColegio)
         <InverseProperty("Documentos")>
-        Public Overridable Property gestionesdocumentos As ICollection(Of gestionesdocumentos) = New HashSet(Of gestionesdocumentos)
+        Public Overridable Property gestionesdocumentos As ICollection(Of gestionesdocumentos) = New ObservableCollection(Of gestionesdocumentos)
         <InverseProperty("Documentos")>
-        Public Overridable Property historicosestados As ICollection(Of historicosestados) = New HashSet(Of historicosestados)
+        Public Overridable Property historicosestados As ICollection(Of historicosestados) = New ObservableCollection(Of historicosestados)
         Public Property idDocumentoRef1 As Nullable(Of Integer)
         Public Property idDocumentoRef2 As Nullable(Of Integer)
         Public Property idEstado As Integer
@@ -1012,15 +1013,15 @@ Namespace bdCOASVD
         Public Property idTrabajo As Integer
         Public Property ImportePagado As Nullable(Of Decimal)
         <InverseProperty("Documentos")>
-        Public Overridable Property minutas As ICollection(Of minutas) = New HashSet(Of minutas)
+        Public Overridable Property minutas As ICollection(Of minutas) = New ObservableCollection(Of minutas)
         <InverseProperty("Documentos")>
-        Public Overridable Property notasvisado As ICollection(Of notasvisado) = New HashSet(Of notasvisado)
+        Public Overridable Property notasvisado As ICollection(Of notasvisado) = New ObservableCollection(Of notasvisado)
         Public Property NRL As String
         Public Property NumeroExpedienteDocumento As String
         <InverseProperty("Documentos")>
-        Public Overridable Property Propiedades As ICollection(Of Propiedades) = New HashSet(Of Propiedades)
+        Public Overridable Property Propiedades As ICollection(Of Propiedades) = New ObservableCollection(Of Propiedades)
         <InverseProperty("Documentos")>
-        Public Overridable Property registroencadenado As ICollection(Of registroencadenado) = New HashSet(Of registroencadenado)
+        Public Overridable Property registroencadenado As ICollection(Of registroencadenado) = New ObservableCollection(Of registroencadenado)
         <ForeignKey("idTipoDocumento")>
         Public Overridable Property TiposDocumentos As TiposDocumentos
         <ForeignKey("idTrabajo")>
@@ -1047,9 +1048,9 @@ Namespace bdCOASVD
         <ForeignKey("idAsientoRegularizacion")>
         Public Overridable Property AsientoRegularizacion As asientos
         <InverseProperty("ejercicioscontables")>
-        Public Overridable Property asientos As ICollection(Of asientos) = New HashSet(Of asientos)
+        Public Overridable Property asientos As ICollection(Of asientos) = New ObservableCollection(Of asientos)
         <InverseProperty("ejercicioscontables")>
-        Public Overridable Property cuentas As ICollection(Of cuentas) = New HashSet(Of cuentas)
+        Public Overridable Property cuentas As ICollection(Of cuentas) = New ObservableCollection(Of cuentas)
         Public Property Descripcion As String
         Public Property FechaApertura As Date
         Public Property FechaCierre As Nullable(Of Date)
@@ -1072,10 +1073,10 @@ Namespace bdCOASVD
         Public Property NombreCampoEnvioPresencial As String
         Public Property NombreCampoNumeroColegiado As String
         <InverseProperty("elecciones")>
-        Public Overridable Property participanteselecciones As ICollection(Of participanteselecciones) = New HashSet(Of participanteselecciones)
+        Public Overridable Property participanteselecciones As ICollection(Of participanteselecciones) = New ObservableCollection(Of participanteselecciones)
         Public Property SHA256FicheroPlantilla As String
         <InverseProperty("elecciones")>
-        Public Overridable Property solicitudesvotosporcorreo As ICollection(Of solicitudesvotosporcorreo) = New HashSet(Of solicitudesvotosporcorreo)
+        Public Overridable Property solicitudesvotosporcorreo As ICollection(Of solicitudesvotosporcorreo) = New ObservableCollection(Of solicitudesvotosporcorreo)
         Public Property ValorCampoEnvioPresencial As String
     End Class
 
@@ -1083,12 +1084,12 @@ Namespace bdCOASVD
         <Key>
         Public Property idEntidad As Integer
         <InverseProperty("Entidades")>
-        Public Overridable Property ArqInter As ICollection(Of ArqInter) = New HashSet(Of ArqInter)
+        Public Overridable Property ArqInter As ICollection(Of ArqInter) = New ObservableCollection(Of ArqInter)
         Public Property CIF As String
         Public Property CIFRepresentante As String
         Public Property CodigoPostal As String
         <InverseProperty("Entidades")>
-        Public Overridable Property Colaboradores As ICollection(Of Colaboradores) = New HashSet(Of Colaboradores)
+        Public Overridable Property Colaboradores As ICollection(Of Colaboradores) = New ObservableCollection(Of Colaboradores)
         Public Property Domicilio As String
         Public Property Email As String
         Public Property EsAsociado As Nullable(Of Boolean)
@@ -1097,13 +1098,13 @@ Namespace bdCOASVD
         Public Property idTipoDomicilio As Integer
         Public Property Poblacion As String
         <InverseProperty("Entidades")>
-        Public Overridable Property Propiedades As ICollection(Of Propiedades) = New HashSet(Of Propiedades)
+        Public Overridable Property Propiedades As ICollection(Of Propiedades) = New ObservableCollection(Of Propiedades)
         Public Property Provincia As String
         Public Property RazonSocial As String
         <InverseProperty("Entidades")>
-        Public Overridable Property RegistroEntrada As ICollection(Of RegistroEntrada) = New HashSet(Of RegistroEntrada)
+        Public Overridable Property RegistroEntrada As ICollection(Of RegistroEntrada) = New ObservableCollection(Of RegistroEntrada)
         <InverseProperty("Entidades")>
-        Public Overridable Property RegistroSalida As ICollection(Of RegistroSalida) = New HashSet(Of RegistroSalida)
+        Public Overridable Property RegistroSalida As ICollection(Of RegistroSalida) = New ObservableCollection(Of RegistroSalida)
         Public Property Telefono1 As String
     End Class
 
@@ -1144,7 +1145,7 @@ Namespace bdCOASVD
         Public Property Codigo As String
         Public Property Descripcion As String
         <InverseProperty("estadoscolegio")>
-        Public Overridable Property estadosap As ICollection(Of estadosap) = New HashSet(Of estadosap)
+        Public Overridable Property estadosap As ICollection(Of estadosap) = New ObservableCollection(Of estadosap)
     End Class
 
     Partial Public Class estadostramites
@@ -1154,9 +1155,9 @@ Namespace bdCOASVD
         Public Property CodigoDescripcion As String
         Public Property Descripcion As String
         <InverseProperty("estadostramites")>
-        Public Overridable Property estadostramitessiguientes1 As ICollection(Of estadostramitessiguientes) = New HashSet(Of estadostramitessiguientes)
+        Public Overridable Property estadostramitessiguientes1 As ICollection(Of estadostramitessiguientes) = New ObservableCollection(Of estadostramitessiguientes)
         <InverseProperty("estadostramites")>
-        Public Overridable Property tiposactuacionestramites As ICollection(Of tiposactuacionestramites) = New HashSet(Of tiposactuacionestramites)
+        Public Overridable Property tiposactuacionestramites As ICollection(Of tiposactuacionestramites) = New ObservableCollection(Of tiposactuacionestramites)
     End Class
 
     ' The states that may follow a state (idEstadoSiguiente) in the licence procedures.
@@ -1205,7 +1206,7 @@ Namespace bdCOASVD
         Public Overridable Property cajas As cajas
         Public Property idCaja As Integer
         <InverseProperty("extractosbancarios")>
-        Public Overridable Property movimientosbancarios As ICollection(Of movimientosbancarios) = New HashSet(Of movimientosbancarios)
+        Public Overridable Property movimientosbancarios As ICollection(Of movimientosbancarios) = New ObservableCollection(Of movimientosbancarios)
     End Class
 
     Partial Public Class facturasemitidas
@@ -1222,15 +1223,15 @@ Namespace bdCOASVD
         Public Property CodigoPostal As String
         Public Property CuotaIRPF As Decimal
         <InverseProperty("facturasemitidas")>
-        Public Overridable Property detallesfacturasemitidas As ICollection(Of detallesfacturasemitidas) = New HashSet(Of detallesfacturasemitidas)
+        Public Overridable Property detallesfacturasemitidas As ICollection(Of detallesfacturasemitidas) = New ObservableCollection(Of detallesfacturasemitidas)
         <InverseProperty("facturasemitidas")>
-        Public Overridable Property detallesmovimientoscaja As ICollection(Of detallesmovimientoscaja) = New HashSet(Of detallesmovimientoscaja)
+        Public Overridable Property detallesmovimientoscaja As ICollection(Of detallesmovimientoscaja) = New ObservableCollection(Of detallesmovimientoscaja)
         <ForeignKey("idDocumento")>
         Public Overridable Property Documentos As Documentos
         Public Property Domicilio As String
         Public Property EstadoVerifactu As Integer
         <InverseProperty("facturasemitidas2")>
-        Public Overridable Property facturasemitidas1 As ICollection(Of facturasemitidas) = New HashSet(Of facturasemitidas)
+        Public Overridable Property facturasemitidas1 As ICollection(Of facturasemitidas) = New ObservableCollection(Of facturasemitidas)
         <ForeignKey("idFacturaRectificativa")>
         Public Overridable Property facturasemitidas2 As facturasemitidas
         Public Property FechaContabilizacion As Nullable(Of Date)
@@ -1264,7 +1265,7 @@ Namespace bdCOASVD
         Public Property Provincia As String
         Public Property RazonSocial As String
         <InverseProperty("facturasemitidas")>
-        Public Overridable Property registrosverifactu As ICollection(Of registrosverifactu) = New HashSet(Of registrosverifactu)
+        Public Overridable Property registrosverifactu As ICollection(Of registrosverifactu) = New ObservableCollection(Of registrosverifactu)
         <ForeignKey("idSerie")>
         Public Overridable Property seriesfacturas As seriesfacturas
         Public Property TotalFactura As Decimal
@@ -1281,9 +1282,9 @@ Namespace bdCOASVD
         Public Property CodigoPostal As String
         Public Property CuentaContable As String
         <InverseProperty("FacturasRecibidas")>
-        Public Overridable Property DetallesFacturasRecibidas As ICollection(Of DetallesFacturasRecibidas) = New HashSet(Of DetallesFacturasRecibidas)
+        Public Overridable Property DetallesFacturasRecibidas As ICollection(Of DetallesFacturasRecibidas) = New ObservableCollection(Of DetallesFacturasRecibidas)
         <InverseProperty("FacturasRecibidas")>
-        Public Overridable Property detallesmovimientoscaja As ICollection(Of detallesmovimientoscaja) = New HashSet(Of detallesmovimientoscaja)
+        Public Overridable Property detallesmovimientoscaja As ICollection(Of detallesmovimientoscaja) = New ObservableCollection(Of detallesmovimientoscaja)
         Public Property Domicilio As String
         <ForeignKey("idTipo")>
         Public Overridable Property Enumeraciones As Enumeraciones
@@ -1309,7 +1310,7 @@ Namespace bdCOASVD
         Public Property Provincia As String
         Public Property RazonSocial As String
         <InverseProperty("FacturasRecibidas")>
-        Public Overridable Property talones As ICollection(Of talones) = New HashSet(Of talones)
+        Public Overridable Property talones As ICollection(Of talones) = New ObservableCollection(Of talones)
         Public Property TotalBaseImponible As Decimal
         Public Property TotalFactura As Decimal
         Public Property TotalIVA As Decimal
@@ -1448,7 +1449,7 @@ Namespace bdCOASVD
         <Key>
         Public Property idGrupoEnumeracion As Integer
         <InverseProperty("GruposEnumeraciones")>
-        Public Overridable Property Enumeraciones As ICollection(Of Enumeraciones) = New HashSet(Of Enumeraciones)
+        Public Overridable Property Enumeraciones As ICollection(Of Enumeraciones) = New ObservableCollection(Of Enumeraciones)
         Public Property Grupo As String
         Public Property idPermiso As Nullable(Of Integer)
         Public Property Oculto As Nullable(Of Boolean)
@@ -1467,7 +1468,7 @@ Namespace bdCOASVD
         Public Property Grupo As String
         Public Property idTipoGrupoNota As Nullable(Of Integer)
         <InverseProperty("gruposnotasvisado")>
-        Public Overridable Property tiposnotasvisado As ICollection(Of tiposnotasvisado) = New HashSet(Of tiposnotasvisado)
+        Public Overridable Property tiposnotasvisado As ICollection(Of tiposnotasvisado) = New ObservableCollection(Of tiposnotasvisado)
     End Class
 
     Partial Public Class GruposTrabajo
@@ -1483,7 +1484,7 @@ Namespace bdCOASVD
         Public Property idGrupo As Integer
         Public Property Descripcion As String
         <InverseProperty("gruposusuarios")>
-        Public Overridable Property usuarios As ICollection(Of usuarios) = New HashSet(Of usuarios)
+        Public Overridable Property usuarios As ICollection(Of usuarios) = New ObservableCollection(Of usuarios)
     End Class
 
     Partial Public Class historicosestados
@@ -1505,7 +1506,7 @@ Namespace bdCOASVD
         <Key>
         Public Property idInforme As Integer
         <InverseProperty("informescontables")>
-        Public Overridable Property celdasinformescontables As ICollection(Of celdasinformescontables) = New HashSet(Of celdasinformescontables)
+        Public Overridable Property celdasinformescontables As ICollection(Of celdasinformescontables) = New ObservableCollection(Of celdasinformescontables)
         Public Property Codigo As String
         Public Property Descripcion As String
         <ForeignKey("idFichero")>
@@ -1517,7 +1518,7 @@ Namespace bdCOASVD
         <Key>
         Public Property idInscripcion As Integer
         <InverseProperty("inscripcionesperitosyforenses")>
-        Public Overridable Property datosperitos As ICollection(Of datosperitos) = New HashSet(Of datosperitos)
+        Public Overridable Property datosperitos As ICollection(Of datosperitos) = New ObservableCollection(Of datosperitos)
         Public Property DescripcionTipo As String
         Public Property FechaCreacion As Date
         Public Property FinPlazoInscripcion As Date
@@ -1571,7 +1572,7 @@ Namespace bdCOASVD
         Public Property idRelacionado As Nullable(Of Integer)
         Public Property idUsuario As Nullable(Of Integer)
         <InverseProperty("Logs2")>
-        Public Overridable Property Logs1 As ICollection(Of Logs) = New HashSet(Of Logs)
+        Public Overridable Property Logs1 As ICollection(Of Logs) = New ObservableCollection(Of Logs)
         <ForeignKey("idRelacionado")>
         Public Overridable Property Logs2 As Logs
         Public Property LogXML As String
@@ -1619,7 +1620,7 @@ Namespace bdCOASVD
         Public Overridable Property asientos As asientos
         Public Property Codigo As String
         <InverseProperty("movimientoscaja")>
-        Public Overridable Property detallesmovimientoscaja As ICollection(Of detallesmovimientoscaja) = New HashSet(Of detallesmovimientoscaja)
+        Public Overridable Property detallesmovimientoscaja As ICollection(Of detallesmovimientoscaja) = New ObservableCollection(Of detallesmovimientoscaja)
         Public Property Fecha As Date
         Public Property FechaContabilizacion As Nullable(Of Date)
         Public Property idAsiento As Nullable(Of Integer)
@@ -1634,7 +1635,7 @@ Namespace bdCOASVD
         Public Property CodigoMunicipio As String
         Public Property CodigoProvincia As String
         <InverseProperty("Municipios")>
-        Public Overridable Property contactosmunicipios As ICollection(Of contactosmunicipios) = New HashSet(Of contactosmunicipios)
+        Public Overridable Property contactosmunicipios As ICollection(Of contactosmunicipios) = New ObservableCollection(Of contactosmunicipios)
         Public Property Nombre As String
         <ForeignKey("CodigoProvincia")>
         Public Overridable Property Provincias As Provincias
@@ -1679,12 +1680,12 @@ Namespace bdCOASVD
         Public Property DirecEmail As String
         Public Property Estado As Integer
         <InverseProperty("pagostelematicos")>
-        Public Overridable Property FacturasEmitidas As ICollection(Of facturasemitidas) = New HashSet(Of facturasemitidas)
+        Public Overridable Property FacturasEmitidas As ICollection(Of facturasemitidas) = New ObservableCollection(Of facturasemitidas)
         Public Property FechaCreacion As Date
         Public Property FechaHora As Date
         Public Property idCorreo As Nullable(Of Integer)
         <InverseProperty("pagostelematicos")>
-        Public Overridable Property MovimientosCaja As ICollection(Of movimientoscaja) = New HashSet(Of movimientoscaja)
+        Public Overridable Property MovimientosCaja As ICollection(Of movimientoscaja) = New ObservableCollection(Of movimientoscaja)
         Public Property numExpedienteOrigen As String
         Public Property OrigenPago As Integer
         Public Property TipoAplicacion As Integer
@@ -1728,9 +1729,9 @@ Namespace bdCOASVD
         <Key>
         Public Property idPermiso As Integer
         <InverseProperty("permisos")>
-        Public Overridable Property autorizacionesgrupos As ICollection(Of autorizacionesgrupos) = New HashSet(Of autorizacionesgrupos)
+        Public Overridable Property autorizacionesgrupos As ICollection(Of autorizacionesgrupos) = New ObservableCollection(Of autorizacionesgrupos)
         <InverseProperty("permisos")>
-        Public Overridable Property autorizacionesusuarios As ICollection(Of autorizacionesusuarios) = New HashSet(Of autorizacionesusuarios)
+        Public Overridable Property autorizacionesusuarios As ICollection(Of autorizacionesusuarios) = New ObservableCollection(Of autorizacionesusuarios)
         Public Property CodigoPermiso As String
         Public Property Descripcion As String
         Public Property idTipo As Nullable(Of Integer)
@@ -1755,7 +1756,7 @@ Namespace bdCOASVD
         Public Property idUsuario As Nullable(Of Integer)
         Public Property Nombre As String
         <InverseProperty("Personas")>
-        Public Overridable Property PersonasDepartamento As ICollection(Of PersonasDepartamento) = New HashSet(Of PersonasDepartamento)
+        Public Overridable Property PersonasDepartamento As ICollection(Of PersonasDepartamento) = New ObservableCollection(Of PersonasDepartamento)
         Public Property ReceptorHabitualRegistroEntrada As Boolean
         Public Property ReceptorRegistro As Boolean
         Public Property ReceptorRegistroEntrada As Boolean
@@ -1824,7 +1825,7 @@ Namespace bdCOASVD
         Public Property idPadre As Nullable(Of Integer)
         Public Property Precio As Decimal
         <InverseProperty("preciosreferencia2")>
-        Public Overridable Property preciosreferencia1 As ICollection(Of preciosreferencia) = New HashSet(Of preciosreferencia)
+        Public Overridable Property preciosreferencia1 As ICollection(Of preciosreferencia) = New ObservableCollection(Of preciosreferencia)
         <ForeignKey("idPadre")>
         Public Overridable Property preciosreferencia2 As preciosreferencia
     End Class
@@ -1878,7 +1879,7 @@ Namespace bdCOASVD
         Public Property idPublicacion As Integer
         Public Property Altura As Integer
         <InverseProperty("publicaciones")>
-        Public Overridable Property categoriaspublicaciones As ICollection(Of categoriaspublicaciones) = New HashSet(Of categoriaspublicaciones)
+        Public Overridable Property categoriaspublicaciones As ICollection(Of categoriaspublicaciones) = New ObservableCollection(Of categoriaspublicaciones)
         Public Property Codigo As String
         Public Property ContieneHijos As Boolean
         Public Property Descripcion As String
@@ -1904,7 +1905,7 @@ Namespace bdCOASVD
         Public Property PosicionTitulo As Integer
         Public Property Prioridad As Integer
         <InverseProperty("publicaciones2")>
-        Public Overridable Property publicaciones1 As ICollection(Of publicaciones) = New HashSet(Of publicaciones)
+        Public Overridable Property publicaciones1 As ICollection(Of publicaciones) = New ObservableCollection(Of publicaciones)
         <ForeignKey("idPublicacionPadre")>
         Public Overridable Property publicaciones2 As publicaciones
         <NotMapped>
@@ -1929,15 +1930,15 @@ Namespace bdCOASVD
         <Key>
         Public Property idRegistroEntrada As Integer
         <InverseProperty("RegistroEntrada")>
-        Public Overridable Property archivosadjuntosre As ICollection(Of archivosadjuntosre) = New HashSet(Of archivosadjuntosre)
+        Public Overridable Property archivosadjuntosre As ICollection(Of archivosadjuntosre) = New ObservableCollection(Of archivosadjuntosre)
         <ForeignKey("idColegiado")>
         Public Overridable Property Colegiados As Colegiados
         Public Property Confidencial As Boolean
         <InverseProperty("RegistroEntrada")>
-        Public Overridable Property consultasaarchivo As ICollection(Of consultasaarchivo) = New HashSet(Of consultasaarchivo)
+        Public Overridable Property consultasaarchivo As ICollection(Of consultasaarchivo) = New ObservableCollection(Of consultasaarchivo)
         Public Property Contenido As String
         <InverseProperty("RegistroEntrada")>
-        Public Overridable Property DestinatariosRegEnt As ICollection(Of DestinatariosRegEnt) = New HashSet(Of DestinatariosRegEnt)
+        Public Overridable Property DestinatariosRegEnt As ICollection(Of DestinatariosRegEnt) = New ObservableCollection(Of DestinatariosRegEnt)
         Public Property EmailAcuseRecibo As String
         <ForeignKey("idComunicante")>
         Public Overridable Property Entidades As Entidades
@@ -2021,7 +2022,7 @@ Namespace bdCOASVD
         <ForeignKey("idUsuario")>
         Public Overridable Property usuarios As usuarios
         <InverseProperty("RegistroSalida")>
-        Public Overridable Property ValidadoresRegistroSalida As ICollection(Of ValidadoresRegistroSalida) = New HashSet(Of ValidadoresRegistroSalida)
+        Public Overridable Property ValidadoresRegistroSalida As ICollection(Of ValidadoresRegistroSalida) = New ObservableCollection(Of ValidadoresRegistroSalida)
     End Class
 
     Partial Public Class registrosestadisticoscolegiados
@@ -2067,7 +2068,7 @@ Namespace bdCOASVD
         Public Property Prefijo As String
         Public Property Separador As String
         <InverseProperty("seriesfacturas2")>
-        Public Overridable Property seriesfacturas1 As ICollection(Of seriesfacturas) = New HashSet(Of seriesfacturas)
+        Public Overridable Property seriesfacturas1 As ICollection(Of seriesfacturas) = New ObservableCollection(Of seriesfacturas)
         <ForeignKey("idSerieRectificativa")>
         Public Overridable Property seriesfacturas2 As seriesfacturas
         Public Property Tipo As Integer
@@ -2107,9 +2108,9 @@ Namespace bdCOASVD
         Public Property AltaDefinitiva As Nullable(Of Date)
         Public Property AltaProvisional As Nullable(Of Date)
         <InverseProperty("Sociedades")>
-        Public Overridable Property Asociados As ICollection(Of Asociados) = New HashSet(Of Asociados)
+        Public Overridable Property Asociados As ICollection(Of Asociados) = New ObservableCollection(Of Asociados)
         <InverseProperty("Sociedades")>
-        Public Overridable Property avisossociedades As ICollection(Of avisossociedades) = New HashSet(Of avisossociedades)
+        Public Overridable Property avisossociedades As ICollection(Of avisossociedades) = New ObservableCollection(Of avisossociedades)
         Public Property Baja As Nullable(Of Boolean)
         Public Property CodigoPostal As String
         Public Property CodigoPostal1 As String
@@ -2211,7 +2212,7 @@ Namespace bdCOASVD
         Public Property idTabla As Integer
         Public Property Codigo As String
         <InverseProperty("tablas")>
-        Public Overridable Property valorestablas As ICollection(Of valorestablas) = New HashSet(Of valorestablas)
+        Public Overridable Property valorestablas As ICollection(Of valorestablas) = New ObservableCollection(Of valorestablas)
     End Class
 
     Partial Public Class talones
@@ -2253,10 +2254,10 @@ Namespace bdCOASVD
         Public Property idEstado As Nullable(Of Integer)
         Public Property idSituacion As Nullable(Of Integer)
         <InverseProperty("tiposactuacionestramites")>
-        Public Overridable Property plantillastiposactuacionestramites As ICollection(Of plantillastiposactuacionestramites) = New HashSet(Of plantillastiposactuacionestramites)
+        Public Overridable Property plantillastiposactuacionestramites As ICollection(Of plantillastiposactuacionestramites) = New ObservableCollection(Of plantillastiposactuacionestramites)
         Public Property SoloAutomatica As Boolean
         <InverseProperty("tiposactuacionestramites")>
-        Public Overridable Property tiposactuacionestramitessiguientes As ICollection(Of tiposactuacionestramitessiguientes) = New HashSet(Of tiposactuacionestramitessiguientes)
+        Public Overridable Property tiposactuacionestramitessiguientes As ICollection(Of tiposactuacionestramitessiguientes) = New ObservableCollection(Of tiposactuacionestramitessiguientes)
     End Class
 
     Partial Public Class tiposactuacionestramitessiguientes
@@ -2295,7 +2296,7 @@ Namespace bdCOASVD
         Public Property ClaseDocumentoSegunFase As Integer
         Public Property Descripcion As String
         <InverseProperty("tiposdocumentosSOLDEREL")>
-        Public Overridable Property desglosetiposdocumentoscoas As ICollection(Of desglosetiposdocumentoscoas) = New HashSet(Of desglosetiposdocumentoscoas)
+        Public Overridable Property desglosetiposdocumentoscoas As ICollection(Of desglosetiposdocumentoscoas) = New ObservableCollection(Of desglosetiposdocumentoscoas)
         Public Property idFase As Nullable(Of Integer)
         Public Property Obsoleto As Boolean
         Public Property TipoSellado As Integer
@@ -2328,7 +2329,7 @@ Namespace bdCOASVD
         Public Property Contenido As String
         Public Property Descripcion As String
         <InverseProperty("TiposRegistroEntrada")>
-        Public Overridable Property DestinatariosTipoRegEnt As ICollection(Of DestinatariosTipoRegEnt) = New HashSet(Of DestinatariosTipoRegEnt)
+        Public Overridable Property DestinatariosTipoRegEnt As ICollection(Of DestinatariosTipoRegEnt) = New ObservableCollection(Of DestinatariosTipoRegEnt)
         Public Property Email As String
         <ForeignKey("idComunicante")>
         Public Overridable Property Entidades As Entidades
@@ -2363,7 +2364,7 @@ Namespace bdCOASVD
         Public Property idPersona As Integer
         Public Property Ubicacion As String
         <InverseProperty("TiposRegistroSalida")>
-        Public Overridable Property ValidadoresTiposRegistroSalida As ICollection(Of ValidadoresTiposRegistroSalida) = New HashSet(Of ValidadoresTiposRegistroSalida)
+        Public Overridable Property ValidadoresTiposRegistroSalida As ICollection(Of ValidadoresTiposRegistroSalida) = New ObservableCollection(Of ValidadoresTiposRegistroSalida)
     End Class
 
     Partial Public Class Trabajos
@@ -2373,7 +2374,7 @@ Namespace bdCOASVD
         Public Overridable Property Colegiados As Colegiados
         Public Property Descripcion As String
         <InverseProperty("Trabajos")>
-        Public Overridable Property Documentos As ICollection(Of Documentos) = New HashSet(Of Documentos)
+        Public Overridable Property Documentos As ICollection(Of Documentos) = New ObservableCollection(Of Documentos)
         <ForeignKey("idEnumeracion")>
         Public Overridable Property Enumeraciones As Enumeraciones
         Public Property EstadoLOD As Nullable(Of Integer)
@@ -2413,22 +2414,22 @@ Namespace bdCOASVD
         <Key>
         Public Property idTramite As Integer
         <InverseProperty("tramites")>
-        Public Overridable Property comunicacionesinternas As ICollection(Of comunicacionesinternas) = New HashSet(Of comunicacionesinternas)
+        Public Overridable Property comunicacionesinternas As ICollection(Of comunicacionesinternas) = New ObservableCollection(Of comunicacionesinternas)
         <InverseProperty("tramites")>
-        Public Overridable Property consultasaarchivo As ICollection(Of consultasaarchivo) = New HashSet(Of consultasaarchivo)
+        Public Overridable Property consultasaarchivo As ICollection(Of consultasaarchivo) = New ObservableCollection(Of consultasaarchivo)
         Public Property Descripcion As String
         Public Property Estado As Integer
         Public Property FechaApertura As Date
         Public Property FechaCierre As Nullable(Of Date)
         <InverseProperty("tramites")>
-        Public Overridable Property gestionestramites As ICollection(Of gestionestramites) = New HashSet(Of gestionestramites)
+        Public Overridable Property gestionestramites As ICollection(Of gestionestramites) = New ObservableCollection(Of gestionestramites)
         <InverseProperty("tramites")>
-        Public Overridable Property RegistroEntrada As ICollection(Of RegistroEntrada) = New HashSet(Of RegistroEntrada)
+        Public Overridable Property RegistroEntrada As ICollection(Of RegistroEntrada) = New ObservableCollection(Of RegistroEntrada)
         <InverseProperty("tramites")>
-        Public Overridable Property RegistroSalida As ICollection(Of RegistroSalida) = New HashSet(Of RegistroSalida)
+        Public Overridable Property RegistroSalida As ICollection(Of RegistroSalida) = New ObservableCollection(Of RegistroSalida)
         Public Property Tipo As Integer
         <InverseProperty("tramites")>
-        Public Overridable Property tramitacioneslicencias As ICollection(Of tramitacioneslicencias) = New HashSet(Of tramitacioneslicencias)
+        Public Overridable Property tramitacioneslicencias As ICollection(Of tramitacioneslicencias) = New ObservableCollection(Of tramitacioneslicencias)
     End Class
 
     Partial Public Class usosdesglosedocumentos
@@ -2454,7 +2455,7 @@ Namespace bdCOASVD
         Public Property idGrupo As Nullable(Of Integer)
         Public Property Nombre As String
         <InverseProperty("usuarios")>
-        Public Overridable Property Personas As ICollection(Of Personas) = New HashSet(Of Personas)
+        Public Overridable Property Personas As ICollection(Of Personas) = New ObservableCollection(Of Personas)
         Public Property SHA1Passwd As String
         Public Property Usuario As String
     End Class
