@@ -256,6 +256,8 @@ Namespace bdCOASVD
     Partial Public Class avisossociedades
         <Key>
         Public Property idAvisoSociedad As Integer
+        Public Property CifPropiedad As String
+        Public Property CodigoMunicipio As String
         Public Property idSociedad As Integer
         <ForeignKey("idSociedad")>
         Public Overridable Property Sociedades As Sociedades
@@ -470,6 +472,12 @@ Namespace bdCOASVD
         Public Property idTipoDomicilio4 As Nullable(Of Integer)
         Public Property LugarNacimiento As String
         Public Property ModalidadSeguro As String
+        <NotMapped>
+        Public ReadOnly Property muestraNombreApellidosIdentificacion As String
+            Get
+                Return (If(Nombre, "") & " " & If(Apellidos, "")).Trim & If(String.IsNullOrEmpty(NIF), "", " (" & NIF & ")")
+            End Get
+        End Property
         Public Property Nacion As String
         Public Property Nacion1 As String
         Public Property Nacion2 As String
@@ -479,6 +487,7 @@ Namespace bdCOASVD
         Public Property Nombre As String
         Public Property NumeroColegiado As String
         Public Property NumeroConsejo As String
+        Public Property NumeroInstalacion As String
         Public Property PaginaWeb As String
         Public Property Pasaporte As String
         Public Property PermisosFTP As String
@@ -783,6 +792,16 @@ Namespace bdCOASVD
         Public Overridable Property Colegiados As Colegiados
         <InverseProperty("datosperitos")>
         Public Overridable Property datospartidosjudiciales As ICollection(Of datospartidosjudiciales) = New ObservableCollection(Of datospartidosjudiciales)
+        <NotMapped>
+        Public Property FechaAlta As Date
+            Get
+                Return FechaInscripcion
+            End Get
+            Set(value As Date)
+                FechaInscripcion = value
+            End Set
+        End Property
+        Public Property FechaBaja As Nullable(Of Date)
         Public Property FechaInscripcion As Date
         Public Property idColegiado As Integer
         Public Property idInscripcion As Integer
@@ -831,6 +850,15 @@ Namespace bdCOASVD
         <InverseProperty("Departamentos")>
         Public Overridable Property citasprevias As ICollection(Of citasprevias) = New ObservableCollection(Of citasprevias)
         Public Property Codigo As String
+        <NotMapped>
+        Public Property Descripcion As String
+            Get
+                Return Nombre
+            End Get
+            Set(value As String)
+                Nombre = value
+            End Set
+        End Property
         Public Property email As String
         <InverseProperty("Departamentos")>
         Public Overridable Property excepcioneshorariosdepartamentos As ICollection(Of excepcioneshorariosdepartamentos) = New ObservableCollection(Of excepcioneshorariosdepartamentos)
@@ -1567,6 +1595,15 @@ Namespace bdCOASVD
         Public Property idLog As Integer
         Public Property Accion As String
         Public Property Aplicacion As String
+        <NotMapped>
+        Public Property Detalle As String
+            Get
+                Return LogXML
+            End Get
+            Set(value As String)
+                LogXML = value
+            End Set
+        End Property
         Public Property Fecha As Date
         Public Property id As Nullable(Of Integer)
         Public Property idRelacionado As Nullable(Of Integer)
@@ -1634,9 +1671,27 @@ Namespace bdCOASVD
         <Key>
         Public Property CodigoMunicipio As String
         Public Property CodigoProvincia As String
+        <NotMapped>
+        Public Property CODPOS As String
+            Get
+                Return CodigoMunicipio
+            End Get
+            Set(value As String)
+                CodigoMunicipio = value
+            End Set
+        End Property
         <InverseProperty("Municipios")>
         Public Overridable Property contactosmunicipios As ICollection(Of contactosmunicipios) = New ObservableCollection(Of contactosmunicipios)
         Public Property Nombre As String
+        <NotMapped>
+        Public Property NOMPUE As String
+            Get
+                Return Nombre
+            End Get
+            Set(value As String)
+                Nombre = value
+            End Set
+        End Property
         <ForeignKey("CodigoProvincia")>
         Public Overridable Property Provincias As Provincias
     End Class
@@ -2028,7 +2083,10 @@ Namespace bdCOASVD
     Partial Public Class registrosestadisticoscolegiados
         <Key>
         Public Property idRegistro As Integer
+        Public Property Colegiados As Nullable(Of Integer)
+        Public Property ColegiadosEjerciente As Nullable(Of Integer)
         Public Property Fecha As Date
+        Public Property MiembrosColegiados As Nullable(Of Integer)
         Public Property NumeroFuncionarios As Nullable(Of Integer)
         Public Property NumeroHabilitadosTemporales As Nullable(Of Integer)
         Public Property NumeroJubilados As Nullable(Of Integer)
@@ -2112,6 +2170,8 @@ Namespace bdCOASVD
         <InverseProperty("Sociedades")>
         Public Overridable Property avisossociedades As ICollection(Of avisossociedades) = New ObservableCollection(Of avisossociedades)
         Public Property Baja As Nullable(Of Boolean)
+        Public Property CausaBaja As String
+        Public Property CiaRC As String
         Public Property CodigoPostal As String
         Public Property CodigoPostal1 As String
         Public Property CodigoPostal2 As String
@@ -2127,6 +2187,7 @@ Namespace bdCOASVD
         Public Property Email2 As String
         Public Property Email3 As String
         Public Property Email4 As String
+        Public Property FechaBaja As Nullable(Of Date)
         Public Property FechaFinVigencia As Nullable(Of Date)
         Public Property FechaInicioVigencia As Date
         Public Property IBANCuota As String
@@ -2148,6 +2209,15 @@ Namespace bdCOASVD
         Public Property Nacion4 As String
         Public Property NIF As String
         Public Property NumeroRegistro As String
+        <NotMapped>
+        Public Property NumeroRegistroRio As String
+            Get
+                Return NumeroRegistro
+            End Get
+            Set(value As String)
+                NumeroRegistro = value
+            End Set
+        End Property
         Public Property PendienteValidacion As Boolean
         Public Property Poblacion As String
         Public Property Poblacion1 As String
@@ -2160,6 +2230,7 @@ Namespace bdCOASVD
         Public Property Provincia3 As String
         Public Property Provincia4 As String
         Public Property RazonSocial As String
+        Public Property Representante As String
         Public Property Telefono1 As String
         Public Property Telefono11 As String
         Public Property Telefono12 As String
@@ -2500,7 +2571,14 @@ Namespace bdCOASVD
     Partial Public Class v_sociedadesextendidas
         <Key>
         Public Property idSociedad As Integer
+        Public Property Colegiados As String
+        Public Property Email As String
+        Public Property NIF As String
+        Public Property NumeroRegistro As String
+        Public Property OtrosAsociados As String
         Public Property RazonSocial As String
+        Public Property Telefono1 As String
+        Public Property Telefono2 As String
     End Class
 
     Partial Public Class ValidadoresRegistroSalida
