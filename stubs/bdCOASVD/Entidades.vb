@@ -28,6 +28,15 @@ Namespace bdCOASVD
     Partial Public Class Agrupaciones
         <Key>
         Public Property idAgrupacion As Integer
+        <NotMapped>
+        Public Property Descripcion As String
+            Get
+                Return Nombre
+            End Get
+            Set(value As String)
+                Nombre = value
+            End Set
+        End Property
         Public Property FechaAlta As Date
         Public Property FechaBaja As Nullable(Of Date)
         Public Property Nombre As String
@@ -92,6 +101,12 @@ Namespace bdCOASVD
         Public Property idArchivo As Integer
         Public Property Descripcion As String
         <NotMapped>
+        Public ReadOnly Property Extension As String
+            Get
+                Return System.IO.Path.GetExtension(If(NombreArchivo, ""))
+            End Get
+        End Property
+        <NotMapped>
         Public Property FicheroOriginal_TMP As Byte()
         <NotMapped>
         Public Property FicheroSellado_TMP As Byte()
@@ -104,6 +119,7 @@ Namespace bdCOASVD
         <ForeignKey("idRegistroEntrada")>
         Public Overridable Property RegistroEntrada As RegistroEntrada
         Public Property SHA256 As String
+        Public Property TAMANIO As Nullable(Of Long)
         Public Property Tipo As Integer
     End Class
 
@@ -534,6 +550,7 @@ Namespace bdCOASVD
         Public Property FechaError As Nullable(Of Date)
         Public Property idColegiado As Nullable(Of Integer)
         Public Property MotivoError As String
+        Public Property Observaciones As String
         Public Property SHA256FicheroFirmado As String
         Public Property SHA256FicheroOriginal As String
         Public Property Tipo As Integer
@@ -1605,7 +1622,25 @@ Namespace bdCOASVD
             End Set
         End Property
         Public Property Fecha As Date
+        <NotMapped>
+        Public Property FechaEvento As Date
+            Get
+                Return Fecha
+            End Get
+            Set(value As Date)
+                Fecha = value
+            End Set
+        End Property
         Public Property id As Nullable(Of Integer)
+        <NotMapped>
+        Public Property idEvento As Integer
+            Get
+                Return idLog
+            End Get
+            Set(value As Integer)
+                idLog = value
+            End Set
+        End Property
         Public Property idRelacionado As Nullable(Of Integer)
         Public Property idUsuario As Nullable(Of Integer)
         <InverseProperty("Logs2")>
@@ -1613,6 +1648,24 @@ Namespace bdCOASVD
         <ForeignKey("idRelacionado")>
         Public Overridable Property Logs2 As Logs
         Public Property LogXML As String
+        <NotMapped>
+        Public Property Referencia As Nullable(Of Integer)
+            Get
+                Return id
+            End Get
+            Set(value As Nullable(Of Integer))
+                id = value
+            End Set
+        End Property
+        <NotMapped>
+        Public Property Texto As String
+            Get
+                Return LogXML
+            End Get
+            Set(value As String)
+                LogXML = value
+            End Set
+        End Property
     End Class
 
     Partial Public Class logsaccesos
@@ -1986,6 +2039,15 @@ Namespace bdCOASVD
         Public Property idRegistroEntrada As Integer
         <InverseProperty("RegistroEntrada")>
         Public Overridable Property archivosadjuntosre As ICollection(Of archivosadjuntosre) = New ObservableCollection(Of archivosadjuntosre)
+        <NotMapped>
+        Public Property Asunto As String
+            Get
+                Return Contenido
+            End Get
+            Set(value As String)
+                Contenido = value
+            End Set
+        End Property
         <ForeignKey("idColegiado")>
         Public Overridable Property Colegiados As Colegiados
         Public Property Confidencial As Boolean
@@ -2016,6 +2078,7 @@ Namespace bdCOASVD
         Public Property idUsuarioRegistro As Integer
         Public Property ipUsuarioModificador As String
         Public Property NumeroRegistro As String
+        Public Property Observaciones As String
         Public Property PosicionSello As Integer
         Public Property RecibidoPorVentanillaUnica As Boolean
         Public Property SHA256FicheroPendienteFirma As String
@@ -2067,6 +2130,7 @@ Namespace bdCOASVD
         Public Property idUsuarioModificador As Integer
         Public Property ipUsuarioModificador As String
         Public Property NumeroRegistro As String
+        Public Property Presentado As Nullable(Of Date)
         <ForeignKey("idRegistroAlQueAnula")>
         Public Overridable Property RegistroAlQueAnula As RegistroSalida
         Public Property SHA256FicheroPendienteFirma As String
