@@ -432,6 +432,7 @@ Namespace bdCOASVD
         <ForeignKey("idTipoDomicilio")>
         Public Overridable Property Enumeraciones9 As Enumeraciones
         Public Property EsFuncionario As Boolean
+        Public Property EstaColegiadoEnAPYFCOAS As Boolean
         <InverseProperty("Colegiados")>
         Public Overridable Property expedientescolegiados As ICollection(Of expedientescolegiados) = New ObservableCollection(Of expedientescolegiados)
         Public Property FechaAltaDefinitiva As Nullable(Of Date)
@@ -493,6 +494,7 @@ Namespace bdCOASVD
         Public Property Provincia3 As String
         Public Property Provincia4 As String
         Public Property ProvinciaResidencia As String
+        Public Property QuierePertenecerAPYFCOAS As Boolean
         Public Property RazonSocial As String
         Public Property Sexo As Integer
         Public Property SKEY As String
@@ -645,8 +647,12 @@ Namespace bdCOASVD
         <Key>
         Public Property idContacto As Integer
         Public Property CodigoMunicipio As String
+        Public Property Descripcion As String
+        Public Property DocumentoIdentidad As String
+        Public Property Email As String
         <ForeignKey("CodigoMunicipio")>
         Public Overridable Property Municipios As Municipios
+        Public Property Telefono As String
     End Class
 
     Partial Public Class Correos
@@ -1112,6 +1118,15 @@ Namespace bdCOASVD
         <Key>
         Public Property idEnumeracion As Integer
         Public Property Codigo As String
+        <NotMapped>
+        Public Property Denominacion As String
+            Get
+                Return Descripcion
+            End Get
+            Set(value As String)
+                Descripcion = value
+            End Set
+        End Property
         Public Property Descripcion As String
         Public Property EsAgenda As Boolean
         Public Property EsNoticia As Boolean
@@ -1335,6 +1350,15 @@ Namespace bdCOASVD
         Public Property Descripcion As String
         Public Property FechaCreacion As Date
         Public Property Fichero As Byte()
+        <NotMapped>
+        Public Property Fichero_String As String
+            Get
+                Return If(Fichero Is Nothing, Nothing, System.Text.Encoding.UTF8.GetString(Fichero))
+            End Get
+            Set(value As String)
+                Fichero = If(value Is Nothing, Nothing, System.Text.Encoding.UTF8.GetBytes(value))
+            End Set
+        End Property
         Public Property idTipo As Integer
         Public Property NombreFichero As String
         Public Property Tipo As Integer
@@ -1521,6 +1545,24 @@ Namespace bdCOASVD
         Public Overridable Property datosperitos As ICollection(Of datosperitos) = New ObservableCollection(Of datosperitos)
         Public Property DescripcionTipo As String
         Public Property FechaCreacion As Date
+        <NotMapped>
+        Public Property FechaFinPlazoSolicitudes As Date
+            Get
+                Return FinPlazoInscripcion
+            End Get
+            Set(value As Date)
+                FinPlazoInscripcion = value
+            End Set
+        End Property
+        <NotMapped>
+        Public Property FechaInicioPlazoSolicitudes As Date
+            Get
+                Return InicioPlazoInscripcion
+            End Get
+            Set(value As Date)
+                InicioPlazoInscripcion = value
+            End Set
+        End Property
         Public Property FinPlazoInscripcion As Date
         Public Property InicioPlazoInscripcion As Date
         Public Property Tipo As Integer
@@ -1582,6 +1624,9 @@ Namespace bdCOASVD
         <Key>
         Public Property idLogAcceso As Integer
         Public Property HoraUtc As Date
+        Public Property IP As String
+        Public Property NombreUsuario As String
+        Public Property Usuario As String
     End Class
 
     Partial Public Class minutas
@@ -1634,6 +1679,15 @@ Namespace bdCOASVD
         <Key>
         Public Property CodigoMunicipio As String
         Public Property CodigoProvincia As String
+        <NotMapped>
+        Public Property contactos As ICollection(Of contactosmunicipios)
+            Get
+                Return contactosmunicipios
+            End Get
+            Set(value As ICollection(Of contactosmunicipios))
+                contactosmunicipios = value
+            End Set
+        End Property
         <InverseProperty("Municipios")>
         Public Overridable Property contactosmunicipios As ICollection(Of contactosmunicipios) = New ObservableCollection(Of contactosmunicipios)
         Public Property Nombre As String
@@ -1735,6 +1789,15 @@ Namespace bdCOASVD
         Public Property CodigoPermiso As String
         Public Property Descripcion As String
         Public Property idTipo As Nullable(Of Integer)
+        <NotMapped>
+        Public Property NombrePermiso As String
+            Get
+                Return CodigoPermiso
+            End Get
+            Set(value As String)
+                CodigoPermiso = value
+            End Set
+        End Property
     End Class
 
     Partial Public Class Personas
@@ -2211,6 +2274,7 @@ Namespace bdCOASVD
         <Key>
         Public Property idTabla As Integer
         Public Property Codigo As String
+        Public Property Descripcion As String
         <InverseProperty("tablas")>
         Public Overridable Property valorestablas As ICollection(Of valorestablas) = New ObservableCollection(Of valorestablas)
     End Class
@@ -2527,10 +2591,15 @@ Namespace bdCOASVD
 
     Partial Public Class valorestablas
         <Key>
-        Public Property idValor As Integer
+        Public Property idValorTabla As Integer
+        Public Property Fin As String
         Public Property idTabla As Integer
+        Public Property Iniciar As String
         <ForeignKey("idTabla")>
         Public Overridable Property tablas As tablas
+        Public Property Valor As String
+        Public Property ValorInternacional As String
+        Public Property ValorInterno As String
     End Class
 
     Partial Public Class vf_peticionesverifactureducidas
