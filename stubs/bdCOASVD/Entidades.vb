@@ -85,6 +85,15 @@ Namespace bdCOASVD
         Public Property NombreFicheroOriginalAleatorio_TMP As String
         Public Property SHA256 As String
         Public Property Tipo As Integer
+        <NotMapped>
+        Public Property VerDocumentoOriginal As String
+            Get
+                Return NombreArchivo
+            End Get
+            Set(value As String)
+                NombreArchivo = value
+            End Set
+        End Property
     End Class
 
     Partial Public Class archivosadjuntosre
@@ -414,6 +423,15 @@ Namespace bdCOASVD
         <InverseProperty("Colegiados")>
         Public Overridable Property datosperitos As ICollection(Of datosperitos) = New ObservableCollection(Of datosperitos)
         Public Property DirectorioFTP As String
+        <NotMapped>
+        Public Property dni As String
+            Get
+                Return NIF
+            End Get
+            Set(value As String)
+                NIF = value
+            End Set
+        End Property
         Public Property Domicilio As String
         Public Property Domicilio1 As String
         Public Property Domicilio2 As String
@@ -593,7 +611,17 @@ Namespace bdCOASVD
         Public Property iddepartamento As Integer
         Public Property idpersonaasignada As Integer
         Public Property idUsuario As Nullable(Of Integer)
+        Public Property Motivo As String
         Public Property NombreNoColegiado As String
+        <NotMapped>
+        Public Property NumeroColegiado As String
+            Get
+                Return If(colegiados Is Nothing, Nothing, colegiados.NumeroColegiado)
+            End Get
+            Set(value As String)
+                If colegiados IsNot Nothing Then colegiados.NumeroColegiado = value
+            End Set
+        End Property
         Public Property OrganismoNoColegiado As String
         Public Property solucionado As Boolean
         Public Property Telefono1NoColegiado As String
@@ -635,12 +663,24 @@ Namespace bdCOASVD
         Public Property idConsulta As Integer
         <ForeignKey("idCorreo")>
         Public Overridable Property Correos As Correos
+        Public Property Cuerpo As String
+        Public Property Email As String
         Public Property Estado As Integer
         Public Property FechaEstado As Date
+        <NotMapped>
+        Public Property FK_Correo As Nullable(Of Integer)
+            Get
+                Return idCorreo
+            End Get
+            Set(value As Nullable(Of Integer))
+                idCorreo = value
+            End Set
+        End Property
         Public Property idColegiado As Nullable(Of Integer)
         Public Property idCorreo As Nullable(Of Integer)
         Public Property idDepartamento As Nullable(Of Integer)
         Public Property idPersonaAsignada As Nullable(Of Integer)
+        Public Property RazonSocial As String
     End Class
 
     Partial Public Class contactosmunicipios
@@ -658,11 +698,29 @@ Namespace bdCOASVD
     Partial Public Class Correos
         <Key>
         Public Property idCorreo As Integer
+        <NotMapped>
+        Public Property Adjuntos As String
+            Get
+                Return If(Ficheros Is Nothing, Nothing, Ficheros.NombreFichero)
+            End Get
+            Set(value As String)
+                If Ficheros IsNot Nothing Then Ficheros.NombreFichero = value
+            End Set
+        End Property
         Public Property Asunto As String
         Public Property Cuerpo As String
         Public Property Destinatario As String
         Public Property DestinatarioCC As String
         Public Property DestinatarioCCO As String
+        <NotMapped>
+        Public Property Dia As Date
+            Get
+                Return FechaCreacion
+            End Get
+            Set(value As Date)
+                FechaCreacion = value
+            End Set
+        End Property
         Public Property DireccionRespuesta As String
         Public Property Estado As Integer
         Public Property FechaCreacion As Date
@@ -1771,6 +1829,15 @@ Namespace bdCOASVD
         Public Property SolicitudVotoPorCorreoCorrecta As Boolean
         Public Property SolicitudVotoPresencial As Boolean
         Public Property VerificacionDigitalForzada As Boolean
+        <NotMapped>
+        Public Property VerResguardoVotoPorCorreoRecibido As String
+            Get
+                Return If(Ficheros Is Nothing, Nothing, Ficheros.NombreFichero)
+            End Get
+            Set(value As String)
+                If Ficheros IsNot Nothing Then Ficheros.NombreFichero = value
+            End Set
+        End Property
     End Class
 
     Partial Public Class partidosjudiciales
@@ -1808,6 +1875,15 @@ Namespace bdCOASVD
         Public Property CodigoCertificado As String
         Public Property CorreoElectronico As String
         Public Property CorreoElectronicoDirecto As String
+        <NotMapped>
+        Public Property Descripcion As String
+            Get
+                Return ApellidosNombre
+            End Get
+            Set(value As String)
+                ApellidosNombre = value
+            End Set
+        End Property
         Public Property DocumentoIdentidad As String
         Public Property FechaAlta As Date
         Public Property FechaBaja As Nullable(Of Date)
@@ -1818,6 +1894,15 @@ Namespace bdCOASVD
         Public Property idGrupoTMP As Nullable(Of Integer)
         Public Property idUsuario As Nullable(Of Integer)
         Public Property Nombre As String
+        <NotMapped>
+        Public Property NOMBRECOMPLETO As String
+            Get
+                Return ApellidosNombre
+            End Get
+            Set(value As String)
+                ApellidosNombre = value
+            End Set
+        End Property
         <InverseProperty("Personas")>
         Public Overridable Property PersonasDepartamento As ICollection(Of PersonasDepartamento) = New ObservableCollection(Of PersonasDepartamento)
         Public Property ReceptorHabitualRegistroEntrada As Boolean
@@ -1827,6 +1912,15 @@ Namespace bdCOASVD
         Public Overridable Property usuarios As usuarios
         <NotMapped>
         Public Property UsuarioTMP As String
+        <NotMapped>
+        Public Property Valor As String
+            Get
+                Return ApellidosNombre
+            End Get
+            Set(value As String)
+                ApellidosNombre = value
+            End Set
+        End Property
     End Class
 
     Partial Public Class PersonasDepartamento
@@ -2256,6 +2350,15 @@ Namespace bdCOASVD
         Public Property NombreFichero As String
         Public Property SHA256FicheroPDF As String
         Public Property SolicitaRecogidaDocumentacionPresencial As Boolean
+        <NotMapped>
+        Public Property SolicitudCorrecta As Boolean
+            Get
+                Return FirmaCorrecta
+            End Get
+            Set(value As Boolean)
+                FirmaCorrecta = value
+            End Set
+        End Property
         Public Property TextoOCSP As String
     End Class
 
@@ -2518,6 +2621,15 @@ Namespace bdCOASVD
         Public Overridable Property gruposusuarios As gruposusuarios
         Public Property idGrupo As Nullable(Of Integer)
         Public Property Nombre As String
+        <NotMapped>
+        Public Property nombreusuario As String
+            Get
+                Return Nombre
+            End Get
+            Set(value As String)
+                Nombre = value
+            End Set
+        End Property
         <InverseProperty("usuarios")>
         Public Overridable Property Personas As ICollection(Of Personas) = New ObservableCollection(Of Personas)
         Public Property SHA1Passwd As String
@@ -2534,6 +2646,8 @@ Namespace bdCOASVD
     Partial Public Class v_CorreosReducidos
         <Key>
         Public Property idCorreo As Integer
+        Public Property Asunto As String
+        Public Property Destinatario As String
         Public Property FechaCreacion As Date
     End Class
 
