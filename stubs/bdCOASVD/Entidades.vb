@@ -94,6 +94,15 @@ Namespace bdCOASVD
         Public Property NombreFicheroOriginalAleatorio_TMP As String
         Public Property SHA256 As String
         Public Property Tipo As Integer
+        <NotMapped>
+        Public Property VerDocumentoOriginal As String
+            Get
+                Return NombreArchivo
+            End Get
+            Set(value As String)
+                NombreArchivo = value
+            End Set
+        End Property
     End Class
 
     Partial Public Class archivosadjuntosre
@@ -432,6 +441,15 @@ Namespace bdCOASVD
         <InverseProperty("Colegiados")>
         Public Overridable Property datosperitos As ICollection(Of datosperitos) = New ObservableCollection(Of datosperitos)
         Public Property DirectorioFTP As String
+        <NotMapped>
+        Public Property dni As String
+            Get
+                Return NIF
+            End Get
+            Set(value As String)
+                NIF = value
+            End Set
+        End Property
         Public Property Domicilio As String
         Public Property Domicilio1 As String
         Public Property Domicilio2 As String
@@ -450,6 +468,7 @@ Namespace bdCOASVD
         <ForeignKey("idTipoDomicilio")>
         Public Overridable Property Enumeraciones9 As Enumeraciones
         Public Property EsFuncionario As Boolean
+        Public Property EstaColegiadoEnAPYFCOAS As Boolean
         <InverseProperty("Colegiados")>
         Public Overridable Property expedientescolegiados As ICollection(Of expedientescolegiados) = New ObservableCollection(Of expedientescolegiados)
         Public Property FechaAltaDefinitiva As Nullable(Of Date)
@@ -518,6 +537,7 @@ Namespace bdCOASVD
         Public Property Provincia3 As String
         Public Property Provincia4 As String
         Public Property ProvinciaResidencia As String
+        Public Property QuierePertenecerAPYFCOAS As Boolean
         Public Property RazonSocial As String
         Public Property Sexo As Integer
         Public Property SKEY As String
@@ -617,7 +637,17 @@ Namespace bdCOASVD
         Public Property iddepartamento As Integer
         Public Property idpersonaasignada As Integer
         Public Property idUsuario As Nullable(Of Integer)
+        Public Property Motivo As String
         Public Property NombreNoColegiado As String
+        <NotMapped>
+        Public Property NumeroColegiado As String
+            Get
+                Return If(colegiados Is Nothing, Nothing, colegiados.NumeroColegiado)
+            End Get
+            Set(value As String)
+                If colegiados IsNot Nothing Then colegiados.NumeroColegiado = value
+            End Set
+        End Property
         Public Property OrganismoNoColegiado As String
         Public Property solucionado As Boolean
         Public Property Telefono1NoColegiado As String
@@ -659,30 +689,64 @@ Namespace bdCOASVD
         Public Property idConsulta As Integer
         <ForeignKey("idCorreo")>
         Public Overridable Property Correos As Correos
+        Public Property Cuerpo As String
+        Public Property Email As String
         Public Property Estado As Integer
         Public Property FechaEstado As Date
+        <NotMapped>
+        Public Property FK_Correo As Nullable(Of Integer)
+            Get
+                Return idCorreo
+            End Get
+            Set(value As Nullable(Of Integer))
+                idCorreo = value
+            End Set
+        End Property
         Public Property idColegiado As Nullable(Of Integer)
         Public Property idCorreo As Nullable(Of Integer)
         Public Property idDepartamento As Nullable(Of Integer)
         Public Property idPersonaAsignada As Nullable(Of Integer)
+        Public Property RazonSocial As String
     End Class
 
     Partial Public Class contactosmunicipios
         <Key>
         Public Property idContacto As Integer
         Public Property CodigoMunicipio As String
+        Public Property Descripcion As String
+        Public Property DocumentoIdentidad As String
+        Public Property Email As String
         <ForeignKey("CodigoMunicipio")>
         Public Overridable Property Municipios As Municipios
+        Public Property Telefono As String
     End Class
 
     Partial Public Class Correos
         <Key>
         Public Property idCorreo As Integer
+        <NotMapped>
+        Public Property Adjuntos As String
+            Get
+                Return If(Ficheros Is Nothing, Nothing, Ficheros.NombreFichero)
+            End Get
+            Set(value As String)
+                If Ficheros IsNot Nothing Then Ficheros.NombreFichero = value
+            End Set
+        End Property
         Public Property Asunto As String
         Public Property Cuerpo As String
         Public Property Destinatario As String
         Public Property DestinatarioCC As String
         Public Property DestinatarioCCO As String
+        <NotMapped>
+        Public Property Dia As Date
+            Get
+                Return FechaCreacion
+            End Get
+            Set(value As Date)
+                FechaCreacion = value
+            End Set
+        End Property
         Public Property DireccionRespuesta As String
         Public Property Estado As Integer
         Public Property FechaCreacion As Date
@@ -1157,6 +1221,15 @@ Namespace bdCOASVD
         <Key>
         Public Property idEnumeracion As Integer
         Public Property Codigo As String
+        <NotMapped>
+        Public Property Denominacion As String
+            Get
+                Return Descripcion
+            End Get
+            Set(value As String)
+                Descripcion = value
+            End Set
+        End Property
         Public Property Descripcion As String
         Public Property EsAgenda As Boolean
         Public Property EsNoticia As Boolean
@@ -1380,6 +1453,15 @@ Namespace bdCOASVD
         Public Property Descripcion As String
         Public Property FechaCreacion As Date
         Public Property Fichero As Byte()
+        <NotMapped>
+        Public Property Fichero_String As String
+            Get
+                Return If(Fichero Is Nothing, Nothing, System.Text.Encoding.UTF8.GetString(Fichero))
+            End Get
+            Set(value As String)
+                Fichero = If(value Is Nothing, Nothing, System.Text.Encoding.UTF8.GetBytes(value))
+            End Set
+        End Property
         Public Property idTipo As Integer
         Public Property NombreFichero As String
         Public Property Tipo As Integer
@@ -1566,6 +1648,24 @@ Namespace bdCOASVD
         Public Overridable Property datosperitos As ICollection(Of datosperitos) = New ObservableCollection(Of datosperitos)
         Public Property DescripcionTipo As String
         Public Property FechaCreacion As Date
+        <NotMapped>
+        Public Property FechaFinPlazoSolicitudes As Date
+            Get
+                Return FinPlazoInscripcion
+            End Get
+            Set(value As Date)
+                FinPlazoInscripcion = value
+            End Set
+        End Property
+        <NotMapped>
+        Public Property FechaInicioPlazoSolicitudes As Date
+            Get
+                Return InicioPlazoInscripcion
+            End Get
+            Set(value As Date)
+                InicioPlazoInscripcion = value
+            End Set
+        End Property
         Public Property FinPlazoInscripcion As Date
         Public Property InicioPlazoInscripcion As Date
         Public Property Tipo As Integer
@@ -1672,6 +1772,9 @@ Namespace bdCOASVD
         <Key>
         Public Property idLogAcceso As Integer
         Public Property HoraUtc As Date
+        Public Property IP As String
+        Public Property NombreUsuario As String
+        Public Property Usuario As String
     End Class
 
     Partial Public Class minutas
@@ -1731,6 +1834,12 @@ Namespace bdCOASVD
             End Get
             Set(value As String)
                 CodigoMunicipio = value
+        Public Property contactos As ICollection(Of contactosmunicipios)
+            Get
+                Return contactosmunicipios
+            End Get
+            Set(value As ICollection(Of contactosmunicipios))
+                contactosmunicipios = value
             End Set
         End Property
         <InverseProperty("Municipios")>
@@ -1825,6 +1934,15 @@ Namespace bdCOASVD
         Public Property SolicitudVotoPorCorreoCorrecta As Boolean
         Public Property SolicitudVotoPresencial As Boolean
         Public Property VerificacionDigitalForzada As Boolean
+        <NotMapped>
+        Public Property VerResguardoVotoPorCorreoRecibido As String
+            Get
+                Return If(Ficheros Is Nothing, Nothing, Ficheros.NombreFichero)
+            End Get
+            Set(value As String)
+                If Ficheros IsNot Nothing Then Ficheros.NombreFichero = value
+            End Set
+        End Property
     End Class
 
     Partial Public Class partidosjudiciales
@@ -1843,6 +1961,15 @@ Namespace bdCOASVD
         Public Property CodigoPermiso As String
         Public Property Descripcion As String
         Public Property idTipo As Nullable(Of Integer)
+        <NotMapped>
+        Public Property NombrePermiso As String
+            Get
+                Return CodigoPermiso
+            End Get
+            Set(value As String)
+                CodigoPermiso = value
+            End Set
+        End Property
     End Class
 
     Partial Public Class Personas
@@ -1853,6 +1980,15 @@ Namespace bdCOASVD
         Public Property CodigoCertificado As String
         Public Property CorreoElectronico As String
         Public Property CorreoElectronicoDirecto As String
+        <NotMapped>
+        Public Property Descripcion As String
+            Get
+                Return ApellidosNombre
+            End Get
+            Set(value As String)
+                ApellidosNombre = value
+            End Set
+        End Property
         Public Property DocumentoIdentidad As String
         Public Property FechaAlta As Date
         Public Property FechaBaja As Nullable(Of Date)
@@ -1863,6 +1999,15 @@ Namespace bdCOASVD
         Public Property idGrupoTMP As Nullable(Of Integer)
         Public Property idUsuario As Nullable(Of Integer)
         Public Property Nombre As String
+        <NotMapped>
+        Public Property NOMBRECOMPLETO As String
+            Get
+                Return ApellidosNombre
+            End Get
+            Set(value As String)
+                ApellidosNombre = value
+            End Set
+        End Property
         <InverseProperty("Personas")>
         Public Overridable Property PersonasDepartamento As ICollection(Of PersonasDepartamento) = New ObservableCollection(Of PersonasDepartamento)
         Public Property ReceptorHabitualRegistroEntrada As Boolean
@@ -1872,6 +2017,15 @@ Namespace bdCOASVD
         Public Overridable Property usuarios As usuarios
         <NotMapped>
         Public Property UsuarioTMP As String
+        <NotMapped>
+        Public Property Valor As String
+            Get
+                Return ApellidosNombre
+            End Get
+            Set(value As String)
+                ApellidosNombre = value
+            End Set
+        End Property
     End Class
 
     Partial Public Class PersonasDepartamento
@@ -2328,6 +2482,15 @@ Namespace bdCOASVD
         Public Property NombreFichero As String
         Public Property SHA256FicheroPDF As String
         Public Property SolicitaRecogidaDocumentacionPresencial As Boolean
+        <NotMapped>
+        Public Property SolicitudCorrecta As Boolean
+            Get
+                Return FirmaCorrecta
+            End Get
+            Set(value As Boolean)
+                FirmaCorrecta = value
+            End Set
+        End Property
         Public Property TextoOCSP As String
     End Class
 
@@ -2346,6 +2509,7 @@ Namespace bdCOASVD
         <Key>
         Public Property idTabla As Integer
         Public Property Codigo As String
+        Public Property Descripcion As String
         <InverseProperty("tablas")>
         Public Overridable Property valorestablas As ICollection(Of valorestablas) = New ObservableCollection(Of valorestablas)
     End Class
@@ -2589,6 +2753,15 @@ Namespace bdCOASVD
         Public Overridable Property gruposusuarios As gruposusuarios
         Public Property idGrupo As Nullable(Of Integer)
         Public Property Nombre As String
+        <NotMapped>
+        Public Property nombreusuario As String
+            Get
+                Return Nombre
+            End Get
+            Set(value As String)
+                Nombre = value
+            End Set
+        End Property
         <InverseProperty("usuarios")>
         Public Overridable Property Personas As ICollection(Of Personas) = New ObservableCollection(Of Personas)
         Public Property SHA1Passwd As String
@@ -2605,6 +2778,8 @@ Namespace bdCOASVD
     Partial Public Class v_CorreosReducidos
         <Key>
         Public Property idCorreo As Integer
+        Public Property Asunto As String
+        Public Property Destinatario As String
         Public Property FechaCreacion As Date
     End Class
 
@@ -2669,10 +2844,15 @@ Namespace bdCOASVD
 
     Partial Public Class valorestablas
         <Key>
-        Public Property idValor As Integer
+        Public Property idValorTabla As Integer
+        Public Property Fin As String
         Public Property idTabla As Integer
+        Public Property Iniciar As String
         <ForeignKey("idTabla")>
         Public Overridable Property tablas As tablas
+        Public Property Valor As String
+        Public Property ValorInternacional As String
+        Public Property ValorInterno As String
     End Class
 
     Partial Public Class vf_peticionesverifactureducidas
