@@ -1961,6 +1961,7 @@ Namespace bdCOASVD
         Public Property idUsuarioRegistro As Integer
         Public Property ipUsuarioModificador As String
         Public Property NumeroRegistro As String
+        Public Property Observaciones As String
         Public Property PosicionSello As Integer
         Public Property RecibidoPorVentanillaUnica As Boolean
         Public Property SHA256FicheroPendienteFirma As String
@@ -2100,6 +2101,7 @@ Namespace bdCOASVD
         <Key>
         Public Property idSituacion As Integer
         Public Property Codigo As String
+        Public Property Descripcion As String
     End Class
 
     Partial Public Class Sociedades
@@ -2305,7 +2307,11 @@ Namespace bdCOASVD
     Partial Public Class tiposgestionestramites
         <Key>
         Public Property idTipoGestion As Integer
+        Public Property AccionAlFinalizar As Integer
+        Public Property Aplicacion As Integer
         Public Property Descripcion As String
+        Public Property EstadoFinal As Nullable(Of Integer)
+        Public Property EstadoInicial As Nullable(Of Integer)
         Public Property GestionAutomatica As Boolean
     End Class
 
@@ -2395,12 +2401,17 @@ Namespace bdCOASVD
     Partial Public Class tramitacioneslicencias
         <Key>
         Public Property idTramitacion As Integer
+        Public Property DocumentoIdentidadSolicitante As String
+        Public Property Domicilio As String
         Public Property idFactura As Nullable(Of Integer)
         Public Property idTipoActuacion As Nullable(Of Integer)
         Public Property idTipoUltimaGestion As Integer
         Public Property idTrabajo As Nullable(Of Integer)
         Public Property idTramite As Integer
         Public Property ImporteTasas As Decimal
+        Public Property ObjetoSolicitud As String
+        Public Property RazonSocialSolicitante As String
+        Public Property ReferenciaCatastral As String
         Public Property RequiereSupervisionVisado As Boolean
         <ForeignKey("idTipoActuacion")>
         Public Overridable Property tiposactuacionestramites As tiposactuacionestramites
@@ -2417,19 +2428,33 @@ Namespace bdCOASVD
         Public Overridable Property comunicacionesinternas As ICollection(Of comunicacionesinternas) = New ObservableCollection(Of comunicacionesinternas)
         <InverseProperty("tramites")>
         Public Overridable Property consultasaarchivo As ICollection(Of consultasaarchivo) = New ObservableCollection(Of consultasaarchivo)
+        Public Property CORREO As String
         Public Property Descripcion As String
+        Public Property Ejercicio As Nullable(Of Integer)
         Public Property Estado As Integer
+        Public Property Expediente As String
+        Public Property ExpedientePrincipal As String
         Public Property FechaApertura As Date
+        Public Property FechaCambio As Nullable(Of Date)
         Public Property FechaCierre As Nullable(Of Date)
+        Public Property FechaRegistro As Nullable(Of Date)
         <InverseProperty("tramites")>
         Public Overridable Property gestionestramites As ICollection(Of gestionestramites) = New ObservableCollection(Of gestionestramites)
+        Public Property idPersona As Nullable(Of Integer)
+        Public Property Nombre As String
+        Public Property numerotramite As Nullable(Of Integer)
+        Public Property preferente As Boolean
         <InverseProperty("tramites")>
         Public Overridable Property RegistroEntrada As ICollection(Of RegistroEntrada) = New ObservableCollection(Of RegistroEntrada)
         <InverseProperty("tramites")>
         Public Overridable Property RegistroSalida As ICollection(Of RegistroSalida) = New ObservableCollection(Of RegistroSalida)
+        Public Property RespRegistroDescripcion As String
+        Public Property Telefono As String
         Public Property Tipo As Integer
         <InverseProperty("tramites")>
         Public Overridable Property tramitacioneslicencias As ICollection(Of tramitacioneslicencias) = New ObservableCollection(Of tramitacioneslicencias)
+        Public Property URLVisadoDigital As String
+        Public Property Visto As Boolean
     End Class
 
     Partial Public Class usosdesglosedocumentos
