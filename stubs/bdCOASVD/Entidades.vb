@@ -854,6 +854,7 @@ Namespace bdCOASVD
         Public Property idCalculo As Nullable(Of Integer)
         Public Property idPrecioReferencia As Nullable(Of Integer)
         Public Property idTipoDocumento As Nullable(Of Integer)
+        Public Property idTipoDocumentoSOLDEREL As Nullable(Of Integer)
         Public Property Metros As Decimal
         <ForeignKey("idPrecioReferencia")>
         Public Overridable Property preciosreferencia As preciosreferencia
@@ -866,7 +867,12 @@ Namespace bdCOASVD
     Partial Public Class desglosetiposdocumentoscoas
         <Key>
         Public Property idDesglose As Integer
+        Public Property Descripcion As String
+        Public Property Fichero As String
+        Public Property idTipoDocumento As Nullable(Of Integer)
         Public Property idTipoDocumentosSOLDEREL As Integer
+        <ForeignKey("idTipoDocumento")>
+        Public Overridable Property TiposDocumento As TiposDocumentos
         <ForeignKey("idTipoDocumentosSOLDEREL")>
         Public Overridable Property tiposdocumentosSOLDEREL As tiposdocumentosSOLDEREL
     End Class
@@ -2282,6 +2288,7 @@ Namespace bdCOASVD
         <Key>
         Public Property idTipoDocumento As Integer
         Public Property Codigo As String
+        Public Property Descripcion As String
         Public Property FormulaCalculo As String
         <ForeignKey("idGrupoTrabajo")>
         Public Overridable Property GruposTrabajo As GruposTrabajo
@@ -2318,6 +2325,7 @@ Namespace bdCOASVD
     Partial Public Class tiposnotasvisado
         <Key>
         Public Property idTipoNota As Integer
+        Public Property Codigo As String
         Public Property Descripcion As String
         <ForeignKey("idFichero")>
         Public Overridable Property Ficheros As Ficheros
@@ -2325,6 +2333,13 @@ Namespace bdCOASVD
         Public Overridable Property gruposnotasvisado As gruposnotasvisado
         Public Property idFichero As Nullable(Of Integer)
         Public Property idGrupoNota As Nullable(Of Integer)
+        ' The note type itself, as its group's grid reads it (tipos.Codigo, tipos.Descripcion).
+        <NotMapped>
+        Public ReadOnly Property tipos As tiposnotasvisado
+            Get
+                Return Me
+            End Get
+        End Property
     End Class
 
     Partial Public Class TiposRegistroEntrada
