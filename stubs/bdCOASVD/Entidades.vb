@@ -851,6 +851,7 @@ Namespace bdCOASVD
         Public Property Descripcion As String
         Public Property GradoComplejidad As Nullable(Of Integer)
         Public Property GradoReforma As Nullable(Of Integer)
+        Public Property GradoReformaDSU As Nullable(Of Integer)
         Public Property idCalculo As Nullable(Of Integer)
         Public Property idPrecioReferencia As Nullable(Of Integer)
         Public Property idTipoDocumento As Nullable(Of Integer)
@@ -2478,6 +2479,7 @@ Namespace bdCOASVD
         Public Property Coste As Decimal
         <ForeignKey("idDesglose")>
         Public Overridable Property desglosedocumentos As desglosedocumentos
+        Public Property GradoReforma As Nullable(Of Integer)
         Public Property idDesglose As Integer
         Public Property idPrecioReferencia As Nullable(Of Integer)
         Public Property Metros As Decimal
