@@ -960,9 +960,11 @@ Namespace bdCOASVD
         Public Property Descripcion As String
         Public Property GradoComplejidad As Nullable(Of Integer)
         Public Property GradoReforma As Nullable(Of Integer)
+        Public Property GradoReformaDSU As Nullable(Of Integer)
         Public Property idCalculo As Nullable(Of Integer)
         Public Property idPrecioReferencia As Nullable(Of Integer)
         Public Property idTipoDocumento As Nullable(Of Integer)
+        Public Property idTipoDocumentoSOLDEREL As Nullable(Of Integer)
         Public Property Metros As Decimal
         <ForeignKey("idPrecioReferencia")>
         Public Overridable Property preciosreferencia As preciosreferencia
@@ -975,7 +977,12 @@ Namespace bdCOASVD
     Partial Public Class desglosetiposdocumentoscoas
         <Key>
         Public Property idDesglose As Integer
+        Public Property Descripcion As String
+        Public Property Fichero As String
+        Public Property idTipoDocumento As Nullable(Of Integer)
         Public Property idTipoDocumentosSOLDEREL As Integer
+        <ForeignKey("idTipoDocumento")>
+        Public Overridable Property TiposDocumento As TiposDocumentos
         <ForeignKey("idTipoDocumentosSOLDEREL")>
         Public Overridable Property tiposdocumentosSOLDEREL As tiposdocumentosSOLDEREL
     End Class
@@ -1834,6 +1841,9 @@ Namespace bdCOASVD
             End Get
             Set(value As String)
                 CodigoMunicipio = value
+            End Set
+        End Property
+        <NotMapped>
         Public Property contactos As ICollection(Of contactosmunicipios)
             Get
                 Return contactosmunicipios
@@ -2376,6 +2386,7 @@ Namespace bdCOASVD
         <Key>
         Public Property idSituacion As Integer
         Public Property Codigo As String
+        Public Property Descripcion As String
     End Class
 
     Partial Public Class Sociedades
@@ -2579,6 +2590,7 @@ Namespace bdCOASVD
         <Key>
         Public Property idTipoDocumento As Integer
         Public Property Codigo As String
+        Public Property Descripcion As String
         Public Property FormulaCalculo As String
         <ForeignKey("idGrupoTrabajo")>
         Public Overridable Property GruposTrabajo As GruposTrabajo
@@ -2604,13 +2616,18 @@ Namespace bdCOASVD
     Partial Public Class tiposgestionestramites
         <Key>
         Public Property idTipoGestion As Integer
+        Public Property AccionAlFinalizar As Integer
+        Public Property Aplicacion As Integer
         Public Property Descripcion As String
+        Public Property EstadoFinal As Nullable(Of Integer)
+        Public Property EstadoInicial As Nullable(Of Integer)
         Public Property GestionAutomatica As Boolean
     End Class
 
     Partial Public Class tiposnotasvisado
         <Key>
         Public Property idTipoNota As Integer
+        Public Property Codigo As String
         Public Property Descripcion As String
         <ForeignKey("idFichero")>
         Public Overridable Property Ficheros As Ficheros
@@ -2618,6 +2635,13 @@ Namespace bdCOASVD
         Public Overridable Property gruposnotasvisado As gruposnotasvisado
         Public Property idFichero As Nullable(Of Integer)
         Public Property idGrupoNota As Nullable(Of Integer)
+        ' The note type itself, as its group's grid reads it (tipos.Codigo, tipos.Descripcion).
+        <NotMapped>
+        Public ReadOnly Property tipos As tiposnotasvisado
+            Get
+                Return Me
+            End Get
+        End Property
     End Class
 
     Partial Public Class TiposRegistroEntrada
@@ -2694,12 +2718,17 @@ Namespace bdCOASVD
     Partial Public Class tramitacioneslicencias
         <Key>
         Public Property idTramitacion As Integer
+        Public Property DocumentoIdentidadSolicitante As String
+        Public Property Domicilio As String
         Public Property idFactura As Nullable(Of Integer)
         Public Property idTipoActuacion As Nullable(Of Integer)
         Public Property idTipoUltimaGestion As Integer
         Public Property idTrabajo As Nullable(Of Integer)
         Public Property idTramite As Integer
         Public Property ImporteTasas As Decimal
+        Public Property ObjetoSolicitud As String
+        Public Property RazonSocialSolicitante As String
+        Public Property ReferenciaCatastral As String
         Public Property RequiereSupervisionVisado As Boolean
         <ForeignKey("idTipoActuacion")>
         Public Overridable Property tiposactuacionestramites As tiposactuacionestramites
@@ -2716,19 +2745,33 @@ Namespace bdCOASVD
         Public Overridable Property comunicacionesinternas As ICollection(Of comunicacionesinternas) = New ObservableCollection(Of comunicacionesinternas)
         <InverseProperty("tramites")>
         Public Overridable Property consultasaarchivo As ICollection(Of consultasaarchivo) = New ObservableCollection(Of consultasaarchivo)
+        Public Property CORREO As String
         Public Property Descripcion As String
+        Public Property Ejercicio As Nullable(Of Integer)
         Public Property Estado As Integer
+        Public Property Expediente As String
+        Public Property ExpedientePrincipal As String
         Public Property FechaApertura As Date
+        Public Property FechaCambio As Nullable(Of Date)
         Public Property FechaCierre As Nullable(Of Date)
+        Public Property FechaRegistro As Nullable(Of Date)
         <InverseProperty("tramites")>
         Public Overridable Property gestionestramites As ICollection(Of gestionestramites) = New ObservableCollection(Of gestionestramites)
+        Public Property idPersona As Nullable(Of Integer)
+        Public Property Nombre As String
+        Public Property numerotramite As Nullable(Of Integer)
+        Public Property preferente As Boolean
         <InverseProperty("tramites")>
         Public Overridable Property RegistroEntrada As ICollection(Of RegistroEntrada) = New ObservableCollection(Of RegistroEntrada)
         <InverseProperty("tramites")>
         Public Overridable Property RegistroSalida As ICollection(Of RegistroSalida) = New ObservableCollection(Of RegistroSalida)
+        Public Property RespRegistroDescripcion As String
+        Public Property Telefono As String
         Public Property Tipo As Integer
         <InverseProperty("tramites")>
         Public Overridable Property tramitacioneslicencias As ICollection(Of tramitacioneslicencias) = New ObservableCollection(Of tramitacioneslicencias)
+        Public Property URLVisadoDigital As String
+        Public Property Visto As Boolean
     End Class
 
     Partial Public Class usosdesglosedocumentos
@@ -2737,6 +2780,7 @@ Namespace bdCOASVD
         Public Property Coste As Decimal
         <ForeignKey("idDesglose")>
         Public Overridable Property desglosedocumentos As desglosedocumentos
+        Public Property GradoReforma As Nullable(Of Integer)
         Public Property idDesglose As Integer
         Public Property idPrecioReferencia As Nullable(Of Integer)
         Public Property Metros As Decimal
