@@ -40,6 +40,15 @@ Namespace bdCOASVD
         Public Overridable Property asientos As asientos
         Public Property Concepto As String
         <NotMapped>
+        Public Property ConceptoTMP As String
+            Get
+                Return Concepto
+            End Get
+            Set(value As String)
+                Concepto = value
+            End Set
+        End Property
+        <NotMapped>
         Public Property ConciliacionActual_TMP As conciliacionesbancarias
         <ForeignKey("idConciliacion")>
         Public Overridable Property conciliacionesbancarias As conciliacionesbancarias
@@ -49,8 +58,35 @@ Namespace bdCOASVD
         Public Overridable Property cuentas As cuentas
         Public Property Debe As Decimal
         <NotMapped>
+        Public Property DebeTmp As Decimal
+            Get
+                Return Debe
+            End Get
+            Set(value As Decimal)
+                Debe = value
+            End Set
+        End Property
+        <NotMapped>
+        Public Property Descripcion As String
+            Get
+                Return Concepto
+            End Get
+            Set(value As String)
+                Concepto = value
+            End Set
+        End Property
+        <NotMapped>
         Public Property DescripcionCuentaTmp As String
         Public Property Haber As Decimal
+        <NotMapped>
+        Public Property HaberTmp As Decimal
+            Get
+                Return Haber
+            End Get
+            Set(value As Decimal)
+                Haber = value
+            End Set
+        End Property
         Public Property idAsiento As Integer
         Public Property idConciliacion As Nullable(Of Integer)
         Public Property idCuenta As Integer
@@ -65,6 +101,15 @@ Namespace bdCOASVD
         <ForeignKey("idAsientoModelo")>
         Public Overridable Property asientosmodelos As asientosmodelos
         Public Property Concepto As String
+        <NotMapped>
+        Public Property Cuenta As String
+            Get
+                Return NumeroCuenta
+            End Get
+            Set(value As String)
+                NumeroCuenta = value
+            End Set
+        End Property
         Public Property Debe As Decimal
         Public Property Haber As Decimal
         Public Property idAsientoModelo As Nullable(Of Integer)
@@ -150,6 +195,8 @@ Namespace bdCOASVD
         Public Property idAsiento As Integer
         <InverseProperty("asientos")>
         Public Overridable Property apuntes As ICollection(Of apuntes) = New ObservableCollection(Of apuntes)
+        Public Property Codigo As String
+        Public Property Concepto As String
         <ForeignKey("idEjercicio")>
         Public Overridable Property ejercicioscontables As ejercicioscontables
         <InverseProperty("asientos")>
@@ -163,6 +210,7 @@ Namespace bdCOASVD
         Public Property Importe As Decimal
         <InverseProperty("asientos")>
         Public Overridable Property movimientoscaja As ICollection(Of movimientoscaja) = New ObservableCollection(Of movimientoscaja)
+        Public Property Nombre As String
         Public Property NombreFichero As String
         Public Property NumeroAsiento As String
         <InverseProperty("asientos")>
@@ -175,6 +223,8 @@ Namespace bdCOASVD
         Public Property idAsientoModelo As Integer
         <InverseProperty("asientosmodelos")>
         Public Overridable Property apuntesmodelo As ICollection(Of apuntesmodelo) = New ObservableCollection(Of apuntesmodelo)
+        Public Property Codigo As String
+        Public Property Descripcion As String
     End Class
 
     Partial Public Class Asociados
@@ -370,8 +420,11 @@ Namespace bdCOASVD
     Partial Public Class clavescaja
         <Key>
         Public Property idClave As Integer
+        Public Property Codigo As String
         Public Property CuentaContable As String
         Public Property Descripcion As String
+        Public Property modificable As Boolean
+        Public Property permite As Boolean
     End Class
 
     Partial Public Class CodigosPostales
@@ -703,6 +756,7 @@ Namespace bdCOASVD
         Public Property DebeMayo As Decimal
         Public Property DebeNoviembre As Decimal
         Public Property DebeOctubre As Decimal
+        Public Property DebeRef As Decimal
         Public Property DebeSeptiembre As Decimal
         Public Property Denominacion As String
         Public Property Descripcion As String
@@ -720,6 +774,7 @@ Namespace bdCOASVD
         Public Property HaberMayo As Decimal
         Public Property HaberNoviembre As Decimal
         Public Property HaberOctubre As Decimal
+        Public Property HaberRef As Decimal
         Public Property HaberSeptiembre As Decimal
         Public Property idEjercicio As Integer
         Public Property Mote As String
@@ -742,6 +797,7 @@ Namespace bdCOASVD
         Public Property TotalPresupuestado As Decimal
         Public Property TotalSaldo As Decimal
         Public Property TotalSaldoAntesCierre As Decimal
+        Public Property TotalSaldoRef As Decimal
     End Class
 
     Partial Public Class cuentasceldasinformescontables
@@ -749,8 +805,18 @@ Namespace bdCOASVD
         Public Property idCuentaCelda As Integer
         <ForeignKey("idCelda")>
         Public Overridable Property celdasinformescontables As celdasinformescontables
+        Public Property Eliminacion As Boolean
         Public Property Factor As Decimal
         Public Property idCelda As Nullable(Of Integer)
+        <NotMapped>
+        Public Property idCuentasCeldas As Integer
+            Get
+                Return idCuentaCelda
+            End Get
+            Set(value As Integer)
+                idCuentaCelda = value
+            End Set
+        End Property
         Public Property NumeroCuenta As String
         Public Property SoloSiNegativo As Boolean
         Public Property SoloSiPositivo As Boolean
@@ -1058,6 +1124,15 @@ Namespace bdCOASVD
         Public Property FechaInicio As Date
         Public Property idAsientoApertura As Nullable(Of Integer)
         Public Property idAsientoRegularizacion As Nullable(Of Integer)
+        <NotMapped>
+        Public Property NumeroEjercicio As String
+            Get
+                Return Descripcion
+            End Get
+            Set(value As String)
+                Descripcion = value
+            End Set
+        End Property
     End Class
 
     Partial Public Class elecciones
@@ -1618,12 +1693,15 @@ Namespace bdCOASVD
         Public Property idMovimiento As Integer
         <ForeignKey("idAsiento")>
         Public Overridable Property asientos As asientos
+        <ForeignKey("idCaja")>
+        Public Overridable Property cajas As cajas
         Public Property Codigo As String
         <InverseProperty("movimientoscaja")>
         Public Overridable Property detallesmovimientoscaja As ICollection(Of detallesmovimientoscaja) = New ObservableCollection(Of detallesmovimientoscaja)
         Public Property Fecha As Date
         Public Property FechaContabilizacion As Nullable(Of Date)
         Public Property idAsiento As Nullable(Of Integer)
+        Public Property idCaja As Nullable(Of Integer)
         Public Property idPago As Nullable(Of Integer)
         Public Property Importe As Decimal
         <ForeignKey("idPago")>
@@ -2004,6 +2082,15 @@ Namespace bdCOASVD
         Public Property idDepartamento_Nulable As Integer
         Public Property idEntidad As Nullable(Of Integer)
         Public Property idPersona As Nullable(Of Integer)
+        <NotMapped>
+        Public Property idRegistro As Integer
+            Get
+                Return idRegistroSalida
+            End Get
+            Set(value As Integer)
+                idRegistroSalida = value
+            End Set
+        End Property
         Public Property idRegistroAlQueAnula As Nullable(Of Integer)
         Public Property idRegistroCorregido As Nullable(Of Integer)
         Public Property idTipoRegistroSalida As Integer
@@ -2220,13 +2307,34 @@ Namespace bdCOASVD
         Public Property idTalon As Integer
         <ForeignKey("idAsiento")>
         Public Overridable Property asientos As asientos
+        <NotMapped>
+        Public Property asientosContables As asientos
+            Get
+                Return asientos
+            End Get
+            Set(value As asientos)
+                asientos = value
+            End Set
+        End Property
+        <NotMapped>
+        Public Property caja As Nullable(Of Integer)
+            Get
+                Return idCaja
+            End Get
+            Set(value As Nullable(Of Integer))
+                idCaja = value
+            End Set
+        End Property
         <ForeignKey("idCaja")>
         Public Overridable Property cajas As cajas
+        Public Property CodigoHP As Nullable(Of Integer)
+        Public Property Concepto As String
         Public Property Contrapartida As String
         <ForeignKey("idFactura")>
         Public Overridable Property FacturasRecibidas As FacturasRecibidas
         Public Property Fecha As Date
         Public Property FechaContabilizacion As Nullable(Of Date)
+        Public Property FechaIntroduccion As Nullable(Of Date)
         Public Property idAsiento As Nullable(Of Integer)
         Public Property idCaja As Nullable(Of Integer)
         Public Property idFactura As Nullable(Of Integer)
@@ -2234,10 +2342,14 @@ Namespace bdCOASVD
         Public Property idProveedor As Nullable(Of Integer)
         Public Property idRegistroSalida As Integer
         Public Property Importe As Decimal
+        Public Property NIF As String
         Public Property NumeroTalon As String
         <ForeignKey("idProveedor")>
         Public Overridable Property proveedores As proveedores
         Public Property RazonSocial As String
+        <ForeignKey("idRegistroSalida")>
+        Public Overridable Property registrosSalida As RegistroSalida
+        Public Property tipo As Nullable(Of Integer)
     End Class
 
     Partial Public Class tiposactuacionestramites
