@@ -611,7 +611,17 @@ Namespace bdCOASVD
         Public Property idConcepto As Integer
         Public Property Codigo As String
         Public Property CuentaContable As String
+        <NotMapped>
+        Public Property DescConcepto As String
+            Get
+                Return Descripcion
+            End Get
+            Set(value As String)
+                Descripcion = value
+            End Set
+        End Property
         Public Property Descripcion As String
+        Public Property FechaBaja As Nullable(Of Date)
         Public Property PorcentajeIva As Decimal
     End Class
 
@@ -707,14 +717,59 @@ Namespace bdCOASVD
         Public Property idCorreo As Integer
         Public Property Asunto As String
         Public Property Cuerpo As String
+        <NotMapped>
+        Public Property De As String
+            Get
+                Return Remitente
+            End Get
+            Set(value As String)
+                Remitente = value
+            End Set
+        End Property
         Public Property Destinatario As String
         Public Property DestinatarioCC As String
         Public Property DestinatarioCCO As String
+        <NotMapped>
+        Public Property DireccionesCopia As String
+            Get
+                Return DestinatarioCC
+            End Get
+            Set(value As String)
+                DestinatarioCC = value
+            End Set
+        End Property
+        <NotMapped>
+        Public Property DireccionesDestino As String
+            Get
+                Return Destinatario
+            End Get
+            Set(value As String)
+                Destinatario = value
+            End Set
+        End Property
         Public Property DireccionRespuesta As String
+        <NotMapped>
+        Public Property DirecEmail As String
+            Get
+                Return Destinatario
+            End Get
+            Set(value As String)
+                Destinatario = value
+            End Set
+        End Property
         Public Property Estado As Integer
         Public Property FechaCreacion As Date
         Public Property FechaEnvio As Nullable(Of Date)
         Public Property FechaEstado As Date
+        <NotMapped>
+        Public Property FechaHora As Date
+            Get
+                Return FechaCreacion
+            End Get
+            Set(value As Date)
+                FechaCreacion = value
+            End Set
+        End Property
         Public Property FechaProgramada As Nullable(Of Date)
         <ForeignKey("idFichero")>
         Public Overridable Property Ficheros As Ficheros
@@ -1018,6 +1073,7 @@ Namespace bdCOASVD
         Public Property idFactura As Nullable(Of Integer)
         Public Property Importe As Decimal
         Public Property PorcentajeIVA As Decimal
+        Public Property PorcentajeRE As Decimal
     End Class
 
     Partial Public Class detallesliquidaciones
@@ -1188,6 +1244,7 @@ Namespace bdCOASVD
         Public Property idEnumeracion As Integer
         Public Property Codigo As String
         Public Property Descripcion As String
+        Public Property EnumVF As String
         Public Property EsAgenda As Boolean
         Public Property EsNoticia As Boolean
         Public Property Fecha1 As Nullable(Of Date)
@@ -1195,6 +1252,15 @@ Namespace bdCOASVD
         <ForeignKey("idGrupoEnumeracion")>
         Public Overridable Property GruposEnumeraciones As GruposEnumeraciones
         Public Property idGrupoEnumeracion As Nullable(Of Integer)
+        <NotMapped>
+        Public Property KeyEnumeraciones As Integer
+            Get
+                Return idEnumeracion
+            End Get
+            Set(value As Integer)
+                idEnumeracion = value
+            End Set
+        End Property
         Public Property SubCodigo As String
         Public Property ValorAlfabetico1 As String
         Public Property ValorAlfabetico2 As String
@@ -1363,19 +1429,49 @@ Namespace bdCOASVD
         Public Property Domicilio As String
         <ForeignKey("idTipo")>
         Public Overridable Property Enumeraciones As Enumeraciones
+        Public Property EstadoPago As Nullable(Of Integer)
+        Public Property EstadoVisado As Nullable(Of Integer)
         Public Property FechaContabilizacion As Nullable(Of Date)
         Public Property FechaFactura As Date
         Public Property FechaFirmaDigital As Nullable(Of Date)
         Public Property FechaListoParaFirma As Nullable(Of Date)
         Public Property FechaRegistro As Date
         Public Property FechaVBAdministrativo As Nullable(Of Date)
+        Public Property FormaPago As Nullable(Of Integer)
         Public Property idAsiento As Nullable(Of Integer)
         Public Property idProveedor As Nullable(Of Integer)
         Public Property idTipo As Nullable(Of Integer)
         Public Property IdTipoDomicilio As Integer
         Public Property idUsuario As Nullable(Of Integer)
         Public Property idUsuarioListoParaFirma As Integer
+        <NotMapped>
+        Public Property idUsuarioSupConta As Nullable(Of Integer)
+            Get
+                Return idUsuarioVBAdministrativo
+            End Get
+            Set(value As Nullable(Of Integer))
+                idUsuarioVBAdministrativo = value
+            End Set
+        End Property
         Public Property idUsuarioVBAdministrativo As Nullable(Of Integer)
+        <NotMapped>
+        Public Property ImporteIVA As Decimal
+            Get
+                Return TotalIVA
+            End Get
+            Set(value As Decimal)
+                TotalIVA = value
+            End Set
+        End Property
+        <NotMapped>
+        Public Property ImporteNeto As Decimal
+            Get
+                Return TotalBaseImponible
+            End Get
+            Set(value As Decimal)
+                TotalBaseImponible = value
+            End Set
+        End Property
         Public Property IRPF As Decimal
         Public Property NumeroFactura As String
         Public Property Poblacion As String
@@ -1386,6 +1482,16 @@ Namespace bdCOASVD
         Public Property RazonSocial As String
         <InverseProperty("FacturasRecibidas")>
         Public Overridable Property talones As ICollection(Of talones) = New ObservableCollection(Of talones)
+        <NotMapped>
+        Public Property Tipo As Nullable(Of Integer)
+            Get
+                Return idTipo
+            End Get
+            Set(value As Nullable(Of Integer))
+                idTipo = value
+            End Set
+        End Property
+        Public Property tipoasiento As Nullable(Of Integer)
         Public Property TotalBaseImponible As Decimal
         Public Property TotalFactura As Decimal
         Public Property TotalIVA As Decimal
@@ -1663,6 +1769,7 @@ Namespace bdCOASVD
         <Key>
         Public Property idMinuta As Integer
         Public Property Codigo As String
+        Public Property ConceptoMinutacion As String
         Public Property detalleminutas As String
         <ForeignKey("idDocumento")>
         Public Overridable Property Documentos As Documentos
@@ -1749,23 +1856,19 @@ Namespace bdCOASVD
     Partial Public Class pagostelematicos
         <Key>
         Public Property idPago As Integer
-        Public Property Asunto As String
         <ForeignKey("idCorreo")>
         Public Overridable Property Correos As Correos
-        Public Property De As String
-        Public Property DireccionesCopia As String
-        Public Property DireccionesDestino As String
-        Public Property DirecEmail As String
+        Public Property DNI As String
         Public Property Estado As Integer
         <InverseProperty("pagostelematicos")>
         Public Overridable Property FacturasEmitidas As ICollection(Of facturasemitidas) = New ObservableCollection(Of facturasemitidas)
         Public Property FechaCreacion As Date
-        Public Property FechaHora As Date
         Public Property idCorreo As Nullable(Of Integer)
         <InverseProperty("pagostelematicos")>
         Public Overridable Property MovimientosCaja As ICollection(Of movimientoscaja) = New ObservableCollection(Of movimientoscaja)
         Public Property numExpedienteOrigen As String
         Public Property OrigenPago As Integer
+        Public Property RazonSocial As String
         Public Property TipoAplicacion As Integer
         Public Property TipoDomicilio As String
         Public Property TipoPago As Integer
@@ -2144,11 +2247,22 @@ Namespace bdCOASVD
         <Key>
         Public Property idSerie As Integer
         Public Property CantidadCifras As Integer
+        Public Property ClaveOperacion As String
         Public Property Codigo As String
         Public Property Descripcion As String
         Public Property EsPrefactura As Boolean
         Public Property ExportarAHP As Boolean
         Public Property FechaBaja As Nullable(Of Date)
+        Public Property Grupo As String
+        <NotMapped>
+        Public Property idSerieRectificar As Nullable(Of Integer)
+            Get
+                Return idSerieRectificativa
+            End Get
+            Set(value As Nullable(Of Integer))
+                idSerieRectificativa = value
+            End Set
+        End Property
         Public Property idSerieRectificativa As Nullable(Of Integer)
         Public Property NumeroCuentaContable As String
         Public Property NumeroInicial As Integer
@@ -2648,7 +2762,10 @@ Namespace bdCOASVD
     Partial Public Class vf_peticionesverifactureducidas
         <Key>
         Public Property idPeticion As Integer
+        Public Property estado As String
+        Public Property estadoregistro As String
         Public Property FechaHoraPeticion As Date
+        Public Property respuesta As String
     End Class
 
     ' View whose columns are the mail-merge fields of the licence procedures' documents.
