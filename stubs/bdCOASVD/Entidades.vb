@@ -49,6 +49,15 @@ Namespace bdCOASVD
         Public Overridable Property asientos As asientos
         Public Property Concepto As String
         <NotMapped>
+        Public Property ConceptoTMP As String
+            Get
+                Return Concepto
+            End Get
+            Set(value As String)
+                Concepto = value
+            End Set
+        End Property
+        <NotMapped>
         Public Property ConciliacionActual_TMP As conciliacionesbancarias
         <ForeignKey("idConciliacion")>
         Public Overridable Property conciliacionesbancarias As conciliacionesbancarias
@@ -58,8 +67,35 @@ Namespace bdCOASVD
         Public Overridable Property cuentas As cuentas
         Public Property Debe As Decimal
         <NotMapped>
+        Public Property DebeTmp As Decimal
+            Get
+                Return Debe
+            End Get
+            Set(value As Decimal)
+                Debe = value
+            End Set
+        End Property
+        <NotMapped>
+        Public Property Descripcion As String
+            Get
+                Return Concepto
+            End Get
+            Set(value As String)
+                Concepto = value
+            End Set
+        End Property
+        <NotMapped>
         Public Property DescripcionCuentaTmp As String
         Public Property Haber As Decimal
+        <NotMapped>
+        Public Property HaberTmp As Decimal
+            Get
+                Return Haber
+            End Get
+            Set(value As Decimal)
+                Haber = value
+            End Set
+        End Property
         Public Property idAsiento As Integer
         Public Property idConciliacion As Nullable(Of Integer)
         Public Property idCuenta As Integer
@@ -74,6 +110,15 @@ Namespace bdCOASVD
         <ForeignKey("idAsientoModelo")>
         Public Overridable Property asientosmodelos As asientosmodelos
         Public Property Concepto As String
+        <NotMapped>
+        Public Property Cuenta As String
+            Get
+                Return NumeroCuenta
+            End Get
+            Set(value As String)
+                NumeroCuenta = value
+            End Set
+        End Property
         Public Property Debe As Decimal
         Public Property Haber As Decimal
         Public Property idAsientoModelo As Nullable(Of Integer)
@@ -175,6 +220,8 @@ Namespace bdCOASVD
         Public Property idAsiento As Integer
         <InverseProperty("asientos")>
         Public Overridable Property apuntes As ICollection(Of apuntes) = New ObservableCollection(Of apuntes)
+        Public Property Codigo As String
+        Public Property Concepto As String
         <ForeignKey("idEjercicio")>
         Public Overridable Property ejercicioscontables As ejercicioscontables
         <InverseProperty("asientos")>
@@ -188,6 +235,7 @@ Namespace bdCOASVD
         Public Property Importe As Decimal
         <InverseProperty("asientos")>
         Public Overridable Property movimientoscaja As ICollection(Of movimientoscaja) = New ObservableCollection(Of movimientoscaja)
+        Public Property Nombre As String
         Public Property NombreFichero As String
         Public Property NumeroAsiento As String
         <InverseProperty("asientos")>
@@ -200,6 +248,8 @@ Namespace bdCOASVD
         Public Property idAsientoModelo As Integer
         <InverseProperty("asientosmodelos")>
         Public Overridable Property apuntesmodelo As ICollection(Of apuntesmodelo) = New ObservableCollection(Of apuntesmodelo)
+        Public Property Codigo As String
+        Public Property Descripcion As String
     End Class
 
     Partial Public Class Asociados
@@ -397,8 +447,11 @@ Namespace bdCOASVD
     Partial Public Class clavescaja
         <Key>
         Public Property idClave As Integer
+        Public Property Codigo As String
         Public Property CuentaContable As String
         Public Property Descripcion As String
+        Public Property modificable As Boolean
+        Public Property permite As Boolean
     End Class
 
     Partial Public Class CodigosPostales
@@ -604,7 +657,17 @@ Namespace bdCOASVD
         Public Property idConcepto As Integer
         Public Property Codigo As String
         Public Property CuentaContable As String
+        <NotMapped>
+        Public Property DescConcepto As String
+            Get
+                Return Descripcion
+            End Get
+            Set(value As String)
+                Descripcion = value
+            End Set
+        End Property
         Public Property Descripcion As String
+        Public Property FechaBaja As Nullable(Of Date)
         Public Property PorcentajeIva As Decimal
     End Class
 
@@ -735,6 +798,15 @@ Namespace bdCOASVD
         End Property
         Public Property Asunto As String
         Public Property Cuerpo As String
+        <NotMapped>
+        Public Property De As String
+            Get
+                Return Remitente
+            End Get
+            Set(value As String)
+                Remitente = value
+            End Set
+        End Property
         Public Property Destinatario As String
         Public Property DestinatarioCC As String
         Public Property DestinatarioCCO As String
@@ -745,13 +817,46 @@ Namespace bdCOASVD
             End Get
             Set(value As Date)
                 FechaCreacion = value
+        Public Property DireccionesCopia As String
+            Get
+                Return DestinatarioCC
+            End Get
+            Set(value As String)
+                DestinatarioCC = value
+            End Set
+        End Property
+        <NotMapped>
+        Public Property DireccionesDestino As String
+            Get
+                Return Destinatario
+            End Get
+            Set(value As String)
+                Destinatario = value
             End Set
         End Property
         Public Property DireccionRespuesta As String
+        <NotMapped>
+        Public Property DirecEmail As String
+            Get
+                Return Destinatario
+            End Get
+            Set(value As String)
+                Destinatario = value
+            End Set
+        End Property
         Public Property Estado As Integer
         Public Property FechaCreacion As Date
         Public Property FechaEnvio As Nullable(Of Date)
         Public Property FechaEstado As Date
+        <NotMapped>
+        Public Property FechaHora As Date
+            Get
+                Return FechaCreacion
+            End Get
+            Set(value As Date)
+                FechaCreacion = value
+            End Set
+        End Property
         Public Property FechaProgramada As Nullable(Of Date)
         <ForeignKey("idFichero")>
         Public Overridable Property Ficheros As Ficheros
@@ -793,6 +898,7 @@ Namespace bdCOASVD
         Public Property DebeMayo As Decimal
         Public Property DebeNoviembre As Decimal
         Public Property DebeOctubre As Decimal
+        Public Property DebeRef As Decimal
         Public Property DebeSeptiembre As Decimal
         Public Property Denominacion As String
         Public Property Descripcion As String
@@ -810,6 +916,7 @@ Namespace bdCOASVD
         Public Property HaberMayo As Decimal
         Public Property HaberNoviembre As Decimal
         Public Property HaberOctubre As Decimal
+        Public Property HaberRef As Decimal
         Public Property HaberSeptiembre As Decimal
         Public Property idEjercicio As Integer
         Public Property Mote As String
@@ -832,6 +939,7 @@ Namespace bdCOASVD
         Public Property TotalPresupuestado As Decimal
         Public Property TotalSaldo As Decimal
         Public Property TotalSaldoAntesCierre As Decimal
+        Public Property TotalSaldoRef As Decimal
     End Class
 
     Partial Public Class cuentasceldasinformescontables
@@ -839,8 +947,18 @@ Namespace bdCOASVD
         Public Property idCuentaCelda As Integer
         <ForeignKey("idCelda")>
         Public Overridable Property celdasinformescontables As celdasinformescontables
+        Public Property Eliminacion As Boolean
         Public Property Factor As Decimal
         Public Property idCelda As Nullable(Of Integer)
+        <NotMapped>
+        Public Property idCuentasCeldas As Integer
+            Get
+                Return idCuentaCelda
+            End Get
+            Set(value As Integer)
+                idCuentaCelda = value
+            End Set
+        End Property
         Public Property NumeroCuenta As String
         Public Property SoloSiNegativo As Boolean
         Public Property SoloSiPositivo As Boolean
@@ -1068,6 +1186,7 @@ Namespace bdCOASVD
         Public Property idFactura As Nullable(Of Integer)
         Public Property Importe As Decimal
         Public Property PorcentajeIVA As Decimal
+        Public Property PorcentajeRE As Decimal
     End Class
 
     Partial Public Class detallesliquidaciones
@@ -1174,6 +1293,15 @@ Namespace bdCOASVD
         Public Property FechaInicio As Date
         Public Property idAsientoApertura As Nullable(Of Integer)
         Public Property idAsientoRegularizacion As Nullable(Of Integer)
+        <NotMapped>
+        Public Property NumeroEjercicio As String
+            Get
+                Return Descripcion
+            End Get
+            Set(value As String)
+                Descripcion = value
+            End Set
+        End Property
     End Class
 
     Partial Public Class elecciones
@@ -1238,6 +1366,7 @@ Namespace bdCOASVD
             End Set
         End Property
         Public Property Descripcion As String
+        Public Property EnumVF As String
         Public Property EsAgenda As Boolean
         Public Property EsNoticia As Boolean
         Public Property Fecha1 As Nullable(Of Date)
@@ -1245,6 +1374,15 @@ Namespace bdCOASVD
         <ForeignKey("idGrupoEnumeracion")>
         Public Overridable Property GruposEnumeraciones As GruposEnumeraciones
         Public Property idGrupoEnumeracion As Nullable(Of Integer)
+        <NotMapped>
+        Public Property KeyEnumeraciones As Integer
+            Get
+                Return idEnumeracion
+            End Get
+            Set(value As Integer)
+                idEnumeracion = value
+            End Set
+        End Property
         Public Property SubCodigo As String
         Public Property ValorAlfabetico1 As String
         Public Property ValorAlfabetico2 As String
@@ -1413,19 +1551,49 @@ Namespace bdCOASVD
         Public Property Domicilio As String
         <ForeignKey("idTipo")>
         Public Overridable Property Enumeraciones As Enumeraciones
+        Public Property EstadoPago As Nullable(Of Integer)
+        Public Property EstadoVisado As Nullable(Of Integer)
         Public Property FechaContabilizacion As Nullable(Of Date)
         Public Property FechaFactura As Date
         Public Property FechaFirmaDigital As Nullable(Of Date)
         Public Property FechaListoParaFirma As Nullable(Of Date)
         Public Property FechaRegistro As Date
         Public Property FechaVBAdministrativo As Nullable(Of Date)
+        Public Property FormaPago As Nullable(Of Integer)
         Public Property idAsiento As Nullable(Of Integer)
         Public Property idProveedor As Nullable(Of Integer)
         Public Property idTipo As Nullable(Of Integer)
         Public Property IdTipoDomicilio As Integer
         Public Property idUsuario As Nullable(Of Integer)
         Public Property idUsuarioListoParaFirma As Integer
+        <NotMapped>
+        Public Property idUsuarioSupConta As Nullable(Of Integer)
+            Get
+                Return idUsuarioVBAdministrativo
+            End Get
+            Set(value As Nullable(Of Integer))
+                idUsuarioVBAdministrativo = value
+            End Set
+        End Property
         Public Property idUsuarioVBAdministrativo As Nullable(Of Integer)
+        <NotMapped>
+        Public Property ImporteIVA As Decimal
+            Get
+                Return TotalIVA
+            End Get
+            Set(value As Decimal)
+                TotalIVA = value
+            End Set
+        End Property
+        <NotMapped>
+        Public Property ImporteNeto As Decimal
+            Get
+                Return TotalBaseImponible
+            End Get
+            Set(value As Decimal)
+                TotalBaseImponible = value
+            End Set
+        End Property
         Public Property IRPF As Decimal
         Public Property NumeroFactura As String
         Public Property Poblacion As String
@@ -1436,6 +1604,16 @@ Namespace bdCOASVD
         Public Property RazonSocial As String
         <InverseProperty("FacturasRecibidas")>
         Public Overridable Property talones As ICollection(Of talones) = New ObservableCollection(Of talones)
+        <NotMapped>
+        Public Property Tipo As Nullable(Of Integer)
+            Get
+                Return idTipo
+            End Get
+            Set(value As Nullable(Of Integer))
+                idTipo = value
+            End Set
+        End Property
+        Public Property tipoasiento As Nullable(Of Integer)
         Public Property TotalBaseImponible As Decimal
         Public Property TotalFactura As Decimal
         Public Property TotalIVA As Decimal
@@ -1788,6 +1966,7 @@ Namespace bdCOASVD
         <Key>
         Public Property idMinuta As Integer
         Public Property Codigo As String
+        Public Property ConceptoMinutacion As String
         Public Property detalleminutas As String
         <ForeignKey("idDocumento")>
         Public Overridable Property Documentos As Documentos
@@ -1818,12 +1997,15 @@ Namespace bdCOASVD
         Public Property idMovimiento As Integer
         <ForeignKey("idAsiento")>
         Public Overridable Property asientos As asientos
+        <ForeignKey("idCaja")>
+        Public Overridable Property cajas As cajas
         Public Property Codigo As String
         <InverseProperty("movimientoscaja")>
         Public Overridable Property detallesmovimientoscaja As ICollection(Of detallesmovimientoscaja) = New ObservableCollection(Of detallesmovimientoscaja)
         Public Property Fecha As Date
         Public Property FechaContabilizacion As Nullable(Of Date)
         Public Property idAsiento As Nullable(Of Integer)
+        Public Property idCaja As Nullable(Of Integer)
         Public Property idPago As Nullable(Of Integer)
         Public Property Importe As Decimal
         <ForeignKey("idPago")>
@@ -1898,23 +2080,19 @@ Namespace bdCOASVD
     Partial Public Class pagostelematicos
         <Key>
         Public Property idPago As Integer
-        Public Property Asunto As String
         <ForeignKey("idCorreo")>
         Public Overridable Property Correos As Correos
-        Public Property De As String
-        Public Property DireccionesCopia As String
-        Public Property DireccionesDestino As String
-        Public Property DirecEmail As String
+        Public Property DNI As String
         Public Property Estado As Integer
         <InverseProperty("pagostelematicos")>
         Public Overridable Property FacturasEmitidas As ICollection(Of facturasemitidas) = New ObservableCollection(Of facturasemitidas)
         Public Property FechaCreacion As Date
-        Public Property FechaHora As Date
         Public Property idCorreo As Nullable(Of Integer)
         <InverseProperty("pagostelematicos")>
         Public Overridable Property MovimientosCaja As ICollection(Of movimientoscaja) = New ObservableCollection(Of movimientoscaja)
         Public Property numExpedienteOrigen As String
         Public Property OrigenPago As Integer
+        Public Property RazonSocial As String
         Public Property TipoAplicacion As Integer
         Public Property TipoDomicilio As String
         Public Property TipoPago As Integer
@@ -2286,6 +2464,15 @@ Namespace bdCOASVD
         Public Property idDepartamento_Nulable As Integer
         Public Property idEntidad As Nullable(Of Integer)
         Public Property idPersona As Nullable(Of Integer)
+        <NotMapped>
+        Public Property idRegistro As Integer
+            Get
+                Return idRegistroSalida
+            End Get
+            Set(value As Integer)
+                idRegistroSalida = value
+            End Set
+        End Property
         Public Property idRegistroAlQueAnula As Nullable(Of Integer)
         Public Property idRegistroCorregido As Nullable(Of Integer)
         Public Property idTipoRegistroSalida As Integer
@@ -2343,11 +2530,22 @@ Namespace bdCOASVD
         <Key>
         Public Property idSerie As Integer
         Public Property CantidadCifras As Integer
+        Public Property ClaveOperacion As String
         Public Property Codigo As String
         Public Property Descripcion As String
         Public Property EsPrefactura As Boolean
         Public Property ExportarAHP As Boolean
         Public Property FechaBaja As Nullable(Of Date)
+        Public Property Grupo As String
+        <NotMapped>
+        Public Property idSerieRectificar As Nullable(Of Integer)
+            Get
+                Return idSerieRectificativa
+            End Get
+            Set(value As Nullable(Of Integer))
+                idSerieRectificativa = value
+            End Set
+        End Property
         Public Property idSerieRectificativa As Nullable(Of Integer)
         Public Property NumeroCuentaContable As String
         Public Property NumeroInicial As Integer
@@ -2530,13 +2728,34 @@ Namespace bdCOASVD
         Public Property idTalon As Integer
         <ForeignKey("idAsiento")>
         Public Overridable Property asientos As asientos
+        <NotMapped>
+        Public Property asientosContables As asientos
+            Get
+                Return asientos
+            End Get
+            Set(value As asientos)
+                asientos = value
+            End Set
+        End Property
+        <NotMapped>
+        Public Property caja As Nullable(Of Integer)
+            Get
+                Return idCaja
+            End Get
+            Set(value As Nullable(Of Integer))
+                idCaja = value
+            End Set
+        End Property
         <ForeignKey("idCaja")>
         Public Overridable Property cajas As cajas
+        Public Property CodigoHP As Nullable(Of Integer)
+        Public Property Concepto As String
         Public Property Contrapartida As String
         <ForeignKey("idFactura")>
         Public Overridable Property FacturasRecibidas As FacturasRecibidas
         Public Property Fecha As Date
         Public Property FechaContabilizacion As Nullable(Of Date)
+        Public Property FechaIntroduccion As Nullable(Of Date)
         Public Property idAsiento As Nullable(Of Integer)
         Public Property idCaja As Nullable(Of Integer)
         Public Property idFactura As Nullable(Of Integer)
@@ -2544,10 +2763,14 @@ Namespace bdCOASVD
         Public Property idProveedor As Nullable(Of Integer)
         Public Property idRegistroSalida As Integer
         Public Property Importe As Decimal
+        Public Property NIF As String
         Public Property NumeroTalon As String
         <ForeignKey("idProveedor")>
         Public Overridable Property proveedores As proveedores
         Public Property RazonSocial As String
+        <ForeignKey("idRegistroSalida")>
+        Public Overridable Property registrosSalida As RegistroSalida
+        Public Property tipo As Nullable(Of Integer)
     End Class
 
     Partial Public Class tiposactuacionestramites
@@ -2902,7 +3125,10 @@ Namespace bdCOASVD
     Partial Public Class vf_peticionesverifactureducidas
         <Key>
         Public Property idPeticion As Integer
+        Public Property estado As String
+        Public Property estadoregistro As String
         Public Property FechaHoraPeticion As Date
+        Public Property respuesta As String
     End Class
 
     ' View whose columns are the mail-merge fields of the licence procedures' documents.
