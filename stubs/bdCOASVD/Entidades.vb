@@ -817,6 +817,9 @@ Namespace bdCOASVD
             End Get
             Set(value As Date)
                 FechaCreacion = value
+            End Set
+        End Property
+        <NotMapped>
         Public Property DireccionesCopia As String
             Get
                 Return DestinatarioCC
