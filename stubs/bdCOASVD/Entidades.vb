@@ -184,6 +184,7 @@ Namespace bdCOASVD
         Public Overridable Property Colegiados As Colegiados
         <ForeignKey("idEntidad")>
         Public Overridable Property Entidades As Entidades
+        Public Property idCargo As Nullable(Of Integer)
         Public Property idColegiado As Nullable(Of Integer)
         Public Property idEntidad As Nullable(Of Integer)
         Public Property idSociedad As Integer
