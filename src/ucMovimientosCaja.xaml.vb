@@ -314,9 +314,9 @@ Reintentar:
         ' day counts in full. For example, Hasta 10/05 becomes Fecha < 11/05, which includes 10/05
         ' at 23:59.
         If FechaFin.HasValue Then FechaFin = FechaFin.Value.AddDays(1)
-        ' The pending filter follows the check box, not the field of the same name set in
-        ' EstableceDCPrincipal.
-        Dim PendientesContabilizar As Boolean = cbPendientesCont.IsChecked
+        ' The pending filter follows the pending mode set in EstableceDCPrincipal (OPAR=PC, where
+        ' the check box is hidden) or the check box.
+        Dim PendientesContabilizar As Boolean = Me.PendientesContabilizar OrElse cbPendientesCont.IsChecked
 
         Try
 
