@@ -177,7 +177,7 @@ Public Class ucTiposDocumentosSOLDEREL
         Dim columna As String = Celda.Column.FieldName.ToLower
 
         Select Case columna
-            Case "idtipodocumentoscoas"
+            Case "idtipodocumentossolderel"
                 Dim idTipoDocumentosSOLDEREL As Integer = CType(Me.gc.CurrentItem, tiposdocumentosSOLDEREL).idTipoDocumentosSOLDEREL
                 FuncionesDinamicas.AbrirApEnPestaña(New ucTipoDocumentoSOLDEREL(idTipoDocumentosSOLDEREL), Me.OtrosParametros)
         End Select
