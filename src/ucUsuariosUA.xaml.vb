@@ -42,6 +42,14 @@ Public Class ucUsuariosUA : Inherits tsUserControl
         ' unchanged.
         If Background Or Refrescar Then ObtieneUsuariospapAsync(bd, Background)
 
+        ' The action list is built once; action 1 imports posts and bodies from a workbook.
+        If ContenedorAplicacion.cbAcciones.ItemsSource Is Nothing Then
+            Dim Acciones As New List(Of Accion)
+            Acciones.Add(New Accion With {.idAccion = 1, .Descripcion = "IMPORTAR CARGOS Y ORGANISMOS (EXCEL)"})
+            ContenedorAplicacion.cbAcciones.ItemsSource = Acciones
+            ContenedorAplicacion.beAcciones.EditValue = Acciones.First.idAccion
+        End If
+
         Return Comun.EstadosAplicacion.Sel_Nueva
 
     End Function
