@@ -278,8 +278,9 @@ Public Class ucColegiados
                         ' 54 × 365 = 19710 days. One 1500-day gap leaves 18210, and 18210 / 365 ≈
                         ' 49.9 becomes 50.
                         Dim años As Integer = ddAux / 365
-                        ' Members whose rounded total reaches 50 years are listed.
-                        If años >= 50 Then
+                        ' Only members whose rounded total is exactly 50 are listed. Higher totals
+                        ' are left out.
+                        If años = 50 Then
 
                             regsAux.Add(Regcol)
                         End If
