@@ -162,7 +162,7 @@ Namespace PKICOAS
         End Function
 
         ''' <summary>
-        ''' Issues a certificate signed by Emisor (whose container must hold its key and which must be valid under dv):
+        ''' Issues a certificate signed by Emisor (whose container must hold its key and which must be valid at dv's date):
         ''' subject CN=Titulo, SERIALNUMBER=DocIdentidad, UID=NumPersonal, E=Email (empty parts left out), the policy
         ''' of its type, a new 2048-bit RSA key, AñosValidez years (≤ 0: 5 for Certificado, 3 for people) but never past
         ''' the issuer's end. NumeroSerie ≤ 0 takes a random serial. Returns the new container with its key.
@@ -175,9 +175,11 @@ Namespace PKICOAS
             Dim ce As X509Certificate = Nothing, clave As AsymmetricKeyParameter = Nothing
             LeeContenedorClaves(Emisor.ContenedorClavesBin, ce, clave)
             If clave Is Nothing Then Throw New TSException("El contenedor del emisor no tiene su clave privada", "PKI.EMISOR_SIN_CLAVE")
-            Dim motivo As String = Nothing
-            If dv IsNot Nothing AndAlso Not dv.Valida(ce, Nothing, False, motivo) Then
-                Throw New TSException("El certificado emisor no es válido: " & motivo, "PKI.EMISOR_NO_VALIDO")
+            ' The issuer must be within its validity period at dv's date (now without dv). Its chain is not checked against
+            ' dv's roots: the G1 CA issues under the dv of the current roots (GeneraNuevoCertificadoREGENTDIG).
+            Dim fecha = If(dv Is Nothing, Date.Now, dv.FechaReferencia)
+            If Not ce.IsValid(fecha.ToUniversalTime) Then
+                Throw New TSException("El certificado emisor " & ValorNombre(ce.SubjectDN, X509Name.CN) & " no es válido en la fecha " & fecha.ToString("dd/MM/yyyy HH:mm"), "PKI.EMISOR_NO_VALIDO")
             End If
             Progreso.Avanza(Progreso, 1)
 

@@ -88,6 +88,26 @@ Public Class SyslibsTests
     End Sub
 
     <Fact>
+    Public Sub CrearCertificado_EmisorVigenteFueraDeLasRaicesDeDv_Y_EmisorCaducado()
+        ' As GeneraNuevoCertificadoREGENTDIG under CA-COLEGIO (G1): dv holds only the G2 root and its CRL.
+        Dim g1 = Certificados.NuevaCA()
+        Dim g2 = Certificados.NuevaCA()
+        A(Nothing, LocalizacionEnum.Servidor, Nothing)
+        Dim dv As New DatosValidacion(Now, {g2}, {CrearCRL(g2, Nothing, 1, Now.AddDays(1))}, Nothing, Nothing, Nothing)
+        Dim rd = CrearCertificado(g1, TipoCertificadoEnum.Certificado, dv, "Registro de Entrada Digital", Nothing, Nothing, Nothing, 0, -1, Nothing)
+        Assert.Equal("Registro de Entrada Digital", rd.Titulo)
+        Assert.True(rd.ValidoHasta <= g1.ValidoHasta)
+
+        Dim k = Certificados.Claves()
+        Dim cert = Certificados.Emite("CN=CA Caducada", k, "CN=CA Caducada", k, Now.AddYears(-3), Now.AddDays(-1))
+        Dim v As New Asn1EncodableVector(New DerInteger(1), Org.BouncyCastle.Asn1.X509.X509CertificateStructure.GetInstance(Asn1Object.FromByteArray(cert)))
+        v.Add(New DerTaggedObject(True, 0, Org.BouncyCastle.Pkcs.PrivateKeyInfoFactory.CreatePrivateKeyInfo(k.Private)))
+        Dim caducada = ContenedorClavesBinAdatosCertificado(New DerSequence(v).GetDerEncoded())
+        Dim dvCaducada As New DatosValidacion(Now, {caducada}, Nothing) With {.ModoValidacion = ModoValidacionEnum.CVOn_CRLDisponible}
+        Assert.Equal("PKI.EMISOR_NO_VALIDO", Assert.Throws(Of TSException)(Function() CrearCertificado(caducada, TipoCertificadoEnum.Certificado, dvCaducada, "X", Nothing, Nothing, Nothing, 0, -1, Nothing)).Codigo)
+    End Sub
+
+    <Fact>
     Public Sub FicherosFirmados_SeLeenSiElFirmanteEsValidoEnLaFecha_PoliticaYCRL()
         Dim ca = Certificados.NuevaCA()
         Dim firmante = CrearCertificado(ca, TipoCertificadoEnum.ArquitectoVisado, Nothing, "Arquitecto de Visado 7", "", "AV-7", Nothing, 0, 1, Nothing)
