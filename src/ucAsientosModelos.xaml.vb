@@ -7,7 +7,7 @@ Public Class ucAsientosModelos
     Inherits tsWPF.tsUserControl
     Dim bd As COASVDEntities
     Private _CamposBusquedaNumericos() As String = {"idAsientoModelo"}
-    Private _CamposBusquedaAlfabeticos() As String = {"Codigo, Descripcion"}
+    Private _CamposBusquedaAlfabeticos() As String = {"Codigo", "Descripcion"}
 
 
     Public Overrides ReadOnly Property idRegistroAplicacionActual As String

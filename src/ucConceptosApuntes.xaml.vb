@@ -22,7 +22,7 @@ Public Class ucConceptosApuntes
     ''' Fields matched as numbers in the quick search. GeneraExpresionBusqueda joins the conditions
     ''' with "and".
     ''' </summary>
-    Private _CamposBusquedaNumericos() As String = {"dConcepto"}
+    Private _CamposBusquedaNumericos() As String = {"idConcepto"}
     ''' <summary>
     ''' Fields matched as text in the quick search.
     ''' </summary>

@@ -517,11 +517,13 @@ Namespace bdCOASVD
         Public Property Email3 As String
         Public Property Email4 As String
         Public Property Email_Público As Boolean
+        Public Property EmailSinValidar As String
         <ForeignKey("idTipoColegiado")>
         Public Overridable Property Enumeraciones1 As Enumeraciones
         <ForeignKey("idTipoDomicilio")>
         Public Overridable Property Enumeraciones9 As Enumeraciones
         Public Property EsFuncionario As Boolean
+        Public Property EstadoColegial As String
         Public Property EstaColegiadoEnAPYFCOAS As Boolean
         <InverseProperty("Colegiados")>
         Public Overridable Property expedientescolegiados As ICollection(Of expedientescolegiados) = New ObservableCollection(Of expedientescolegiados)
@@ -574,6 +576,12 @@ Namespace bdCOASVD
         Public Property Nacion4 As String
         Public Property NIF As String
         Public Property Nombre As String
+        <NotMapped>
+        Public ReadOnly Property NombreCompleto As String
+            Get
+                Return (If(Nombre, "") & " " & If(Apellidos, "")).Trim
+            End Get
+        End Property
         Public Property NumeroColegiado As String
         Public Property NumeroConsejo As String
         Public Property NumeroInstalacion As String
