@@ -8,7 +8,7 @@ Namespace bdCOASVD
         <Key>
         Public Property idAccion As Integer
         Public Property Accion As String
-        Public Property FechaHoraProgramado As Date
+        Public Property FechaHoraProgramado As Nullable(Of Date)
         Public Property idUsuario As Integer
         Public Property Parametros As String
     End Class
@@ -359,7 +359,7 @@ Namespace bdCOASVD
         <NotMapped>
         Public Property id_TMP As Integer
         Public Property idColegiado As Nullable(Of Integer)
-        Public Property idCorreoCancelacion As Integer
+        Public Property idCorreoCancelacion As Nullable(Of Integer)
         Public Property idDepartamento As Nullable(Of Integer)
         Public Property NumeroExpediente As String
         Public Property Persona As String
@@ -661,7 +661,7 @@ Namespace bdCOASVD
         Public Property Estado As Integer
         Public Property FechaCreacion As Date
         Public Property FechaEnvio As Nullable(Of Date)
-        Public Property FechaEstado As Date
+        Public Property FechaEstado As Nullable(Of Date)
         Public Property FechaProgramada As Nullable(Of Date)
         <ForeignKey("idFichero")>
         Public Overridable Property Ficheros As Ficheros
@@ -1299,7 +1299,7 @@ Namespace bdCOASVD
         Public Property idTipo As Nullable(Of Integer)
         Public Property IdTipoDomicilio As Integer
         Public Property idUsuario As Nullable(Of Integer)
-        Public Property idUsuarioListoParaFirma As Integer
+        Public Property idUsuarioListoParaFirma As Nullable(Of Integer)
         Public Property idUsuarioVBAdministrativo As Nullable(Of Integer)
         Public Property IRPF As Decimal
         Public Property NumeroFactura As String
@@ -1333,7 +1333,7 @@ Namespace bdCOASVD
         <Key>
         Public Property idFichero As Integer
         Public Property Descripcion As String
-        Public Property FechaCreacion As Date
+        Public Property FechaCreacion As Nullable(Of Date)
         Public Property Fichero As Byte()
         Public Property idTipo As Integer
         Public Property NombreFichero As String
@@ -1953,9 +1953,9 @@ Namespace bdCOASVD
         Public Property FechaUltimaModificacion As Date
         Public Property idColegiado As Nullable(Of Integer)
         Public Property idComunicante As Nullable(Of Integer)
-        Public Property idRegistroAlQueAnula As Integer
+        Public Property idRegistroAlQueAnula As Nullable(Of Integer)
         Public Property idRegistroCorregido As Nullable(Of Integer)
-        Public Property idTipoRegistroEntrada As Integer
+        Public Property idTipoRegistroEntrada As Nullable(Of Integer)
         Public Property idTramite As Nullable(Of Integer)
         Public Property idUsuarioModificador As Integer
         Public Property idUsuarioRegistro As Integer
