@@ -1243,7 +1243,6 @@ Namespace bdCOASVD
         Public Property idFacturaRectificativa As Nullable(Of Integer)
         Public Property idPago As Nullable(Of Integer)
         Public Property idPais As Nullable(Of Integer)
-        Public Property idSerie As Nullable(Of Integer)
         Public Property idSerieFactura As Integer
         Public Property idTipo As Integer
         Public Property idTipoDomicilio As Nullable(Of Integer)
@@ -1266,7 +1265,7 @@ Namespace bdCOASVD
         Public Property RazonSocial As String
         <InverseProperty("facturasemitidas")>
         Public Overridable Property registrosverifactu As ICollection(Of registrosverifactu) = New ObservableCollection(Of registrosverifactu)
-        <ForeignKey("idSerie")>
+        <ForeignKey("idSerieFactura")>
         Public Overridable Property seriesfacturas As seriesfacturas
         Public Property TotalFactura As Decimal
         Public Property TotalIVA As Decimal
@@ -1298,7 +1297,6 @@ Namespace bdCOASVD
         Public Property idProveedor As Nullable(Of Integer)
         Public Property idTipo As Nullable(Of Integer)
         Public Property IdTipoDomicilio As Integer
-        Public Property idUsuario As Nullable(Of Integer)
         Public Property idUsuarioListoParaFirma As Nullable(Of Integer)
         Public Property idUsuarioVBAdministrativo As Nullable(Of Integer)
         Public Property IRPF As Decimal
@@ -1314,7 +1312,7 @@ Namespace bdCOASVD
         Public Property TotalBaseImponible As Decimal
         Public Property TotalFactura As Decimal
         Public Property TotalIVA As Decimal
-        <ForeignKey("idUsuario")>
+        <ForeignKey("idUsuarioVBAdministrativo")>
         Public Overridable Property usuarios As usuarios
     End Class
 
@@ -1889,14 +1887,12 @@ Namespace bdCOASVD
         Public Property FechaFin As Nullable(Of Date)
         Public Property FechaInicio As Date
         Public Property FechaPublicacion As Nullable(Of Date)
-        <ForeignKey("idFicheroImagen")>
+        <ForeignKey("idFicheroMultimedia")>
         Public Overridable Property FicheroImagen As Ficheros
-        <ForeignKey("idFichero")>
+        <ForeignKey("idFicheroHTML")>
         Public Overridable Property Ficheros As Ficheros
         Public Property FormaOrdenacion As Integer
-        Public Property idFichero As Nullable(Of Integer)
         Public Property idFicheroHTML As Nullable(Of Integer)
-        Public Property idFicheroImagen As Nullable(Of Integer)
         Public Property idFicheroMultimedia As Nullable(Of Integer)
         Public Property idPublicacionPadre As Nullable(Of Integer)
         Public Property idUsuario As Integer
@@ -2223,14 +2219,13 @@ Namespace bdCOASVD
         <ForeignKey("idCaja")>
         Public Overridable Property cajas As cajas
         Public Property Contrapartida As String
-        <ForeignKey("idFactura")>
+        <ForeignKey("idFacturaRecibida")>
         Public Overridable Property FacturasRecibidas As FacturasRecibidas
         Public Property Fecha As Date
         Public Property FechaContabilizacion As Nullable(Of Date)
         Public Property idAsiento As Nullable(Of Integer)
         Public Property idCaja As Nullable(Of Integer)
-        Public Property idFactura As Nullable(Of Integer)
-        Public Property idFacturaRecibida As Integer
+        Public Property idFacturaRecibida As Nullable(Of Integer)
         Public Property idProveedor As Nullable(Of Integer)
         Public Property idRegistroSalida As Integer
         Public Property Importe As Decimal
