@@ -145,22 +145,46 @@ Namespace bdCOASVD
             End Get
         End Property
 
+        ' A postal vote may be sent: asked for in person, or an electronic request found correct.
+        <NotMapped> Public ReadOnly Property SolicitudVotoPorCorreoCorrecta As Boolean
+            Get
+                Return SolicitudVotoPresencial OrElse EstadoSolicitudVotoDigital = EstadoSolicitudVotoENUM.SolicitudFirmadaCorrecta
+            End Get
+        End Property
+
         ' Works the request state out again (after the request or its checks changed). Request states:
-        ' 2 waiting for manual validation, 3 validated.
+        ' 1 signed correctly in time, 2 waiting for manual validation, 3 validated by hand.
         Public Sub RefrescaExtensiones()
-            _estadoSolicitud = CalculaEstado(SolicitudVotoPresencial, idSolicitudElectronica, If(solicitudesvotosporcorreo Is Nothing, CType(Nothing, Integer?), solicitudesvotosporcorreo.Estado), VerificacionDigitalForzada)
+            _estadoSolicitud = CalculaEstado(SolicitudVotoPresencial, idSolicitudElectronica, If(solicitudesvotosporcorreo Is Nothing, CType(Nothing, Integer?), solicitudesvotosporcorreo.Estado))
         End Sub
 
-        Public Shared Function CalculaEstado(Presencial As Boolean, idSolicitud As Integer?, EstadoSolicitud As Integer?, Forzada As Boolean) As EstadoSolicitudVotoENUM
+        Public Shared Function CalculaEstado(Presencial As Boolean, idSolicitud As Integer?, EstadoSolicitud As Integer?) As EstadoSolicitudVotoENUM
             If Presencial Then Return EstadoSolicitudVotoENUM.SolicitadaVotoCorreoPresencial
             If Not idSolicitud.HasValue Then Return EstadoSolicitudVotoENUM.SinSolicitud
-            If EstadoSolicitud = 3 OrElse Forzada Then Return EstadoSolicitudVotoENUM.SolicitudFirmadaCorrecta
+            If EstadoSolicitud = 1 OrElse EstadoSolicitud = 3 Then Return EstadoSolicitudVotoENUM.SolicitudFirmadaCorrecta
             If EstadoSolicitud = 2 Then Return EstadoSolicitudVotoENUM.SolicitudFirmadaPendiente
             Return EstadoSolicitudVotoENUM.SolicitadaVotoDigital
         End Function
     End Class
 
     Partial Public Class facturasemitidas
+        ' Taxable base and VAT of the invoice: the sums of its three VAT slots. The setters store
+        ' nothing; they are kept so that code assigning these still compiles.
+        <NotMapped> Public Property BaseImponible As Decimal
+            Get
+                Return BaseImponible1 + BaseImponible2 + BaseImponible3
+            End Get
+            Set(value As Decimal)
+            End Set
+        End Property
+        <NotMapped> Public Property TotalIVA As Decimal
+            Get
+                Return ImporteIVA1 + ImporteIVA2 + ImporteIVA3
+            End Get
+            Set(value As Decimal)
+            End Set
+        End Property
+
         Private _ultimoRegistro As registrosverifactu
         ' The last Verifactu record of the invoice (Nothing when it has none).
         <NotMapped> Public ReadOnly Property UltimoRegistroVerifactu As registrosverifactu

@@ -56,6 +56,7 @@ Namespace bdCOASVD
         Public Property idCuenta As Integer
         <NotMapped>
         Public Property NumeroCuentaTmp As String
+        <DatabaseGenerated(DatabaseGeneratedOption.Computed)>
         Public Property Saldo As Decimal
     End Class
 
@@ -740,7 +741,9 @@ Namespace bdCOASVD
         Public Property TotalDebe As Decimal
         Public Property TotalHaber As Decimal
         Public Property TotalPresupuestado As Decimal
+        <DatabaseGenerated(DatabaseGeneratedOption.Computed)>
         Public Property TotalSaldo As Decimal
+        <DatabaseGenerated(DatabaseGeneratedOption.Computed)>
         Public Property TotalSaldoAntesCierre As Decimal
     End Class
 
@@ -925,6 +928,9 @@ Namespace bdCOASVD
     Partial Public Class detalleminutas
         <Key>
         Public Property idDetalle As Integer
+        Public Property idMinuta As Integer
+        <ForeignKey("idMinuta")>
+        Public Overridable Property minutas As minutas
     End Class
 
     Partial Public Class detallesfacturasemitidas
@@ -957,6 +963,9 @@ Namespace bdCOASVD
     Partial Public Class detallesliquidaciones
         <Key>
         Public Property idDetalle As Integer
+        Public Property idLiquidacion As Integer
+        <ForeignKey("idLiquidacion")>
+        Public Overridable Property liquidaciones As liquidaciones
     End Class
 
     Partial Public Class detallesmovimientoscaja
@@ -1214,7 +1223,6 @@ Namespace bdCOASVD
         Public Property idFactura As Integer
         <ForeignKey("idAsiento")>
         Public Overridable Property asientos As asientos
-        Public Property BaseImponible As Decimal
         Public Property BaseImponible1 As Decimal
         Public Property BaseImponible2 As Decimal
         Public Property BaseImponible3 As Decimal
@@ -1268,7 +1276,6 @@ Namespace bdCOASVD
         <ForeignKey("idSerieFactura")>
         Public Overridable Property seriesfacturas As seriesfacturas
         Public Property TotalFactura As Decimal
-        Public Property TotalIVA As Decimal
     End Class
 
     Partial Public Class FacturasRecibidas
@@ -1525,7 +1532,7 @@ Namespace bdCOASVD
     End Class
 
     Partial Public Class InventarioArchivo
-        <Key>
+        <Key, DatabaseGenerated(DatabaseGeneratedOption.None)>
         Public Property idArcus As Integer
         Public Property ApellidosArquitecto1 As String
         Public Property ApellidosArquitecto2 As String
@@ -1553,7 +1560,8 @@ Namespace bdCOASVD
     Partial Public Class liquidaciones
         <Key>
         Public Property idLiquidacion As Integer
-        Public Property detallesliquidaciones As String
+        <InverseProperty("liquidaciones")>
+        Public Overridable Property detallesliquidaciones As ICollection(Of detallesliquidaciones) = New ObservableCollection(Of detallesliquidaciones)
         Public Property FechaContabilizacion As Nullable(Of Date)
         Public Property FechaLiquidacion As Date
         Public Property idAsiento As Nullable(Of Integer)
@@ -1586,7 +1594,8 @@ Namespace bdCOASVD
         <Key>
         Public Property idMinuta As Integer
         Public Property Codigo As String
-        Public Property detalleminutas As String
+        <InverseProperty("minutas")>
+        Public Overridable Property detalleminutas As ICollection(Of detalleminutas) = New ObservableCollection(Of detalleminutas)
         <ForeignKey("idDocumento")>
         Public Overridable Property Documentos As Documentos
         Public Property idDocumento As Nullable(Of Integer)
@@ -1712,7 +1721,6 @@ Namespace bdCOASVD
         Public Property SolicitaRecogidaDocumentacionPresencial As Boolean
         <ForeignKey("idSolicitudElectronica")>
         Public Overridable Property solicitudesvotosporcorreo As solicitudesvotosporcorreo
-        Public Property SolicitudVotoPorCorreoCorrecta As Boolean
         Public Property SolicitudVotoPresencial As Boolean
         Public Property VerificacionDigitalForzada As Boolean
     End Class

@@ -226,7 +226,19 @@ Namespace bdCOASVD
         Public Property NRL As String
         Public Property DescripcionDocumento As String
         Public Property RequiereGestionGUMA As Boolean
+        ' Processed with GUMA: the document has its FechaTramitacionGUMA (marking it stamps the date).
         Public Property TramitadoConGUMA As Boolean
+            Get
+                Return Documento IsNot Nothing AndAlso Documento.FechaTramitacionGUMA.HasValue
+            End Get
+            Set(value As Boolean)
+                If Not value Then
+                    Documento.FechaTramitacionGUMA = Nothing
+                ElseIf Not Documento.FechaTramitacionGUMA.HasValue Then
+                    Documento.FechaTramitacionGUMA = Now
+                End If
+            End Set
+        End Property
         Public Property GestionDocumento As gestionesdocumentos
         ' File names of the accreditation and the receipt of the management.
         Public Property FicheroAcredito As String
@@ -243,7 +255,7 @@ Namespace bdCOASVD
                     Dim g = d.gestionesdocumentos.OrderByDescending(Function(x) x.idGestion).FirstOrDefault()
                     Return New DocumentoTramitacionGUMA With {.idEstructura = d.idTipoDocumento, .Apartado = d.TiposDocumentos?.Codigo, .NRL = d.NRL,
                         .DescripcionDocumento = d.Documento, .RequiereGestionGUMA = If(d.TiposDocumentos?.RequiereGestionGUMA, False),
-                        .TramitadoConGUMA = d.FechaTramitacionGUMA.HasValue, .GestionDocumento = g, .FicheroAcredito = g?.Ficheros1?.NombreFichero, .FicheroJustificante = g?.Ficheros?.NombreFichero, .Documento = d}
+                        .GestionDocumento = g, .FicheroAcredito = g?.Ficheros1?.NombreFichero, .FicheroJustificante = g?.Ficheros?.NombreFichero, .Documento = d}
                 End Function).ToList()
             End Get
         End Property

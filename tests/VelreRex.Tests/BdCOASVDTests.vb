@@ -165,12 +165,29 @@ Public Class BdCOASVDTests
     End Sub
 
     <Fact>
+    Public Sub SolicitudVoto_ValidacionManualYVotoPorCorreoCorrecto()
+        ' ucEleccion: a request given a member by hand waits for manual validation (state 2, forced)...
+        Dim s As New solicitudesvotosporcorreo With {.idSolicitud = 4, .Estado = 2}
+        Dim p As New participanteselecciones With {.idSolicitudElectronica = 4, .solicitudesvotosporcorreo = s, .VerificacionDigitalForzada = True}
+        Assert.Equal(EstadoSolicitudVotoENUM.SolicitudFirmadaPendiente, p.EstadoSolicitudVotoDigital)
+        Assert.False(p.SolicitudVotoPorCorreoCorrecta)
+        ' ...marked incorrect (10) it gets no postal vote, marked correct (3) it does.
+        s.Estado = 10 : p.RefrescaExtensiones()
+        Assert.False(p.SolicitudVotoPorCorreoCorrecta)
+        s.Estado = 3 : p.RefrescaExtensiones()
+        Assert.True(p.SolicitudVotoPorCorreoCorrecta)
+        Assert.True(New participanteselecciones With {.SolicitudVotoPresencial = True}.SolicitudVotoPorCorreoCorrecta)
+    End Sub
+
+    <Fact>
     Public Sub EstadoSolicitudVoto_PresencialSolicitudYValidacion()
-        Assert.Equal(EstadoSolicitudVotoENUM.SinSolicitud, participanteselecciones.CalculaEstado(False, Nothing, Nothing, False))
-        Assert.Equal(EstadoSolicitudVotoENUM.SolicitadaVotoCorreoPresencial, participanteselecciones.CalculaEstado(True, 4, 3, False))
-        Assert.Equal(EstadoSolicitudVotoENUM.SolicitudFirmadaPendiente, participanteselecciones.CalculaEstado(False, 4, 2, False))
-        Assert.Equal(EstadoSolicitudVotoENUM.SolicitudFirmadaCorrecta, participanteselecciones.CalculaEstado(False, 4, 2, True))
-        Assert.Equal(EstadoSolicitudVotoENUM.SolicitadaVotoDigital, participanteselecciones.CalculaEstado(False, 4, 10, False))
+        Assert.Equal(EstadoSolicitudVotoENUM.SinSolicitud, participanteselecciones.CalculaEstado(False, Nothing, Nothing))
+        Assert.Equal(EstadoSolicitudVotoENUM.SolicitadaVotoCorreoPresencial, participanteselecciones.CalculaEstado(True, 4, 3))
+        ' 1 signed correctly in time, 3 validated by hand, 2 waiting; a rejected one (10) is no correct request.
+        Assert.Equal(EstadoSolicitudVotoENUM.SolicitudFirmadaCorrecta, participanteselecciones.CalculaEstado(False, 4, 1))
+        Assert.Equal(EstadoSolicitudVotoENUM.SolicitudFirmadaCorrecta, participanteselecciones.CalculaEstado(False, 4, 3))
+        Assert.Equal(EstadoSolicitudVotoENUM.SolicitudFirmadaPendiente, participanteselecciones.CalculaEstado(False, 4, 2))
+        Assert.Equal(EstadoSolicitudVotoENUM.SolicitadaVotoDigital, participanteselecciones.CalculaEstado(False, 4, 10))
     End Sub
 
     <Fact>
