@@ -4,29 +4,34 @@
 Namespace bdCOASVD
 
     ' Electronic vote request state of a participant (participanteselecciones.EstadoSolicitudVotoDigital).
+    ' The import of requests (ucEleccion) returns the request's Estado as this enum and counts 1 as
+    ' correct and 2 as waiting for manual validation.
     Public Enum EstadoSolicitudVotoENUM
         SinSolicitud = 0
-        SolicitadaVotoDigital = 1
+        SolicitudFirmadaCorrecta = 1
         SolicitudFirmadaPendiente = 2
-        SolicitudFirmadaCorrecta = 3
+        SolicitadaVotoDigital = 3
         SolicitadaVotoCorreoPresencial = 4
     End Enum
 
     Partial Public Class tramites
+        ' Open states are below 100; with a closing date a procedure is in 5 or in 100 and above
+        ' (100 archived).
         Public Enum EstadoTramiteEnum
             Abierto = 0
             Incoado = 1
-            EnTramitación = 2
-            Registrado = 3
-            REGISTROESPERA = 4
+            Registrado = 2
+            EnTramitación = 3
             REPOSICION = 5
-            Cerrado = 6
-            Archivado = 7
-            Timeout = 8
+            Archivado = 100
+            Cerrado = 101
+            REGISTROESPERA = 102
+            Timeout = 103
         End Enum
+        ' Licence procedures (ucTramiteTL) are created with Tipo 0.
         Public Enum TipoTramiteEnum
-            Ordinario = 0
-            Telemático = 1
+            Telemático = 0
+            Ordinario = 1
             ConsultaArchivo = 2
             TarjetaProfesional = 3
             Cambio_Accesos = 4
@@ -47,12 +52,13 @@ Namespace bdCOASVD
     End Class
 
     Partial Public Class asientos
-        ' How an opening entry was made, or a normal entry.
+        ' How an opening entry was made, or a normal entry: the closing of a year writes the next
+        ' year's opening as 0; normal entries are diary 3 ("03.2400001_24").
         Public Enum TipoAsiento
-            Indeterminado = 0
-            AsientoNormal = 1
-            ApertDefecto = 2
-            ApertLeido = 3
+            ApertDefecto = 0
+            Indeterminado = 1
+            ApertLeido = 2
+            AsientoNormal = 3
             ApertManual = 4
             Asignacion = 5
         End Enum
@@ -66,10 +72,10 @@ Namespace bdCOASVD
         End Enum
     End Class
 
-    ' The origin of an entry (asientos.Tipo).
+    ' The origin of an entry (asientos.Tipo); opening entries are 0.
     Public Enum TiposAsientos
-        Asiento = 0
-        Apertura = 1
+        Apertura = 0
+        Asiento = 1
         Talones = 2
         Facturas = 3
     End Enum
@@ -216,9 +222,10 @@ Namespace bdCOASVD
     End Class
 
     Partial Public Class asambleas
+        ' 1 ordinary (AGO), 2 extraordinary (AGE).
         Public Enum TipoAsambleaEnum
-            Ordinaria = 0
-            Extraordinaria = 1
+            Ordinaria = 1
+            Extraordinaria = 2
         End Enum
     End Class
 
@@ -265,10 +272,12 @@ Namespace bdCOASVD
             Medio = 2
             Alto = 3
         End Enum
+        ' 0 is no degree chosen (dxwAgregarTdoUso asks for one when the formula needs it).
         Public Enum GradoComplejidadEnum
-            Baja = 0
-            Media = 1
-            Alta = 2
+            Ninguna = 0
+            Baja = 1
+            Media = 2
+            Alta = 3
         End Enum
     End Class
 
@@ -343,10 +352,11 @@ Namespace bdCOASVD
     End Class
 
     Partial Public Class consultasweb
+        ' 1, 2 and 3 are the pending, in progress and finished boxes of ucConsultasWeb.
         Public Enum EstadoConsultaEnum
-            Pendiente = 0
-            Asignada = 1
-            Resuelta = 2
+            Pendiente = 1
+            Asignada = 2
+            Resuelta = 3
         End Enum
     End Class
 
