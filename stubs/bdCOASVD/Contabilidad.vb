@@ -8,9 +8,30 @@ Namespace bdCOASVD
         ' Digits of the group levels above a final account (1 to 4).
         Public Shared ReadOnly LongitudesGrupos As Integer() = {1, 2, 3, 4}
 
+        ' A level offered by the account screens: its number of digits and its name (the screens
+        ' bind NivelCuenta/Grupo or Key/Value).
+        Public Class GrupoCuentas
+            Public Property NivelCuenta As Integer
+            Public Property Grupo As String
+            Public ReadOnly Property Key As Integer
+                Get
+                    Return NivelCuenta
+                End Get
+            End Property
+            Public ReadOnly Property Value As String
+                Get
+                    Return Grupo
+                End Get
+            End Property
+            Public Overrides Function ToString() As String
+                Return Grupo
+            End Function
+        End Class
+
         ' Levels offered by the account screens: the group lengths and the final length.
-        Public Shared Function ListadoGruposCuentas() As List(Of Integer)
-            Return LongitudesGrupos.Concat({LongitudCuentaFinal}).ToList()
+        Public Shared Function ListadoGruposCuentas() As List(Of GrupoCuentas)
+            Return LongitudesGrupos.Select(Function(n) New GrupoCuentas With {.NivelCuenta = n, .Grupo = "Grupo de " & n & If(n = 1, " dígito", " dígitos")}).
+                Concat({New GrupoCuentas With {.NivelCuenta = LongitudCuentaFinal, .Grupo = "Cuentas (" & LongitudCuentaFinal & " dígitos)"}}).ToList()
         End Function
 
         ' Code of the group of the given level that contains this account ("" when the account is shorter).
@@ -141,8 +162,9 @@ Namespace bdCOASVD
     End Class
 
     Partial Public Class seriesfacturas
-        ' Next invoice number of the series Codigo for the year of Fecha: prefix, year, separator and the
-        ' counter padded to CantidadCifras, one above the highest number of that series and year.
+        ' Next invoice number of the series Codigo for the year of Fecha: prefix, separator and the
+        ' counter padded to CantidadCifras ("F-15", "A/15"), one above the highest number of that
+        ' series and year.
         Public Shared Function ObtieneNumeroFactura(Codigo As String, Fecha As Date) As String
             Using bd = Utilidades.NuevoContextoCOASVD()
                 Dim serie = bd.seriesfacturas.First(Function(x) x.Codigo = Codigo)
@@ -150,13 +172,13 @@ Namespace bdCOASVD
                 Dim desde = New Date(Fecha.Year, 1, 1), hasta = desde.AddYears(1)
                 Dim numeros = bd.facturasemitidas.Where(Function(x) x.idSerieFactura = idSerie AndAlso x.FechaFactura >= desde AndAlso x.FechaFactura < hasta).
                     Select(Function(x) x.NumeroFactura).ToList()
-                Return serie.SiguienteNumeroFactura(Fecha, numeros)
+                Return serie.SiguienteNumeroFactura(numeros)
             End Using
         End Function
 
         ' The number that follows the existing numbers (of this series and year) in this series' format.
-        Public Function SiguienteNumeroFactura(Fecha As Date, NumerosExistentes As IEnumerable(Of String)) As String
-            Dim raiz = If(Prefijo, "") & Fecha.Year.ToString() & If(Separador, "")
+        Public Function SiguienteNumeroFactura(NumerosExistentes As IEnumerable(Of String)) As String
+            Dim raiz = If(Prefijo, "") & If(Separador, "")
             Dim contadores = NumerosExistentes.Where(Function(n) n IsNot Nothing AndAlso n.StartsWith(raiz) AndAlso n.Length > raiz.Length AndAlso
                                                          n.Substring(raiz.Length).All(Function(c) Char.IsDigit(c))).
                                                Select(Function(n) CInt(n.Substring(raiz.Length))).ToList()
@@ -179,6 +201,68 @@ Namespace bdCOASVD
             Dim id = idCuenta
             Return bd.apuntes.Where(Function(x) x.idCuenta = id AndAlso x.asientos.Fecha < Fecha).Select(Function(x) CType(x.Haber, Decimal?)).Sum().GetValueOrDefault()
         End Function
+    End Class
+
+    Partial Public Class conciliacionesbancarias
+        Private _fechaInicio As Date, _fechaFin As Date
+        ' The reconciled month, from its first to its last day, once the year and month are chosen.
+        Public Property FechaInicio As Date
+            Get
+                Return If(Año.HasValue AndAlso Mes.HasValue, New Date(Año.Value, Mes.Value, 1), _fechaInicio)
+            End Get
+            Set(value As Date)
+                _fechaInicio = value
+            End Set
+        End Property
+        Public Property FechaFin As Date
+            Get
+                Return If(Año.HasValue AndAlso Mes.HasValue, New Date(Año.Value, Mes.Value, Date.DaysInMonth(Año.Value, Mes.Value)), _fechaFin)
+            End Get
+            Set(value As Date)
+                _fechaFin = value
+            End Set
+        End Property
+    End Class
+
+    ' Ticking a line or a bank movement on the reconciliation screen (which sets
+    ' ConciliacionActual_TMP on the rows it shows) puts it in that reconciliation; unticking takes it
+    ' out of it.
+    Partial Public Class apuntes
+        Private _conciliado As Boolean
+        Public Property Conciliado As Boolean
+            Get
+                Return _conciliado
+            End Get
+            Set(value As Boolean)
+                _conciliado = value
+                If ConciliacionActual_TMP Is Nothing Then Return
+                If value Then
+                    conciliacionesbancarias = ConciliacionActual_TMP
+                ElseIf conciliacionesbancarias Is ConciliacionActual_TMP Then
+                    conciliacionesbancarias = Nothing
+                    idConciliacion = Nothing
+                End If
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class movimientosbancarios
+        Private _conciliado As Boolean
+        Public Property Conciliado As Boolean
+            Get
+                Return _conciliado
+            End Get
+            Set(value As Boolean)
+                _conciliado = value
+                If ConciliacionActual_TMP Is Nothing Then Return
+                If value Then
+                    conciliacionesbancarias = ConciliacionActual_TMP
+                ElseIf conciliacionesbancarias Is ConciliacionActual_TMP Then
+                    conciliacionesbancarias = Nothing
+                    idConciliacion = Nothing
+                End If
+            End Set
+        End Property
     End Class
 
     ' The bank reconciliation at a date of the ledger account of a bank: the book balance, the lines
@@ -219,9 +303,12 @@ Namespace bdCOASVD
     End Class
 
     ' The annual statement of operations with third parties (model 347): the clients and suppliers
-    ' whose invoices of the year add up to more than the threshold, with their quarterly amounts.
+    ' whose invoices of the year add up to more than the threshold, with their quarterly amounts,
+    ' written in the agency's fixed-width layout: one declarant record (type 1) and one record per
+    ' declared party (type 2), 500 characters each.
     Public Class Modelo347
         Public Const Umbral As Decimal = 3005.06D
+        Public Const LongitudRegistro As Integer = 500
 
         Public Class Declarado
             Public Property NIF As String
@@ -230,12 +317,17 @@ Namespace bdCOASVD
             Public Property Clave As String
             Public Property Importe As Decimal
             Public Property Trimestres As Decimal() = New Decimal(3) {}
+            ' The first two digits of the postal code (99 when it has none).
+            Public Property Provincia As String
         End Class
 
-        ' The parties of one key above the threshold, from (tax id, name, date, amount) of their invoices.
-        Public Shared Function Agrupa(Clave As String, Facturas As IEnumerable(Of Tuple(Of String, String, Date, Decimal))) As List(Of Declarado)
+        ' The parties of one key above the threshold, from (tax id, name, date, amount, postal code)
+        ' of their invoices.
+        Public Shared Function Agrupa(Clave As String, Facturas As IEnumerable(Of Tuple(Of String, String, Date, Decimal, String))) As List(Of Declarado)
             Return Facturas.Where(Function(f) Not String.IsNullOrWhiteSpace(f.Item1)).GroupBy(Function(f) f.Item1.Trim().ToUpperInvariant()).Select(Function(g)
-                Dim d As New Declarado With {.NIF = g.Key, .Nombre = g.First().Item2, .Clave = Clave, .Importe = g.Sum(Function(f) f.Item4)}
+                Dim cp = g.Select(Function(f) If(f.Item5, "").Trim()).FirstOrDefault(Function(x) x.Length = 5 AndAlso x.All(AddressOf Char.IsDigit))
+                Dim d As New Declarado With {.NIF = g.Key, .Nombre = g.First().Item2, .Clave = Clave, .Importe = g.Sum(Function(f) f.Item4),
+                                             .Provincia = If(cp Is Nothing, "99", cp.Substring(0, 2))}
                 For Each f In g
                     d.Trimestres((f.Item3.Month - 1) \ 3) += f.Item4
                 Next
@@ -243,21 +335,70 @@ Namespace bdCOASVD
             End Function).Where(Function(d) Math.Abs(d.Importe) > Umbral).OrderBy(Function(d) d.NIF).ToList()
         End Function
 
-        ' Writes the statement of the year to Fichero, one line per party: NIF;name;key;total;Q1;Q2;Q3;Q4.
+        ' Writes the statement of the year to Fichero. The declarant is the association: its NIF and
+        ' name are the configuration values CONF.NIF and CONF.RAZONSOCIAL (ValorAlfabetico1).
         Public Shared Sub GeneraFichero347(bd As COASVDEntities, Fichero As String, Año As Integer)
             Dim desde = New Date(Año, 1, 1), hasta = desde.AddYears(1)
             Dim ventas = bd.facturasemitidas.Where(Function(x) x.FechaFactura >= desde AndAlso x.FechaFactura < hasta).
-                Select(Function(x) New With {x.NIF, x.RazonSocial, x.FechaFactura, x.TotalFactura}).ToList().
-                Select(Function(x) Tuple.Create(x.NIF, x.RazonSocial, x.FechaFactura.Value, x.TotalFactura))
+                Select(Function(x) New With {x.NIF, x.RazonSocial, x.FechaFactura, x.TotalFactura, x.CodigoPostal}).ToList().
+                Select(Function(x) Tuple.Create(x.NIF, x.RazonSocial, x.FechaFactura.Value, x.TotalFactura, x.CodigoPostal))
             Dim compras = bd.FacturasRecibidas.Where(Function(x) x.FechaFactura >= desde AndAlso x.FechaFactura < hasta AndAlso x.proveedores IsNot Nothing).
-                Select(Function(x) New With {x.proveedores.CIF, x.proveedores.RazonSocial, x.FechaFactura, x.TotalFactura}).ToList().
-                Select(Function(x) Tuple.Create(x.CIF, x.RazonSocial, x.FechaFactura, x.TotalFactura))
-            Dim lineas = Agrupa("A", compras).Concat(Agrupa("B", ventas)).Select(Function(d) String.Join(";", {d.NIF, d.Nombre, d.Clave, Formato(d.Importe)}.Concat(d.Trimestres.Select(AddressOf Formato))))
-            IO.File.WriteAllLines(Fichero, {"NIF;Nombre;Clave;Importe;Trimestre1;Trimestre2;Trimestre3;Trimestre4"}.Concat(lineas), Text.Encoding.UTF8)
+                Select(Function(x) New With {x.proveedores.CIF, x.proveedores.RazonSocial, x.FechaFactura, x.TotalFactura, x.CodigoPostal}).ToList().
+                Select(Function(x) Tuple.Create(x.CIF, x.RazonSocial, x.FechaFactura, x.TotalFactura, x.CodigoPostal))
+            Dim conf = bd.Enumeraciones.Where(Function(x) x.Codigo = "CONF.NIF" OrElse x.Codigo = "CONF.RAZONSOCIAL").ToList().ToDictionary(Function(x) x.Codigo, Function(x) x.ValorAlfabetico1)
+            Dim nif As String = Nothing, nombre As String = Nothing
+            If Not conf.TryGetValue("CONF.NIF", nif) OrElse String.IsNullOrWhiteSpace(nif) Then Throw New Exception("No está configurado el NIF del declarante (CONF.NIF)")
+            conf.TryGetValue("CONF.RAZONSOCIAL", nombre)
+            IO.File.WriteAllLines(Fichero, Registros(Año, nif, nombre, Agrupa("A", compras).Concat(Agrupa("B", ventas)).ToList()), Text.Encoding.GetEncoding("ISO-8859-1"))
         End Sub
 
-        Private Shared Function Formato(d As Decimal) As String
-            Return d.ToString("0.00", Globalization.CultureInfo.InvariantCulture)
+        ' The declarant record followed by the record of each declared party.
+        Public Shared Function Registros(Año As Integer, NIF As String, Nombre As String, Declarados As IList(Of Declarado)) As List(Of String)
+            Dim l As New List(Of String) From {RegistroDeclarante(Año, NIF, Nombre, Declarados)}
+            l.AddRange(Declarados.Select(Function(d) RegistroDeclarado(Año, NIF, d)))
+            Return l
+        End Function
+
+        ' Type 1: model, year, declarant, "T" (sent online), contact (none), the declaration's number
+        ' (347, year, 000001), neither additional nor replacing, number of parties and their total,
+        ' no premises.
+        Public Shared Function RegistroDeclarante(Año As Integer, NIF As String, Nombre As String, Declarados As IList(Of Declarado)) As String
+            Return "1347" & Año.ToString("0000") & NIF9(NIF) & Texto(Nombre, 40) & "T" & Ceros(9) & Texto("", 40) &
+                "347" & Año.ToString("0000") & "000001" & "  " & Ceros(13) & Declarados.Count.ToString("000000000") &
+                Importe(Declarados.Sum(Function(d) d.Importe)) & Ceros(9) & Importe(0D) & Texto("", 315)
+        End Function
+
+        ' Type 2: model, year, declarant, declared party, no representative, name, "D", province,
+        ' key, annual amount, no insurance, premises, cash or property, then for each quarter its
+        ' amount and no property amount; no intra-community, cash-criterion or reverse-charge data.
+        Public Shared Function RegistroDeclarado(Año As Integer, NIFDeclarante As String, d As Declarado) As String
+            Dim r = "2347" & Año.ToString("0000") & NIF9(NIFDeclarante) & NIF9(d.NIF) & Texto("", 9) & Texto(d.Nombre, 40) & "D" &
+                If(d.Provincia, "99") & Texto("", 3) & d.Clave & Importe(d.Importe) & "  " & Ceros(15) & Importe(0D) & "0000"
+            For Each t In d.Trimestres
+                r &= Importe(t) & Importe(0D)
+            Next
+            Return r & Texto("", 20) & Importe(0D) & Texto("", 201)
+        End Function
+
+        ' An amount: "N" when negative (blank otherwise), 13 digits of euros and 2 of cents.
+        Public Shared Function Importe(d As Decimal) As String
+            Return If(d < 0, "N", " ") & Math.Round(Math.Abs(d) * 100D, MidpointRounding.AwayFromZero).ToString("000000000000000", Globalization.CultureInfo.InvariantCulture)
+        End Function
+
+        ' A NIF: upper case without blanks or hyphens, right-aligned with zeros to 9 characters.
+        Public Shared Function NIF9(NIF As String) As String
+            Dim n = New String(If(NIF, "").ToUpperInvariant().Where(AddressOf Char.IsLetterOrDigit).ToArray())
+            Return If(n.Length > 9, n.Substring(n.Length - 9), n.PadLeft(9, "0"c))
+        End Function
+
+        ' A text: upper case, without accents (Ñ and Ç stay), cut or filled with blanks to Longitud.
+        Public Shared Function Texto(s As String, Longitud As Integer) As String
+            Dim t = String.Concat(If(s, "").Trim().ToUpperInvariant().Select(Function(c) If(c = "Ñ"c OrElse c = "Ç"c, c, c.ToString().Normalize(Text.NormalizationForm.FormD)(0))))
+            Return If(t.Length > Longitud, t.Substring(0, Longitud), t.PadRight(Longitud))
+        End Function
+
+        Private Shared Function Ceros(n As Integer) As String
+            Return New String("0"c, n)
         End Function
     End Class
 

@@ -52,13 +52,23 @@ Namespace bdCOASVD
             Dim base As Decimal
             If d.usosdesglosedocumentos.Count > 0 Then
                 For Each u In d.usosdesglosedocumentos
-                    u.Coste = Math.Round(u.Metros * If(u.preciosreferencia?.Precio, 0D), 2)
+                    u.Coste = Math.Round(u.Metros * Precio(u.preciosreferencia, u.idPrecioReferencia), 2)
                     base += u.Coste
                 Next
             Else
-                base = d.Metros * If(d.preciosreferencia?.Precio, 0D)
+                base = d.Metros * Precio(d.preciosreferencia, d.idPrecioReferencia)
             End If
             Return Math.Round(base * FactorComplejidad(d.GradoComplejidad) * FactorReforma(d.GradoReforma), 2)
+        End Function
+
+        ' The price of a line or use: its reference price, read by its id when the line has only the
+        ' id or a new one (new or edited lines get the navigation when the context detects changes).
+        Public Shared Function Precio(Referencia As preciosreferencia, idPrecio As Integer?) As Decimal
+            If Not idPrecio.HasValue OrElse (Referencia IsNot Nothing AndAlso Referencia.idPrecio = idPrecio.Value) Then Return If(Referencia?.Precio, 0D)
+            Dim id = idPrecio.Value
+            Using bd = Utilidades.NuevoContextoCOASVD()
+                Return bd.preciosreferencia.Where(Function(x) x.idPrecio = id).Select(Function(x) CType(x.Precio, Decimal?)).FirstOrDefault().GetValueOrDefault()
+            End Using
         End Function
 
         ' Works the calculation out: each line's cost, their sum less the reform reduction (a

@@ -68,8 +68,8 @@ Namespace bdCOASVD
         End Function
 
         ' The address (1 to 4) whose type code ends in Tipo ("ESTCOR" for TDCO.ESTCOR); when none has
-        ' it, the main address if PorDefecto, else an empty address.
-        Public Function ObtieneDomicilio(Tipo As String, PorDefecto As Boolean) As DatosDomicilio
+        ' it, Nothing if NothingSiNoTiene, else the main address.
+        Public Function ObtieneDomicilio(Tipo As String, NothingSiNoTiene As Boolean) As DatosDomicilio
             For i = 1 To 4
                 If String.Equals(Sufijo(CType(Valor("idTipoDireccion" & i), Integer?)), Tipo, StringComparison.OrdinalIgnoreCase) Then
                     Return New DatosDomicilio With {.TipoDomicilio = Sufijo(CType(Valor("idTipoDomicilio" & i), Integer?)), .Domicilio = Valor("Domicilio" & i),
@@ -77,9 +77,9 @@ Namespace bdCOASVD
                         .Telefono1 = Valor("Telefono1" & i), .Telefono2 = Valor("Telefono2" & i), .Email = Valor("Email" & i)}
                 End If
             Next
-            If Not PorDefecto Then Return New DatosDomicilio
+            If NothingSiNoTiene Then Return Nothing
             Return New DatosDomicilio With {.TipoDomicilio = Sufijo(idTipoDomicilio), .Domicilio = Domicilio, .CodigoPostal = CodigoPostal, .Poblacion = Poblacion,
-                                            .Provincia = Provincia, .Nacion = Nacion, .Telefono1 = Telefono11, .Telefono2 = Telefono2, .Email = Email}
+                                            .Provincia = Provincia, .Nacion = Nacion, .Telefono1 = Telefono1, .Telefono2 = Telefono2, .Email = Email}
         End Function
     End Class
 

@@ -43,7 +43,6 @@ Namespace bdCOASVD
         Public Property ConciliacionActual_TMP As conciliacionesbancarias
         <ForeignKey("idConciliacion")>
         Public Overridable Property conciliacionesbancarias As conciliacionesbancarias
-        Public Property Conciliado As Boolean
         Public Property ConciliadoEn As String
         <ForeignKey("idCuenta")>
         Public Overridable Property cuentas As cuentas
@@ -570,8 +569,6 @@ Namespace bdCOASVD
         <ForeignKey("idCaja")>
         Public Overridable Property cajas As cajas
         Public Property FechaConciliacion As Date
-        Public Property FechaFin As Date
-        Public Property FechaInicio As Date
         Public Property idCaja As Integer
         Public Property Mes As Nullable(Of Integer)
         Public Property TotalApuntes As Decimal
@@ -1609,7 +1606,6 @@ Namespace bdCOASVD
         Public Property ConciliacionActual_TMP As conciliacionesbancarias
         <ForeignKey("idConciliacion")>
         Public Overridable Property conciliacionesbancarias As conciliacionesbancarias
-        Public Property Conciliado As Boolean
         Public Property ConciliadoEn As String
         <ForeignKey("idExtracto")>
         Public Overridable Property extractosbancarios As extractosbancarios

@@ -111,12 +111,13 @@ Namespace bdCOASVD
             Desfavorable = 2
             Paralizado = 3
         End Enum
+        ' Documentos.idEstado, as Documentos.eEstados (2 registered).
         Public Enum EstadosDocumento
-            Entrada = 0
-            Registrado = 1
-            Visado = 2
-            Rechazado = 3
-            Anulado = 4
+            Entrada = 1
+            Registrado = 2
+            Visado = 3
+            Rechazado = 4
+            Anulado = 5
         End Enum
         Public Enum TipoAccionSiguienteEstadoSOLDEREL
             Ninguna = 0

@@ -61,40 +61,46 @@ Namespace bdCOASVD
             Return q.Select(Proyeccion).ToList()
         End Function
 
-        ' Documents of the works group idGrupoTrabajo (all when Nothing); unless Incluirtodos, those
-        ' that entered between the dates; of the member, in the states given (of the association and
-        ' of the member), containing TextoBusqueda in NRL, number or name; SoloConUsos keeps those with
-        ' a cost breakdown. Newest first when Descendente.
+        ' Documents of the works group idGrupoTrabajo (all when Nothing) that entered between the
+        ' dates; unless Incluirtodos, only those not registered yet; of the member, in the states given
+        ' (of the association and of the member), containing TextoBusqueda in NRL, number or name;
+        ' SoloConUsos keeps those with a cost breakdown. Newest first when Descendente.
         Public Shared Function ObtieneDocumentosExtendidos(bd As COASVDEntities, Optional idGrupoTrabajo As Integer? = Nothing, Optional Incluirtodos As Boolean = False,
                                                            Optional FechaInicio As Date? = Nothing, Optional FechaFin As Date? = Nothing, Optional Descendente As Boolean = True,
                                                            Optional idColegiado As Integer? = Nothing, Optional EstadosSOLDEREL As List(Of Object) = Nothing,
                                                            Optional EstadosColegiado As List(Of Object) = Nothing, Optional TextoBusqueda As String = Nothing,
                                                            Optional SoloConUsos As Boolean = False) As List(Of DocumentosExtendidos)
-            Dim q = bd.Documentos.AsQueryable()
+            Return ObtieneDocumentosExtendidos(bd.Documentos, idGrupoTrabajo, Incluirtodos, FechaInicio, FechaFin, Descendente, idColegiado, EstadosSOLDEREL, EstadosColegiado, TextoBusqueda, SoloConUsos)
+        End Function
+        Public Shared Function ObtieneDocumentosExtendidos(q As IQueryable(Of Documentos), idGrupoTrabajo As Integer?, Incluirtodos As Boolean, FechaInicio As Date?, FechaFin As Date?,
+                                                           Descendente As Boolean, idColegiado As Integer?, EstadosSOLDEREL As List(Of Object), EstadosColegiado As List(Of Object),
+                                                           TextoBusqueda As String, SoloConUsos As Boolean) As List(Of DocumentosExtendidos)
             If idGrupoTrabajo.HasValue Then
                 Dim g = idGrupoTrabajo.Value
                 q = q.Where(Function(x) x.TiposDocumentos.idGrupoTrabajo = g)
             End If
+            If FechaInicio.HasValue Then
+                Dim fi = FechaInicio.Value.Date
+                q = q.Where(Function(x) x.FechaEntrada >= fi)
+            End If
+            If FechaFin.HasValue Then
+                Dim ff = FechaFin.Value.Date.AddDays(1)
+                q = q.Where(Function(x) x.FechaEntrada < ff)
+            End If
             If Not Incluirtodos Then
-                If FechaInicio.HasValue Then
-                    Dim fi = FechaInicio.Value.Date
-                    q = q.Where(Function(x) x.FechaEntrada >= fi)
-                End If
-                If FechaFin.HasValue Then
-                    Dim ff = FechaFin.Value.Date.AddDays(1)
-                    q = q.Where(Function(x) x.FechaEntrada < ff)
-                End If
+                Dim registrado = CInt(Documentos.eEstados.REGISTRADO)
+                q = q.Where(Function(x) x.idEstado <> registrado)
             End If
             If idColegiado.HasValue Then
                 Dim c = idColegiado.Value
                 q = q.Where(Function(x) x.Trabajos.idColegiado = c)
             End If
             If EstadosSOLDEREL IsNot Nothing AndAlso EstadosSOLDEREL.Count > 0 Then
-                Dim es = EstadosSOLDEREL.Select(Function(x) CInt(x)).ToList()
+                Dim es = EstadosSOLDEREL.Select(AddressOf IdEstadoFiltro).ToList()
                 q = q.Where(Function(x) x.idEstadoActual.HasValue AndAlso es.Contains(x.idEstadoActual.Value))
             End If
             If EstadosColegiado IsNot Nothing AndAlso EstadosColegiado.Count > 0 Then
-                Dim ec = EstadosColegiado.Select(Function(x) CInt(x)).ToList()
+                Dim ec = EstadosColegiado.Select(AddressOf IdEstadoFiltro).ToList()
                 q = q.Where(Function(x) ec.Contains(x.idEstado))
             End If
             If Not String.IsNullOrWhiteSpace(TextoBusqueda) Then
@@ -106,12 +112,21 @@ Namespace bdCOASVD
             Return Extiende(q)
         End Function
 
-        ' Documents of the planning works group (all groups when Nothing) that entered between the dates.
-        Public Shared Function ObtieneDocumentosPlaneamientoExtendidos(bd As COASVDEntities, idGrupoTrabajo As Integer?, FechaInicio As Date?, FechaFin As Date?) As List(Of DocumentosExtendidos)
+        ' The item of a state filter as its id: the combos without ValueMember hand over the
+        ' estadoscolegio rows or the DescripcionValor items themselves.
+        Public Shared Function IdEstadoFiltro(Elemento As Object) As Integer
+            If TypeOf Elemento Is estadoscolegio Then Return DirectCast(Elemento, estadoscolegio).idEstadoColegio
+            If TypeOf Elemento Is tsl5.DescripcionValor Then Return DirectCast(Elemento, tsl5.DescripcionValor).Valor
+            Return CInt(Elemento)
+        End Function
+
+        ' Documents of the works of the kind idTipoActuacion (1 visado, 3 registro; all when Nothing)
+        ' that entered between the dates.
+        Public Shared Function ObtieneDocumentosPlaneamientoExtendidos(bd As COASVDEntities, idTipoActuacion As Integer?, FechaInicio As Date?, FechaFin As Date?) As List(Of DocumentosExtendidos)
             Dim q = bd.Documentos.AsQueryable()
-            If idGrupoTrabajo.HasValue Then
-                Dim g = idGrupoTrabajo.Value
-                q = q.Where(Function(x) x.TiposDocumentos.idGrupoTrabajo = g)
+            If idTipoActuacion.HasValue Then
+                Dim t = idTipoActuacion.Value
+                q = q.Where(Function(x) x.Trabajos.idTipoActuacion = t)
             End If
             If FechaInicio.HasValue Then
                 Dim fi = FechaInicio.Value.Date
@@ -145,11 +160,13 @@ Namespace bdCOASVD
         Public Property NumeroDocumentos As Integer
         Public Property DocumentosPendientes As Integer
 
-        ' Works created between the dates, of the member, containing the text; SoloPendientes keeps
-        ' those with a document not yet registered.
-        Public Shared Function ObtieneTrabajosExtendidos(bd As COASVDEntities, FechaInicio As Date?, FechaFin As Date?, SoloPendientes As Boolean, idColegiado As Integer?, TextoBusqueda As String) As List(Of TrabajosExtendidos)
+        ' Works created between the dates, of the member, containing the text; unless Incluirtodos,
+        ' only those with a document not yet registered.
+        Public Shared Function ObtieneTrabajosExtendidos(bd As COASVDEntities, FechaInicio As Date?, FechaFin As Date?, Incluirtodos As Boolean, idColegiado As Integer?, TextoBusqueda As String) As List(Of TrabajosExtendidos)
+            Return ObtieneTrabajosExtendidos(bd.Trabajos, FechaInicio, FechaFin, Incluirtodos, idColegiado, TextoBusqueda)
+        End Function
+        Public Shared Function ObtieneTrabajosExtendidos(q As IQueryable(Of Trabajos), FechaInicio As Date?, FechaFin As Date?, Incluirtodos As Boolean, idColegiado As Integer?, TextoBusqueda As String) As List(Of TrabajosExtendidos)
             Dim registrado = CInt(Documentos.eEstados.REGISTRADO)
-            Dim q = bd.Trabajos.AsQueryable()
             If FechaInicio.HasValue Then
                 Dim fi = FechaInicio.Value.Date
                 q = q.Where(Function(x) x.FechaCreacion >= fi)
@@ -166,7 +183,7 @@ Namespace bdCOASVD
                 Dim t = TextoBusqueda.Trim()
                 q = q.Where(Function(x) x.NumeroExpediente.Contains(t) OrElse x.Descripcion.Contains(t) OrElse x.Localizacion.Contains(t))
             End If
-            If SoloPendientes Then q = q.Where(Function(x) x.Documentos.Any(Function(d) d.idEstado <> registrado))
+            If Not Incluirtodos Then q = q.Where(Function(x) x.Documentos.Any(Function(d) d.idEstado <> registrado))
             Return q.OrderByDescending(Function(x) x.FechaCreacion).Select(Function(x) New TrabajosExtendidos With {
                 .idTrabajo = x.idTrabajo, .NumeroExpediente = x.NumeroExpediente, .Descripcion = x.Descripcion, .Localizacion = x.Localizacion,
                 .FechaCreacion = x.FechaCreacion, .idColegiado = x.idColegiado, .Colegiado = x.Colegiados.Apellidos & ", " & x.Colegiados.Nombre,
@@ -211,9 +228,14 @@ Namespace bdCOASVD
         ' The management of the order book (gestionesdocumentos) the work is in.
         Public Property idGestion As Integer?
 
-        ' The works whose order book is in the state given (a query, so the caller can filter it further).
+        ' The works whose order book is in the state given, or in any state for 99 (TODOS) (a query,
+        ' so the caller can filter it further).
         Public Shared Function ObtieneTrabajosLOD(bd As COASVDEntities, Estado As Integer) As IQueryable(Of TrabajosLOD)
-            Return bd.Trabajos.Where(Function(x) x.EstadoLOD = Estado).OrderBy(Function(x) x.NumeroExpediente).Select(Function(x) New TrabajosLOD With {
+            Return ObtieneTrabajosLOD(bd.Trabajos, Estado)
+        End Function
+        Public Shared Function ObtieneTrabajosLOD(Trabajos As IQueryable(Of Trabajos), Estado As Integer) As IQueryable(Of TrabajosLOD)
+            Dim q = If(Estado = 99, Trabajos.Where(Function(x) x.EstadoLOD.HasValue), Trabajos.Where(Function(x) x.EstadoLOD.HasValue AndAlso x.EstadoLOD.Value = Estado))
+            Return q.OrderBy(Function(x) x.NumeroExpediente).Select(Function(x) New TrabajosLOD With {
                 .idTrabajo = x.idTrabajo, .NumeroExpediente = x.NumeroExpediente, .DescripcionTrabajo = x.Descripcion, .FechaArchivo = x.FechaArchivo, .EstadoLOD = x.EstadoLOD.Value,
                 .FechaComunicadoCSCAE = x.FechaComunicadoCSCAE, .FechaConfirmadoCSCAE = x.FechaConfirmadoCSCAE, .idGestion = x.idGestionLOD})
         End Function
@@ -262,8 +284,9 @@ Namespace bdCOASVD
     End Class
 
     Partial Public Class v_documentos_completos
-        ' Rows of the view as the ucLisDocConPre search asks for them (same filters as DocumentosExtendidos).
-        Public Shared Function ObtieneDocumentos(bd As COASVDEntities, idGrupoTrabajo As Integer?, Incluirtodos As Boolean, FechaInicio As Date?, FechaFin As Date?,
+        ' Rows of the view as the ucDocumentosRegistro search asks for them (same filters as
+        ' DocumentosExtendidos; its only caller passes its "Sólo pendientes" box third).
+        Public Shared Function ObtieneDocumentos(bd As COASVDEntities, idGrupoTrabajo As Integer?, SoloPendientes As Boolean, FechaInicio As Date?, FechaFin As Date?,
                                                  Descendente As Boolean, idColegiado As Integer?, EstadosSOLDEREL As List(Of Object), EstadosColegiado As List(Of Object),
                                                  TextoBusqueda As String) As List(Of v_documentos_completos)
             Dim q = bd.v_documentos_completos.AsQueryable()
@@ -271,26 +294,28 @@ Namespace bdCOASVD
                 Dim g = idGrupoTrabajo.Value
                 q = q.Where(Function(x) x.idGrupoTrabajo = g)
             End If
-            If Not Incluirtodos Then
-                If FechaInicio.HasValue Then
-                    Dim fi = FechaInicio.Value.Date
-                    q = q.Where(Function(x) x.FechaEntrada >= fi)
-                End If
-                If FechaFin.HasValue Then
-                    Dim ff = FechaFin.Value.Date.AddDays(1)
-                    q = q.Where(Function(x) x.FechaEntrada < ff)
-                End If
+            If FechaInicio.HasValue Then
+                Dim fi = FechaInicio.Value.Date
+                q = q.Where(Function(x) x.FechaEntrada >= fi)
+            End If
+            If FechaFin.HasValue Then
+                Dim ff = FechaFin.Value.Date.AddDays(1)
+                q = q.Where(Function(x) x.FechaEntrada < ff)
+            End If
+            If SoloPendientes Then
+                Dim registrado = CInt(Documentos.eEstados.REGISTRADO)
+                q = q.Where(Function(x) x.idEstado <> registrado)
             End If
             If idColegiado.HasValue Then
                 Dim c = idColegiado.Value
                 q = q.Where(Function(x) x.idColegiado = c)
             End If
             If EstadosSOLDEREL IsNot Nothing AndAlso EstadosSOLDEREL.Count > 0 Then
-                Dim es = EstadosSOLDEREL.Select(Function(x) CInt(x)).ToList()
+                Dim es = EstadosSOLDEREL.Select(AddressOf DocumentosExtendidos.IdEstadoFiltro).ToList()
                 q = q.Where(Function(x) x.idEstadoActual.HasValue AndAlso es.Contains(x.idEstadoActual.Value))
             End If
             If EstadosColegiado IsNot Nothing AndAlso EstadosColegiado.Count > 0 Then
-                Dim ec = EstadosColegiado.Select(Function(x) CInt(x)).ToList()
+                Dim ec = EstadosColegiado.Select(AddressOf DocumentosExtendidos.IdEstadoFiltro).ToList()
                 q = q.Where(Function(x) ec.Contains(x.idEstado))
             End If
             If Not String.IsNullOrWhiteSpace(TextoBusqueda) Then

@@ -4,12 +4,15 @@ Namespace bdCOASVD
 
     Partial Public Class Logs
         ' Adds a log of Aplicacion/id (related to Padre when given) with its serialised content; saves
-        ' at once when Guardar.
+        ' at once when Guardar. A procedure's own log is also related to the procedure (ucTramite
+        ' lists a procedure's history by idRelacionado).
         Public Shared Function GeneraLog(bd As COASVDEntities, Aplicacion As String, id As Integer?, Padre As Logs, Accion As String, LogXML As String, Guardar As Boolean) As Logs
             Dim l As New Logs With {.Aplicacion = Aplicacion, .id = id, .Accion = Accion, .LogXML = LogXML, .Fecha = Now, .idUsuario = Utilidades.idUsuario}
             If Padre IsNot Nothing Then
                 l.Logs2 = Padre
                 If Padre.idLog > 0 Then l.idRelacionado = Padre.idLog
+            ElseIf Aplicacion = "TRAMITES" Then
+                l.idRelacionado = id
             End If
             bd.Logs.AddObject(l)
             If Guardar Then bd.SaveChanges()
@@ -63,11 +66,12 @@ Namespace bdCOASVD
     End Class
 
     Partial Public Class actualizacioneshp
-        ' Queues a change of a record (Aplicacion/idAplicacion, shown as Codigo) for the HP link.
-        Public Shared Function GeneraActualizacionHP(bd As COASVDEntities, Aplicacion As String, idAplicacion As Integer, Codigo As String, Guardar As Boolean, Tipo As TipoActualizacionEnum) As actualizacioneshp
+        ' Queues a change of a record (Aplicacion/idAplicacion, shown as Codigo) for the HP link; saves
+        ' at once unless SinGuardar (its callers call it after their own save and pass False).
+        Public Shared Function GeneraActualizacionHP(bd As COASVDEntities, Aplicacion As String, idAplicacion As Integer, Codigo As String, SinGuardar As Boolean, Tipo As TipoActualizacionEnum) As actualizacioneshp
             Dim a As New actualizacioneshp With {.Aplicacion = Aplicacion, .idAplicacion = idAplicacion, .Codigo = Codigo, .Tipo = Tipo, .FechaActualizacion = Now, .Procesado = False}
             bd.actualizacioneshp.AddObject(a)
-            If Guardar Then bd.SaveChanges()
+            If Not SinGuardar Then bd.SaveChanges()
             Return a
         End Function
     End Class

@@ -35,15 +35,26 @@ Public Class BdCOASVDTests
     End Sub
 
     <Fact>
-    Public Sub SiguienteNumeroFactura_PorSerieYAnno()
-        Dim s As New seriesfacturas With {.Prefijo = "F", .Separador = "/", .CantidadCifras = 4, .NumeroInicial = 1}
-        Dim f = New Date(2024, 5, 2)
-        Assert.Equal("F2024/0001", s.SiguienteNumeroFactura(f, {}))
-        ' Numbers of another year or another format do not count.
-        Assert.Equal("F2024/0013", s.SiguienteNumeroFactura(f, {"F2024/0009", "F2024/0012", "F2023/0400", "R2024/0900", Nothing}))
+    Public Sub SiguienteNumeroFactura_PrefijoSeparadorYContador()
+        ' Numbers as the program shows them: "F-15", "A/15".
+        Dim s As New seriesfacturas With {.Prefijo = "F", .Separador = "-", .CantidadCifras = 0, .NumeroInicial = 1}
+        Assert.Equal("F-1", s.SiguienteNumeroFactura({}))
+        ' An existing series goes on from its highest number; numbers of another form do not count.
+        Assert.Equal("F-16", s.SiguienteNumeroFactura({"F-9", "F-15", "A/400", "F-2x", Nothing}))
+        s.CantidadCifras = 4
+        Assert.Equal("F-0016", s.SiguienteNumeroFactura({"F-0015"}))
         ' The series may start further on.
         s.NumeroInicial = 50
-        Assert.Equal("F2024/0050", s.SiguienteNumeroFactura(f, {"F2024/0012"}))
+        Assert.Equal("F-0050", s.SiguienteNumeroFactura({"F-0015"}))
+    End Sub
+
+    <Fact>
+    Public Sub FacturaEmitida_BaseEIVASonLasSumasDeLosTipos()
+        ' ucFacturaEmitida.CalculaTotales fills the three VAT slots and then reads the base and the VAT.
+        Dim f As New facturasemitidas With {.BaseImponible1 = 100D, .ImporteIVA1 = 21D, .BaseImponible2 = 50D, .ImporteIVA2 = 5D, .BaseImponible3 = 0.5D, .ImporteIVA3 = 0.02D}
+        Assert.Equal(150.5D, f.BaseImponible)
+        Assert.Equal(26.02D, f.TotalIVA)
+        Assert.Equal(0D, New facturasemitidas().BaseImponible)
     End Sub
 
     <Fact>
@@ -55,7 +66,9 @@ Public Class BdCOASVDTests
         ej.cuentas.Add(cta)
         Assert.True(cta.EsCuentaFinal)
         Assert.False(cuentas.NuevaCuenta("475", ej).EsCuentaFinal)
-        Assert.Equal({1, 2, 3, 4, cuentas.LongitudCuentaFinal}, cuentas.ListadoGruposCuentas())
+        ' The level screens bind NivelCuenta or Key as the value.
+        Assert.Equal({1, 2, 3, 4, cuentas.LongitudCuentaFinal}, cuentas.ListadoGruposCuentas().Select(Function(x) x.NivelCuenta))
+        Assert.Equal({1, 2, 3, 4, cuentas.LongitudCuentaFinal}, cuentas.ListadoGruposCuentas().Select(Function(x) x.Key))
         Assert.Equal("475", cta.Grupo3)
         Assert.Same(grupo, cta.CuentaSuperior2)
         Assert.Null(cta.CuentaSuperior3)
@@ -220,8 +233,13 @@ Public Class BdCOASVDTests
         Assert.Equal("Estudio", d.Domicilio)
         Assert.Equal("CL", d.TipoDomicilio)
         Assert.Equal("41001", d.CodigoPostal)
-        Assert.Equal("Principal", c.ObtieneDomicilio("OTRO", True).Domicilio)
-        Assert.Null(c.ObtieneDomicilio("OTRO", False).Domicilio)
+        ' Without an address of that type: Nothing when asked for (the CSCAE exports test it), else
+        ' the main address with the main phone.
+        Assert.Null(c.ObtieneDomicilio("OTRO", True))
+        c.Telefono1 = "954000000" : c.Telefono11 = "600000000"
+        Dim p = c.ObtieneDomicilio("OTRO", False)
+        Assert.Equal("Principal", p.Domicilio)
+        Assert.Equal("954000000", p.Telefono1)
     End Sub
 
     <Fact>
@@ -236,13 +254,125 @@ Public Class BdCOASVDTests
 
     <Fact>
     Public Sub Modelo347_UmbralYTrimestres()
-        Dim f = {Tuple.Create("b1", "Uno", #2/1/2024#, 2000D), Tuple.Create("B1 ", "Uno", #8/1/2024#, 1500D),
-                 Tuple.Create("B2", "Dos", #3/1/2024#, 3005.06D), Tuple.Create("", "Sin NIF", #3/1/2024#, 9000D)}
+        Dim f = {Tuple.Create("b1", "Uno", #2/1/2024#, 2000D, ""), Tuple.Create("B1 ", "Uno", #8/1/2024#, 1500D, "41001"),
+                 Tuple.Create("B2", "Dos", #3/1/2024#, 3005.06D, "41001"), Tuple.Create("", "Sin NIF", #3/1/2024#, 9000D, "41001")}
         Dim l = Modelo347.Agrupa("B", f)
         Dim d = Assert.Single(l)
         Assert.Equal("B1", d.NIF)
         Assert.Equal(3500D, d.Importe)
         Assert.Equal({2000D, 0D, 1500D, 0D}, d.Trimestres)
+        Assert.Equal("41", d.Provincia)
+        Assert.Equal("99", Modelo347.Agrupa("A", {Tuple.Create("B3", "Tres", #3/1/2024#, 4000D, CStr(Nothing))}).Single.Provincia)
+    End Sub
+
+    <Fact>
+    Public Sub Modelo347_RegistrosDeclaranteYDeclarados()
+        Dim d As New Modelo347.Declarado With {.NIF = "1234567L", .Nombre = "Construcciones Peña Gómez, S.L.", .Clave = "A", .Importe = 4000.5D,
+                                               .Trimestres = {1000D, 0D, 3000.5D, 0D}, .Provincia = "41"}
+        Dim v As New Modelo347.Declarado With {.NIF = "B41000000", .Nombre = "Cliente", .Clave = "B", .Importe = -3500D, .Trimestres = {-3500D, 0D, 0D, 0D}, .Provincia = "28"}
+        Dim r = Modelo347.Registros(2024, "Q4100000A", "Colegio Oficial", {d, v})
+        Assert.Equal(3, r.Count)
+        Assert.All(r, Sub(x) Assert.Equal(500, x.Length))
+        ' Positions are 1-based in the layout: Mid(x, from, length).
+        Dim t1 = r(0)
+        Assert.Equal("13472024Q4100000A", Mid(t1, 1, 17))
+        Assert.Equal("COLEGIO OFICIAL", Mid(t1, 18, 40).TrimEnd())
+        Assert.Equal("T", Mid(t1, 58, 1))
+        Assert.Equal("3472024000001", Mid(t1, 108, 13))
+        Assert.Equal("000000002", Mid(t1, 136, 9))
+        Assert.Equal(" 000000000050050", Mid(t1, 145, 16))
+        Dim t2 = r(1)
+        Assert.Equal("23472024Q4100000A01234567L", Mid(t2, 1, 26))
+        Assert.Equal("CONSTRUCCIONES PEÑA GOMEZ, S.L.", Mid(t2, 36, 40).TrimEnd())
+        Assert.Equal("D41", Mid(t2, 76, 3))
+        Assert.Equal("A", Mid(t2, 82, 1))
+        Assert.Equal(" 000000000400050", Mid(t2, 83, 16))
+        Assert.Equal(" 000000000100000", Mid(t2, 136, 16))
+        Assert.Equal(" 000000000000000", Mid(t2, 168, 16))
+        Assert.Equal(" 000000000300050", Mid(t2, 200, 16))
+        Assert.Equal("", Mid(t2, 300, 201).Trim())
+        ' A negative amount carries N in its sign position.
+        Assert.Equal("N000000000350000", Mid(r(2), 83, 16))
+        Assert.Equal("B", Mid(r(2), 82, 1))
+    End Sub
+
+    <Fact>
+    Public Sub ConciliacionBancaria_MarcarLaPoneEnLaConciliacionDelMes()
+        ' ucConciliacionBancaria points the rows it shows at the reconciliation and lets the user tick them.
+        Dim cb As New conciliacionesbancarias With {.idConciliacion = 5, .Año = 2024, .Mes = 2}
+        Assert.Equal(#2/1/2024#, cb.FechaInicio)
+        Assert.Equal(#2/29/2024#, cb.FechaFin)
+        Dim ap As New apuntes With {.ConciliacionActual_TMP = cb}
+        Dim mv As New movimientosbancarios With {.ConciliacionActual_TMP = cb}
+        ap.Conciliado = True : mv.Conciliado = True
+        Assert.Same(cb, ap.conciliacionesbancarias)
+        Assert.Same(cb, mv.conciliacionesbancarias)
+        ap.Conciliado = False
+        Assert.Null(ap.conciliacionesbancarias)
+        Assert.Null(ap.idConciliacion)
+        ' A row of another reconciliation keeps it when unticked here; loaded rows (no current one) are left as they are.
+        Dim otra As New conciliacionesbancarias
+        Dim ap2 As New apuntes With {.conciliacionesbancarias = otra, .idConciliacion = 3, .ConciliacionActual_TMP = cb}
+        ap2.Conciliado = False
+        Assert.Same(otra, ap2.conciliacionesbancarias)
+        Dim ap3 As New apuntes With {.Conciliado = True}
+        Assert.Null(ap3.conciliacionesbancarias)
+    End Sub
+
+    <Fact>
+    Public Sub ListadoDocumentos_PendientesFechasYEstados()
+        Dim t As New Trabajos With {.NumeroExpediente = "E-1", .idColegiado = 7}
+        Dim ec As New estadoscolegio With {.idEstadoColegio = 4, .Descripcion = "Favorable"}
+        Dim doc = Function(id As Integer, fecha As Date, estado As Integer) New Documentos With {.idDocumento = id, .FechaEntrada = fecha, .idEstado = estado,
+                                                                                                   .idEstadoActual = id, .Trabajos = t, .estadoscolegio = ec}
+        Dim registrado = CInt(Documentos.eEstados.REGISTRADO), entrada = CInt(Documentos.eEstados.ENTRADA)
+        Dim l = {doc(1, #3/1/2024#, entrada), doc(2, #3/2/2024#, registrado), doc(3, #1/1/2020#, entrada), doc(4, #3/5/2024#, entrada)}
+        Dim ids = Function(r As List(Of DocumentosExtendidos)) r.Select(Function(x) x.idDocumento).ToArray()
+        ' ucDocumentos: "solo pendientes" (Incluirtodos False) keeps those not registered; the dates apply either way.
+        Assert.Equal({1}, ids(DocumentosExtendidos.ObtieneDocumentosExtendidos(l.AsQueryable(), Nothing, False, #3/1/2024#, #3/4/2024#, True, Nothing, Nothing, Nothing, Nothing, False)))
+        Assert.Equal({2, 1}, ids(DocumentosExtendidos.ObtieneDocumentosExtendidos(l.AsQueryable(), Nothing, True, #3/1/2024#, #3/4/2024#, True, Nothing, Nothing, Nothing, Nothing, False)))
+        ' The state combos without ValueMember hand over their items: estadoscolegio rows, DescripcionValor items.
+        Dim porEstados = DocumentosExtendidos.ObtieneDocumentosExtendidos(l.AsQueryable(), Nothing, True, Nothing, Nothing, False, Nothing,
+            New List(Of Object) From {New estadoscolegio With {.idEstadoColegio = 3}, New estadoscolegio With {.idEstadoColegio = 4}},
+            New List(Of Object) From {New tsl5.DescripcionValor With {.Valor = entrada}}, Nothing, False)
+        Assert.Equal({3, 4}, ids(porEstados))
+        Assert.Equal(6, DocumentosExtendidos.IdEstadoFiltro(6))
+    End Sub
+
+    <Fact>
+    Public Sub ListadoTrabajos_SoloPendientesSalvoIncluirTodos()
+        Dim col As New Colegiados With {.Apellidos = "Pérez", .Nombre = "Ana"}
+        Dim pendiente As New Trabajos With {.idTrabajo = 1, .FechaCreacion = #3/1/2024#, .Colegiados = col}
+        pendiente.Documentos.Add(New Documentos With {.idEstado = CInt(Documentos.eEstados.ENTRADA)})
+        Dim hecho As New Trabajos With {.idTrabajo = 2, .FechaCreacion = #3/2/2024#, .Colegiados = col}
+        hecho.Documentos.Add(New Documentos With {.idEstado = CInt(Documentos.eEstados.REGISTRADO)})
+        Dim l = {pendiente, hecho}.AsQueryable()
+        ' ucTrabajos passes "include all" fourth.
+        Assert.Equal({1}, TrabajosExtendidos.ObtieneTrabajosExtendidos(l, Nothing, Nothing, False, Nothing, Nothing).Select(Function(x) x.idTrabajo))
+        Assert.Equal({2, 1}, TrabajosExtendidos.ObtieneTrabajosExtendidos(l, Nothing, Nothing, True, Nothing, Nothing).Select(Function(x) x.idTrabajo))
+    End Sub
+
+    <Fact>
+    Public Sub TrabajosLOD_TodosSonLosDeCualquierEstado()
+        Dim l = {New Trabajos With {.idTrabajo = 1, .NumeroExpediente = "A", .EstadoLOD = 1}, New Trabajos With {.idTrabajo = 2, .NumeroExpediente = "B", .EstadoLOD = 2},
+                 New Trabajos With {.idTrabajo = 3, .NumeroExpediente = "C"}}.AsQueryable()
+        Assert.Equal({2}, TrabajosLOD.ObtieneTrabajosLOD(l, 2).Select(Function(x) x.idTrabajo))
+        ' 99 is the "TODOS" entry of ucConfirmacionLibrosOrdenesDigitales.
+        Assert.Equal({1, 2}, TrabajosLOD.ObtieneTrabajosLOD(l, 99).Select(Function(x) x.idTrabajo))
+    End Sub
+
+    <Fact>
+    Public Sub TramitacionGUMA_MarcarTramitadoFechaElDocumento()
+        ' ucTrabajo and ucTrabajoTramitacionGUMA mark the row when the accreditation is attached; the save stores the document.
+        Dim d As New Documentos
+        Dim fila As New DocumentoTramitacionGUMA With {.Documento = d}
+        Assert.False(fila.TramitadoConGUMA)
+        fila.TramitadoConGUMA = True
+        Assert.True(d.FechaTramitacionGUMA.HasValue)
+        Dim fecha = #1/2/2024#
+        d.FechaTramitacionGUMA = fecha
+        fila.TramitadoConGUMA = True
+        Assert.Equal(fecha, d.FechaTramitacionGUMA.Value)
     End Sub
 
     <Fact>
