@@ -68,8 +68,8 @@ Namespace bdCOASVD
         End Function
 
         ' The address (1 to 4) whose type code ends in Tipo ("ESTCOR" for TDCO.ESTCOR); when none has
-        ' it, the main address if PorDefecto, else an empty address.
-        Public Function ObtieneDomicilio(Tipo As String, PorDefecto As Boolean) As DatosDomicilio
+        ' it, Nothing if NothingSiNoTiene, else the main address.
+        Public Function ObtieneDomicilio(Tipo As String, NothingSiNoTiene As Boolean) As DatosDomicilio
             For i = 1 To 4
                 If String.Equals(Sufijo(CType(Valor("idTipoDireccion" & i), Integer?)), Tipo, StringComparison.OrdinalIgnoreCase) Then
                     Return New DatosDomicilio With {.TipoDomicilio = Sufijo(CType(Valor("idTipoDomicilio" & i), Integer?)), .Domicilio = Valor("Domicilio" & i),
@@ -77,9 +77,9 @@ Namespace bdCOASVD
                         .Telefono1 = Valor("Telefono1" & i), .Telefono2 = Valor("Telefono2" & i), .Email = Valor("Email" & i)}
                 End If
             Next
-            If Not PorDefecto Then Return New DatosDomicilio
+            If NothingSiNoTiene Then Return Nothing
             Return New DatosDomicilio With {.TipoDomicilio = Sufijo(idTipoDomicilio), .Domicilio = Domicilio, .CodigoPostal = CodigoPostal, .Poblacion = Poblacion,
-                                            .Provincia = Provincia, .Nacion = Nacion, .Telefono1 = Telefono11, .Telefono2 = Telefono2, .Email = Email}
+                                            .Provincia = Provincia, .Nacion = Nacion, .Telefono1 = Telefono1, .Telefono2 = Telefono2, .Email = Email}
         End Function
     End Class
 
@@ -145,22 +145,46 @@ Namespace bdCOASVD
             End Get
         End Property
 
+        ' A postal vote may be sent: asked for in person, or an electronic request found correct.
+        <NotMapped> Public ReadOnly Property SolicitudVotoPorCorreoCorrecta As Boolean
+            Get
+                Return SolicitudVotoPresencial OrElse EstadoSolicitudVotoDigital = EstadoSolicitudVotoENUM.SolicitudFirmadaCorrecta
+            End Get
+        End Property
+
         ' Works the request state out again (after the request or its checks changed). Request states:
-        ' 2 waiting for manual validation, 3 validated.
+        ' 1 signed correctly in time, 2 waiting for manual validation, 3 validated by hand.
         Public Sub RefrescaExtensiones()
-            _estadoSolicitud = CalculaEstado(SolicitudVotoPresencial, idSolicitudElectronica, If(solicitudesvotosporcorreo Is Nothing, CType(Nothing, Integer?), solicitudesvotosporcorreo.Estado), VerificacionDigitalForzada)
+            _estadoSolicitud = CalculaEstado(SolicitudVotoPresencial, idSolicitudElectronica, If(solicitudesvotosporcorreo Is Nothing, CType(Nothing, Integer?), solicitudesvotosporcorreo.Estado))
         End Sub
 
-        Public Shared Function CalculaEstado(Presencial As Boolean, idSolicitud As Integer?, EstadoSolicitud As Integer?, Forzada As Boolean) As EstadoSolicitudVotoENUM
+        Public Shared Function CalculaEstado(Presencial As Boolean, idSolicitud As Integer?, EstadoSolicitud As Integer?) As EstadoSolicitudVotoENUM
             If Presencial Then Return EstadoSolicitudVotoENUM.SolicitadaVotoCorreoPresencial
             If Not idSolicitud.HasValue Then Return EstadoSolicitudVotoENUM.SinSolicitud
-            If EstadoSolicitud = 3 OrElse Forzada Then Return EstadoSolicitudVotoENUM.SolicitudFirmadaCorrecta
+            If EstadoSolicitud = 1 OrElse EstadoSolicitud = 3 Then Return EstadoSolicitudVotoENUM.SolicitudFirmadaCorrecta
             If EstadoSolicitud = 2 Then Return EstadoSolicitudVotoENUM.SolicitudFirmadaPendiente
             Return EstadoSolicitudVotoENUM.SolicitadaVotoDigital
         End Function
     End Class
 
     Partial Public Class facturasemitidas
+        ' Taxable base and VAT of the invoice: the sums of its three VAT slots. The setters store
+        ' nothing; they are kept so that code assigning these still compiles.
+        <NotMapped> Public Property BaseImponible As Decimal
+            Get
+                Return BaseImponible1 + BaseImponible2 + BaseImponible3
+            End Get
+            Set(value As Decimal)
+            End Set
+        End Property
+        <NotMapped> Public Property TotalIVA As Decimal
+            Get
+                Return ImporteIVA1 + ImporteIVA2 + ImporteIVA3
+            End Get
+            Set(value As Decimal)
+            End Set
+        End Property
+
         Private _ultimoRegistro As registrosverifactu
         ' The last Verifactu record of the invoice (Nothing when it has none).
         <NotMapped> Public ReadOnly Property UltimoRegistroVerifactu As registrosverifactu

@@ -8,7 +8,7 @@ Namespace bdCOASVD
         <Key>
         Public Property idAccion As Integer
         Public Property Accion As String
-        Public Property FechaHoraProgramado As Date
+        Public Property FechaHoraProgramado As Nullable(Of Date)
         Public Property idUsuario As Integer
         Public Property Parametros As String
     End Class
@@ -61,7 +61,6 @@ Namespace bdCOASVD
         Public Property ConciliacionActual_TMP As conciliacionesbancarias
         <ForeignKey("idConciliacion")>
         Public Overridable Property conciliacionesbancarias As conciliacionesbancarias
-        Public Property Conciliado As Boolean
         Public Property ConciliadoEn As String
         <ForeignKey("idCuenta")>
         Public Overridable Property cuentas As cuentas
@@ -101,6 +100,7 @@ Namespace bdCOASVD
         Public Property idCuenta As Integer
         <NotMapped>
         Public Property NumeroCuentaTmp As String
+        <DatabaseGenerated(DatabaseGeneratedOption.Computed)>
         Public Property Saldo As Decimal
     End Class
 
@@ -437,7 +437,7 @@ Namespace bdCOASVD
         <NotMapped>
         Public Property id_TMP As Integer
         Public Property idColegiado As Nullable(Of Integer)
-        Public Property idCorreoCancelacion As Integer
+        Public Property idCorreoCancelacion As Nullable(Of Integer)
         Public Property idDepartamento As Nullable(Of Integer)
         Public Property NumeroExpediente As String
         Public Property Persona As String
@@ -687,8 +687,6 @@ Namespace bdCOASVD
         <ForeignKey("idCaja")>
         Public Overridable Property cajas As cajas
         Public Property FechaConciliacion As Date
-        Public Property FechaFin As Date
-        Public Property FechaInicio As Date
         Public Property idCaja As Integer
         Public Property Mes As Nullable(Of Integer)
         Public Property TotalApuntes As Decimal
@@ -859,7 +857,7 @@ Namespace bdCOASVD
         Public Property Estado As Integer
         Public Property FechaCreacion As Date
         Public Property FechaEnvio As Nullable(Of Date)
-        Public Property FechaEstado As Date
+        Public Property FechaEstado As Nullable(Of Date)
         <NotMapped>
         Public Property FechaHora As Date
             Get
@@ -949,7 +947,9 @@ Namespace bdCOASVD
         Public Property TotalDebe As Decimal
         Public Property TotalHaber As Decimal
         Public Property TotalPresupuestado As Decimal
+        <DatabaseGenerated(DatabaseGeneratedOption.Computed)>
         Public Property TotalSaldo As Decimal
+        <DatabaseGenerated(DatabaseGeneratedOption.Computed)>
         Public Property TotalSaldoAntesCierre As Decimal
         Public Property TotalSaldoRef As Decimal
     End Class
@@ -1171,6 +1171,9 @@ Namespace bdCOASVD
     Partial Public Class detalleminutas
         <Key>
         Public Property idDetalle As Integer
+        Public Property idMinuta As Integer
+        <ForeignKey("idMinuta")>
+        Public Overridable Property minutas As minutas
     End Class
 
     Partial Public Class detallesfacturasemitidas
@@ -1204,6 +1207,9 @@ Namespace bdCOASVD
     Partial Public Class detallesliquidaciones
         <Key>
         Public Property idDetalle As Integer
+        Public Property idLiquidacion As Integer
+        <ForeignKey("idLiquidacion")>
+        Public Overridable Property liquidaciones As liquidaciones
     End Class
 
     Partial Public Class detallesmovimientoscaja
@@ -1489,7 +1495,6 @@ Namespace bdCOASVD
         Public Property idFactura As Integer
         <ForeignKey("idAsiento")>
         Public Overridable Property asientos As asientos
-        Public Property BaseImponible As Decimal
         Public Property BaseImponible1 As Decimal
         Public Property BaseImponible2 As Decimal
         Public Property BaseImponible3 As Decimal
@@ -1518,7 +1523,6 @@ Namespace bdCOASVD
         Public Property idFacturaRectificativa As Nullable(Of Integer)
         Public Property idPago As Nullable(Of Integer)
         Public Property idPais As Nullable(Of Integer)
-        Public Property idSerie As Nullable(Of Integer)
         Public Property idSerieFactura As Integer
         Public Property idTipo As Integer
         Public Property idTipoDomicilio As Nullable(Of Integer)
@@ -1541,10 +1545,9 @@ Namespace bdCOASVD
         Public Property RazonSocial As String
         <InverseProperty("facturasemitidas")>
         Public Overridable Property registrosverifactu As ICollection(Of registrosverifactu) = New ObservableCollection(Of registrosverifactu)
-        <ForeignKey("idSerie")>
+        <ForeignKey("idSerieFactura")>
         Public Overridable Property seriesfacturas As seriesfacturas
         Public Property TotalFactura As Decimal
-        Public Property TotalIVA As Decimal
     End Class
 
     Partial Public Class FacturasRecibidas
@@ -1576,8 +1579,7 @@ Namespace bdCOASVD
         Public Property idProveedor As Nullable(Of Integer)
         Public Property idTipo As Nullable(Of Integer)
         Public Property IdTipoDomicilio As Integer
-        Public Property idUsuario As Nullable(Of Integer)
-        Public Property idUsuarioListoParaFirma As Integer
+        Public Property idUsuarioListoParaFirma As Nullable(Of Integer)
         <NotMapped>
         Public Property idUsuarioSupConta As Nullable(Of Integer)
             Get
@@ -1629,7 +1631,7 @@ Namespace bdCOASVD
         Public Property TotalBaseImponible As Decimal
         Public Property TotalFactura As Decimal
         Public Property TotalIVA As Decimal
-        <ForeignKey("idUsuario")>
+        <ForeignKey("idUsuarioVBAdministrativo")>
         Public Overridable Property usuarios As usuarios
     End Class
 
@@ -1648,7 +1650,7 @@ Namespace bdCOASVD
         <Key>
         Public Property idFichero As Integer
         Public Property Descripcion As String
-        Public Property FechaCreacion As Date
+        Public Property FechaCreacion As Nullable(Of Date)
         Public Property Fichero As Byte()
         <NotMapped>
         Public Property Fichero_String As String
@@ -1869,7 +1871,7 @@ Namespace bdCOASVD
     End Class
 
     Partial Public Class InventarioArchivo
-        <Key>
+        <Key, DatabaseGenerated(DatabaseGeneratedOption.None)>
         Public Property idArcus As Integer
         Public Property ApellidosArquitecto1 As String
         Public Property ApellidosArquitecto2 As String
@@ -1897,7 +1899,8 @@ Namespace bdCOASVD
     Partial Public Class liquidaciones
         <Key>
         Public Property idLiquidacion As Integer
-        Public Property detallesliquidaciones As String
+        <InverseProperty("liquidaciones")>
+        Public Overridable Property detallesliquidaciones As ICollection(Of detallesliquidaciones) = New ObservableCollection(Of detallesliquidaciones)
         Public Property FechaContabilizacion As Nullable(Of Date)
         Public Property FechaLiquidacion As Date
         Public Property idAsiento As Nullable(Of Integer)
@@ -1979,7 +1982,8 @@ Namespace bdCOASVD
         Public Property idMinuta As Integer
         Public Property Codigo As String
         Public Property ConceptoMinutacion As String
-        Public Property detalleminutas As String
+        <InverseProperty("minutas")>
+        Public Overridable Property detalleminutas As ICollection(Of detalleminutas) = New ObservableCollection(Of detalleminutas)
         <ForeignKey("idDocumento")>
         Public Overridable Property Documentos As Documentos
         Public Property idDocumento As Nullable(Of Integer)
@@ -1993,7 +1997,6 @@ Namespace bdCOASVD
         Public Property ConciliacionActual_TMP As conciliacionesbancarias
         <ForeignKey("idConciliacion")>
         Public Overridable Property conciliacionesbancarias As conciliacionesbancarias
-        Public Property Conciliado As Boolean
         Public Property ConciliadoEn As String
         <ForeignKey("idExtracto")>
         Public Overridable Property extractosbancarios As extractosbancarios
@@ -2131,7 +2134,6 @@ Namespace bdCOASVD
         Public Property SolicitaRecogidaDocumentacionPresencial As Boolean
         <ForeignKey("idSolicitudElectronica")>
         Public Overridable Property solicitudesvotosporcorreo As solicitudesvotosporcorreo
-        Public Property SolicitudVotoPorCorreoCorrecta As Boolean
         Public Property SolicitudVotoPresencial As Boolean
         Public Property VerificacionDigitalForzada As Boolean
         <NotMapped>
@@ -2351,14 +2353,12 @@ Namespace bdCOASVD
         Public Property FechaFin As Nullable(Of Date)
         Public Property FechaInicio As Date
         Public Property FechaPublicacion As Nullable(Of Date)
-        <ForeignKey("idFicheroImagen")>
+        <ForeignKey("idFicheroMultimedia")>
         Public Overridable Property FicheroImagen As Ficheros
-        <ForeignKey("idFichero")>
+        <ForeignKey("idFicheroHTML")>
         Public Overridable Property Ficheros As Ficheros
         Public Property FormaOrdenacion As Integer
-        Public Property idFichero As Nullable(Of Integer)
         Public Property idFicheroHTML As Nullable(Of Integer)
-        Public Property idFicheroImagen As Nullable(Of Integer)
         Public Property idFicheroMultimedia As Nullable(Of Integer)
         Public Property idPublicacionPadre As Nullable(Of Integer)
         Public Property idUsuario As Integer
@@ -2424,9 +2424,9 @@ Namespace bdCOASVD
         Public Property FechaUltimaModificacion As Date
         Public Property idColegiado As Nullable(Of Integer)
         Public Property idComunicante As Nullable(Of Integer)
-        Public Property idRegistroAlQueAnula As Integer
+        Public Property idRegistroAlQueAnula As Nullable(Of Integer)
         Public Property idRegistroCorregido As Nullable(Of Integer)
-        Public Property idTipoRegistroEntrada As Integer
+        Public Property idTipoRegistroEntrada As Nullable(Of Integer)
         Public Property idTramite As Nullable(Of Integer)
         Public Property idUsuarioModificador As Integer
         Public Property idUsuarioRegistro As Integer
@@ -2763,15 +2763,14 @@ Namespace bdCOASVD
         Public Property CodigoHP As Nullable(Of Integer)
         Public Property Concepto As String
         Public Property Contrapartida As String
-        <ForeignKey("idFactura")>
+        <ForeignKey("idFacturaRecibida")>
         Public Overridable Property FacturasRecibidas As FacturasRecibidas
         Public Property Fecha As Date
         Public Property FechaContabilizacion As Nullable(Of Date)
         Public Property FechaIntroduccion As Nullable(Of Date)
         Public Property idAsiento As Nullable(Of Integer)
         Public Property idCaja As Nullable(Of Integer)
-        Public Property idFactura As Nullable(Of Integer)
-        Public Property idFacturaRecibida As Integer
+        Public Property idFacturaRecibida As Nullable(Of Integer)
         Public Property idProveedor As Nullable(Of Integer)
         Public Property idRegistroSalida As Integer
         Public Property Importe As Decimal
