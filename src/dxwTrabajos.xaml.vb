@@ -85,7 +85,7 @@ Public Class dxwTrabajos
             If teFechaFin.EditValue IsNot Nothing Then FechaFin = teFechaFin.EditValue
             idColegiado = cbColegiado.EditValue
 
-            lTrabajos = TrabajosExtendidos.ObtieneTrabajosExtendidos(_bd, FechaInicio, FechaFin, SoloPendientes, idColegiado, TextoBusqueda)
+            lTrabajos = TrabajosExtendidos.ObtieneTrabajosExtendidos(_bd, FechaInicio, FechaFin, Not SoloPendientes, idColegiado, TextoBusqueda)
 
             gcTrabajos.ItemsSource = lTrabajos
             DataContext = lTrabajos

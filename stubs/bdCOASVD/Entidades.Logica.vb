@@ -168,21 +168,16 @@ Namespace bdCOASVD
     End Class
 
     Partial Public Class facturasemitidas
-        ' Taxable base and VAT of the invoice: the sums of its three VAT slots. The setters store
-        ' nothing; they are kept so that code assigning these still compiles.
-        <NotMapped> Public Property BaseImponible As Decimal
+        ' Taxable base and VAT of the invoice: the sums of its three VAT slots.
+        <NotMapped> Public ReadOnly Property BaseImponible As Decimal
             Get
                 Return BaseImponible1 + BaseImponible2 + BaseImponible3
             End Get
-            Set(value As Decimal)
-            End Set
         End Property
-        <NotMapped> Public Property TotalIVA As Decimal
+        <NotMapped> Public ReadOnly Property TotalIVA As Decimal
             Get
                 Return ImporteIVA1 + ImporteIVA2 + ImporteIVA3
             End Get
-            Set(value As Decimal)
-            End Set
         End Property
 
         Private _ultimoRegistro As registrosverifactu

@@ -173,7 +173,7 @@ Public Class SyslibsTests
         Dim f As New bdCOASVD.facturasemitidas With {.NumeroFactura = "A/15", .FechaEmision = New Date(2024, 3, 1), .RazonSocial = "Cliente", .NIF = "12345678Z",
             .seriesfacturas = New bdCOASVD.seriesfacturas With {.Descripcion = "Serie A"}, .facturasemitidas2 = New bdCOASVD.facturasemitidas With {.NumeroFactura = "A/9"},
             .PorcentajeIVA1 = 21, .BaseImponible1 = 100, .ImporteIVA1 = 21, .PorcentajeIVA2 = 10, .BaseImponible2 = 0, .ImporteIVA2 = 0,
-            .BaseImponible = 100, .TotalIVA = 21, .TotalFactura = 121, .ImportePagado = 21}
+            .TotalFactura = 121, .ImportePagado = 21}
         f.detallesfacturasemitidas.Add(New bdCOASVD.detallesfacturasemitidas With {.idDetalle = 2, .Descripcion = "Visado", .Cantidad = 4, .Importe = 60, .PorcentajeIVA = 21})
         f.detallesfacturasemitidas.Add(New bdCOASVD.detallesfacturasemitidas With {.idDetalle = 1, .Descripcion = "Tasa", .Cantidad = 0, .Importe = 40, .PorcentajeIVA = 21})
         Dim d = InformesSOLDEREL.Factura.RellenaFactura({f}).Single
