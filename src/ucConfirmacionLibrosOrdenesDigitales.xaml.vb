@@ -85,7 +85,7 @@ Inicio:
 
                 WhereBusqueda = tsWPF.Utilidades.Varias.GeneraExpresionBusqueda(TextoBusqueda, CamposBusquedaNumericos, CamposBusqueda)
 
-                Q = Q.Where(WhereBusqueda, where).ToList
+                Q = Q.Where(WhereBusqueda, where)
             End If
             R = Q.OrderByDescending(Function(x) x.FechaArchivo).ToList
 

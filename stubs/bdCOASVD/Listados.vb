@@ -26,6 +26,17 @@ Namespace bdCOASVD
         Public Property NIF As String
         Public Property ApellidosNombre As String
         Public Property FechaBaja As Date?
+        ' The name as the member combos of ucConsultaLlamada (NombreCompleto) and dxwDocumentos (Nombre) show it.
+        Public ReadOnly Property NombreCompleto As String
+            Get
+                Return ApellidosNombre
+            End Get
+        End Property
+        Public ReadOnly Property Nombre As String
+            Get
+                Return ApellidosNombre
+            End Get
+        End Property
         Private Shared ReadOnly Proyeccion As Expression(Of Func(Of Colegiados, ColegiadoReducido)) =
             Function(x) New ColegiadoReducido With {.idColegiado = x.idColegiado, .NumeroColegiado = x.NumeroColegiado, .NIF = x.NIF,
                                                     .ApellidosNombre = x.Apellidos & ", " & x.Nombre, .FechaBaja = x.FechaBaja}
@@ -199,13 +210,19 @@ Namespace bdCOASVD
         Public Property Localizacion As String
         Public Property FechaCreacion As Date?
         Public Property Tramitado As Boolean
+        ' Searched by ucTrabajosTramitacionGUMA: the work's NTL, its architect and its first promoter.
+        Public Property NTL As String
+        Public Property Arquitectos As String
+        Public Property Promotores As String
 
         ' Works with a document needing GUMA processing; already processed ones only when asked.
         Public Shared Function ObtieneTrabajosGUMA(bd As COASVDEntities, IncluirYaTramitados As Boolean) As List(Of TrabajosGUMA)
             Dim q = bd.Trabajos.Where(Function(x) x.Documentos.Any(Function(d) d.TiposDocumentos.RequiereGestionGUMA))
             If Not IncluirYaTramitados Then q = q.Where(Function(x) x.Documentos.Any(Function(d) d.TiposDocumentos.RequiereGestionGUMA AndAlso d.FechaTramitacionGUMA Is Nothing))
             Return q.OrderBy(Function(x) x.FechaCreacion).Select(Function(x) New TrabajosGUMA With {
-                .idTrabajo = x.idTrabajo, .NumeroExpediente = x.NumeroExpediente, .Trabajo = x.Descripcion, .Localizacion = x.Localizacion, .FechaCreacion = x.FechaCreacion,
+                .idTrabajo = x.idTrabajo, .NumeroExpediente = If(x.NumeroExpediente, ""), .Trabajo = x.Descripcion, .Localizacion = If(x.Localizacion, ""), .FechaCreacion = x.FechaCreacion,
+                .NTL = If(x.NTL, ""), .Arquitectos = If(x.Colegiados.Apellidos & ", " & x.Colegiados.Nombre, ""),
+                .Promotores = If(x.Documentos.SelectMany(Function(d) d.Propiedades).Select(Function(p) p.Entidades.RazonSocial).FirstOrDefault(), ""),
                 .Tramitado = Not x.Documentos.Any(Function(d) d.TiposDocumentos.RequiereGestionGUMA AndAlso d.FechaTramitacionGUMA Is Nothing)}).ToList()
         End Function
     End Class
@@ -227,6 +244,13 @@ Namespace bdCOASVD
         Public Property FechaConfirmadoCSCAE As Date?
         ' The management of the order book (gestionesdocumentos) the work is in.
         Public Property idGestion As Integer?
+        ' Searched by ucConfirmacionLibrosOrdenesDigitales: the work's NTL, place and class (TIPTRA),
+        ' its architect and its first promoter.
+        Public Property NTL As String
+        Public Property Localizacion As String
+        Public Property ClaseTrabajo As String
+        Public Property Arquitectos As String
+        Public Property Promotores As String
 
         ' The works whose order book is in the state given, or in any state for 99 (TODOS) (a query,
         ' so the caller can filter it further).
@@ -237,7 +261,9 @@ Namespace bdCOASVD
             Dim q = If(Estado = 99, Trabajos.Where(Function(x) x.EstadoLOD.HasValue), Trabajos.Where(Function(x) x.EstadoLOD.HasValue AndAlso x.EstadoLOD.Value = Estado))
             Return q.OrderBy(Function(x) x.NumeroExpediente).Select(Function(x) New TrabajosLOD With {
                 .idTrabajo = x.idTrabajo, .NumeroExpediente = x.NumeroExpediente, .DescripcionTrabajo = x.Descripcion, .FechaArchivo = x.FechaArchivo, .EstadoLOD = x.EstadoLOD.Value,
-                .FechaComunicadoCSCAE = x.FechaComunicadoCSCAE, .FechaConfirmadoCSCAE = x.FechaConfirmadoCSCAE, .idGestion = x.idGestionLOD})
+                .FechaComunicadoCSCAE = x.FechaComunicadoCSCAE, .FechaConfirmadoCSCAE = x.FechaConfirmadoCSCAE, .idGestion = x.idGestionLOD,
+                .NTL = x.NTL, .Localizacion = x.Localizacion, .ClaseTrabajo = x.Enumeraciones.Descripcion, .Arquitectos = x.Colegiados.Apellidos & ", " & x.Colegiados.Nombre,
+                .Promotores = x.Documentos.SelectMany(Function(d) d.Propiedades).Select(Function(p) p.Entidades.RazonSocial).FirstOrDefault()})
         End Function
     End Class
 
