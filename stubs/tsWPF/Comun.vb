@@ -9,63 +9,78 @@ Namespace tsWPF
 
         ''' <summary>
         ''' State of a screen. EstableceDCPrincipal returns one and Estado keeps it. Each screen
-        ''' names its states in its own words; EsNuevo tells the ones that stand for a record not
-        ''' yet saved, which is what saving and permissions need to know.
+        ''' names its states in its own words, so the names that stand for the same state share its
+        ''' number: 1 a record not saved yet (ucColegiado returns 1 and tests Insertando and Nuevo),
+        ''' 2 a stored record (ucColegiado returns 2 and tests Edicion and Consulta; ucDocumento
+        ''' returns Editar and tests Modificacion; ucRegistroEnt returns Visualizando and tests
+        ''' campos_editable and Editar). A name EstadosCablin also has keeps its number there, because
+        ''' ucCuenta and ucDiario handle EstadoCambiado with EstadosCablin parameters.
         ''' </summary>
         Public Enum EstadosAplicacion
+            ''' <summary>Nothing loaded yet (the default).</summary>
             NoDefinido = 0
-            Nuevo
-            Alta
-            Insertando
-            Insertar
-            DatosNuevos
-            campos_nuevo
-            Sel_Nueva
-            Edicion_Nuevo
-            Modificar
-            Modificado
-            Modificando
-            Modificacion
-            ModificadoDC
-            Edicion
-            Edición
-            Editable
-            Editando
+            Nuevo = 1
+            Alta = 1
+            Insertando = 1
+            Insertar = 1
+            DatosNuevos = 1
+            campos_nuevo = 1
+            Sel_Nueva = 1
+            Edicion_Nuevo = 1
+            EnModificacion = 1
+            Edicion = 2
+            Edición = 2
+            Consulta = 2
+            Consultar = 2
+            ''' <summary>ucCuenta's stored account; reaches its handler as EstadosCablin.Cargado.</summary>
+            Inicial = 2
+            Cargado = 2
+            Modificacion = 2
+            Modificar = 2
+            Modificando = 2
+            Editar = 2
+            Editando = 2
+            EnEdicion = 2
+            campos_editable = 2
+            Visualizacion = 2
+            Visualizando = 2
+            Normal = 2
+            Lectura = 2
+            Abierto = 2
+            HojaCargada = 2
+            DatosAntiguos = 2
+            ''' <summary>While the framework opens the screen, before its record is loaded.</summary>
+            Cargando = 3
+            ''' <summary>A new record just saved (ucCuenta tells it from Cargado).</summary>
+            Modificado = 4
+            ''' <summary>The record on screen was deleted.</summary>
+            Borrar = 5
+            ''' <summary>The screen closed itself while loading (ucModificacionOC, ucRegistroEnt, ucDepartamento).</summary>
+            Cancelado = 6
+            Cerrando = 6
+            Refrescando = 6
+            ' The states of list screens and dialogs, which nothing compares.
+            ModificadoDC = 10
             EditandoDatos
-            Editar
-            EnEdicion
-            EnModificacion
+            Editable
             ModoEdicion
-            campos_editable
             LecturaEscritura
-            Consulta
-            Consultando
-            Consultar
             EnConsulta
-            Lectura
+            Consultando
             Leer
             Leido
             SoloLectura
-            Visualizacion
             VisualizacionUnica
-            Visualizando
             Mostrar
             MostrandoRegistro
-            Abierto
-            Borrar
             Buscando
             Buscar
             Busqueda
-            Cancelado
             Cargada
-            Cargado
             CargadoCorrectamente
-            Cargando
             CargandoDatos
-            Cerrando
             Correcto
             Datos
-            DatosAntiguos
             DatosCargados
             DatosEnlazados
             DatosPrincipalesCargados
@@ -75,8 +90,6 @@ Namespace tsWPF
             Explorador
             Generico
             Grid
-            HojaCargada
-            Inicial
             Libre
             Lista
             ListaRegistros
@@ -84,9 +97,7 @@ Namespace tsWPF
             Navegacion
             navegando
             Ninguno
-            Normal
             OK
-            Refrescando
             Reposo
             sinCambios
             SinFiltrosIniciales
@@ -94,14 +105,9 @@ Namespace tsWPF
             terminado
         End Enum
 
-        ''' <summary>True for the states that stand for a record that is not saved yet.</summary>
+        ''' <summary>True for the state of a record that is not saved yet (1, whatever the screen calls it).</summary>
         Public Shared Function EsNuevo(Estado As EstadosAplicacion) As Boolean
-            Select Case Estado
-                Case EstadosAplicacion.Nuevo, EstadosAplicacion.Alta, EstadosAplicacion.Insertando, EstadosAplicacion.Insertar,
-                     EstadosAplicacion.DatosNuevos, EstadosAplicacion.campos_nuevo, EstadosAplicacion.Sel_Nueva, EstadosAplicacion.Edicion_Nuevo
-                    Return True
-            End Select
-            Return False
+            Return Estado = EstadosAplicacion.Nuevo
         End Function
 
         ''' <summary>Dock manager of the tabs opened by AbreAplicacionEnPestaña (screens close their tab through it).</summary>

@@ -12,12 +12,13 @@ Namespace tsWPF
         Public Property Otros As Boolean
 
         ''' <summary>
-        ''' A record not saved yet needs the right to create (Nuevos); a stored one needs the right
-        ''' to change it (Modificar). Without Consultar nothing is saved.
+        ''' Modificar saves any record, also a new one that the program opened (screens clear Nuevos
+        ''' only to hide the New button); Nuevos, which governs that button, saves the new record it
+        ''' started. Without Consultar nothing is saved.
         ''' </summary>
         Public Function PermiteGuardar(RegistroNuevo As Boolean) As Boolean
             If Not Consultar Then Return False
-            Return If(RegistroNuevo, Nuevos, Modificar)
+            Return Modificar OrElse (RegistroNuevo AndAlso Nuevos)
         End Function
 
         ''' <summary>Only a stored record can be deleted, and only with the right to delete.</summary>

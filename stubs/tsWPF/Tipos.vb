@@ -55,16 +55,22 @@ Namespace tsWPF
         End Enum
     End Class
 
-    ''' <summary>State of a record screen hosted by ApCabLin.</summary>
+    ''' <summary>
+    ''' State of a record screen hosted by ApCabLin: 1 a record not saved yet (ucEntidad calls it
+    ''' Añadiendo, ucPersona and ucRegistroSalida Nuevo), 2 a stored record (ucPersona calls it
+    ''' Mostrando, ucRegistroSalida Modificacion, ucEntidad Editando). Each name keeps the number
+    ''' it has in Comun.EstadosAplicacion, whose values reach the tsUserControl screens (ucCuenta,
+    ''' ucDiario) that handle EstadoCambiado with these parameters.
+    ''' </summary>
     Public Enum EstadosCablin
-        Cargando
-        Cargado
-        Mostrando
-        Nuevo
-        Añadiendo
-        Editando
-        Modificado
-        Modificacion
+        Nuevo = 1
+        Añadiendo = 1
+        Cargado = 2
+        Mostrando = 2
+        Editando = 2
+        Modificacion = 2
+        Cargando = 3
+        Modificado = 4
     End Enum
 
     ''' <summary>How tsInputBox shows its text box.</summary>

@@ -340,6 +340,8 @@ Namespace tsWPF
                 Cierra()
                 Return False
             End If
+            ' The record loads in state Cargando (ucSociedad's EstadoCambiado acts on it).
+            Estado = Comun.EstadosAplicacion.Cargando
             Estado = EstableceDCPrincipal(False, False, False)
             If Estado = Comun.EstadosAplicacion.Cancelado OrElse Estado = Comun.EstadosAplicacion.Cerrando Then Return False
             EstableceDataContextSecundarios(False)
@@ -487,10 +489,10 @@ Namespace tsWPF
                 Return True
             End Try
 
+            If RegistroNuevo Then Estado = Comun.EstadosAplicacion.Modificado
             If FuncionBloqueoRegistro IsNot Nothing Then
                 If RegistroNuevo Then Bloquea() Else Bloqueo = FuncionBloqueoRegistro.Invoke(Me, tsl5.tsBloqueo.AccionBloqueEnum.AceptarCambios)
             End If
-            If RegistroNuevo Then Estado = Comun.EstadosAplicacion.Modificado
             RaiseEvent DespuesGuardar(sender, e, OpcionGuardado)
             If SinRefrescar Then EstableceTitulo() Else RefrescaUC(False, False)
             RefrescaRelacionadas()

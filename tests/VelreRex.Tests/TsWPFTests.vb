@@ -62,7 +62,12 @@ Public Class TsWPFTests
 
     <Fact>
     Public Sub Permisos_GuardarYEliminarSegunDerechosYRegistro()
-        Dim p As New Permisos With {.Consultar = True, .Nuevos = True, .Modificar = False, .Eliminar = True}
+        ' ucTramiteCA clears Nuevos to hide the New button and is opened new from ucRegistroEnt: it saves with Modificar.
+        Dim p As New Permisos With {.Consultar = True, .Nuevos = False, .Modificar = True, .Eliminar = True}
+        Assert.True(p.PermiteGuardar(True))
+        Assert.True(p.PermiteGuardar(False))
+        ' Nuevos alone saves the new record it started, not a stored one.
+        p = New Permisos With {.Consultar = True, .Nuevos = True, .Modificar = False, .Eliminar = True}
         Assert.True(p.PermiteGuardar(True))
         Assert.False(p.PermiteGuardar(False))
         Assert.True(p.PermiteEliminar(False))
@@ -73,12 +78,30 @@ Public Class TsWPFTests
     End Sub
 
     <Fact>
-    Public Sub EsNuevo_ReconoceLosEstadosDeAlta()
-        Assert.True(Comun.EsNuevo(Comun.EstadosAplicacion.Nuevo))
-        Assert.True(Comun.EsNuevo(Comun.EstadosAplicacion.Insertando))
+    Public Sub Estados_TienenLosNumerosQueUsanLasPantallas()
+        ' ucColegiado returns 1 for a new member and 2 for a stored one, and tests Insertando, Nuevo, Edicion and Consulta.
+        Dim Nuevo = CType(1, Comun.EstadosAplicacion), Guardado = CType(2, Comun.EstadosAplicacion)
+        Assert.Equal(Comun.EstadosAplicacion.Insertando, Nuevo)
+        Assert.Equal(Comun.EstadosAplicacion.Nuevo, Nuevo)
+        Assert.Equal(Comun.EstadosAplicacion.Edicion, Guardado)
+        Assert.Equal(Comun.EstadosAplicacion.Consulta, Guardado)
+        Assert.True(Comun.EsNuevo(Nuevo))
         Assert.True(Comun.EsNuevo(Comun.EstadosAplicacion.campos_nuevo))
-        Assert.False(Comun.EsNuevo(Comun.EstadosAplicacion.Modificar))
-        Assert.False(Comun.EsNuevo(Comun.EstadosAplicacion.Consulta))
+        Assert.False(Comun.EsNuevo(Guardado))
+        Assert.False(Comun.EsNuevo(Comun.EstadosAplicacion.Modificado))
+        Assert.Equal(Comun.EstadosAplicacion.NoDefinido, CType(0, Comun.EstadosAplicacion))
+        ' Screens that return one name and test another for the same record.
+        Assert.Equal(Comun.EstadosAplicacion.Modificacion, Comun.EstadosAplicacion.Editar)
+        Assert.Equal(Comun.EstadosAplicacion.campos_editable, Comun.EstadosAplicacion.Visualizando)
+        ' ucCuenta and ucDiario receive EstadosAplicacion through EstadosCablin parameters, converted by number.
+        Assert.Equal(EstadosCablin.Cargado, CType(Comun.EstadosAplicacion.Inicial, EstadosCablin))
+        Assert.Equal(EstadosCablin.Modificacion, CType(Comun.EstadosAplicacion.Modificacion, EstadosCablin))
+        Assert.Equal(EstadosCablin.Nuevo, CType(Comun.EstadosAplicacion.Nuevo, EstadosCablin))
+        Assert.NotEqual(EstadosCablin.Cargado, EstadosCablin.Modificado)
+        Assert.Equal(EstadosCablin.Nuevo, EstadosCablin.Añadiendo)
+        For Each Nombre In [Enum].GetNames(GetType(EstadosCablin)).Where(Function(n) [Enum].IsDefined(GetType(Comun.EstadosAplicacion), n))
+            Assert.Equal(CInt([Enum].Parse(GetType(EstadosCablin), Nombre)), CInt([Enum].Parse(GetType(Comun.EstadosAplicacion), Nombre)))
+        Next
     End Sub
 
     <Fact>
