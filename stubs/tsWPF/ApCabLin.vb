@@ -175,8 +175,8 @@ Namespace tsWPF
         End Sub
 
         ''' <summary>
-        ''' Saves: permissions and pending validation errors, AntesGuardar (Cancelar stops it),
-        ''' SaveChanges, a new record becomes Modificacion, DespuesGuardar, then the tabs in
+        ''' Saves: permissions and pending validation errors, AntesGuardar (Cancelar stops it), a new
+        ''' record joins the context, SaveChanges, a new record becomes Modificacion, DespuesGuardar, then the tabs in
         ''' TagsApARefrescar and the lists on the same table are refreshed. True when nothing was saved.
         ''' </summary>
         Public Function Guardar(Optional sender As Object = Nothing, Optional e As ItemClickEventArgs = Nothing, Optional SinRefrescar As Boolean = False, Optional MostrarErrores As Boolean = True) As Boolean
@@ -197,6 +197,7 @@ Namespace tsWPF
                 Return True
             End If
             Try
+                tsUserControl.AgregaRegistroNuevo(Contexto, DataContext)
                 Contexto.SaveChanges()
             Catch ex As Exception
                 NotificaError(ex, MostrarErrores)

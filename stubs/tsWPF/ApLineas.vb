@@ -32,7 +32,7 @@ Namespace tsWPF
         Public Delegate Sub Ayuda(CodigoAplicacion As String)
         Public Delegate Sub ErrorNoControlado(Aplicacion As ApLineas, ex As Exception)
 
-        ''' <summary>A row of the grid was double clicked (when editing on double click is on).</summary>
+        ''' <summary>A row of the grid was double clicked: the screen opens its record.</summary>
         Public Event Enlazar(Celda As DevExpress.Xpf.Grid.EditGridCellData, Defecto As Boolean)
 
         Public ReadOnly Property Aplicacion As IApLineas
@@ -46,6 +46,7 @@ Namespace tsWPF
         Public Property OtrosParametros As String
         Public Property Contexto As ObjectContext
         Public ReadOnly Property Permisos As Permisos = New Permisos
+        ''' <summary>Editing of the grid's cells on double click, as the opener gives it; a double click opens the row through Enlazar either way.</summary>
         Public Property EditarEnDobleClick As Boolean
         Public Property DelegadoDiseño As ApCabLin.Diseño
         Public DelegadoErrorNoControlado As ErrorNoControlado
@@ -137,7 +138,6 @@ Namespace tsWPF
         End Sub
 
         Private Sub LanzaEnlazar(Celda As DevExpress.Xpf.Grid.EditGridCellData, Defecto As Boolean) Implements IAplicacionTS.LanzaEnlazar
-            If Not EditarEnDobleClick Then Exit Sub
             Try
                 RaiseEvent Enlazar(Celda, Defecto)
             Catch ex As Exception

@@ -455,8 +455,8 @@ Namespace tsWPF
 
         ''' <summary>
         ''' Saves the screen: permissions, pending validation errors and the lock are checked, then
-        ''' AntesGuardar (Cancelar stops here and DespuesCancelarGuardar follows), SaveChanges on the
-        ''' context (ErrorGuardando on failure), the state leaves "new", DespuesGuardar, and the
+        ''' AntesGuardar (Cancelar stops here and DespuesCancelarGuardar follows), a new record joins
+        ''' the context, SaveChanges on the context (ErrorGuardando on failure), the state leaves "new", DespuesGuardar, and the
         ''' screen is reloaded unless SinRefrescar. Returns True when nothing was saved.
         ''' </summary>
         Public Function Guardar(Optional sender As Object = Nothing, Optional e As ItemClickEventArgs = Nothing, Optional SinRefrescar As Boolean = False,
@@ -482,6 +482,7 @@ Namespace tsWPF
             End If
 
             Try
+                AgregaRegistroNuevo(Contexto, DataContext)
                 GuardaContexto(Contexto)
             Catch ex As Exception
                 RaiseEvent ErrorGuardando(sender, ex, OpcionGuardado)
@@ -792,6 +793,20 @@ Namespace tsWPF
             Else
                 Contexto.SaveChanges()
             End If
+        End Sub
+
+        ''' <summary>
+        ''' A record the screen built (New X) and the context does not track yet is added to the set
+        ''' of its type, so that SaveChanges inserts it with the records it reaches.
+        ''' </summary>
+        Friend Shared Sub AgregaRegistroNuevo(Contexto As Object, Registro As Object)
+            Dim oc = TryCast(Contexto, ObjectContext)
+            If oc Is Nothing OrElse Registro Is Nothing Then Exit Sub
+            Dim Conjunto = oc.GetType.GetProperties.FirstOrDefault(Function(p) p.PropertyType.IsGenericType AndAlso p.PropertyType.GetGenericTypeDefinition Is GetType(ObjectSet(Of )) AndAlso
+                                                                             p.PropertyType.GetGenericArguments(0) Is Registro.GetType)
+            Dim Entrada As ObjectStateEntry = Nothing
+            If Conjunto Is Nothing OrElse oc.ObjectStateManager.TryGetObjectStateEntry(Registro, Entrada) Then Exit Sub
+            Conjunto.GetValue(oc, Nothing).AddObject(Registro)
         End Sub
 
         Friend Shared Function HayCambios(Contexto As Object) As Boolean
