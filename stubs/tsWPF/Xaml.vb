@@ -440,7 +440,17 @@ Namespace tsWPF
     ''' <summary>A text box for a field (FieldName), with its translation label and kind of text.</summary>
     Public Class tsTextBoxEdit
         Inherits TextBox
+        ''' <summary>The field of the record the text edits: given, it binds the text to it (as tsBind).</summary>
         Public Property FieldName As String
+            Get
+                Return _FieldName
+            End Get
+            Set(value As String)
+                _FieldName = value
+                If Not String.IsNullOrEmpty(value) Then SetBinding(TextProperty, New tsBind(value))
+            End Set
+        End Property
+        Private _FieldName As String
         Public Property Tipo As String
         Public Property EtiquetaTraduccion As String
     End Class

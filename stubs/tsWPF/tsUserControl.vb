@@ -520,7 +520,7 @@ Namespace tsWPF
             End If
             If Not OmitirPreguntaContinuar Then
                 Dim Registro As Object = DataContext
-                If TypeOf Registro Is IEnumerable Then Registro = If(GridSeleccion, GridBusqueda)?.CurrentItem
+                If Registro Is Nothing OrElse TypeOf Registro Is IEnumerable Then Registro = If(GridSeleccion, GridBusqueda)?.CurrentItem
                 If Registro Is Nothing Then Exit Sub
                 If DXMessageBox.Show("¿Desea eliminar " & If(DescripcionRegistro = "", "el registro", DescripcionRegistro) & "?", "Atención", MessageBoxButton.YesNo, MessageBoxImage.Question) <> MessageBoxResult.Yes Then Exit Sub
                 Try
@@ -702,7 +702,9 @@ Namespace tsWPF
 
         Private Sub TeclaPulsada(sender As Object, e As KeyEventArgs)
             If e.Key = Key.F1 AndAlso DelegadoAyuda IsNot Nothing Then DelegadoAyuda.Invoke([GetType].Name)
-            If e.Key >= Key.F1 AndAlso e.Key <= Key.F24 Then RaiseEvent TeclaFuncionPulsada(sender, e)
+            ' F10 (and Alt with a key) arrives as Key.System with the key in SystemKey; the screens read both.
+            Dim Tecla = If(e.Key = Key.System, e.SystemKey, e.Key)
+            If Tecla >= Key.F1 AndAlso Tecla <= Key.F24 Then RaiseEvent TeclaFuncionPulsada(sender, e)
         End Sub
 
         Private Sub VisibilidadCambiada(sender As Object, e As DependencyPropertyChangedEventArgs)
@@ -746,16 +748,21 @@ Namespace tsWPF
 #End Region
 
 #Region "Foco y validación"
-        ''' <summary>The named element of the screen that holds the keyboard focus (e.g. the grid being edited).</summary>
+        ''' <summary>
+        ''' The element of the screen that holds the keyboard focus: the grid being edited (not its
+        ''' view or cell editor), else the nearest element the screen names.
+        ''' </summary>
         Public ReadOnly Property ObjetoActual As FrameworkElement
             Get
                 Dim d = TryCast(Keyboard.FocusedElement, DependencyObject)
+                Dim Nombrado As FrameworkElement = Nothing
                 While d IsNot Nothing AndAlso d IsNot Me
+                    If TypeOf d Is DevExpress.Xpf.Grid.GridControl Then Return DirectCast(d, FrameworkElement)
                     Dim fe = TryCast(d, FrameworkElement)
-                    If fe IsNot Nothing AndAlso Not String.IsNullOrEmpty(fe.Name) Then Return fe
+                    If Nombrado Is Nothing AndAlso fe IsNot Nothing AndAlso Not String.IsNullOrEmpty(fe.Name) AndAlso FindName(fe.Name) Is fe Then Nombrado = fe
                     d = If(TypeOf d Is Media.Visual, Media.VisualTreeHelper.GetParent(d), LogicalTreeHelper.GetParent(d))
                 End While
-                Return Nothing
+                Return Nombrado
             End Get
         End Property
 
