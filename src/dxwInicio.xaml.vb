@@ -129,7 +129,7 @@ Partial Public Class dxwInicio
         Comun.dwi = Me
         Comun.dcfg.Carga()
         Comun.dcn.Carga()
-        Comun.RutaTemporal = IO.Path.GetTempPath.TrimEnd(IO.Path.DirectorySeparatorChar)
+        Comun.RutaTemporal = IO.Path.GetTempPath
         Comun.ServidorTiempo = Comun.dcfg.Valor("ServidorTiempo")
         Runtime.Remoting.RemotingConfiguration.Configure(AppDomain.CurrentDomain.SetupInformation.ConfigurationFile, False)
         Dim cmd As New Comando
