@@ -79,7 +79,15 @@ Namespace DevExpress.Xpf.Grid
         Public Property VerticalScrollBarVisibility As ScrollBarVisibility
         Public Property HorizontalScrollBarVisibility As ScrollBarVisibility
         Public Property CurrentColumn As GridColumn
+        Public Shared ReadOnly AutoGenerateColumnsProperty As DependencyProperty = DependencyProperty.Register("AutoGenerateColumns", GetType(AutoGenerateColumnsMode), GetType(DataControlBase))
         Public Property AutoGenerateColumns As AutoGenerateColumnsMode
+            Get
+                Return CType(GetValue(AutoGenerateColumnsProperty), AutoGenerateColumnsMode)
+            End Get
+            Set(value As AutoGenerateColumnsMode)
+                SetValue(AutoGenerateColumnsProperty, value)
+            End Set
+        End Property
         Public Property EnableSmartColumnsGeneration As Boolean
         Public Property SelectionMode As MultiSelectMode
         Public Property ShowBorder As Boolean = True
@@ -546,7 +554,15 @@ Namespace DevExpress.Xpf.Grid
         Public Property UseDefaultRowAnimation As Boolean
         Public Property AutoWidth As Boolean
         Public Property ShowAutoFilterRow As Boolean
+        Public Shared ReadOnly NewItemRowPositionProperty As DependencyProperty = DependencyProperty.Register("NewItemRowPosition", GetType(NewItemRowPosition), GetType(TableView))
         Public Property NewItemRowPosition As NewItemRowPosition
+            Get
+                Return CType(GetValue(NewItemRowPositionProperty), NewItemRowPosition)
+            End Get
+            Set(value As NewItemRowPosition)
+                SetValue(NewItemRowPositionProperty, value)
+            End Set
+        End Property
         Public Property ShowIndicator As Boolean = True
         Public Property ShowCheckBoxSelectorColumn As Boolean
         Public Property ShowHorizontalLines As Boolean = True

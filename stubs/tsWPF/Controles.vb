@@ -1,6 +1,6 @@
 ' Working replacement of tsWPF's grid and layout controls, written from their callers in VelreRex:
-' tsGridControl opens the double-clicked cell through the screen's Enlazar event and gives the
-' selected rows; tsLayoutItem hands its editor's validation to the screen (ValidarControl) with the
+' tsGridControl opens the double-clicked cell through the screen's Enlazar event, gives the
+' selected rows, generates the columns of a grid that declares none and shows its new-item row; tsLayoutItem hands its editor's validation to the screen (ValidarControl) with the
 ' field it edits (PropiedadesTS); modExtensiones.AgregaTodosCampos adds a column per field.
 Imports System.IO
 Imports System.Reflection
@@ -60,7 +60,44 @@ Namespace tsWPF
             AddHandler MouseDoubleClick, AddressOf DobleClick
             AddHandler PreviewKeyDown, AddressOf TeclaPulsada
             AddHandler Loaded, AddressOf AplicaVista
+            AddHandler Initialized, Sub(s, e) GeneraColumnas()
+            ' A menu the screens add their items to; it opens once it has some.
+            ContextMenu = New ContextMenu
+            AddHandler ContextMenuOpening, Sub(s, e) e.Handled = ContextMenu Is Nothing OrElse ContextMenu.Items.Count = 0
         End Sub
+
+        ''' <summary>Named sets of columns (tsTableDefinition); the first gives a grid that declares none its columns.</summary>
+        Public ReadOnly Property TableDefinitions As New List(Of Object)
+        ''' <summary>Generates the columns of a grid that declares none (AutoPopulateColumns="False" or any AutoGenerateColumns in XAML opts out).</summary>
+        Public Property AutoPopulateColumns As Boolean = True
+
+        Protected Overrides Sub OnPropertyChanged(e As DependencyPropertyChangedEventArgs)
+            MyBase.OnPropertyChanged(e)
+            If e.Property Is ItemsSourceProperty AndAlso IsInitialized Then GeneraColumnas()
+        End Sub
+
+        ''' <summary>
+        ''' A grid that declares no column takes those of its first table definition or, when it
+        ''' has none, a column for each field of the rows it shows.
+        ''' </summary>
+        Private Sub GeneraColumnas()
+            Dim tv = TryCast(View, tsTableView)
+            If Columns.Count > 0 OrElse Bands.Count > 0 OrElse (tv IsNot Nothing AndAlso tv.Columns.Count > 0) Then Exit Sub
+            For Each c In TableDefinitions.OfType(Of tsTableDefinition).Take(1).SelectMany(Function(d) d.Columns.OfType(Of GridColumn)).ToList
+                Columns.Add(c)
+            Next
+            If Columns.Count > 0 OrElse Not AutoPopulateColumns OrElse ReadLocalValue(AutoGenerateColumnsProperty) IsNot DependencyProperty.UnsetValue Then Exit Sub
+            Dim Tipo = TipoFilas(ItemsSource)
+            If Tipo IsNot Nothing Then AgregaTodosCampos(Tipo, False, False)
+        End Sub
+
+        ''' <summary>The type of the rows of a list: its element type, else the type of its first row.</summary>
+        Private Shared Function TipoFilas(Filas As Object) As Type
+            If Filas Is Nothing OrElse TypeOf Filas Is String OrElse TypeOf Filas Is ComponentModel.ITypedList Then Return Nothing
+            Dim Generica = Filas.GetType.GetInterfaces.FirstOrDefault(Function(i) i.IsGenericType AndAlso i.GetGenericTypeDefinition Is GetType(IEnumerable(Of )))
+            If Generica IsNot Nothing AndAlso Generica.GetGenericArguments(0) IsNot GetType(Object) Then Return Generica.GetGenericArguments(0)
+            Return TryCast(Filas, IEnumerable)?.Cast(Of Object).FirstOrDefault?.GetType
+        End Function
 
         ''' <summary>The rows the user selected (SelectedItems).</summary>
         Public ReadOnly Property ElementosSeleccionados As IList
@@ -84,7 +121,8 @@ Namespace tsWPF
         ''' <summary>
         ''' Adds a column for each public field of Tipo the grid does not show yet: text, numbers,
         ''' dates, booleans and enums (and related records too with IncluirRelaciones). With
-        ''' Ocultas the new columns start hidden, offered in the column chooser.
+        ''' Ocultas the new columns start hidden, offered in the column chooser, when the grid
+        ''' already shows columns of its own.
         ''' </summary>
         Public Sub AgregaTodosCampos(Tipo As Type, IncluirRelaciones As Boolean, Ocultas As Boolean)
             modExtensiones.AgregaTodosCampos(Me, Tipo, IncluirRelaciones, Ocultas)
@@ -144,7 +182,14 @@ Namespace tsWPF
             If [ReadOnly] Then tv.AllowEditing = False
             If RowIndicatorWidth.HasValue Then tv.IndicatorWidth = RowIndicatorWidth.Value
             If VerticalScrollBarVisibility.HasValue Then tv.VerticalScrollbarVisibility = VerticalScrollBarVisibility.Value
-            If ShowNewItemRow.HasValue AndAlso Not ShowNewItemRow.Value OrElse Not tsPermitirInsertar Then tv.NewItemRowPosition = NewItemRowPosition.None
+            If ShowNewItemRow.HasValue AndAlso Not ShowNewItemRow.Value OrElse Not tsPermitirInsertar Then
+                tv.NewItemRowPosition = NewItemRowPosition.None
+            ElseIf tv.AllowEditing AndAlso tv.ReadLocalValue(TableView.NewItemRowPositionProperty) Is DependencyProperty.UnsetValue Then
+                ' The grid takes new rows (tsPermitirInsertar): on top, unless its view asks for the bottom.
+                Dim tsv = TryCast(tv, tsTableView)
+                Dim Abajo = tsv IsNot Nothing AndAlso (tsv.NewItemPlaceTop = False OrElse String.Equals(tsv.NewRowPosition, "Bottom", StringComparison.OrdinalIgnoreCase))
+                tv.NewItemRowPosition = If(Abajo, NewItemRowPosition.Bottom, NewItemRowPosition.Top)
+            End If
         End Sub
 #End Region
 
@@ -154,7 +199,6 @@ Namespace tsWPF
         Public Property verMenu As Boolean
         Public Property exportarvisible As Boolean
         Public Property SerializacionLocal As Boolean
-        Public Property AutoPopulateColumns As Boolean
         Public Property ShowTouchUI As Boolean
         Public Property EnableAdvancedCustomizationMenu As Boolean
         Public Property AllowKeepGroupedColumns As Boolean
@@ -170,7 +214,6 @@ Namespace tsWPF
         Public Property ClipboardMode As String
         ''' <summary>Name of the control this grid works with.</summary>
         Public Property tsControlAsociado As String
-        Public ReadOnly Property TableDefinitions As New List(Of Object)
         Public Shared ReadOnly ShowCSVProperty As DependencyProperty = DependencyProperty.Register("ShowCSV", GetType(Object), GetType(tsGridControl))
         Public Property ShowCSV As Object
             Get
@@ -336,7 +379,8 @@ Namespace tsWPF
         Public Property ExportSelectedRowsOnly As Boolean
         Public Property SearchPanelFindFilterText As String
         Public Property BandRowHeaderWidth As Double
-        Public Property NewItemPlaceTop As Boolean
+        ''' <summary>False puts the grid's new-item row at the bottom.</summary>
+        Public Property NewItemPlaceTop As Boolean?
         Public Property AllowConditionalFormattingManagerImageViewer As Boolean
         Public Property AllowConditionalFormattingDialog As Boolean
         Public Property ShowBackgroundImage As Boolean
@@ -430,6 +474,8 @@ Namespace tsWPF
         <Extension>
         Public Sub AgregaTodosCampos(Grid As GridControl, Tipo As Type, IncluirRelaciones As Boolean, Ocultas As Boolean)
             Dim Existentes = New HashSet(Of String)(Grid.Columns.Select(Function(c) c.FieldName), StringComparer.OrdinalIgnoreCase)
+            ' Hidden extras go beside columns the grid shows; a grid that shows none shows them.
+            Ocultas = Ocultas AndAlso Grid.Columns.Any(Function(c) c.Visible)
             For Each p In Tipo.GetProperties(BindingFlags.Public Or BindingFlags.Instance)
                 If p.GetIndexParameters.Length > 0 OrElse Existentes.Contains(p.Name) Then Continue For
                 If Not IncluirRelaciones AndAlso Not EsEscalar(p.PropertyType) Then Continue For
