@@ -96,7 +96,7 @@ Namespace tsWPF
             Me.Aplicacion = Aplicacion
             uc = DirectCast(Aplicacion, UserControl)
             _ContenedorCL = New ContenedorAp(Me, uc)
-            AddHandler uc.SourceUpdated, Sub(s, e) RaiseEvent CampoActualizado(e.TargetObject, e)
+            AddHandler uc.SourceUpdated, Sub(s, e) RaiseEvent CampoActualizado(Pantallas.Remitente(e.TargetObject, e.Property), e)
         End Sub
 
         ''' <summary>
@@ -126,6 +126,7 @@ Namespace tsWPF
                 End If
                 tsUserControl.AñadePestaña(Grupo, ap.DocPanel)
                 ap.Carga(ValorCampoIndice, False)
+                Pantallas.ConectaCampos(ap.uc)
                 Pantallas.RestauraDiseños(ap.uc, ap.Contexto, FuncionDiseño)
                 ap.LanzaCargado()
             Catch ex As Exception
@@ -321,7 +322,7 @@ Namespace tsWPF
         Private Sub ValidaControl(sender As Object, e As DevExpress.Xpf.Editors.ValidationEventArgs) Implements IAplicacionTS.ValidaControl
             Dim ev As ErrorValidacion = Nothing
             Dim ValorOriginalCambiado As Object = Nothing
-            RaiseEvent ValidarControl(sender, e, ev, ValorOriginalCambiado)
+            RaiseEvent ValidarControl(Pantallas.Remitente(sender, DevExpress.Xpf.Editors.BaseEdit.EditValueProperty), e, ev, ValorOriginalCambiado)
             Pantallas.AplicaValidacion(ErroresValidacion, sender, e, ev, ValorOriginalCambiado)
         End Sub
 

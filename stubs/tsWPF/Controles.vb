@@ -528,6 +528,65 @@ Namespace tsWPF
             End If
         End Sub
 
+        ''' <summary>
+        ''' Joins the editors of a screen to its CampoActualizado and ValidarControl, whatever their
+        ''' binding and layout: each binding of the screen reports when it writes its record
+        ''' (NotifyOnSourceUpdated), and an editor that is not the content of a tsLayoutItem hands
+        ''' its validation to the screen as one in a tsLayoutItem does.
+        ''' </summary>
+        Sub ConectaCampos(Raiz As DependencyObject)
+            For Each el In Descendientes(Of FrameworkElement)(Raiz).ToList
+                Dim Propiedades As New List(Of DependencyProperty)
+                Dim en = el.GetLocalValueEnumerator
+                While en.MoveNext
+                    Propiedades.Add(en.Current.Property)
+                End While
+                For Each p In Propiedades
+                    Dim b = BindingOperations.GetBinding(el, p)
+                    If b IsNot Nothing AndAlso Not b.NotifyOnSourceUpdated Then BindingOperations.SetBinding(el, p, CopiaNotificando(b))
+                Next
+                If TypeOf el Is BaseEdit AndAlso Not TypeOf el.Parent Is tsLayoutItem AndAlso Propiedades.Any(Function(p) BindingOperations.GetBinding(el, p) IsNot Nothing) Then
+                    AddHandler DirectCast(el, BaseEdit).Validate, Sub(s, e) ContenedorAp.AplicacionDe(el)?.ValidaControl(s, e)
+                End If
+            Next
+        End Sub
+
+        ''' <summary>The binding b, reporting when it writes its source.</summary>
+        Private Function CopiaNotificando(b As Binding) As Binding
+            Dim c As New Binding With {.Path = b.Path, .XPath = b.XPath, .Mode = b.Mode, .UpdateSourceTrigger = b.UpdateSourceTrigger, .Converter = b.Converter,
+                .ConverterParameter = b.ConverterParameter, .ConverterCulture = b.ConverterCulture, .StringFormat = b.StringFormat, .TargetNullValue = b.TargetNullValue,
+                .FallbackValue = b.FallbackValue, .Delay = b.Delay, .IsAsync = b.IsAsync, .BindsDirectlyToSource = b.BindsDirectlyToSource, .BindingGroupName = b.BindingGroupName,
+                .NotifyOnTargetUpdated = b.NotifyOnTargetUpdated, .NotifyOnValidationError = b.NotifyOnValidationError, .ValidatesOnDataErrors = b.ValidatesOnDataErrors,
+                .ValidatesOnExceptions = b.ValidatesOnExceptions, .ValidatesOnNotifyDataErrors = b.ValidatesOnNotifyDataErrors,
+                .UpdateSourceExceptionFilter = b.UpdateSourceExceptionFilter, .NotifyOnSourceUpdated = True}
+            If b.ElementName IsNot Nothing Then c.ElementName = b.ElementName
+            If b.RelativeSource IsNot Nothing Then c.RelativeSource = b.RelativeSource
+            If b.Source IsNot Nothing Then c.Source = b.Source
+            For Each r In b.ValidationRules
+                c.ValidationRules.Add(r)
+            Next
+            Return c
+        End Function
+
+        ''' <summary>
+        ''' The sender CampoActualizado and ValidarControl give the screen for an editor. The
+        ''' handlers read the field from sender.Parent.PropiedadesTS (the editor's tsLayoutItem), or
+        ''' take the sender as the tsLayoutItem: the sender is a layout item inside one, both with
+        ''' the field of the editor's tsLayoutItem or, without one, the path of its binding of Propiedad.
+        ''' </summary>
+        Function Remitente(Editor As Object, Propiedad As DependencyProperty) As tsLayoutItem
+            Dim fe = TryCast(Editor, FrameworkElement)
+            Dim Campo = TryCast(fe?.Parent, tsLayoutItem)?.PropiedadesTS
+            If Campo Is Nothing Then
+                Dim b = If(fe Is Nothing OrElse Propiedad Is Nothing, Nothing, BindingOperations.GetBinding(fe, Propiedad))
+                Campo = New PropiedadesTS With {.NombreCampo = If(b?.Path?.Path, "")}
+            End If
+            Dim Item As New tsLayoutItem With {.PropiedadesTS = Campo}
+            ' The item's Parent.
+            Dim Titular As New tsLayoutItem With {.PropiedadesTS = Campo, .Content = Item}
+            Return Item
+        End Function
+
         ''' <summary>The screen's main grid: the one marked EsGridControlPrincipal, else the first tsGridControl.</summary>
         Function GridPrincipal(Raiz As DependencyObject) As tsGridControl
             Dim Grids = Descendientes(Of tsGridControl)(Raiz).ToList

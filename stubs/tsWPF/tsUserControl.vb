@@ -42,10 +42,10 @@ Namespace tsWPF
         Public Event EjecutarAccion(sender As Object, e As ItemClickEventArgs, idAccion As Integer)
         Public Event ImprimirPlantilla(sender As Object, e As ItemClickEventArgs, idPlantilla As Integer)
         Public Event BotonNuevoPulsado()
-        ''' <summary>An editor inside a tsLayoutItem validates its value; an ErrorValidacion set here keeps the screen from saving.</summary>
+        ''' <summary>A bound editor of the screen validates its value (sender: Pantallas.Remitente); an ErrorValidacion set here keeps the screen from saving.</summary>
         Public Event ValidarControl(sender As Object, e As DevExpress.Xpf.Editors.ValidationEventArgs, ByRef ev As ErrorValidacion, ByRef ValorOriginalCambiado As Object)
         Public Event EstadoCambiado(EstadoAnterior As Comun.EstadosAplicacion, EstadoNuevo As Comun.EstadosAplicacion)
-        ''' <summary>A binding of the screen wrote its value to the record.</summary>
+        ''' <summary>A binding of the screen wrote its value to the record (sender: Pantallas.Remitente).</summary>
         Public Event CampoActualizado(sender As Object, e As DataTransferEventArgs)
         ''' <summary>F1..F24 pressed on the screen.</summary>
         Public Event TeclaFuncionPulsada(sender As Object, e As KeyEventArgs)
@@ -345,6 +345,7 @@ Namespace tsWPF
             Estado = EstableceDCPrincipal(False, False, False)
             If Estado = Comun.EstadosAplicacion.Cancelado OrElse Estado = Comun.EstadosAplicacion.Cerrando Then Return False
             EstableceDataContextSecundarios(False)
+            Pantallas.ConectaCampos(Me)
             Bloquea()
             EstableceTitulo()
             AplicaPermisos()
@@ -712,7 +713,7 @@ Namespace tsWPF
         End Sub
 
         Private Sub FuenteActualizada(sender As Object, e As DataTransferEventArgs)
-            RaiseEvent CampoActualizado(e.TargetObject, e)
+            RaiseEvent CampoActualizado(Pantallas.Remitente(e.TargetObject, e.Property), e)
         End Sub
 
         Private Sub LanzaEnlazar(Celda As DevExpress.Xpf.Grid.EditGridCellData, Defecto As Boolean) Implements IAplicacionTS.LanzaEnlazar
@@ -726,7 +727,7 @@ Namespace tsWPF
         Private Sub ValidaControl(sender As Object, e As DevExpress.Xpf.Editors.ValidationEventArgs) Implements IAplicacionTS.ValidaControl
             Dim ev As ErrorValidacion = Nothing
             Dim ValorOriginalCambiado As Object = Nothing
-            RaiseEvent ValidarControl(sender, e, ev, ValorOriginalCambiado)
+            RaiseEvent ValidarControl(Pantallas.Remitente(sender, DevExpress.Xpf.Editors.BaseEdit.EditValueProperty), e, ev, ValorOriginalCambiado)
             Pantallas.AplicaValidacion(ErroresValidacion, sender, e, ev, ValorOriginalCambiado)
         End Sub
 
