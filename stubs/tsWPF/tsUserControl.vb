@@ -507,7 +507,7 @@ Namespace tsWPF
         ''' record is deleted from the context and saved. DespuesEliminar follows.
         ''' </summary>
         Private Sub Eliminar(sender As Object, e As ItemClickEventArgs)
-            If _SoloLectura OrElse Not PermisosConcedidos.PermiteEliminar(Comun.EsNuevo(Estado)) Then
+            If _SoloLectura OrElse Not PermisosConcedidos.PermiteEliminar(RegistroNuevoEnPantalla()) Then
                 DXMessageBox.Show("No tiene permiso para eliminar este registro", "Atención")
                 Exit Sub
             End If
@@ -579,6 +579,11 @@ Namespace tsWPF
             End If
         End Sub
 
+        ''' <summary>A record not saved yet is on screen; Delete on a list acts on a stored row, whatever the list's state.</summary>
+        Private Function RegistroNuevoEnPantalla() As Boolean
+            Return Comun.EsNuevo(Estado) AndAlso DataContext IsNot Nothing AndAlso Not TypeOf DataContext Is IEnumerable
+        End Function
+
         ''' <summary>Enables the toolbar buttons the permissions and the state allow.</summary>
         Private Sub AplicaPermisos()
             If ContenedorAplicacion Is Nothing Then Exit Sub
@@ -586,7 +591,7 @@ Namespace tsWPF
             With ContenedorAplicacion
                 .btNuevo.IsEnabled = PermisosConcedidos.Nuevos AndAlso Not _SoloLectura
                 .btGuardar.IsEnabled = PermisosConcedidos.PermiteGuardar(RegistroNuevo) AndAlso Not _SoloLectura AndAlso Estado <> Comun.EstadosAplicacion.Borrar
-                .btEliminar.IsEnabled = PermisosConcedidos.PermiteEliminar(RegistroNuevo) AndAlso Not _SoloLectura AndAlso Estado <> Comun.EstadosAplicacion.Borrar
+                .btEliminar.IsEnabled = PermisosConcedidos.PermiteEliminar(RegistroNuevoEnPantalla()) AndAlso Not _SoloLectura AndAlso Estado <> Comun.EstadosAplicacion.Borrar
                 .btImprimir.IsEnabled = PermisosConcedidos.Impresion
                 .siEstado.Content = Estado.ToString
             End With
