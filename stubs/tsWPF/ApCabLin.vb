@@ -177,8 +177,9 @@ Namespace tsWPF
 
         ''' <summary>
         ''' Saves: permissions and pending validation errors, AntesGuardar (Cancelar stops it), a new
-        ''' record joins the context, SaveChanges, a new record becomes Modificacion, DespuesGuardar, then the tabs in
-        ''' TagsApARefrescar and the lists on the same table are refreshed. True when nothing was saved.
+        ''' record joins the context, SaveChanges, a new record becomes Modificacion, DespuesGuardar,
+        ''' then the tabs in TagsApARefrescar and the lists on the same table are refreshed. True
+        ''' when nothing was saved.
         ''' </summary>
         Public Function Guardar(Optional sender As Object = Nothing, Optional e As ItemClickEventArgs = Nothing, Optional SinRefrescar As Boolean = False, Optional MostrarErrores As Boolean = True) As Boolean
             Dim RegistroNuevo = (Estado = EstadosCablin.Nuevo OrElse Estado = EstadosCablin.Añadiendo)

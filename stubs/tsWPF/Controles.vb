@@ -1,7 +1,9 @@
 ' Working replacement of tsWPF's grid and layout controls, written from their callers in VelreRex:
 ' tsGridControl opens the double-clicked cell through the screen's Enlazar event, gives the
-' selected rows, generates the columns of a grid that declares none and shows its new-item row; tsLayoutItem hands its editor's validation to the screen (ValidarControl) with the
-' field it edits (PropiedadesTS); modExtensiones.AgregaTodosCampos adds a column per field.
+' selected rows, generates the columns of a grid that declares none and shows its new-item row;
+' tsLayoutItem hands its editor's validation to the screen (ValidarControl) with the field it
+' edits (PropiedadesTS); modExtensiones.AgregaTodosCampos adds a column per field; Pantallas
+' joins every bound editor of a screen to its CampoActualizado and ValidarControl.
 Imports System.IO
 Imports System.Reflection
 Imports System.Runtime.CompilerServices
@@ -187,7 +189,7 @@ Namespace tsWPF
             ElseIf tv.AllowEditing AndAlso tv.ReadLocalValue(TableView.NewItemRowPositionProperty) Is DependencyProperty.UnsetValue Then
                 ' The grid takes new rows (tsPermitirInsertar): on top, unless its view asks for the bottom.
                 Dim tsv = TryCast(tv, tsTableView)
-                Dim Abajo = tsv IsNot Nothing AndAlso (tsv.NewItemPlaceTop = False OrElse String.Equals(tsv.NewRowPosition, "Bottom", StringComparison.OrdinalIgnoreCase))
+                Dim Abajo = tsv IsNot Nothing AndAlso (tsv.NewItemPlaceTop.HasValue AndAlso Not tsv.NewItemPlaceTop.Value OrElse String.Equals(tsv.NewRowPosition, "Bottom", StringComparison.OrdinalIgnoreCase))
                 tv.NewItemRowPosition = If(Abajo, NewItemRowPosition.Bottom, NewItemRowPosition.Top)
             End If
         End Sub

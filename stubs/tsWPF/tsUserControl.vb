@@ -457,8 +457,9 @@ Namespace tsWPF
         ''' <summary>
         ''' Saves the screen: permissions, pending validation errors and the lock are checked, then
         ''' AntesGuardar (Cancelar stops here and DespuesCancelarGuardar follows), a new record joins
-        ''' the context, SaveChanges on the context (ErrorGuardando on failure), the state leaves "new", DespuesGuardar, and the
-        ''' screen is reloaded unless SinRefrescar. Returns True when nothing was saved.
+        ''' the context, SaveChanges on the context (ErrorGuardando on failure), the state leaves
+        ''' "new", DespuesGuardar, and the screen is reloaded unless SinRefrescar. Returns True when
+        ''' nothing was saved.
         ''' </summary>
         Public Function Guardar(Optional sender As Object = Nothing, Optional e As ItemClickEventArgs = Nothing, Optional SinRefrescar As Boolean = False,
                                 Optional MostrarErrores As Boolean = True, Optional OpcionGuardado As Integer = 0) As Boolean
