@@ -96,7 +96,7 @@ Namespace tsWPF
             Me.Aplicacion = Aplicacion
             uc = DirectCast(Aplicacion, UserControl)
             _ContenedorCL = New ContenedorAp(Me, uc)
-            AddHandler uc.SourceUpdated, Sub(s, e) RaiseEvent CampoActualizado(e.TargetObject, e)
+            AddHandler uc.SourceUpdated, Sub(s, e) RaiseEvent CampoActualizado(Pantallas.Remitente(e.TargetObject, e.Property), e)
         End Sub
 
         ''' <summary>
@@ -126,6 +126,7 @@ Namespace tsWPF
                 End If
                 tsUserControl.AñadePestaña(Grupo, ap.DocPanel)
                 ap.Carga(ValorCampoIndice, False)
+                Pantallas.ConectaCampos(ap.uc)
                 Pantallas.RestauraDiseños(ap.uc, ap.Contexto, FuncionDiseño)
                 ap.LanzaCargado()
             Catch ex As Exception
@@ -175,9 +176,10 @@ Namespace tsWPF
         End Sub
 
         ''' <summary>
-        ''' Saves: permissions and pending validation errors, AntesGuardar (Cancelar stops it),
-        ''' SaveChanges, a new record becomes Modificacion, DespuesGuardar, then the tabs in
-        ''' TagsApARefrescar and the lists on the same table are refreshed. True when nothing was saved.
+        ''' Saves: permissions and pending validation errors, AntesGuardar (Cancelar stops it), a new
+        ''' record joins the context, SaveChanges, a new record becomes Modificacion, DespuesGuardar,
+        ''' then the tabs in TagsApARefrescar and the lists on the same table are refreshed. True
+        ''' when nothing was saved.
         ''' </summary>
         Public Function Guardar(Optional sender As Object = Nothing, Optional e As ItemClickEventArgs = Nothing, Optional SinRefrescar As Boolean = False, Optional MostrarErrores As Boolean = True) As Boolean
             Dim RegistroNuevo = (Estado = EstadosCablin.Nuevo OrElse Estado = EstadosCablin.Añadiendo)
@@ -197,6 +199,7 @@ Namespace tsWPF
                 Return True
             End If
             Try
+                tsUserControl.AgregaRegistroNuevo(Contexto, DataContext)
                 Contexto.SaveChanges()
             Catch ex As Exception
                 NotificaError(ex, MostrarErrores)
@@ -320,7 +323,7 @@ Namespace tsWPF
         Private Sub ValidaControl(sender As Object, e As DevExpress.Xpf.Editors.ValidationEventArgs) Implements IAplicacionTS.ValidaControl
             Dim ev As ErrorValidacion = Nothing
             Dim ValorOriginalCambiado As Object = Nothing
-            RaiseEvent ValidarControl(sender, e, ev, ValorOriginalCambiado)
+            RaiseEvent ValidarControl(Pantallas.Remitente(sender, DevExpress.Xpf.Editors.BaseEdit.EditValueProperty), e, ev, ValorOriginalCambiado)
             Pantallas.AplicaValidacion(ErroresValidacion, sender, e, ev, ValorOriginalCambiado)
         End Sub
 

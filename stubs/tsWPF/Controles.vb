@@ -1,7 +1,9 @@
 ' Working replacement of tsWPF's grid and layout controls, written from their callers in VelreRex:
-' tsGridControl opens the double-clicked cell through the screen's Enlazar event and gives the
-' selected rows; tsLayoutItem hands its editor's validation to the screen (ValidarControl) with the
-' field it edits (PropiedadesTS); modExtensiones.AgregaTodosCampos adds a column per field.
+' tsGridControl opens the double-clicked cell through the screen's Enlazar event, gives the
+' selected rows, generates the columns of a grid that declares none and shows its new-item row;
+' tsLayoutItem hands its editor's validation to the screen (ValidarControl) with the field it
+' edits (PropiedadesTS); modExtensiones.AgregaTodosCampos adds a column per field; Pantallas
+' joins every bound editor of a screen to its CampoActualizado and ValidarControl.
 Imports System.IO
 Imports System.Reflection
 Imports System.Runtime.CompilerServices
@@ -60,7 +62,44 @@ Namespace tsWPF
             AddHandler MouseDoubleClick, AddressOf DobleClick
             AddHandler PreviewKeyDown, AddressOf TeclaPulsada
             AddHandler Loaded, AddressOf AplicaVista
+            AddHandler Initialized, Sub(s, e) GeneraColumnas()
+            ' A menu the screens add their items to; it opens once it has some.
+            ContextMenu = New ContextMenu
+            AddHandler ContextMenuOpening, Sub(s, e) e.Handled = ContextMenu Is Nothing OrElse ContextMenu.Items.Count = 0
         End Sub
+
+        ''' <summary>Named sets of columns (tsTableDefinition); the first gives a grid that declares none its columns.</summary>
+        Public ReadOnly Property TableDefinitions As New List(Of Object)
+        ''' <summary>Generates the columns of a grid that declares none (AutoPopulateColumns="False" or any AutoGenerateColumns in XAML opts out).</summary>
+        Public Property AutoPopulateColumns As Boolean = True
+
+        Protected Overrides Sub OnPropertyChanged(e As DependencyPropertyChangedEventArgs)
+            MyBase.OnPropertyChanged(e)
+            If e.Property Is ItemsSourceProperty AndAlso IsInitialized Then GeneraColumnas()
+        End Sub
+
+        ''' <summary>
+        ''' A grid that declares no column takes those of its first table definition or, when it
+        ''' has none, a column for each field of the rows it shows.
+        ''' </summary>
+        Private Sub GeneraColumnas()
+            Dim tv = TryCast(View, tsTableView)
+            If Columns.Count > 0 OrElse Bands.Count > 0 OrElse (tv IsNot Nothing AndAlso tv.Columns.Count > 0) Then Exit Sub
+            For Each c In TableDefinitions.OfType(Of tsTableDefinition).Take(1).SelectMany(Function(d) d.Columns.OfType(Of GridColumn)).ToList
+                Columns.Add(c)
+            Next
+            If Columns.Count > 0 OrElse Not AutoPopulateColumns OrElse ReadLocalValue(AutoGenerateColumnsProperty) IsNot DependencyProperty.UnsetValue Then Exit Sub
+            Dim Tipo = TipoFilas(ItemsSource)
+            If Tipo IsNot Nothing Then AgregaTodosCampos(Tipo, False, False)
+        End Sub
+
+        ''' <summary>The type of the rows of a list: its element type, else the type of its first row.</summary>
+        Private Shared Function TipoFilas(Filas As Object) As Type
+            If Filas Is Nothing OrElse TypeOf Filas Is String OrElse TypeOf Filas Is ComponentModel.ITypedList Then Return Nothing
+            Dim Generica = Filas.GetType.GetInterfaces.FirstOrDefault(Function(i) i.IsGenericType AndAlso i.GetGenericTypeDefinition Is GetType(IEnumerable(Of )))
+            If Generica IsNot Nothing AndAlso Generica.GetGenericArguments(0) IsNot GetType(Object) Then Return Generica.GetGenericArguments(0)
+            Return TryCast(Filas, IEnumerable)?.Cast(Of Object).FirstOrDefault?.GetType
+        End Function
 
         ''' <summary>The rows the user selected (SelectedItems).</summary>
         Public ReadOnly Property ElementosSeleccionados As IList
@@ -84,7 +123,8 @@ Namespace tsWPF
         ''' <summary>
         ''' Adds a column for each public field of Tipo the grid does not show yet: text, numbers,
         ''' dates, booleans and enums (and related records too with IncluirRelaciones). With
-        ''' Ocultas the new columns start hidden, offered in the column chooser.
+        ''' Ocultas the new columns start hidden, offered in the column chooser, when the grid
+        ''' already shows columns of its own.
         ''' </summary>
         Public Sub AgregaTodosCampos(Tipo As Type, IncluirRelaciones As Boolean, Ocultas As Boolean)
             modExtensiones.AgregaTodosCampos(Me, Tipo, IncluirRelaciones, Ocultas)
@@ -144,7 +184,14 @@ Namespace tsWPF
             If [ReadOnly] Then tv.AllowEditing = False
             If RowIndicatorWidth.HasValue Then tv.IndicatorWidth = RowIndicatorWidth.Value
             If VerticalScrollBarVisibility.HasValue Then tv.VerticalScrollbarVisibility = VerticalScrollBarVisibility.Value
-            If ShowNewItemRow.HasValue AndAlso Not ShowNewItemRow.Value OrElse Not tsPermitirInsertar Then tv.NewItemRowPosition = NewItemRowPosition.None
+            If ShowNewItemRow.HasValue AndAlso Not ShowNewItemRow.Value OrElse Not tsPermitirInsertar Then
+                tv.NewItemRowPosition = NewItemRowPosition.None
+            ElseIf tv.AllowEditing AndAlso tv.ReadLocalValue(TableView.NewItemRowPositionProperty) Is DependencyProperty.UnsetValue Then
+                ' The grid takes new rows (tsPermitirInsertar): on top, unless its view asks for the bottom.
+                Dim tsv = TryCast(tv, tsTableView)
+                Dim Abajo = tsv IsNot Nothing AndAlso (tsv.NewItemPlaceTop.HasValue AndAlso Not tsv.NewItemPlaceTop.Value OrElse String.Equals(tsv.NewRowPosition, "Bottom", StringComparison.OrdinalIgnoreCase))
+                tv.NewItemRowPosition = If(Abajo, NewItemRowPosition.Bottom, NewItemRowPosition.Top)
+            End If
         End Sub
 #End Region
 
@@ -154,7 +201,6 @@ Namespace tsWPF
         Public Property verMenu As Boolean
         Public Property exportarvisible As Boolean
         Public Property SerializacionLocal As Boolean
-        Public Property AutoPopulateColumns As Boolean
         Public Property ShowTouchUI As Boolean
         Public Property EnableAdvancedCustomizationMenu As Boolean
         Public Property AllowKeepGroupedColumns As Boolean
@@ -170,7 +216,6 @@ Namespace tsWPF
         Public Property ClipboardMode As String
         ''' <summary>Name of the control this grid works with.</summary>
         Public Property tsControlAsociado As String
-        Public ReadOnly Property TableDefinitions As New List(Of Object)
         Public Shared ReadOnly ShowCSVProperty As DependencyProperty = DependencyProperty.Register("ShowCSV", GetType(Object), GetType(tsGridControl))
         Public Property ShowCSV As Object
             Get
@@ -336,7 +381,8 @@ Namespace tsWPF
         Public Property ExportSelectedRowsOnly As Boolean
         Public Property SearchPanelFindFilterText As String
         Public Property BandRowHeaderWidth As Double
-        Public Property NewItemPlaceTop As Boolean
+        ''' <summary>False puts the grid's new-item row at the bottom.</summary>
+        Public Property NewItemPlaceTop As Boolean?
         Public Property AllowConditionalFormattingManagerImageViewer As Boolean
         Public Property AllowConditionalFormattingDialog As Boolean
         Public Property ShowBackgroundImage As Boolean
@@ -430,6 +476,8 @@ Namespace tsWPF
         <Extension>
         Public Sub AgregaTodosCampos(Grid As GridControl, Tipo As Type, IncluirRelaciones As Boolean, Ocultas As Boolean)
             Dim Existentes = New HashSet(Of String)(Grid.Columns.Select(Function(c) c.FieldName), StringComparer.OrdinalIgnoreCase)
+            ' Hidden extras go beside columns the grid shows; a grid that shows none shows them.
+            Ocultas = Ocultas AndAlso Grid.Columns.Any(Function(c) c.Visible)
             For Each p In Tipo.GetProperties(BindingFlags.Public Or BindingFlags.Instance)
                 If p.GetIndexParameters.Length > 0 OrElse Existentes.Contains(p.Name) Then Continue For
                 If Not IncluirRelaciones AndAlso Not EsEscalar(p.PropertyType) Then Continue For
@@ -481,6 +529,65 @@ Namespace tsWPF
                 End If
             End If
         End Sub
+
+        ''' <summary>
+        ''' Joins the editors of a screen to its CampoActualizado and ValidarControl, whatever their
+        ''' binding and layout: each binding of the screen reports when it writes its record
+        ''' (NotifyOnSourceUpdated), and an editor that is not the content of a tsLayoutItem hands
+        ''' its validation to the screen as one in a tsLayoutItem does.
+        ''' </summary>
+        Sub ConectaCampos(Raiz As DependencyObject)
+            For Each el In Descendientes(Of FrameworkElement)(Raiz).ToList
+                Dim Propiedades As New List(Of DependencyProperty)
+                Dim en = el.GetLocalValueEnumerator
+                While en.MoveNext
+                    Propiedades.Add(en.Current.Property)
+                End While
+                For Each p In Propiedades
+                    Dim b = BindingOperations.GetBinding(el, p)
+                    If b IsNot Nothing AndAlso Not b.NotifyOnSourceUpdated Then BindingOperations.SetBinding(el, p, CopiaNotificando(b))
+                Next
+                If TypeOf el Is BaseEdit AndAlso Not TypeOf el.Parent Is tsLayoutItem AndAlso Propiedades.Any(Function(p) BindingOperations.GetBinding(el, p) IsNot Nothing) Then
+                    AddHandler DirectCast(el, BaseEdit).Validate, Sub(s, e) ContenedorAp.AplicacionDe(el)?.ValidaControl(s, e)
+                End If
+            Next
+        End Sub
+
+        ''' <summary>The binding b, reporting when it writes its source.</summary>
+        Private Function CopiaNotificando(b As Binding) As Binding
+            Dim c As New Binding With {.Path = b.Path, .XPath = b.XPath, .Mode = b.Mode, .UpdateSourceTrigger = b.UpdateSourceTrigger, .Converter = b.Converter,
+                .ConverterParameter = b.ConverterParameter, .ConverterCulture = b.ConverterCulture, .StringFormat = b.StringFormat, .TargetNullValue = b.TargetNullValue,
+                .FallbackValue = b.FallbackValue, .Delay = b.Delay, .IsAsync = b.IsAsync, .BindsDirectlyToSource = b.BindsDirectlyToSource, .BindingGroupName = b.BindingGroupName,
+                .NotifyOnTargetUpdated = b.NotifyOnTargetUpdated, .NotifyOnValidationError = b.NotifyOnValidationError, .ValidatesOnDataErrors = b.ValidatesOnDataErrors,
+                .ValidatesOnExceptions = b.ValidatesOnExceptions, .ValidatesOnNotifyDataErrors = b.ValidatesOnNotifyDataErrors,
+                .UpdateSourceExceptionFilter = b.UpdateSourceExceptionFilter, .NotifyOnSourceUpdated = True}
+            If b.ElementName IsNot Nothing Then c.ElementName = b.ElementName
+            If b.RelativeSource IsNot Nothing Then c.RelativeSource = b.RelativeSource
+            If b.Source IsNot Nothing Then c.Source = b.Source
+            For Each r In b.ValidationRules
+                c.ValidationRules.Add(r)
+            Next
+            Return c
+        End Function
+
+        ''' <summary>
+        ''' The sender CampoActualizado and ValidarControl give the screen for an editor. The
+        ''' handlers read the field from sender.Parent.PropiedadesTS (the editor's tsLayoutItem), or
+        ''' take the sender as the tsLayoutItem: the sender is a layout item inside one, both with
+        ''' the field of the editor's tsLayoutItem or, without one, the path of its binding of Propiedad.
+        ''' </summary>
+        Function Remitente(Editor As Object, Propiedad As DependencyProperty) As tsLayoutItem
+            Dim fe = TryCast(Editor, FrameworkElement)
+            Dim Campo = TryCast(fe?.Parent, tsLayoutItem)?.PropiedadesTS
+            If Campo Is Nothing Then
+                Dim b = If(fe Is Nothing OrElse Propiedad Is Nothing, Nothing, BindingOperations.GetBinding(fe, Propiedad))
+                Campo = New PropiedadesTS With {.NombreCampo = If(b?.Path?.Path, "")}
+            End If
+            Dim Item As New tsLayoutItem With {.PropiedadesTS = Campo}
+            ' The item's Parent.
+            Dim Titular As New tsLayoutItem With {.PropiedadesTS = Campo, .Content = Item}
+            Return Item
+        End Function
 
         ''' <summary>The screen's main grid: the one marked EsGridControlPrincipal, else the first tsGridControl.</summary>
         Function GridPrincipal(Raiz As DependencyObject) As tsGridControl

@@ -42,10 +42,10 @@ Namespace tsWPF
         Public Event EjecutarAccion(sender As Object, e As ItemClickEventArgs, idAccion As Integer)
         Public Event ImprimirPlantilla(sender As Object, e As ItemClickEventArgs, idPlantilla As Integer)
         Public Event BotonNuevoPulsado()
-        ''' <summary>An editor inside a tsLayoutItem validates its value; an ErrorValidacion set here keeps the screen from saving.</summary>
+        ''' <summary>A bound editor of the screen validates its value (sender: Pantallas.Remitente); an ErrorValidacion set here keeps the screen from saving.</summary>
         Public Event ValidarControl(sender As Object, e As DevExpress.Xpf.Editors.ValidationEventArgs, ByRef ev As ErrorValidacion, ByRef ValorOriginalCambiado As Object)
         Public Event EstadoCambiado(EstadoAnterior As Comun.EstadosAplicacion, EstadoNuevo As Comun.EstadosAplicacion)
-        ''' <summary>A binding of the screen wrote its value to the record.</summary>
+        ''' <summary>A binding of the screen wrote its value to the record (sender: Pantallas.Remitente).</summary>
         Public Event CampoActualizado(sender As Object, e As DataTransferEventArgs)
         ''' <summary>F1..F24 pressed on the screen.</summary>
         Public Event TeclaFuncionPulsada(sender As Object, e As KeyEventArgs)
@@ -340,9 +340,12 @@ Namespace tsWPF
                 Cierra()
                 Return False
             End If
+            ' The record loads in state Cargando (ucSociedad's EstadoCambiado acts on it).
+            Estado = Comun.EstadosAplicacion.Cargando
             Estado = EstableceDCPrincipal(False, False, False)
             If Estado = Comun.EstadosAplicacion.Cancelado OrElse Estado = Comun.EstadosAplicacion.Cerrando Then Return False
             EstableceDataContextSecundarios(False)
+            Pantallas.ConectaCampos(Me)
             Bloquea()
             EstableceTitulo()
             AplicaPermisos()
@@ -453,9 +456,10 @@ Namespace tsWPF
 
         ''' <summary>
         ''' Saves the screen: permissions, pending validation errors and the lock are checked, then
-        ''' AntesGuardar (Cancelar stops here and DespuesCancelarGuardar follows), SaveChanges on the
-        ''' context (ErrorGuardando on failure), the state leaves "new", DespuesGuardar, and the
-        ''' screen is reloaded unless SinRefrescar. Returns True when nothing was saved.
+        ''' AntesGuardar (Cancelar stops here and DespuesCancelarGuardar follows), a new record joins
+        ''' the context, SaveChanges on the context (ErrorGuardando on failure), the state leaves
+        ''' "new", DespuesGuardar, and the screen is reloaded unless SinRefrescar. Returns True when
+        ''' nothing was saved.
         ''' </summary>
         Public Function Guardar(Optional sender As Object = Nothing, Optional e As ItemClickEventArgs = Nothing, Optional SinRefrescar As Boolean = False,
                                 Optional MostrarErrores As Boolean = True, Optional OpcionGuardado As Integer = 0) As Boolean
@@ -480,6 +484,7 @@ Namespace tsWPF
             End If
 
             Try
+                AgregaRegistroNuevo(Contexto, DataContext)
                 GuardaContexto(Contexto)
             Catch ex As Exception
                 RaiseEvent ErrorGuardando(sender, ex, OpcionGuardado)
@@ -487,10 +492,10 @@ Namespace tsWPF
                 Return True
             End Try
 
+            If RegistroNuevo Then Estado = Comun.EstadosAplicacion.Modificado
             If FuncionBloqueoRegistro IsNot Nothing Then
                 If RegistroNuevo Then Bloquea() Else Bloqueo = FuncionBloqueoRegistro.Invoke(Me, tsl5.tsBloqueo.AccionBloqueEnum.AceptarCambios)
             End If
-            If RegistroNuevo Then Estado = Comun.EstadosAplicacion.Modificado
             RaiseEvent DespuesGuardar(sender, e, OpcionGuardado)
             If SinRefrescar Then EstableceTitulo() Else RefrescaUC(False, False)
             RefrescaRelacionadas()
@@ -503,7 +508,7 @@ Namespace tsWPF
         ''' record is deleted from the context and saved. DespuesEliminar follows.
         ''' </summary>
         Private Sub Eliminar(sender As Object, e As ItemClickEventArgs)
-            If _SoloLectura OrElse Not PermisosConcedidos.PermiteEliminar(Comun.EsNuevo(Estado)) Then
+            If _SoloLectura OrElse Not PermisosConcedidos.PermiteEliminar(RegistroNuevoEnPantalla()) Then
                 DXMessageBox.Show("No tiene permiso para eliminar este registro", "Atención")
                 Exit Sub
             End If
@@ -517,7 +522,7 @@ Namespace tsWPF
             End If
             If Not OmitirPreguntaContinuar Then
                 Dim Registro As Object = DataContext
-                If TypeOf Registro Is IEnumerable Then Registro = If(GridSeleccion, GridBusqueda)?.CurrentItem
+                If Registro Is Nothing OrElse TypeOf Registro Is IEnumerable Then Registro = If(GridSeleccion, GridBusqueda)?.CurrentItem
                 If Registro Is Nothing Then Exit Sub
                 If DXMessageBox.Show("¿Desea eliminar " & If(DescripcionRegistro = "", "el registro", DescripcionRegistro) & "?", "Atención", MessageBoxButton.YesNo, MessageBoxImage.Question) <> MessageBoxResult.Yes Then Exit Sub
                 Try
@@ -575,6 +580,11 @@ Namespace tsWPF
             End If
         End Sub
 
+        ''' <summary>A record not saved yet is on screen; Delete on a list acts on a stored row, whatever the list's state.</summary>
+        Private Function RegistroNuevoEnPantalla() As Boolean
+            Return Comun.EsNuevo(Estado) AndAlso DataContext IsNot Nothing AndAlso Not TypeOf DataContext Is IEnumerable
+        End Function
+
         ''' <summary>Enables the toolbar buttons the permissions and the state allow.</summary>
         Private Sub AplicaPermisos()
             If ContenedorAplicacion Is Nothing Then Exit Sub
@@ -582,7 +592,7 @@ Namespace tsWPF
             With ContenedorAplicacion
                 .btNuevo.IsEnabled = PermisosConcedidos.Nuevos AndAlso Not _SoloLectura
                 .btGuardar.IsEnabled = PermisosConcedidos.PermiteGuardar(RegistroNuevo) AndAlso Not _SoloLectura AndAlso Estado <> Comun.EstadosAplicacion.Borrar
-                .btEliminar.IsEnabled = PermisosConcedidos.PermiteEliminar(RegistroNuevo) AndAlso Not _SoloLectura AndAlso Estado <> Comun.EstadosAplicacion.Borrar
+                .btEliminar.IsEnabled = PermisosConcedidos.PermiteEliminar(RegistroNuevoEnPantalla()) AndAlso Not _SoloLectura AndAlso Estado <> Comun.EstadosAplicacion.Borrar
                 .btImprimir.IsEnabled = PermisosConcedidos.Impresion
                 .siEstado.Content = Estado.ToString
             End With
@@ -699,7 +709,9 @@ Namespace tsWPF
 
         Private Sub TeclaPulsada(sender As Object, e As KeyEventArgs)
             If e.Key = Key.F1 AndAlso DelegadoAyuda IsNot Nothing Then DelegadoAyuda.Invoke([GetType].Name)
-            If e.Key >= Key.F1 AndAlso e.Key <= Key.F24 Then RaiseEvent TeclaFuncionPulsada(sender, e)
+            ' F10 (and Alt with a key) arrives as Key.System with the key in SystemKey; the screens read both.
+            Dim Tecla = If(e.Key = Key.System, e.SystemKey, e.Key)
+            If Tecla >= Key.F1 AndAlso Tecla <= Key.F24 Then RaiseEvent TeclaFuncionPulsada(sender, e)
         End Sub
 
         Private Sub VisibilidadCambiada(sender As Object, e As DependencyPropertyChangedEventArgs)
@@ -707,7 +719,7 @@ Namespace tsWPF
         End Sub
 
         Private Sub FuenteActualizada(sender As Object, e As DataTransferEventArgs)
-            RaiseEvent CampoActualizado(e.TargetObject, e)
+            RaiseEvent CampoActualizado(Pantallas.Remitente(e.TargetObject, e.Property), e)
         End Sub
 
         Private Sub LanzaEnlazar(Celda As DevExpress.Xpf.Grid.EditGridCellData, Defecto As Boolean) Implements IAplicacionTS.LanzaEnlazar
@@ -721,7 +733,7 @@ Namespace tsWPF
         Private Sub ValidaControl(sender As Object, e As DevExpress.Xpf.Editors.ValidationEventArgs) Implements IAplicacionTS.ValidaControl
             Dim ev As ErrorValidacion = Nothing
             Dim ValorOriginalCambiado As Object = Nothing
-            RaiseEvent ValidarControl(sender, e, ev, ValorOriginalCambiado)
+            RaiseEvent ValidarControl(Pantallas.Remitente(sender, DevExpress.Xpf.Editors.BaseEdit.EditValueProperty), e, ev, ValorOriginalCambiado)
             Pantallas.AplicaValidacion(ErroresValidacion, sender, e, ev, ValorOriginalCambiado)
         End Sub
 
@@ -743,16 +755,21 @@ Namespace tsWPF
 #End Region
 
 #Region "Foco y validación"
-        ''' <summary>The named element of the screen that holds the keyboard focus (e.g. the grid being edited).</summary>
+        ''' <summary>
+        ''' The element of the screen that holds the keyboard focus: the grid being edited (not its
+        ''' view or cell editor), else the nearest element the screen names.
+        ''' </summary>
         Public ReadOnly Property ObjetoActual As FrameworkElement
             Get
                 Dim d = TryCast(Keyboard.FocusedElement, DependencyObject)
+                Dim Nombrado As FrameworkElement = Nothing
                 While d IsNot Nothing AndAlso d IsNot Me
+                    If TypeOf d Is DevExpress.Xpf.Grid.GridControl Then Return DirectCast(d, FrameworkElement)
                     Dim fe = TryCast(d, FrameworkElement)
-                    If fe IsNot Nothing AndAlso Not String.IsNullOrEmpty(fe.Name) Then Return fe
+                    If Nombrado Is Nothing AndAlso fe IsNot Nothing AndAlso Not String.IsNullOrEmpty(fe.Name) AndAlso FindName(fe.Name) Is fe Then Nombrado = fe
                     d = If(TypeOf d Is Media.Visual, Media.VisualTreeHelper.GetParent(d), LogicalTreeHelper.GetParent(d))
                 End While
-                Return Nothing
+                Return Nombrado
             End Get
         End Property
 
@@ -790,6 +807,20 @@ Namespace tsWPF
             Else
                 Contexto.SaveChanges()
             End If
+        End Sub
+
+        ''' <summary>
+        ''' A record the screen built (New X) and the context does not track yet is added to the set
+        ''' of its type, so that SaveChanges inserts it with the records it reaches.
+        ''' </summary>
+        Friend Shared Sub AgregaRegistroNuevo(Contexto As Object, Registro As Object)
+            Dim oc = TryCast(Contexto, ObjectContext)
+            If oc Is Nothing OrElse Registro Is Nothing Then Exit Sub
+            Dim Conjunto = oc.GetType.GetProperties.FirstOrDefault(Function(p) p.PropertyType.IsGenericType AndAlso p.PropertyType.GetGenericTypeDefinition Is GetType(ObjectSet(Of )) AndAlso
+                                                                             p.PropertyType.GetGenericArguments(0) Is Registro.GetType)
+            Dim Entrada As ObjectStateEntry = Nothing
+            If Conjunto Is Nothing OrElse oc.ObjectStateManager.TryGetObjectStateEntry(Registro, Entrada) Then Exit Sub
+            Conjunto.GetValue(oc, Nothing).AddObject(Registro)
         End Sub
 
         Friend Shared Function HayCambios(Contexto As Object) As Boolean
