@@ -221,8 +221,8 @@ Namespace bdCOASVD
             If Not IncluirYaTramitados Then q = q.Where(Function(x) x.Documentos.Any(Function(d) d.TiposDocumentos.RequiereGestionGUMA AndAlso d.FechaTramitacionGUMA Is Nothing))
             Return q.OrderBy(Function(x) x.FechaCreacion).Select(Function(x) New TrabajosGUMA With {
                 .idTrabajo = x.idTrabajo, .NumeroExpediente = If(x.NumeroExpediente, ""), .Trabajo = x.Descripcion, .Localizacion = If(x.Localizacion, ""), .FechaCreacion = x.FechaCreacion,
-                .NTL = If(x.NTL, ""), .Arquitectos = If(x.Colegiados.Apellidos & ", " & x.Colegiados.Nombre, ""),
-                .Promotores = If(x.Documentos.SelectMany(Function(d) d.Propiedades).Select(Function(p) p.Entidades.RazonSocial).FirstOrDefault(), ""),
+                .NTL = If(x.NTL, ""), .Arquitectos = If(x.Colegiados Is Nothing, "", x.Colegiados.Apellidos & ", " & x.Colegiados.Nombre),
+                .Promotores = If(x.Documentos.SelectMany(Function(d) d.Propiedades).Where(Function(p) p.Entidades IsNot Nothing).Select(Function(p) p.Entidades.RazonSocial).FirstOrDefault(), ""),
                 .Tramitado = Not x.Documentos.Any(Function(d) d.TiposDocumentos.RequiereGestionGUMA AndAlso d.FechaTramitacionGUMA Is Nothing)}).ToList()
         End Function
     End Class
@@ -262,8 +262,8 @@ Namespace bdCOASVD
             Return q.OrderBy(Function(x) x.NumeroExpediente).Select(Function(x) New TrabajosLOD With {
                 .idTrabajo = x.idTrabajo, .NumeroExpediente = x.NumeroExpediente, .DescripcionTrabajo = x.Descripcion, .FechaArchivo = x.FechaArchivo, .EstadoLOD = x.EstadoLOD.Value,
                 .FechaComunicadoCSCAE = x.FechaComunicadoCSCAE, .FechaConfirmadoCSCAE = x.FechaConfirmadoCSCAE, .idGestion = x.idGestionLOD,
-                .NTL = x.NTL, .Localizacion = x.Localizacion, .ClaseTrabajo = x.Enumeraciones.Descripcion, .Arquitectos = x.Colegiados.Apellidos & ", " & x.Colegiados.Nombre,
-                .Promotores = x.Documentos.SelectMany(Function(d) d.Propiedades).Select(Function(p) p.Entidades.RazonSocial).FirstOrDefault()})
+                .NTL = x.NTL, .Localizacion = x.Localizacion, .ClaseTrabajo = If(x.Enumeraciones Is Nothing, Nothing, x.Enumeraciones.Descripcion), .Arquitectos = If(x.Colegiados Is Nothing, Nothing, x.Colegiados.Apellidos & ", " & x.Colegiados.Nombre),
+                .Promotores = x.Documentos.SelectMany(Function(d) d.Propiedades).Where(Function(p) p.Entidades IsNot Nothing).Select(Function(p) p.Entidades.RazonSocial).FirstOrDefault()})
         End Function
     End Class
 
