@@ -264,8 +264,19 @@ Namespace bdCOASVD
         Public Property idEntidad As Nullable(Of Integer)
         Public Property idSociedad As Integer
         Public Property idTipo As Integer
+        Private _Sociedades As Sociedades
+        ' A new partner linked to a firm joins the firm's partners (the relationship fix-up of the
+        ' generated model), so ucSociedad's rows added in its grids are saved with the firm.
         <ForeignKey("idSociedad")>
         Public Overridable Property Sociedades As Sociedades
+            Get
+                Return _Sociedades
+            End Get
+            Set(value As Sociedades)
+                _Sociedades = value
+                If idAsociado = 0 AndAlso value IsNot Nothing AndAlso Not value.Asociados.Contains(Me) Then value.Asociados.Add(Me)
+            End Set
+        End Property
     End Class
 
     Partial Public Class autorizacionesgrupos
