@@ -73,4 +73,12 @@ Public Class Suscripcion
     Inherits System.Data.Objects.DataClasses.EntityObject
     Public Property idTipoCategoria As Integer
     Public Property Descripcion As String
+    ''' <summary>
+    ''' The category as the subscriptions grid shows it.
+    ''' </summary>
+    Public ReadOnly Property TipoSuscripcion As String
+        Get
+            Return Descripcion
+        End Get
+    End Property
 End Class

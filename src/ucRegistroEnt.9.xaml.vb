@@ -33,6 +33,14 @@ Public Class DestinatarioRegEnt
     Property EnviarACorreoDirecto As Boolean
     Property CorreoElectronico As String
     Property FechaEnvio As Nullable(Of Date)
+    ''' <summary>
+    ''' The name as the recipients grid shows it.
+    ''' </summary>
+    ReadOnly Property DescripcionNombre As String
+        Get
+            Return ApellidosNombre
+        End Get
+    End Property
 End Class
 
 ''' <summary>
@@ -48,6 +56,14 @@ Public Class DepDestinatarioRegEnt
     Property CorreoElectronico As String
     Property FechaEnvio As Nullable(Of Date)
     Property FechaVistoDepartamento As Nullable(Of Date)
+    ''' <summary>
+    ''' The department's name as the department recipients grid shows it.
+    ''' </summary>
+    ReadOnly Property DescripcionDepartamento As String
+        Get
+            Return Nombre
+        End Get
+    End Property
 End Class
 
 #End Region
