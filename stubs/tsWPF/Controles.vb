@@ -427,12 +427,13 @@ Namespace tsWPF
         Inherits DevExpress.Xpf.LayoutControl.LayoutItem
 
         Public Shared ReadOnly PropiedadesTSProperty As DependencyProperty = DependencyProperty.Register("PropiedadesTS", GetType(PropiedadesTS), GetType(tsLayoutItem))
-        ''' <summary>What the item edits. When not given, the field its editor is bound to.</summary>
+        ''' <summary>What the item edits. When not given, the field its editor is bound to (its EditValue, else its Text).</summary>
         Public Property PropiedadesTS As PropiedadesTS
             Get
                 Dim p = CType(GetValue(PropiedadesTSProperty), PropiedadesTS)
                 If p Is Nothing Then
                     Dim b = If(TryCast(Content, BaseEdit) IsNot Nothing, BindingOperations.GetBinding(DirectCast(Content, BaseEdit), BaseEdit.EditValueProperty), Nothing)
+                    If b Is Nothing AndAlso TypeOf Content Is TextEditBase Then b = BindingOperations.GetBinding(DirectCast(Content, TextEditBase), TextEditBase.TextProperty)
                     If b IsNot Nothing AndAlso b.Path IsNot Nothing Then p = New PropiedadesTS With {.NombreCampo = b.Path.Path}
                 End If
                 Return p

@@ -64,9 +64,9 @@ Namespace tsWPF
         End Function
     End Class
 
-    ''' <summary>"Oculto" for an empty text, "Mostrar" otherwise (DataTriggers show or hide parts with it).</summary>
+    ''' <summary>As its name says: "Mostrar" for an empty text, "Oculto" otherwise (ucRegistroEnt shows the new-procedure button while no procedure is linked, and view/unlink once one is).</summary>
     Public Class ConvertVacioMostrarOculto
-        Public Shared ReadOnly Property Convert As IValueConverter = New ConversorFuncion(Function(v) If(String.IsNullOrEmpty(CStr(v)), "Oculto", "Mostrar"))
+        Public Shared ReadOnly Property Convert As IValueConverter = New ConversorFuncion(Function(v) If(String.IsNullOrEmpty(CStr(v)), "Mostrar", "Oculto"))
     End Class
 
     ''' <summary>The name of a type (or of the type of an object).</summary>
