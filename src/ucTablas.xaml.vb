@@ -49,8 +49,8 @@ Public Class ucTablas
     End Sub
 
     Private Sub Nuevo() Handles Me.BotonNuevoPulsado
-        Dim ap = New ucTipoDocumentoSOLDEREL(Nothing)
-        AbrirApEnPestaña(New ucTipoDocumentoSOLDEREL(Nothing), "")
+        Dim ap = New ucTabla(Nothing)
+        AbrirApEnPestaña(New ucTabla(Nothing), "")
     End Sub
 
 
