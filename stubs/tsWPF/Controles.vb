@@ -519,8 +519,8 @@ Namespace tsWPF
         ''' the handler changed the stored value, the editor shows the record's value again.
         ''' </summary>
         Sub AplicaValidacion(Errores As ListaErroresValidacion, sender As Object, e As ValidationEventArgs, ev As ErrorValidacion, ValorOriginalCambiado As Object)
+            Errores.ValidaControl(sender, ev)
             If ev IsNot Nothing Then
-                Errores.AgregaError(ev)
                 e.IsValid = False
                 e.ErrorContent = ev.Mensaje
             ElseIf ValorOriginalCambiado IsNot Nothing Then

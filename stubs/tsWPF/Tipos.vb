@@ -123,6 +123,22 @@ Namespace tsWPF
 
         Public Sub Limpia()
             _Errores.Clear()
+            _Claves.Clear()
+        End Sub
+
+        ''' <summary>The key of the error each editor left last.</summary>
+        Private ReadOnly _Claves As New Dictionary(Of Object, String)
+
+        ''' <summary>
+        ''' The result of validating Control: the error it left before goes (unless another editor
+        ''' still holds the same key), and ev, when there is one, is kept under its key.
+        ''' </summary>
+        Public Sub ValidaControl(Control As Object, ev As ErrorValidacion)
+            Dim Anterior As String = Nothing
+            If _Claves.TryGetValue(Control, Anterior) AndAlso _Claves.Remove(Control) AndAlso Not _Claves.Values.Contains(Anterior, StringComparer.OrdinalIgnoreCase) Then EliminaError(Anterior)
+            If ev Is Nothing Then Exit Sub
+            AgregaError(ev)
+            _Claves(Control) = If(ev.Clave, "")
         End Sub
 
         Public ReadOnly Property Count As Integer

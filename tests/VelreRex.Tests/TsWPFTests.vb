@@ -105,6 +105,25 @@ Public Class TsWPFTests
     End Sub
 
     <Fact>
+    Public Sub ErroresValidacion_SeVanCuandoSuEditorValidaBien()
+        ' ucCuenta keys its error "validando-"; ucDiario and ucRegistroEnt the item's NumeroObjeto, "0" for every editor.
+        Dim l As New ListaErroresValidacion
+        Dim Cuenta As New Object, Telefono As New Object, Email As New Object
+        l.ValidaControl(Cuenta, New ErrorValidacion("validando-", Cuenta, "Solo se admiten numeros en el nº de cuenta", Nothing))
+        l.ValidaControl(Cuenta, New ErrorValidacion("validando-", Cuenta, "Los nº de dígitos de la cuenta deben ser 10,4,3,2 o 1.", Nothing))
+        Assert.Equal(1, l.Count)
+        l.ValidaControl(Cuenta, Nothing)
+        Assert.Equal(0, l.Count)
+        ' Two editors under one key: the error stays until both validate without one.
+        l.ValidaControl(Telefono, New ErrorValidacion("0", Telefono, "El teléfono no es válido", Nothing))
+        l.ValidaControl(Email, New ErrorValidacion("0", Email, "El email no es válido", Nothing))
+        l.ValidaControl(Telefono, Nothing)
+        Assert.Equal("El email no es válido", l.Mensajes)
+        l.ValidaControl(Email, Nothing)
+        Assert.Equal(0, l.Count)
+    End Sub
+
+    <Fact>
     Public Sub IEnumerableAExcel_EscribeCabeceraYFilas()
         Dim xlsx = Varias.IEnumerableAExcel(Filas)
         Dim Zip As New ZipArchive(New MemoryStream(xlsx))
