@@ -13,8 +13,8 @@ Namespace tsWPF
         ''' number: 1 a record not saved yet (ucColegiado returns 1 and tests Insertando and Nuevo),
         ''' 2 a stored record (ucColegiado returns 2 and tests Edicion and Consulta; ucDocumento
         ''' returns Editar and tests Modificacion; ucRegistroEnt returns Visualizando and tests
-        ''' campos_editable and Editar). A name EstadosCablin also has keeps its number there, because
-        ''' ucCuenta and ucDiario handle EstadoCambiado with EstadosCablin parameters.
+        ''' campos_editable and Editar). A name EstadosCablin also has keeps its number there (but
+        ''' Modificado), because ucCuenta and ucDiario handle EstadoCambiado with EstadosCablin parameters.
         ''' </summary>
         Public Enum EstadosAplicacion
             ''' <summary>Nothing loaded yet (the default).</summary>
@@ -49,10 +49,13 @@ Namespace tsWPF
             Abierto = 2
             HojaCargada = 2
             DatosAntiguos = 2
+            ''' <summary>
+            ''' The stored record of ucSerieFactura, ucTramite and ucComunicacionInterna (ucTramite goes from
+            ''' Nuevo to it on the first save). EstadosCablin.Modificado, which ucCuenta tells from Cargado, is another state.
+            ''' </summary>
+            Modificado = 2
             ''' <summary>While the framework opens the screen, before its record is loaded.</summary>
             Cargando = 3
-            ''' <summary>A new record just saved (ucCuenta tells it from Cargado).</summary>
-            Modificado = 4
             ''' <summary>The record on screen was deleted.</summary>
             Borrar = 5
             ''' <summary>The screen closed itself while loading (ucModificacionOC, ucRegistroEnt, ucDepartamento).</summary>

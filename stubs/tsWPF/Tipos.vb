@@ -60,7 +60,8 @@ Namespace tsWPF
     ''' Añadiendo, ucPersona and ucRegistroSalida Nuevo), 2 a stored record (ucPersona calls it
     ''' Mostrando, ucRegistroSalida Modificacion, ucEntidad Editando). Each name keeps the number
     ''' it has in Comun.EstadosAplicacion, whose values reach the tsUserControl screens (ucCuenta,
-    ''' ucDiario) that handle EstadoCambiado with these parameters.
+    ''' ucDiario) that handle EstadoCambiado with these parameters; but Modificado, which ucCuenta
+    ''' tells from Cargado (a stored account), while ucTramite's Modificado is its stored record.
     ''' </summary>
     Public Enum EstadosCablin
         Nuevo = 1

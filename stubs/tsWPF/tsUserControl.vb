@@ -457,9 +457,9 @@ Namespace tsWPF
         ''' <summary>
         ''' Saves the screen: permissions, pending validation errors and the lock are checked, then
         ''' AntesGuardar (Cancelar stops here and DespuesCancelarGuardar follows), a new record joins
-        ''' the context, SaveChanges on the context (ErrorGuardando on failure), the state leaves
-        ''' "new", DespuesGuardar, and the screen is reloaded unless SinRefrescar. Returns True when
-        ''' nothing was saved.
+        ''' the context, SaveChanges on the context (ErrorGuardando on failure), a new record becomes
+        ''' a stored one (2), DespuesGuardar, and a stored record is reloaded unless SinRefrescar
+        ''' (a new one stays on screen with its title refreshed). Returns True when nothing was saved.
         ''' </summary>
         Public Function Guardar(Optional sender As Object = Nothing, Optional e As ItemClickEventArgs = Nothing, Optional SinRefrescar As Boolean = False,
                                 Optional MostrarErrores As Boolean = True, Optional OpcionGuardado As Integer = 0) As Boolean
@@ -492,12 +492,13 @@ Namespace tsWPF
                 Return True
             End Try
 
-            If RegistroNuevo Then Estado = Comun.EstadosAplicacion.Modificado
+            ' A new record stays on screen as a stored one: most screens do not keep its id to reload it.
+            If RegistroNuevo Then Estado = Comun.EstadosAplicacion.Modificacion
             If FuncionBloqueoRegistro IsNot Nothing Then
                 If RegistroNuevo Then Bloquea() Else Bloqueo = FuncionBloqueoRegistro.Invoke(Me, tsl5.tsBloqueo.AccionBloqueEnum.AceptarCambios)
             End If
             RaiseEvent DespuesGuardar(sender, e, OpcionGuardado)
-            If SinRefrescar Then EstableceTitulo() Else RefrescaUC(False, False)
+            If SinRefrescar OrElse RegistroNuevo Then EstableceTitulo() Else RefrescaUC(False, False)
             RefrescaRelacionadas()
             Return False
         End Function

@@ -88,7 +88,8 @@ Public Class TsWPFTests
         Assert.True(Comun.EsNuevo(Nuevo))
         Assert.True(Comun.EsNuevo(Comun.EstadosAplicacion.campos_nuevo))
         Assert.False(Comun.EsNuevo(Guardado))
-        Assert.False(Comun.EsNuevo(Comun.EstadosAplicacion.Modificado))
+        ' ucTramite, ucSerieFactura and ucComunicacionInterna return Modificado for a stored record, the state a new one takes once saved.
+        Assert.Equal(Guardado, Comun.EstadosAplicacion.Modificado)
         Assert.Equal(Comun.EstadosAplicacion.NoDefinido, CType(0, Comun.EstadosAplicacion))
         ' Screens that return one name and test another for the same record.
         Assert.Equal(Comun.EstadosAplicacion.Modificacion, Comun.EstadosAplicacion.Editar)
@@ -99,7 +100,7 @@ Public Class TsWPFTests
         Assert.Equal(EstadosCablin.Nuevo, CType(Comun.EstadosAplicacion.Nuevo, EstadosCablin))
         Assert.NotEqual(EstadosCablin.Cargado, EstadosCablin.Modificado)
         Assert.Equal(EstadosCablin.Nuevo, EstadosCablin.Añadiendo)
-        For Each Nombre In [Enum].GetNames(GetType(EstadosCablin)).Where(Function(n) [Enum].IsDefined(GetType(Comun.EstadosAplicacion), n))
+        For Each Nombre In [Enum].GetNames(GetType(EstadosCablin)).Where(Function(n) [Enum].IsDefined(GetType(Comun.EstadosAplicacion), n) AndAlso n <> "Modificado")
             Assert.Equal(CInt([Enum].Parse(GetType(EstadosCablin), Nombre)), CInt([Enum].Parse(GetType(Comun.EstadosAplicacion), Nombre)))
         Next
     End Sub
