@@ -176,8 +176,8 @@ Namespace tsWPF
         End Sub
 
         ''' <summary>
-        ''' Saves: permissions and pending validation errors, AntesGuardar (Cancelar stops it), a new
-        ''' record joins the context, SaveChanges, a new record becomes Modificacion, DespuesGuardar,
+        ''' Saves: permissions and pending validation errors, a new record joins the context,
+        ''' AntesGuardar (Cancelar stops it), SaveChanges, a new record becomes Modificacion, DespuesGuardar,
         ''' then the tabs in TagsApARefrescar and the lists on the same table are refreshed. True
         ''' when nothing was saved.
         ''' </summary>
@@ -191,6 +191,13 @@ Namespace tsWPF
                 If MostrarErrores Then DXMessageBox.Show(ErroresValidacion.Mensajes, "Errores de validación")
                 Return True
             End If
+            ' A new record joins the context before AntesGuardar, whose handlers may act on it through the context.
+            Try
+                tsUserControl.AgregaRegistroNuevo(Contexto, DataContext)
+            Catch ex As Exception
+                NotificaError(ex, MostrarErrores)
+                Return True
+            End Try
             Dim Cancelar As Boolean = False
             Dim MensajesError As Hashtable = Nothing
             RaiseEvent AntesGuardar(sender, e, Cancelar, MensajesError)
@@ -199,7 +206,6 @@ Namespace tsWPF
                 Return True
             End If
             Try
-                tsUserControl.AgregaRegistroNuevo(Contexto, DataContext)
                 Contexto.SaveChanges()
             Catch ex As Exception
                 NotificaError(ex, MostrarErrores)

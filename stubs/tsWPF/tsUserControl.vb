@@ -456,8 +456,8 @@ Namespace tsWPF
 
         ''' <summary>
         ''' Saves the screen: permissions, pending validation errors and the lock are checked, then
-        ''' AntesGuardar (Cancelar stops here and DespuesCancelarGuardar follows), a new record joins
-        ''' the context, SaveChanges on the context (ErrorGuardando on failure), a new record becomes
+        ''' a new record joins the context, AntesGuardar (Cancelar stops here and DespuesCancelarGuardar
+        ''' follows), SaveChanges on the context (ErrorGuardando on failure), a new record becomes
         ''' a stored one (2), DespuesGuardar, and a stored record is reloaded unless SinRefrescar
         ''' (a new one stays on screen with its title refreshed). Returns True when nothing was saved.
         ''' </summary>
@@ -474,6 +474,14 @@ Namespace tsWPF
             End If
             If Not RegistroNuevo AndAlso Not CompruebaBloqueo(MostrarErrores) Then Return True
 
+            ' A new record joins the context before AntesGuardar, whose handlers may act on it through the context.
+            Try
+                AgregaRegistroNuevo(Contexto, DataContext)
+            Catch ex As Exception
+                RaiseEvent ErrorGuardando(sender, ex, OpcionGuardado)
+                NotificaError(ex, MostrarErrores)
+                Return True
+            End Try
             Dim Cancelar As Boolean = False
             Dim MensajesError As Hashtable = Nothing
             RaiseEvent AntesGuardar(sender, e, Cancelar, MensajesError, OpcionGuardado)
@@ -484,7 +492,6 @@ Namespace tsWPF
             End If
 
             Try
-                AgregaRegistroNuevo(Contexto, DataContext)
                 GuardaContexto(Contexto)
             Catch ex As Exception
                 RaiseEvent ErrorGuardando(sender, ex, OpcionGuardado)
