@@ -78,17 +78,25 @@ Namespace tsWPF
             If e.Property Is ItemsSourceProperty AndAlso IsInitialized Then GeneraColumnas()
         End Sub
 
+        ''' <summary>Whether the grid, as XAML declared it, has a column that shows a field.</summary>
+        Private _DeclaraColumnas As Boolean?
+
         ''' <summary>
-        ''' A grid that declares no column takes those of its first table definition or, when it
-        ''' has none, a column for each field of the rows it shows.
+        ''' A grid that declares no column takes those of its first table definition. A grid whose
+        ''' declared columns are all hidden or show no field (or that has none) also gets a column
+        ''' for each field of the rows it shows, beside its own.
         ''' </summary>
         Private Sub GeneraColumnas()
             Dim tv = TryCast(View, tsTableView)
-            If Columns.Count > 0 OrElse Bands.Count > 0 OrElse (tv IsNot Nothing AndAlso tv.Columns.Count > 0) Then Exit Sub
-            For Each c In TableDefinitions.OfType(Of tsTableDefinition).Take(1).SelectMany(Function(d) d.Columns.OfType(Of GridColumn)).ToList
-                Columns.Add(c)
-            Next
-            If Columns.Count > 0 OrElse Not AutoPopulateColumns OrElse ReadLocalValue(AutoGenerateColumnsProperty) IsNot DependencyProperty.UnsetValue Then Exit Sub
+            If _DeclaraColumnas Is Nothing Then
+                If Columns.Count = 0 AndAlso Bands.Count = 0 AndAlso (tv Is Nothing OrElse tv.Columns.Count = 0) Then
+                    For Each c In TableDefinitions.OfType(Of tsTableDefinition).Take(1).SelectMany(Function(d) d.Columns.OfType(Of GridColumn)).ToList
+                        Columns.Add(c)
+                    Next
+                End If
+                _DeclaraColumnas = Bands.Count > 0 OrElse (tv IsNot Nothing AndAlso tv.Columns.Count > 0) OrElse Columns.Any(Function(c) c.Visible AndAlso Not String.IsNullOrEmpty(c.FieldName))
+            End If
+            If _DeclaraColumnas OrElse Not AutoPopulateColumns OrElse ReadLocalValue(AutoGenerateColumnsProperty) IsNot DependencyProperty.UnsetValue Then Exit Sub
             Dim Tipo = TipoFilas(ItemsSource)
             If Tipo IsNot Nothing Then AgregaTodosCampos(Tipo, False, False)
         End Sub
