@@ -89,12 +89,13 @@ Namespace tsWPF
         Private Sub GeneraColumnas()
             Dim tv = TryCast(View, tsTableView)
             If _DeclaraColumnas Is Nothing Then
-                If Columns.Count = 0 AndAlso Bands.Count = 0 AndAlso (tv Is Nothing OrElse tv.Columns.Count = 0) Then
+                tv?.PasaColumnas(Me)
+                If Columns.Count = 0 AndAlso Bands.Count = 0 Then
                     For Each c In TableDefinitions.OfType(Of tsTableDefinition).Take(1).SelectMany(Function(d) d.Columns.OfType(Of GridColumn)).ToList
                         Columns.Add(c)
                     Next
                 End If
-                _DeclaraColumnas = Bands.Count > 0 OrElse (tv IsNot Nothing AndAlso tv.Columns.Count > 0) OrElse Columns.Any(Function(c) c.Visible AndAlso Not String.IsNullOrEmpty(c.FieldName))
+                _DeclaraColumnas = Bands.Count > 0 OrElse Columns.Any(Function(c) c.Visible AndAlso Not String.IsNullOrEmpty(c.FieldName))
             End If
             If _DeclaraColumnas OrElse Not AutoPopulateColumns OrElse ReadLocalValue(AutoGenerateColumnsProperty) IsNot DependencyProperty.UnsetValue Then Exit Sub
             Dim Tipo = TipoFilas(ItemsSource)
@@ -317,13 +318,14 @@ Namespace tsWPF
         Inherits TableView
 
         Public Sub New()
-            AddHandler Loaded, Sub(s, e)
-                                   Dim g = TryCast(DataControl, GridControl)
-                                   If g Is Nothing Then Exit Sub
-                                   For Each c In Columns.OfType(Of GridColumn).Where(Function(x) Not g.Columns.Contains(x)).ToList
-                                       g.Columns.Add(c)
-                                   Next
-                               End Sub
+            AddHandler Loaded, Sub(s, e) If TypeOf DataControl Is GridControl Then PasaColumnas(DirectCast(DataControl, GridControl))
+        End Sub
+
+        ''' <summary>Gives the grid the columns declared in the view (a tsGridControlColumn as its Columna) that it lacks.</summary>
+        Friend Sub PasaColumnas(g As GridControl)
+            For Each c In Columns.Select(Function(x) If(TryCast(x, GridColumn), TryCast(x, tsGridControlColumn)?.Columna)).ToList
+                If c IsNot Nothing AndAlso Not g.Columns.Contains(c) Then g.Columns.Add(c)
+            Next
         End Sub
 
         Public Shared ReadOnly NombreVistaProperty As DependencyProperty = DependencyProperty.Register("NombreVista", GetType(String), GetType(tsTableView))

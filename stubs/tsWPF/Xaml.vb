@@ -504,13 +504,25 @@ Namespace tsWPF
         Inherits tsGridColumn
     End Class
 
-    ''' <summary>A column of a tsTableDefinition.</summary>
+    ''' <summary>A column declared in a tsTableView's Columns (ucTabla); the view's grid shows it as Columna.</summary>
     Public Class tsGridControlColumn
         Inherits FrameworkContentElement
         Public Property Caption As String
         Public Property FieldName As String
         Public Property Width As String
         Public Property EditSettings As DevExpress.Xpf.Editors.Settings.BaseEditSettings
+
+        Private _Columna As DevExpress.Xpf.Grid.GridColumn
+        ''' <summary>The grid column this declares (the same one each time).</summary>
+        Public ReadOnly Property Columna As DevExpress.Xpf.Grid.GridColumn
+            Get
+                If _Columna Is Nothing Then
+                    _Columna = New tsGridColumn With {.FieldName = FieldName, .Header = Caption, .EditSettings = EditSettings}
+                    If Not String.IsNullOrEmpty(Width) Then _Columna.Width = CType(New DevExpress.Xpf.Grid.GridColumnWidthConverter().ConvertFrom(Width), DevExpress.Xpf.Grid.GridColumnWidth)
+                End If
+                Return _Columna
+            End Get
+        End Property
     End Class
 
     ''' <summary>A named set of columns a grid can show.</summary>
