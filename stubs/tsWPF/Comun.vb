@@ -54,6 +54,8 @@ Namespace tsWPF
             ''' Nuevo to it on the first save). EstadosCablin.Modificado, which ucCuenta tells from Cargado, is another state.
             ''' </summary>
             Modificado = 2
+            ''' <summary>ucSociedad's stored firm, as udtSociedad's title tests it (four lists return it too).</summary>
+            Buscando = 2
             ''' <summary>While the framework opens the screen, before its record is loaded.</summary>
             Cargando = 3
             ''' <summary>The record on screen was deleted.</summary>
@@ -76,7 +78,6 @@ Namespace tsWPF
             VisualizacionUnica
             Mostrar
             MostrandoRegistro
-            Buscando
             Buscar
             Busqueda
             Cargada

@@ -90,6 +90,8 @@ Public Class TsWPFTests
         Assert.False(Comun.EsNuevo(Guardado))
         ' ucTramite, ucSerieFactura and ucComunicacionInterna return Modificado for a stored record, the state a new one takes once saved.
         Assert.Equal(Guardado, Comun.EstadosAplicacion.Modificado)
+        ' ucSociedad returns Modificar for a stored firm and udtSociedad titles it when the state is Buscando.
+        Assert.Equal(Comun.EstadosAplicacion.Modificar, Comun.EstadosAplicacion.Buscando)
         Assert.Equal(Comun.EstadosAplicacion.NoDefinido, CType(0, Comun.EstadosAplicacion))
         ' Screens that return one name and test another for the same record.
         Assert.Equal(Comun.EstadosAplicacion.Modificacion, Comun.EstadosAplicacion.Editar)
