@@ -1,6 +1,7 @@
 ' Working replacement of tsWPF's grid and layout controls, written from their callers in VelreRex:
 ' tsGridControl opens the double-clicked cell through the screen's Enlazar event, gives the
-' selected rows, generates the columns of a grid that declares none and shows its new-item row;
+' selected rows, generates the columns of a grid that declares none that show a field, and shows
+' its new-item row, whose rows join the screen's context;
 ' tsLayoutItem hands its editor's validation to the screen (ValidarControl) with the field it
 ' edits (PropiedadesTS); modExtensiones.AgregaTodosCampos adds a column per field; Pantallas
 ' joins every bound editor of a screen to its CampoActualizado and ValidarControl.
@@ -76,6 +77,25 @@ Namespace tsWPF
         Protected Overrides Sub OnPropertyChanged(e As DependencyPropertyChangedEventArgs)
             MyBase.OnPropertyChanged(e)
             If e.Property Is ItemsSourceProperty AndAlso IsInitialized Then GeneraColumnas()
+            If e.Property Is ViewProperty AndAlso e.NewValue IsNot Nothing Then
+                AddHandler DirectCast(e.NewValue, DataViewBase).InitNewRow, Sub(s, a) _FilaNueva = True
+                AddHandler DirectCast(e.NewValue, DataViewBase).RowUpdated, AddressOf FilaActualizada
+            End If
+        End Sub
+
+        ''' <summary>The user is entering a row in the new-item row.</summary>
+        Private _FilaNueva As Boolean
+
+        ''' <summary>
+        ''' A row committed from the new-item row joins the screen's context, by its type, when it is
+        ''' an entity the context does not track yet (the rows of a plain list); rows a screen adds
+        ''' itself (a BindingList's AddingNew) are tracked already.
+        ''' </summary>
+        Private Sub FilaActualizada(sender As Object, e As RowEventArgs)
+            If Not _FilaNueva AndAlso e.RowHandle <> NewItemRowHandle Then Exit Sub
+            _FilaNueva = False
+            Dim ap = ContenedorAp.AplicacionDe(Me)
+            If ap IsNot Nothing Then tsUserControl.AgregaRegistroNuevo(ap.ContextoEF, e.Row)
         End Sub
 
         ''' <summary>Whether the grid, as XAML declared it, has a column that shows a field.</summary>
@@ -255,14 +275,15 @@ Namespace tsWPF
 #End Region
 
         ''' <summary>
-        ''' A double click on a data cell raises the screen's Enlazar with that cell: Defecto is False
+        ''' A double click on a data cell (not of the new-item row) raises the screen's Enlazar with that cell: Defecto is False
         ''' when the column is a link column (Enlace or tsGridEdicion.Enlazador, or any column when the
         ''' view has Comun.EnlazarTodasLasColumnas), True otherwise.
         ''' </summary>
         Private Sub DobleClick(sender As Object, e As MouseButtonEventArgs)
             If Not EnlazarGridConDoubleClick Then Exit Sub
             Dim Celda = CeldaDe(TryCast(e.OriginalSource, DependencyObject))
-            If Celda Is Nothing Then Exit Sub
+            ' The new-item row holds no record to open.
+            If Celda Is Nothing OrElse Celda.RowData?.RowHandle?.Value = NewItemRowHandle OrElse View?.FocusedRowHandle = NewItemRowHandle Then Exit Sub
             Dim ap = ContenedorAp.AplicacionDe(Me)
             If ap Is Nothing Then Exit Sub
             e.Handled = True
