@@ -1,6 +1,7 @@
 ' Working replacement of tsWPF's grid and layout controls, written from their callers in VelreRex:
 ' tsGridControl opens the double-clicked cell through the screen's Enlazar event, gives the
-' selected rows, generates the columns of a grid that declares none and shows its new-item row;
+' selected rows, generates the columns of a grid that declares none that show a field, and shows
+' its new-item row, whose rows join the screen's context;
 ' tsLayoutItem hands its editor's validation to the screen (ValidarControl) with the field it
 ' edits (PropiedadesTS); modExtensiones.AgregaTodosCampos adds a column per field; Pantallas
 ' joins every bound editor of a screen to its CampoActualizado and ValidarControl.
@@ -76,19 +77,47 @@ Namespace tsWPF
         Protected Overrides Sub OnPropertyChanged(e As DependencyPropertyChangedEventArgs)
             MyBase.OnPropertyChanged(e)
             If e.Property Is ItemsSourceProperty AndAlso IsInitialized Then GeneraColumnas()
+            If e.Property Is ViewProperty AndAlso e.NewValue IsNot Nothing Then
+                AddHandler DirectCast(e.NewValue, DataViewBase).InitNewRow, Sub(s, a) _FilaNueva = True
+                AddHandler DirectCast(e.NewValue, DataViewBase).RowUpdated, AddressOf FilaActualizada
+            End If
         End Sub
 
+        ''' <summary>The user is entering a row in the new-item row.</summary>
+        Private _FilaNueva As Boolean
+
         ''' <summary>
-        ''' A grid that declares no column takes those of its first table definition or, when it
-        ''' has none, a column for each field of the rows it shows.
+        ''' A row committed from the new-item row joins the screen's context, by its type, when it is
+        ''' an entity the context does not track yet (the rows of a plain list); rows a screen adds
+        ''' itself (a BindingList's AddingNew) are tracked already.
+        ''' </summary>
+        Private Sub FilaActualizada(sender As Object, e As RowEventArgs)
+            If Not _FilaNueva AndAlso e.RowHandle <> NewItemRowHandle Then Exit Sub
+            _FilaNueva = False
+            Dim ap = ContenedorAp.AplicacionDe(Me)
+            If ap IsNot Nothing Then tsUserControl.AgregaRegistroNuevo(ap.ContextoEF, e.Row)
+        End Sub
+
+        ''' <summary>Whether the grid, as XAML declared it, has a column that shows a field.</summary>
+        Private _DeclaraColumnas As Boolean?
+
+        ''' <summary>
+        ''' A grid that declares no column takes those of its first table definition. A grid whose
+        ''' declared columns are all hidden or show no field (or that has none) also gets a column
+        ''' for each field of the rows it shows, beside its own.
         ''' </summary>
         Private Sub GeneraColumnas()
             Dim tv = TryCast(View, tsTableView)
-            If Columns.Count > 0 OrElse Bands.Count > 0 OrElse (tv IsNot Nothing AndAlso tv.Columns.Count > 0) Then Exit Sub
-            For Each c In TableDefinitions.OfType(Of tsTableDefinition).Take(1).SelectMany(Function(d) d.Columns.OfType(Of GridColumn)).ToList
-                Columns.Add(c)
-            Next
-            If Columns.Count > 0 OrElse Not AutoPopulateColumns OrElse ReadLocalValue(AutoGenerateColumnsProperty) IsNot DependencyProperty.UnsetValue Then Exit Sub
+            If _DeclaraColumnas Is Nothing Then
+                tv?.PasaColumnas(Me)
+                If Columns.Count = 0 AndAlso Bands.Count = 0 Then
+                    For Each c In TableDefinitions.OfType(Of tsTableDefinition).Take(1).SelectMany(Function(d) d.Columns.OfType(Of GridColumn)).ToList
+                        Columns.Add(c)
+                    Next
+                End If
+                _DeclaraColumnas = Bands.Count > 0 OrElse Columns.Any(Function(c) c.Visible AndAlso Not String.IsNullOrEmpty(c.FieldName))
+            End If
+            If _DeclaraColumnas OrElse Not AutoPopulateColumns OrElse ReadLocalValue(AutoGenerateColumnsProperty) IsNot DependencyProperty.UnsetValue Then Exit Sub
             Dim Tipo = TipoFilas(ItemsSource)
             If Tipo IsNot Nothing Then AgregaTodosCampos(Tipo, False, False)
         End Sub
@@ -246,14 +275,15 @@ Namespace tsWPF
 #End Region
 
         ''' <summary>
-        ''' A double click on a data cell raises the screen's Enlazar with that cell: Defecto is False
+        ''' A double click on a data cell (not of the new-item row) raises the screen's Enlazar with that cell: Defecto is False
         ''' when the column is a link column (Enlace or tsGridEdicion.Enlazador, or any column when the
         ''' view has Comun.EnlazarTodasLasColumnas), True otherwise.
         ''' </summary>
         Private Sub DobleClick(sender As Object, e As MouseButtonEventArgs)
             If Not EnlazarGridConDoubleClick Then Exit Sub
             Dim Celda = CeldaDe(TryCast(e.OriginalSource, DependencyObject))
-            If Celda Is Nothing Then Exit Sub
+            ' The new-item row holds no record to open.
+            If Celda Is Nothing OrElse Celda.RowData?.RowHandle?.Value = NewItemRowHandle OrElse View?.FocusedRowHandle = NewItemRowHandle Then Exit Sub
             Dim ap = ContenedorAp.AplicacionDe(Me)
             If ap Is Nothing Then Exit Sub
             e.Handled = True
@@ -309,13 +339,14 @@ Namespace tsWPF
         Inherits TableView
 
         Public Sub New()
-            AddHandler Loaded, Sub(s, e)
-                                   Dim g = TryCast(DataControl, GridControl)
-                                   If g Is Nothing Then Exit Sub
-                                   For Each c In Columns.OfType(Of GridColumn).Where(Function(x) Not g.Columns.Contains(x)).ToList
-                                       g.Columns.Add(c)
-                                   Next
-                               End Sub
+            AddHandler Loaded, Sub(s, e) If TypeOf DataControl Is GridControl Then PasaColumnas(DirectCast(DataControl, GridControl))
+        End Sub
+
+        ''' <summary>Gives the grid the columns declared in the view (a tsGridControlColumn as its Columna) that it lacks.</summary>
+        Friend Sub PasaColumnas(g As GridControl)
+            For Each c In Columns.Select(Function(x) If(TryCast(x, GridColumn), TryCast(x, tsGridControlColumn)?.Columna)).ToList
+                If c IsNot Nothing AndAlso Not g.Columns.Contains(c) Then g.Columns.Add(c)
+            Next
         End Sub
 
         Public Shared ReadOnly NombreVistaProperty As DependencyProperty = DependencyProperty.Register("NombreVista", GetType(String), GetType(tsTableView))
@@ -519,8 +550,8 @@ Namespace tsWPF
         ''' the handler changed the stored value, the editor shows the record's value again.
         ''' </summary>
         Sub AplicaValidacion(Errores As ListaErroresValidacion, sender As Object, e As ValidationEventArgs, ev As ErrorValidacion, ValorOriginalCambiado As Object)
+            Errores.ValidaControl(sender, ev)
             If ev IsNot Nothing Then
-                Errores.AgregaError(ev)
                 e.IsValid = False
                 e.ErrorContent = ev.Mensaje
             ElseIf ValorOriginalCambiado IsNot Nothing Then

@@ -60,7 +60,8 @@ Namespace tsWPF
     ''' Añadiendo, ucPersona and ucRegistroSalida Nuevo), 2 a stored record (ucPersona calls it
     ''' Mostrando, ucRegistroSalida Modificacion, ucEntidad Editando). Each name keeps the number
     ''' it has in Comun.EstadosAplicacion, whose values reach the tsUserControl screens (ucCuenta,
-    ''' ucDiario) that handle EstadoCambiado with these parameters.
+    ''' ucDiario) that handle EstadoCambiado with these parameters; but Modificado, which ucCuenta
+    ''' tells from Cargado (a stored account), while ucTramite's Modificado is its stored record.
     ''' </summary>
     Public Enum EstadosCablin
         Nuevo = 1
@@ -123,6 +124,22 @@ Namespace tsWPF
 
         Public Sub Limpia()
             _Errores.Clear()
+            _Claves.Clear()
+        End Sub
+
+        ''' <summary>The key of the error each editor left last.</summary>
+        Private ReadOnly _Claves As New Dictionary(Of Object, String)
+
+        ''' <summary>
+        ''' The result of validating Control: the error it left before goes (unless another editor
+        ''' still holds the same key), and ev, when there is one, is kept under its key.
+        ''' </summary>
+        Public Sub ValidaControl(Control As Object, ev As ErrorValidacion)
+            Dim Anterior As String = Nothing
+            If _Claves.TryGetValue(Control, Anterior) AndAlso _Claves.Remove(Control) AndAlso Not _Claves.Values.Contains(Anterior, StringComparer.OrdinalIgnoreCase) Then EliminaError(Anterior)
+            If ev Is Nothing Then Exit Sub
+            AgregaError(ev)
+            _Claves(Control) = If(ev.Clave, "")
         End Sub
 
         Public ReadOnly Property Count As Integer

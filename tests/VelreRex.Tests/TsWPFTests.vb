@@ -88,7 +88,10 @@ Public Class TsWPFTests
         Assert.True(Comun.EsNuevo(Nuevo))
         Assert.True(Comun.EsNuevo(Comun.EstadosAplicacion.campos_nuevo))
         Assert.False(Comun.EsNuevo(Guardado))
-        Assert.False(Comun.EsNuevo(Comun.EstadosAplicacion.Modificado))
+        ' ucTramite, ucSerieFactura and ucComunicacionInterna return Modificado for a stored record, the state a new one takes once saved.
+        Assert.Equal(Guardado, Comun.EstadosAplicacion.Modificado)
+        ' ucSociedad returns Modificar for a stored firm and udtSociedad titles it when the state is Buscando.
+        Assert.Equal(Comun.EstadosAplicacion.Modificar, Comun.EstadosAplicacion.Buscando)
         Assert.Equal(Comun.EstadosAplicacion.NoDefinido, CType(0, Comun.EstadosAplicacion))
         ' Screens that return one name and test another for the same record.
         Assert.Equal(Comun.EstadosAplicacion.Modificacion, Comun.EstadosAplicacion.Editar)
@@ -99,9 +102,28 @@ Public Class TsWPFTests
         Assert.Equal(EstadosCablin.Nuevo, CType(Comun.EstadosAplicacion.Nuevo, EstadosCablin))
         Assert.NotEqual(EstadosCablin.Cargado, EstadosCablin.Modificado)
         Assert.Equal(EstadosCablin.Nuevo, EstadosCablin.Añadiendo)
-        For Each Nombre In [Enum].GetNames(GetType(EstadosCablin)).Where(Function(n) [Enum].IsDefined(GetType(Comun.EstadosAplicacion), n))
+        For Each Nombre In [Enum].GetNames(GetType(EstadosCablin)).Where(Function(n) [Enum].IsDefined(GetType(Comun.EstadosAplicacion), n) AndAlso n <> "Modificado")
             Assert.Equal(CInt([Enum].Parse(GetType(EstadosCablin), Nombre)), CInt([Enum].Parse(GetType(Comun.EstadosAplicacion), Nombre)))
         Next
+    End Sub
+
+    <Fact>
+    Public Sub ErroresValidacion_SeVanCuandoSuEditorValidaBien()
+        ' ucCuenta keys its error "validando-"; ucDiario and ucRegistroEnt the item's NumeroObjeto, "0" for every editor.
+        Dim l As New ListaErroresValidacion
+        Dim Cuenta As New Object, Telefono As New Object, Email As New Object
+        l.ValidaControl(Cuenta, New ErrorValidacion("validando-", Cuenta, "Solo se admiten numeros en el nº de cuenta", Nothing))
+        l.ValidaControl(Cuenta, New ErrorValidacion("validando-", Cuenta, "Los nº de dígitos de la cuenta deben ser 10,4,3,2 o 1.", Nothing))
+        Assert.Equal(1, l.Count)
+        l.ValidaControl(Cuenta, Nothing)
+        Assert.Equal(0, l.Count)
+        ' Two editors under one key: the error stays until both validate without one.
+        l.ValidaControl(Telefono, New ErrorValidacion("0", Telefono, "El teléfono no es válido", Nothing))
+        l.ValidaControl(Email, New ErrorValidacion("0", Email, "El email no es válido", Nothing))
+        l.ValidaControl(Telefono, Nothing)
+        Assert.Equal("El email no es válido", l.Mensajes)
+        l.ValidaControl(Email, Nothing)
+        Assert.Equal(0, l.Count)
     End Sub
 
     <Fact>
