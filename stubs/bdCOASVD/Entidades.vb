@@ -175,6 +175,18 @@ Namespace bdCOASVD
         Public Property SHA256 As String
         Public Property TAMANIO As Nullable(Of Long)
         Public Property Tipo As Integer
+        <NotMapped>
+        Public ReadOnly Property VerDocumentoOriginal As String
+            Get
+                Return "Ver"
+            End Get
+        End Property
+        <NotMapped>
+        Public ReadOnly Property VerDocumentoSellado As String
+            Get
+                Return "Ver"
+            End Get
+        End Property
     End Class
 
     Partial Public Class ArqInter
@@ -2457,6 +2469,12 @@ Namespace bdCOASVD
         Public Property Ubicacion As String
         <ForeignKey("idUsuarioRegistro")>
         Public Overridable Property usuarios As usuarios
+        <NotMapped>
+        Public ReadOnly Property VerDocumento As String
+            Get
+                Return "Ver"
+            End Get
+        End Property
         Public Property Version As Nullable(Of Integer)
     End Class
 
