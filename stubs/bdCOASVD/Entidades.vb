@@ -229,7 +229,7 @@ Namespace bdCOASVD
         <InverseProperty("asientos")>
         Public Overridable Property FacturasRecibidas As ICollection(Of FacturasRecibidas) = New ObservableCollection(Of FacturasRecibidas)
         Public Property Fecha As Date
-        Public Property FechaIntroduccion As Date
+        Public Property FechaIntroduccion As Nullable(Of Date)
         Public Property idEjercicio As Integer
         Public Property idUsuario As Integer
         Public Property Importe As Decimal
@@ -540,7 +540,7 @@ Namespace bdCOASVD
         Public Overridable Property expedientescolegiados As ICollection(Of expedientescolegiados) = New ObservableCollection(Of expedientescolegiados)
         Public Property FechaAltaDefinitiva As Nullable(Of Date)
         Public Property FechaAltaProvisional As Date
-        Public Property FechaAltaSeguro As Date
+        Public Property FechaAltaSeguro As Nullable(Of Date)
         Public Property FechaBaja As Nullable(Of Date)
         Public Property FechaBajaSeguro As Nullable(Of Date)
         Public Property FechaJubilacion As Nullable(Of Date)
@@ -556,7 +556,7 @@ Namespace bdCOASVD
         Public Property IBANCobros As String
         Public Property IBANPagos As String
         Public Property idCausaBaja As Nullable(Of Integer)
-        Public Property idCiaSeguro As Integer
+        Public Property idCiaSeguro As Nullable(Of Integer)
         Public Property idColegioResidencia As Integer
         Public Property idFicheroFirma As Nullable(Of Integer)
         Public Property idFicheroFirmaC As Nullable(Of Integer)
@@ -829,11 +829,11 @@ Namespace bdCOASVD
         Public Property DestinatarioCC As String
         Public Property DestinatarioCCO As String
         <NotMapped>
-        Public Property Dia As Date
+        Public Property Dia As Nullable(Of Date)
             Get
                 Return FechaCreacion
             End Get
-            Set(value As Date)
+            Set(value As Nullable(Of Date))
                 FechaCreacion = value
             End Set
         End Property
@@ -866,15 +866,15 @@ Namespace bdCOASVD
             End Set
         End Property
         Public Property Estado As Integer
-        Public Property FechaCreacion As Date
+        Public Property FechaCreacion As Nullable(Of Date)
         Public Property FechaEnvio As Nullable(Of Date)
         Public Property FechaEstado As Nullable(Of Date)
         <NotMapped>
-        Public Property FechaHora As Date
+        Public Property FechaHora As Nullable(Of Date)
             Get
                 Return FechaCreacion
             End Get
-            Set(value As Date)
+            Set(value As Nullable(Of Date))
                 FechaCreacion = value
             End Set
         End Property
@@ -883,7 +883,7 @@ Namespace bdCOASVD
         Public Overridable Property Ficheros As Ficheros
         Public Property idAplicacion As Nullable(Of Integer)
         Public Property idColegiado As Nullable(Of Integer)
-        Public Property idcuenta As Integer
+        Public Property idcuenta As Nullable(Of Integer)
         Public Property idFichero As Nullable(Of Integer)
         Public Property Prioridad As Nullable(Of Integer)
         Public Property Remitente As String
@@ -1535,7 +1535,7 @@ Namespace bdCOASVD
         Public Property idPago As Nullable(Of Integer)
         Public Property idPais As Nullable(Of Integer)
         Public Property idSerieFactura As Integer
-        Public Property idTipo As Integer
+        Public Property idTipo As Nullable(Of Integer)
         Public Property idTipoDomicilio As Nullable(Of Integer)
         Public Property ImporteIVA1 As Decimal
         Public Property ImporteIVA2 As Decimal
@@ -2439,8 +2439,8 @@ Namespace bdCOASVD
         Public Property idRegistroCorregido As Nullable(Of Integer)
         Public Property idTipoRegistroEntrada As Nullable(Of Integer)
         Public Property idTramite As Nullable(Of Integer)
-        Public Property idUsuarioModificador As Integer
-        Public Property idUsuarioRegistro As Integer
+        Public Property idUsuarioModificador As Nullable(Of Integer)
+        Public Property idUsuarioRegistro As Nullable(Of Integer)
         Public Property ipUsuarioModificador As String
         Public Property NumeroRegistro As String
         Public Property Observaciones As String
@@ -2478,13 +2478,13 @@ Namespace bdCOASVD
         Public Property FechaError As Nullable(Of Date)
         Public Property FechaPreparacion As Nullable(Of Date)
         Public Property FechaRegistro As Nullable(Of Date)
-        Public Property FechaUltimaModificacion As Date
+        Public Property FechaUltimaModificacion As Nullable(Of Date)
         Public Property FechaValidacion As Nullable(Of Date)
         Public Property idAgrupacion As Nullable(Of Integer)
         Public Property idColegiado As Nullable(Of Integer)
         Public Property idCorreo As Nullable(Of Integer)
         Public Property idDepartamento As Integer
-        Public Property idDepartamento_Nulable As Integer
+        Public Property idDepartamento_Nulable As Nullable(Of Integer)
         Public Property idEntidad As Nullable(Of Integer)
         Public Property idPersona As Nullable(Of Integer)
         <NotMapped>
@@ -2498,10 +2498,10 @@ Namespace bdCOASVD
         End Property
         Public Property idRegistroAlQueAnula As Nullable(Of Integer)
         Public Property idRegistroCorregido As Nullable(Of Integer)
-        Public Property idTipoRegistroSalida As Integer
+        Public Property idTipoRegistroSalida As Nullable(Of Integer)
         Public Property idTramite As Nullable(Of Integer)
         Public Property idUsuario As Nullable(Of Integer)
-        Public Property idUsuarioModificador As Integer
+        Public Property idUsuarioModificador As Nullable(Of Integer)
         Public Property ipUsuarioModificador As String
         Public Property NumeroRegistro As String
         Public Property Presentado As Nullable(Of Date)
@@ -2539,7 +2539,7 @@ Namespace bdCOASVD
         <ForeignKey("idFactura")>
         Public Overridable Property facturasemitidas As facturasemitidas
         Public Property FechaGeneracion As Date
-        Public Property idBloque As Integer
+        Public Property idBloque As Nullable(Of Integer)
         Public Property idFactura As Integer
         Public Property idPeticionVerifactu As Nullable(Of Integer)
         Public Property idRegistroCorreccion As Nullable(Of Integer)
@@ -2639,10 +2639,10 @@ Namespace bdCOASVD
         Public Property Email4 As String
         Public Property FechaBaja As Nullable(Of Date)
         Public Property FechaFinVigencia As Nullable(Of Date)
-        Public Property FechaInicioVigencia As Date
+        Public Property FechaInicioVigencia As Nullable(Of Date)
         Public Property IBANCuota As String
         Public Property IBANOtro As String
-        Public Property idCiaSeguro As Integer
+        Public Property idCiaSeguro As Nullable(Of Integer)
         Public Property idColegioResidencia As Nullable(Of Integer)
         Public Property idTipoDireccion1 As Nullable(Of Integer)
         Public Property idTipoDireccion2 As Nullable(Of Integer)
@@ -2925,11 +2925,11 @@ Namespace bdCOASVD
         Public Overridable Property Entidades As Entidades
         Public Property FechaAlta As Date
         Public Property FechaBaja As Nullable(Of Date)
-        Public Property idAgrupacion As Integer
+        Public Property idAgrupacion As Nullable(Of Integer)
         Public Property idColegiado As Nullable(Of Integer)
         Public Property idDepartamento As Nullable(Of Integer)
         Public Property idEntidad As Nullable(Of Integer)
-        Public Property idPersona As Integer
+        Public Property idPersona As Nullable(Of Integer)
         Public Property Ubicacion As String
         <InverseProperty("TiposRegistroSalida")>
         Public Overridable Property ValidadoresTiposRegistroSalida As ICollection(Of ValidadoresTiposRegistroSalida) = New ObservableCollection(Of ValidadoresTiposRegistroSalida)
