@@ -1729,6 +1729,7 @@ Namespace bdCOASVD
     Partial Public Class FirmantesRegistro
         <Key>
         Public Property idFirmante As Integer
+        <DatabaseGenerated(DatabaseGeneratedOption.Computed)>
         Public Property ApellidosNombre As String
         Public Property Cargo As String
         <ForeignKey("idCuenta")>
@@ -2189,6 +2190,7 @@ Namespace bdCOASVD
         <Key>
         Public Property idPersona As Integer
         Public Property Apellidos As String
+        <DatabaseGenerated(DatabaseGeneratedOption.Computed)>
         Public Property ApellidosNombre As String
         Public Property CodigoCertificado As String
         Public Property CorreoElectronico As String
