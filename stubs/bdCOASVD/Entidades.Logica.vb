@@ -112,9 +112,11 @@ Namespace bdCOASVD
     End Class
 
     Partial Public Class avisos
-        ' The work named by NumeroExpedienteTmp becomes the notice's work (and its number is shown).
+        Implements System.ComponentModel.INotifyPropertyChanged
+        Public Event PropertyChanged As System.ComponentModel.PropertyChangedEventHandler Implements System.ComponentModel.INotifyPropertyChanged.PropertyChanged
+        ' Tells the notice's screen to show the work number just set (the work is linked on saving).
         Public Sub RefrescaCamposSoloLectura()
-            If Trabajos IsNot Nothing Then NumeroExpedienteTmp = Trabajos.NumeroExpediente
+            RaiseEvent PropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs(NameOf(NumeroExpedienteTmp)))
         End Sub
     End Class
 

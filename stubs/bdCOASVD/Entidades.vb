@@ -324,8 +324,19 @@ Namespace bdCOASVD
         Public Property idTrabajo As Nullable(Of Integer)
         <ForeignKey("CodigoMunicipio")>
         Public Overridable Property Municipios As Municipios
+        Private _NumeroExpedienteTmp As String, _NumeroExpedienteTmpFijado As Boolean
+        ' The number typed or chosen on the notice's screen; until then, its work's number.
         <NotMapped>
         Public Property NumeroExpedienteTmp As String
+            Get
+                If _NumeroExpedienteTmpFijado OrElse Trabajos Is Nothing Then Return _NumeroExpedienteTmp
+                Return Trabajos.NumeroExpediente
+            End Get
+            Set(value As String)
+                _NumeroExpedienteTmp = value
+                _NumeroExpedienteTmpFijado = True
+            End Set
+        End Property
         <ForeignKey("idTrabajo")>
         Public Overridable Property Trabajos As Trabajos
     End Class

@@ -413,4 +413,17 @@ Public Class BdCOASVDTests
         Assert.Throws(Of Exception)(Function() Utilidades.ServidorFTPDesdeValores("FTPREGES", New Dictionary(Of String, String)))
     End Sub
 
+    <Fact>
+    Public Sub Aviso_NumeroExpedienteDelTrabajoHastaQueSeEscribeOtro()
+        ' A stored notice shows its work's number, so saving it keeps the work.
+        Dim a As New avisos With {.Trabajos = New Trabajos With {.NumeroExpediente = "2024/001"}}
+        Assert.Equal("2024/001", a.NumeroExpedienteTmp)
+        ' A number chosen or cleared stays, refresh included.
+        a.NumeroExpedienteTmp = "2024/002"
+        a.RefrescaCamposSoloLectura()
+        Assert.Equal("2024/002", a.NumeroExpedienteTmp)
+        a.NumeroExpedienteTmp = ""
+        Assert.Equal("", a.NumeroExpedienteTmp)
+    End Sub
+
 End Class
