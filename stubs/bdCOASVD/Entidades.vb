@@ -1180,7 +1180,16 @@ Namespace bdCOASVD
         <ForeignKey("idDepartamento")>
         Public Overridable Property Departamentos As Departamentos
         Public Property EnviarACorreoDirecto As Boolean
+        ' The recipient person, as the entry register reads it (0 on a department's row).
+        <NotMapped>
         Public Property idComunicante As Integer
+            Get
+                Return idPersona.GetValueOrDefault
+            End Get
+            Set(value As Integer)
+                idPersona = value
+            End Set
+        End Property
         Public Property idDepartamento As Nullable(Of Integer)
         Public Property idPersona As Nullable(Of Integer)
         Public Property idTipoRegistroEntrada As Nullable(Of Integer)
