@@ -28,14 +28,15 @@ Namespace bdCOASVD
             REGISTROESPERA = 102
             Timeout = 103
         End Enum
-        ' Licence procedures (ucTramiteTL) are created with Tipo 0.
+        ' Licence procedures (ucTramiteTL) are created with Tipo 0. Entries of Tipo 2 open ucTramiteCA
+        ' (ucRegistroEnt), which the entry's procedure buttons reach as RepresentacionMixta.
         Public Enum TipoTramiteEnum
             Telemático = 0
             Ordinario = 1
             ConsultaArchivo = 2
             TarjetaProfesional = 3
             Cambio_Accesos = 4
-            RepresentacionMixta = 5
+            RepresentacionMixta = 2
             DENUNCIA = 6
             ESTUDIOPREVIO = 7
             REPOSICION = 8
@@ -43,11 +44,12 @@ Namespace bdCOASVD
     End Class
 
     Partial Public Class inscripcionesperitosyforenses
+        ' ucColegiado lists types 0, 1 and 2 in its grids Judiciales, Tasadores and Terceros.
         Public Enum TipoPeritoEnum
             peritos_dentro_provincia = 1
             peritos_fuera_provincia = 2
-            justicia_gratuita = 3
-            Forense = 4
+            justicia_gratuita = 0
+            Forense = 3
         End Enum
     End Class
 

@@ -426,4 +426,14 @@ Public Class BdCOASVDTests
         Assert.Equal("", a.NumeroExpedienteTmp)
     End Sub
 
+    <Fact>
+    Public Sub Enumerados_LosNumerosQueUsanLasPantallas()
+        ' ucColegiado's grids list types 0, 1 and 2; a new sign-up list is of legal aid.
+        Assert.Equal({0, 1, 2}, {CInt(inscripcionesperitosyforenses.TipoPeritoEnum.justicia_gratuita),
+                     CInt(inscripcionesperitosyforenses.TipoPeritoEnum.peritos_dentro_provincia), CInt(inscripcionesperitosyforenses.TipoPeritoEnum.peritos_fuera_provincia)})
+        ' An entry of Tipo 2 opens ucTramiteCA on saving and from its procedure buttons.
+        Assert.Equal(2, CInt(tramites.TipoTramiteEnum.RepresentacionMixta))
+        Assert.Equal(2, CInt(tramites.TipoTramiteEnum.ConsultaArchivo))
+    End Sub
+
 End Class
