@@ -152,7 +152,7 @@ Namespace bdCOASVD
             For Each a In apuntes
                 If a.cuentas IsNot Nothing Then
                     a.NumeroCuentaTmp = a.cuentas.NumeroCuenta
-                    a.DescripcionCuentaTmp = a.cuentas.Descripcion
+                    a.DescripcionCuentaTmp = a.cuentas.Denominacion
                 Else
                     a.NumeroCuentaTmp = ""
                     a.DescripcionCuentaTmp = ""

@@ -85,7 +85,7 @@ Public Class BdCOASVDTests
         Assert.Equal(1, asientos.SiguienteNumero({}))
         Assert.Equal(8, asientos.SiguienteNumero({3, 7, 0}))
         Dim a As New asientos
-        a.apuntes.Add(New apuntes With {.cuentas = New cuentas With {.NumeroCuenta = "5720000001", .Descripcion = "Banco"}})
+        a.apuntes.Add(New apuntes With {.cuentas = New cuentas With {.NumeroCuenta = "5720000001", .Denominacion = "Banco"}})
         a.apuntes.Add(New apuntes)
         a.RellenaCuentaTmp()
         Assert.Equal("5720000001", a.apuntes.First.NumeroCuentaTmp)
