@@ -2824,7 +2824,15 @@ Namespace bdCOASVD
         Public Property Codigo As String
         Public Property CodigoDescripcion As String
         Public Property Descripcion As String
-        Public Property estado As Nullable(Of Integer)
+        <NotMapped>
+        Public Property estado As Integer
+            Get
+                Return EstadoTramite
+            End Get
+            Set(value As Integer)
+                EstadoTramite = value
+            End Set
+        End Property
         <ForeignKey("idEstado")>
         Public Overridable Property estadostramites As estadostramites
         Public Property EstadoTramite As Integer
