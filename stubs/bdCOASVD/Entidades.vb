@@ -2996,7 +2996,6 @@ Namespace bdCOASVD
         Public Property DocumentoIdentidadSolicitante As String
         Public Property Domicilio As String
         Public Property idFactura As Nullable(Of Integer)
-        Public Property idTipoActuacion As Nullable(Of Integer)
         Public Property idTipoUltimaGestion As Integer
         Public Property idTrabajo As Nullable(Of Integer)
         Public Property idTramite As Integer
@@ -3005,7 +3004,7 @@ Namespace bdCOASVD
         Public Property RazonSocialSolicitante As String
         Public Property ReferenciaCatastral As String
         Public Property RequiereSupervisionVisado As Boolean
-        <ForeignKey("idTipoActuacion")>
+        <ForeignKey("idTipoUltimaGestion")>
         Public Overridable Property tiposactuacionestramites As tiposactuacionestramites
         <ForeignKey("idTrabajo")>
         Public Overridable Property Trabajos As Trabajos
