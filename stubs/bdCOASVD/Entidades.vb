@@ -348,6 +348,7 @@ Namespace bdCOASVD
         Public Property CodigoMunicipio As String
         <ForeignKey("idColegiado")>
         Public Overridable Property Colegiados As Colegiados
+        Public Property Fecha As Date
         Public Property idColegiado As Nullable(Of Integer)
     End Class
 
