@@ -241,7 +241,7 @@ Namespace bdCOASVD
         <InverseProperty("asientos")>
         Public Overridable Property FacturasRecibidas As ICollection(Of FacturasRecibidas) = New ObservableCollection(Of FacturasRecibidas)
         Public Property Fecha As Date
-        Public Property FechaIntroduccion As Date
+        Public Property FechaIntroduccion As Nullable(Of Date)
         Public Property idEjercicio As Integer
         Public Property idUsuario As Integer
         Public Property Importe As Decimal
@@ -336,8 +336,19 @@ Namespace bdCOASVD
         Public Property idTrabajo As Nullable(Of Integer)
         <ForeignKey("CodigoMunicipio")>
         Public Overridable Property Municipios As Municipios
+        Private _NumeroExpedienteTmp As String, _NumeroExpedienteTmpFijado As Boolean
+        ' The number typed or chosen on the notice's screen; until then, its work's number.
         <NotMapped>
         Public Property NumeroExpedienteTmp As String
+            Get
+                If _NumeroExpedienteTmpFijado OrElse Trabajos Is Nothing Then Return _NumeroExpedienteTmp
+                Return Trabajos.NumeroExpediente
+            End Get
+            Set(value As String)
+                _NumeroExpedienteTmp = value
+                _NumeroExpedienteTmpFijado = True
+            End Set
+        End Property
         <ForeignKey("idTrabajo")>
         Public Overridable Property Trabajos As Trabajos
     End Class
@@ -349,6 +360,7 @@ Namespace bdCOASVD
         Public Property CodigoMunicipio As String
         <ForeignKey("idColegiado")>
         Public Overridable Property Colegiados As Colegiados
+        Public Property Fecha As Date
         Public Property idColegiado As Nullable(Of Integer)
     End Class
 
@@ -552,7 +564,7 @@ Namespace bdCOASVD
         Public Overridable Property expedientescolegiados As ICollection(Of expedientescolegiados) = New ObservableCollection(Of expedientescolegiados)
         Public Property FechaAltaDefinitiva As Nullable(Of Date)
         Public Property FechaAltaProvisional As Date
-        Public Property FechaAltaSeguro As Date
+        Public Property FechaAltaSeguro As Nullable(Of Date)
         Public Property FechaBaja As Nullable(Of Date)
         Public Property FechaBajaSeguro As Nullable(Of Date)
         Public Property FechaJubilacion As Nullable(Of Date)
@@ -568,7 +580,7 @@ Namespace bdCOASVD
         Public Property IBANCobros As String
         Public Property IBANPagos As String
         Public Property idCausaBaja As Nullable(Of Integer)
-        Public Property idCiaSeguro As Integer
+        Public Property idCiaSeguro As Nullable(Of Integer)
         Public Property idColegioResidencia As Integer
         Public Property idFicheroFirma As Nullable(Of Integer)
         Public Property idFicheroFirmaC As Nullable(Of Integer)
@@ -841,11 +853,11 @@ Namespace bdCOASVD
         Public Property DestinatarioCC As String
         Public Property DestinatarioCCO As String
         <NotMapped>
-        Public Property Dia As Date
+        Public Property Dia As Nullable(Of Date)
             Get
                 Return FechaCreacion
             End Get
-            Set(value As Date)
+            Set(value As Nullable(Of Date))
                 FechaCreacion = value
             End Set
         End Property
@@ -878,15 +890,15 @@ Namespace bdCOASVD
             End Set
         End Property
         Public Property Estado As Integer
-        Public Property FechaCreacion As Date
+        Public Property FechaCreacion As Nullable(Of Date)
         Public Property FechaEnvio As Nullable(Of Date)
         Public Property FechaEstado As Nullable(Of Date)
         <NotMapped>
-        Public Property FechaHora As Date
+        Public Property FechaHora As Nullable(Of Date)
             Get
                 Return FechaCreacion
             End Get
-            Set(value As Date)
+            Set(value As Nullable(Of Date))
                 FechaCreacion = value
             End Set
         End Property
@@ -895,7 +907,7 @@ Namespace bdCOASVD
         Public Overridable Property Ficheros As Ficheros
         Public Property idAplicacion As Nullable(Of Integer)
         Public Property idColegiado As Nullable(Of Integer)
-        Public Property idcuenta As Integer
+        Public Property idcuenta As Nullable(Of Integer)
         Public Property idFichero As Nullable(Of Integer)
         Public Property Prioridad As Nullable(Of Integer)
         Public Property Remitente As String
@@ -1181,7 +1193,16 @@ Namespace bdCOASVD
         <ForeignKey("idDepartamento")>
         Public Overridable Property Departamentos As Departamentos
         Public Property EnviarACorreoDirecto As Boolean
+        ' The recipient person, as the entry register reads it (0 on a department's row).
+        <NotMapped>
         Public Property idComunicante As Integer
+            Get
+                Return idPersona.GetValueOrDefault
+            End Get
+            Set(value As Integer)
+                idPersona = value
+            End Set
+        End Property
         Public Property idDepartamento As Nullable(Of Integer)
         Public Property idPersona As Nullable(Of Integer)
         Public Property idTipoRegistroEntrada As Nullable(Of Integer)
@@ -1547,7 +1568,7 @@ Namespace bdCOASVD
         Public Property idPago As Nullable(Of Integer)
         Public Property idPais As Nullable(Of Integer)
         Public Property idSerieFactura As Integer
-        Public Property idTipo As Integer
+        Public Property idTipo As Nullable(Of Integer)
         Public Property idTipoDomicilio As Nullable(Of Integer)
         Public Property ImporteIVA1 As Decimal
         Public Property ImporteIVA2 As Decimal
@@ -1741,6 +1762,7 @@ Namespace bdCOASVD
     Partial Public Class FirmantesRegistro
         <Key>
         Public Property idFirmante As Integer
+        <DatabaseGenerated(DatabaseGeneratedOption.Computed)>
         Public Property ApellidosNombre As String
         Public Property Cargo As String
         <ForeignKey("idCuenta")>
@@ -2201,6 +2223,7 @@ Namespace bdCOASVD
         <Key>
         Public Property idPersona As Integer
         Public Property Apellidos As String
+        <DatabaseGenerated(DatabaseGeneratedOption.Computed)>
         Public Property ApellidosNombre As String
         Public Property CodigoCertificado As String
         Public Property CorreoElectronico As String
@@ -2451,8 +2474,8 @@ Namespace bdCOASVD
         Public Property idRegistroCorregido As Nullable(Of Integer)
         Public Property idTipoRegistroEntrada As Nullable(Of Integer)
         Public Property idTramite As Nullable(Of Integer)
-        Public Property idUsuarioModificador As Integer
-        Public Property idUsuarioRegistro As Integer
+        Public Property idUsuarioModificador As Nullable(Of Integer)
+        Public Property idUsuarioRegistro As Nullable(Of Integer)
         Public Property ipUsuarioModificador As String
         Public Property NumeroRegistro As String
         Public Property Observaciones As String
@@ -2496,13 +2519,13 @@ Namespace bdCOASVD
         Public Property FechaError As Nullable(Of Date)
         Public Property FechaPreparacion As Nullable(Of Date)
         Public Property FechaRegistro As Nullable(Of Date)
-        Public Property FechaUltimaModificacion As Date
+        Public Property FechaUltimaModificacion As Nullable(Of Date)
         Public Property FechaValidacion As Nullable(Of Date)
         Public Property idAgrupacion As Nullable(Of Integer)
         Public Property idColegiado As Nullable(Of Integer)
         Public Property idCorreo As Nullable(Of Integer)
         Public Property idDepartamento As Integer
-        Public Property idDepartamento_Nulable As Integer
+        Public Property idDepartamento_Nulable As Nullable(Of Integer)
         Public Property idEntidad As Nullable(Of Integer)
         Public Property idPersona As Nullable(Of Integer)
         <NotMapped>
@@ -2516,10 +2539,10 @@ Namespace bdCOASVD
         End Property
         Public Property idRegistroAlQueAnula As Nullable(Of Integer)
         Public Property idRegistroCorregido As Nullable(Of Integer)
-        Public Property idTipoRegistroSalida As Integer
+        Public Property idTipoRegistroSalida As Nullable(Of Integer)
         Public Property idTramite As Nullable(Of Integer)
         Public Property idUsuario As Nullable(Of Integer)
-        Public Property idUsuarioModificador As Integer
+        Public Property idUsuarioModificador As Nullable(Of Integer)
         Public Property ipUsuarioModificador As String
         Public Property NumeroRegistro As String
         Public Property Presentado As Nullable(Of Date)
@@ -2557,7 +2580,7 @@ Namespace bdCOASVD
         <ForeignKey("idFactura")>
         Public Overridable Property facturasemitidas As facturasemitidas
         Public Property FechaGeneracion As Date
-        Public Property idBloque As Integer
+        Public Property idBloque As Nullable(Of Integer)
         Public Property idFactura As Integer
         Public Property idPeticionVerifactu As Nullable(Of Integer)
         Public Property idRegistroCorreccion As Nullable(Of Integer)
@@ -2657,10 +2680,10 @@ Namespace bdCOASVD
         Public Property Email4 As String
         Public Property FechaBaja As Nullable(Of Date)
         Public Property FechaFinVigencia As Nullable(Of Date)
-        Public Property FechaInicioVigencia As Date
+        Public Property FechaInicioVigencia As Nullable(Of Date)
         Public Property IBANCuota As String
         Public Property IBANOtro As String
-        Public Property idCiaSeguro As Integer
+        Public Property idCiaSeguro As Nullable(Of Integer)
         Public Property idColegioResidencia As Nullable(Of Integer)
         Public Property idTipoDireccion1 As Nullable(Of Integer)
         Public Property idTipoDireccion2 As Nullable(Of Integer)
@@ -2820,7 +2843,15 @@ Namespace bdCOASVD
         Public Property Codigo As String
         Public Property CodigoDescripcion As String
         Public Property Descripcion As String
-        Public Property estado As Nullable(Of Integer)
+        <NotMapped>
+        Public Property estado As Integer
+            Get
+                Return EstadoTramite
+            End Get
+            Set(value As Integer)
+                EstadoTramite = value
+            End Set
+        End Property
         <ForeignKey("idEstado")>
         Public Overridable Property estadostramites As estadostramites
         Public Property EstadoTramite As Integer
@@ -2943,11 +2974,11 @@ Namespace bdCOASVD
         Public Overridable Property Entidades As Entidades
         Public Property FechaAlta As Date
         Public Property FechaBaja As Nullable(Of Date)
-        Public Property idAgrupacion As Integer
+        Public Property idAgrupacion As Nullable(Of Integer)
         Public Property idColegiado As Nullable(Of Integer)
         Public Property idDepartamento As Nullable(Of Integer)
         Public Property idEntidad As Nullable(Of Integer)
-        Public Property idPersona As Integer
+        Public Property idPersona As Nullable(Of Integer)
         Public Property Ubicacion As String
         <InverseProperty("TiposRegistroSalida")>
         Public Overridable Property ValidadoresTiposRegistroSalida As ICollection(Of ValidadoresTiposRegistroSalida) = New ObservableCollection(Of ValidadoresTiposRegistroSalida)
@@ -2984,7 +3015,6 @@ Namespace bdCOASVD
         Public Property DocumentoIdentidadSolicitante As String
         Public Property Domicilio As String
         Public Property idFactura As Nullable(Of Integer)
-        Public Property idTipoActuacion As Nullable(Of Integer)
         Public Property idTipoUltimaGestion As Integer
         Public Property idTrabajo As Nullable(Of Integer)
         Public Property idTramite As Integer
@@ -2993,7 +3023,7 @@ Namespace bdCOASVD
         Public Property RazonSocialSolicitante As String
         Public Property ReferenciaCatastral As String
         Public Property RequiereSupervisionVisado As Boolean
-        <ForeignKey("idTipoActuacion")>
+        <ForeignKey("idTipoUltimaGestion")>
         Public Overridable Property tiposactuacionestramites As tiposactuacionestramites
         <ForeignKey("idTrabajo")>
         Public Overridable Property Trabajos As Trabajos

@@ -85,7 +85,7 @@ Public Class BdCOASVDTests
         Assert.Equal(1, asientos.SiguienteNumero({}))
         Assert.Equal(8, asientos.SiguienteNumero({3, 7, 0}))
         Dim a As New asientos
-        a.apuntes.Add(New apuntes With {.cuentas = New cuentas With {.NumeroCuenta = "5720000001", .Descripcion = "Banco"}})
+        a.apuntes.Add(New apuntes With {.cuentas = New cuentas With {.NumeroCuenta = "5720000001", .Denominacion = "Banco"}})
         a.apuntes.Add(New apuntes)
         a.RellenaCuentaTmp()
         Assert.Equal("5720000001", a.apuntes.First.NumeroCuentaTmp)
@@ -411,6 +411,29 @@ Public Class BdCOASVDTests
         Assert.Equal(2121, s.Puerto)
         Assert.True(s.SSL)
         Assert.Throws(Of Exception)(Function() Utilidades.ServidorFTPDesdeValores("FTPREGES", New Dictionary(Of String, String)))
+    End Sub
+
+    <Fact>
+    Public Sub Aviso_NumeroExpedienteDelTrabajoHastaQueSeEscribeOtro()
+        ' A stored notice shows its work's number, so saving it keeps the work.
+        Dim a As New avisos With {.Trabajos = New Trabajos With {.NumeroExpediente = "2024/001"}}
+        Assert.Equal("2024/001", a.NumeroExpedienteTmp)
+        ' A number chosen or cleared stays, refresh included.
+        a.NumeroExpedienteTmp = "2024/002"
+        a.RefrescaCamposSoloLectura()
+        Assert.Equal("2024/002", a.NumeroExpedienteTmp)
+        a.NumeroExpedienteTmp = ""
+        Assert.Equal("", a.NumeroExpedienteTmp)
+    End Sub
+
+    <Fact>
+    Public Sub Enumerados_LosNumerosQueUsanLasPantallas()
+        ' ucColegiado's grids list types 0, 1 and 2; a new sign-up list is of legal aid.
+        Assert.Equal({0, 1, 2}, {CInt(inscripcionesperitosyforenses.TipoPeritoEnum.justicia_gratuita),
+                     CInt(inscripcionesperitosyforenses.TipoPeritoEnum.peritos_dentro_provincia), CInt(inscripcionesperitosyforenses.TipoPeritoEnum.peritos_fuera_provincia)})
+        ' An entry of Tipo 2 opens ucTramiteCA on saving and from its procedure buttons.
+        Assert.Equal(2, CInt(tramites.TipoTramiteEnum.RepresentacionMixta))
+        Assert.Equal(2, CInt(tramites.TipoTramiteEnum.ConsultaArchivo))
     End Sub
 
 End Class
