@@ -580,7 +580,7 @@ Namespace bdCOASVD
         Public Property IBANCobros As String
         Public Property IBANPagos As String
         Public Property idCausaBaja As Nullable(Of Integer)
-        Public Property idCiaSeguro As Nullable(Of Integer)
+        Public Property idCiaSeguro As Integer
         Public Property idColegioResidencia As Integer
         Public Property idFicheroFirma As Nullable(Of Integer)
         Public Property idFicheroFirmaC As Nullable(Of Integer)
