@@ -49,7 +49,7 @@ Public Class ucFacturaEmitida
 
             ' Rates already used by this invoice's lines are added, so a rate no longer in the
             ' PIVA group still shows. ra must already be loaded.
-            Dim lIVA = (From X In bd.Enumeraciones Where X.GruposEnumeraciones.Grupo = "PIVA" Select X.ValorNumerico1.Value).ToList
+            Dim lIVA = (From X In bd.Enumeraciones Where X.GruposEnumeraciones.Grupo = "PIVA" Select X.ValorNumerico1.Value).ToList.ConvertAll(Function(v) CDec(v))
             For Each detalle In ra.detallesfacturasemitidas
                 If Not lIVA.Contains(detalle.PorcentajeIVA) Then
                     lIVA.Add(detalle.PorcentajeIVA)
