@@ -94,9 +94,9 @@ Public Class ucClavesCaja
 
     Private Sub ap_Enlazar(Celda As EditGridCellData, Defecto As Boolean) Handles Me.Enlazar
         Dim pRegistro As clavescaja = CType(gc.CurrentItem, clavescaja)
-        ' Only the idconcepto column opens the record. The name is compared in lower case.
+        ' Only the codigo column opens the record. The name is compared in lower case.
         Select Case Celda.Column.FieldName.ToLower
-            Case "idconcepto"
+            Case "codigo"
                 Dim id As Integer = pRegistro.idClave
                 AbrirApEnPestaña(New ucClaveCaja(id), OtrosParametros)
         End Select

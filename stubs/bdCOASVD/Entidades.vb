@@ -2116,6 +2116,18 @@ Namespace bdCOASVD
         Public Property idCorreo As Nullable(Of Integer)
         <InverseProperty("pagostelematicos")>
         Public Overridable Property MovimientosCaja As ICollection(Of movimientoscaja) = New ObservableCollection(Of movimientoscaja)
+        <NotMapped>
+        Public ReadOnly Property NumeroFacturasEmitidas As Integer
+            Get
+                Return FacturasEmitidas.Count
+            End Get
+        End Property
+        <NotMapped>
+        Public ReadOnly Property NumeroMovimientosCaja As Integer
+            Get
+                Return MovimientosCaja.Count
+            End Get
+        End Property
         Public Property numExpedienteOrigen As String
         Public Property OrigenPago As Integer
         Public Property RazonSocial As String
