@@ -33,8 +33,7 @@ Partial Public Class ucPagoTelematico
         ra = bd.pagostelematicos.First(Function(x) x.idPago = _idPago)
         Estado = EstadosAplicacion.Modificar
         DataContext = ra
-        ' The email list binds with ItemsSource="{Binding}", so this group's DataContext must be
-        ' the Correos collection itself.
+        ' The email list shows this group's DataContext, the payment's email, as its one row.
         lgDatosCorreo.DataContext = ra.Correos
         Return EstadosAplicacion.Modificar
     End Function
