@@ -164,7 +164,10 @@ Partial Public Class ucBalanceExplotacion
         FuncionesDinamicas.AbrirApEnPestaña(New ucCuenta(Nothing), OtrosParametros)
     End Sub
     Private Sub ApLineas_Enlazar(Celda As GR.EditGridCellData, Defecto As Boolean) Handles MyBase.Enlazar
-        Dim idc As Integer = CType(gc.CurrentItem, bdCOASVD.cuentas).idCuenta
+        ' The row's account number opens its account of the latest fiscal year begun by the range's end.
+        Dim Fila = CType(gc.CurrentItem, CuentaBalanceExplotacion)
+        Dim FechaFin As Date = deFechaFin.EditValue
+        Dim idc As Integer = bd.cuentas.Where(Function(x) x.NumeroCuenta = Fila.Cuenta And x.ejercicioscontables.FechaInicio <= FechaFin).OrderByDescending(Function(x) x.ejercicioscontables.FechaInicio).First.idCuenta
 
         Dim ap As New ucCuenta(idc)
 

@@ -133,7 +133,10 @@ Partial Public Class ucBalanceSumasYSaldos
         AbrirApEnPestaña(New ucCuenta, Me.OtrosParametros)
     End Sub
     Private Sub ApLineas_Enlazar(Celda As EditGridCellData, Defecto As Boolean) Handles MyBase.Enlazar
-        Dim _idCuenta = (CType(gc.CurrentItem, cuentas)).idCuenta
+        ' The row's account number opens its account of the latest fiscal year begun by the range's end.
+        Dim Fila = CType(gc.CurrentItem, CuentaBalanceSumasYSaldos)
+        Dim FechaFin As Date = deFechaFin.EditValue
+        Dim _idCuenta = bd.cuentas.Where(Function(x) x.NumeroCuenta = Fila.Cuenta And x.ejercicioscontables.FechaInicio <= FechaFin).OrderByDescending(Function(x) x.ejercicioscontables.FechaInicio).First.idCuenta
         AbrirApEnPestaña(New ucCuenta(_idCuenta), Me.OtrosParametros)
     End Sub
 

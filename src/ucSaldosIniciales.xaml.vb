@@ -150,7 +150,10 @@ Public Class ucSaldosIniciales
     End Sub
 
     Private Sub ApLineas_Enlazar(Celda As EditGridCellData, Defecto As Boolean) Handles Me.Enlazar
-        Dim idRegistro As Integer = CType(gc.CurrentItem, cuentas).idCuenta
+        ' The row's account number opens its account of the chosen fiscal year.
+        Dim Fila = CType(gc.CurrentItem, CuentaSaldosIniciales)
+        Dim idEjercicio As Integer = CInt(cbEjercicio.EditValue)
+        Dim idRegistro As Integer = bd.cuentas.First(Function(x) x.NumeroCuenta = Fila.Cuenta And x.idEjercicio = idEjercicio).idCuenta
         Dim Item = New ucCuenta(idRegistro)
         FuncionesDinamicas.AbrirApEnPestaña(New ucCuenta(idRegistro), OtrosParametros)
     End Sub
