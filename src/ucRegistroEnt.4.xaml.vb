@@ -128,9 +128,9 @@ Partial Public Class ucRegistroEnt
                         If listaDepDestinatarios IsNot Nothing Then
                             For Each ddest As DepDestinatarioRegEnt In listaDepDestinatarios
                                 Dim handle As Integer = Me.gcDepDestinatarios.GetRowHandleByListIndex(i)
-                                If trea.DestinatariosTipoRegEnt.Any(Function(y) y.idDepartamento = ddest.idDepartamento) Then
+                                If trea.DestinatariosTipoRegEnt.Any(Function(y) y.idDepartamento.Equals(ddest.idDepartamento)) Then
                                     Me.gcDepDestinatarios.SelectItem(handle)
-                                    Dim dtipo As DestinatariosTipoRegEnt = trea.DestinatariosTipoRegEnt.First(Function(y) y.idDepartamento = ddest.idDepartamento)
+                                    Dim dtipo As DestinatariosTipoRegEnt = trea.DestinatariosTipoRegEnt.First(Function(y) y.idDepartamento.Equals(ddest.idDepartamento))
                                     Dim dpt As DepDestinatarioRegEnt = Me.gcDepDestinatarios.GetRow(handle)
 
                                     Dim dpto As Departamentos = (From x In bd.Departamentos Where x.idDepartamento = ddest.idDepartamento).First
