@@ -65,7 +65,7 @@ Public Class ucConsultaLlamada
             cbNumeroColegiado.ItemsSource = lCols.Where(Function(x) Not x.FechaBaja.HasValue).ToList()
             ' New records only offer active staff who belong to at least one department visible in
             ' call consultations.
-            cbPersonaAsignada.ItemsSource = (From x In lPers Where Not x.FechaBaja.HasValue AndAlso x.PersonasDepartamento.Any(Function(y) lDepsFil.Any(Function(z) z.idDepartamento = y.idDepartamento))).ToList()
+            cbPersonaAsignada.ItemsSource = (From x In lPers Where Not x.FechaBaja.HasValue AndAlso x.PersonasDepartamento.Any(Function(y) lDepsFil.Any(Function(z) y.idDepartamento.Equals(z.idDepartamento)))).ToList()
             cbDepartamentos.ItemsSource = lDepsFil
 
             estadoResultante = tsWPF.Comun.EstadosAplicacion.Insertar
@@ -80,7 +80,7 @@ Public Class ucConsultaLlamada
             cbNumeroColegiado.ItemsSource = lCols.Where(Function(x) If(x.FechaBaja.HasValue, ra.idColegiado.HasValue AndAlso x.idColegiado = ra.idColegiado.Value, True))
             ' AndAlso binds tighter than OrElse, so the currently assigned person is always
             ' listed, even if they have a FechaBaja or belong to another department.
-            cbPersonaAsignada.ItemsSource = (From x In lPers Where Not x.FechaBaja.HasValue AndAlso x.PersonasDepartamento.Any(Function(y) y.idDepartamento = ra.idDepartamento) OrElse x.idPersona = ra.idPersonaAsignada).ToList()
+            cbPersonaAsignada.ItemsSource = (From x In lPers Where Not x.FechaBaja.HasValue AndAlso x.PersonasDepartamento.Any(Function(y) y.idDepartamento.Equals(ra.idDepartamento)) OrElse x.idPersona = ra.idPersonaAsignada).ToList()
             cbDepartamentos.ItemsSource = lDepsFil
 
             estadoResultante = tsWPF.Comun.EstadosAplicacion.Editar
@@ -268,7 +268,7 @@ Public Class ucConsultaLlamada
                 Case "iddepartamento"
                     ' This is the same filter as in edit mode, so changing the department keeps
                     ' the already assigned person selectable.
-                    cbPersonaAsignada.ItemsSource = (From x In lPers Where Not x.FechaBaja.HasValue AndAlso x.PersonasDepartamento.Any(Function(y) y.idDepartamento = ra.idDepartamento) OrElse x.idPersona = ra.idPersonaAsignada).ToList()
+                    cbPersonaAsignada.ItemsSource = (From x In lPers Where Not x.FechaBaja.HasValue AndAlso x.PersonasDepartamento.Any(Function(y) y.idDepartamento.Equals(ra.idDepartamento)) OrElse x.idPersona = ra.idPersonaAsignada).ToList()
 
             End Select
 

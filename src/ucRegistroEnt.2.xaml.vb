@@ -218,8 +218,8 @@ Partial Public Class ucRegistroEnt
                             .ApellidosNombre = f.ApellidosNombre
                             .EnviarACorreoDirecto = False
                             .CorreoElectronico = f.CorreoElectronico
-                            If ra.DestinatariosRegEnt.Any(Function(x) x.idPersona = f.idPersona) Then
-                                Dim dre As DestinatariosRegEnt = ra.DestinatariosRegEnt.First(Function(x) x.idPersona = f.idPersona)
+                            If ra.DestinatariosRegEnt.Any(Function(x) x.idPersona.Equals(f.idPersona)) Then
+                                Dim dre As DestinatariosRegEnt = ra.DestinatariosRegEnt.First(Function(x) x.idPersona.Equals(f.idPersona))
 
                                 .EnviarACorreoDirecto = dre.EnviarACorreoDirecto
                                 If dre.idCorreo IsNot Nothing Then
@@ -244,7 +244,7 @@ Partial Public Class ucRegistroEnt
                     ' order; reordering either list selects the wrong rows.
                     IdxSeleccion = 0
                     For Each Registro In favs
-                        If ra.DestinatariosRegEnt.Any(Function(x) x.idPersona = Registro.idPersona) Then
+                        If ra.DestinatariosRegEnt.Any(Function(x) x.idPersona.Equals(Registro.idPersona)) Then
                             Dim row = gcDestinatarios.GetRowHandleByListIndex(IdxSeleccion)
                             Me.gcDestinatarios.SelectItem(row)
 
@@ -278,9 +278,9 @@ Partial Public Class ucRegistroEnt
                         .Nombre = D.Nombre
                         .EnviarACorreoDirecto = False
                         .CorreoElectronico = D.email
-                        If ra.DestinatariosRegEnt.Any(Function(x) x.idDepartamento = D.idDepartamento) Then
+                        If ra.DestinatariosRegEnt.Any(Function(x) x.idDepartamento.Equals(D.idDepartamento)) Then
 
-                            Dim dre As DestinatariosRegEnt = ra.DestinatariosRegEnt.First(Function(x) x.idDepartamento = D.idDepartamento)
+                            Dim dre As DestinatariosRegEnt = ra.DestinatariosRegEnt.First(Function(x) x.idDepartamento.Equals(D.idDepartamento))
 
                             .EnviarACorreoDirecto = dre.EnviarACorreoDirecto
                             If dre.idCorreo IsNot Nothing Then
@@ -311,7 +311,7 @@ Partial Public Class ucRegistroEnt
 
                 For Each Registro In fd
 
-                    If ra.DestinatariosRegEnt.Any(Function(x) x.idDepartamento = Registro.idDepartamento) Then
+                    If ra.DestinatariosRegEnt.Any(Function(x) x.idDepartamento.Equals(Registro.idDepartamento)) Then
                         Dim row = gcDepDestinatarios.GetRowHandleByListIndex(IdxSeleccion)
                         Me.gcDepDestinatarios.SelectItem(row)
 

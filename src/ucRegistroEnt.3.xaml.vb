@@ -132,10 +132,10 @@ Partial Public Class ucRegistroEnt
             ' person or its department is still selected in a grid.
             For i = CuentaDestinatarios - 1 To 0 Step -1
 
-                Dim designadoEnPersonas = personasSel.Any(Function(x) x.idPersona = ra.DestinatariosRegEnt(i).idPersona)
+                Dim designadoEnPersonas = personasSel.Any(Function(x) x.idPersona.Equals(ra.DestinatariosRegEnt(i).idPersona))
                 ' These selections come from the grids as they are at save time, so this pass and
                 ' the two additions below make the stored destinations match them exactly.
-                Dim designadoEnDepartamentos = dpSel.Any(Function(x) x.idDepartamento = ra.DestinatariosRegEnt(i).idDepartamento)
+                Dim designadoEnDepartamentos = dpSel.Any(Function(x) x.idDepartamento.Equals(ra.DestinatariosRegEnt(i).idDepartamento))
 
                 If Not designadoEnPersonas And Not designadoEnDepartamentos Then
 
@@ -148,7 +148,7 @@ Partial Public Class ucRegistroEnt
             For Each persona In personasSel
 
                 ' Adds only people not already present, so saving twice creates no duplicate rows.
-                If ra.DestinatariosRegEnt.Any(Function(x) x.idPersona = persona.idPersona) = False Then
+                If ra.DestinatariosRegEnt.Any(Function(x) x.idPersona.Equals(persona.idPersona)) = False Then
 
                     Dim destReg As New bdCOASVD.DestinatariosRegEnt With {
                 .idPersona = persona.idPersona,
@@ -162,7 +162,7 @@ Partial Public Class ucRegistroEnt
 
             For Each dp In dpSel
 
-                If ra.DestinatariosRegEnt.Any(Function(x) x.idDepartamento = dp.idDepartamento) = False Then
+                If ra.DestinatariosRegEnt.Any(Function(x) x.idDepartamento.Equals(dp.idDepartamento)) = False Then
 
                     Dim destReg As New bdCOASVD.DestinatariosRegEnt With {
                     .idDepartamento = dp.idDepartamento,

@@ -266,7 +266,7 @@ Namespace bdCOASVD
             Get
                 If Trabajos Is Nothing Then Return New List(Of Documentos)
                 Dim id = idDocumento
-                Return Trabajos.Documentos.Where(Function(x) x IsNot Me AndAlso (x.idDocumentoRef1 = id OrElse x.idDocumentoRef2 = id)).ToList()
+                Return Trabajos.Documentos.Where(Function(x) x IsNot Me AndAlso (x.idDocumentoRef1.Equals(id) OrElse x.idDocumentoRef2.Equals(id))).ToList()
             End Get
         End Property
         ' The files the member sent and those of the association, as one list.

@@ -1521,7 +1521,7 @@ Namespace bdCOASVD
         Public Property FechaFin As Nullable(Of Date)
         Public Property idColegiado As Integer
         Public Property idSubtipo As Nullable(Of Integer)
-        Public Property idTipo As Nullable(Of Integer)
+        Public Property idTipo As Integer
     End Class
 
     Partial Public Class extractosbancarios
@@ -2836,7 +2836,7 @@ Namespace bdCOASVD
         Public Property idCaja As Nullable(Of Integer)
         Public Property idFacturaRecibida As Nullable(Of Integer)
         Public Property idProveedor As Nullable(Of Integer)
-        Public Property idRegistroSalida As Integer
+        Public Property idRegistroSalida As Nullable(Of Integer)
         Public Property Importe As Decimal
         Public Property NIF As String
         Public Property NumeroTalon As String
@@ -3129,7 +3129,7 @@ Namespace bdCOASVD
         Public Property idCorreo As Integer
         Public Property Asunto As String
         Public Property Destinatario As String
-        Public Property FechaCreacion As Date
+        Public Property FechaCreacion As Nullable(Of Date)
     End Class
 
     Partial Public Class v_documentos_completos

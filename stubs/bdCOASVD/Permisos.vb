@@ -28,7 +28,7 @@ Namespace bdCOASVD
         Public Shared Function ObtienePermisos(Usuario As usuarios, Aus As IEnumerable(Of autorizacionesusuarios), Aug As IEnumerable(Of autorizacionesgrupos), CodigoPermiso As String, idUsuario As Integer) As tsWPF.Permisos
             If Usuario Is Nothing Then Return New tsWPF.Permisos
             Dim propias = Aus.Where(Function(x) x.idUsuario = idUsuario AndAlso x.permisos IsNot Nothing AndAlso x.permisos.CodigoPermiso = CodigoPermiso).ToList()
-            Dim grupo = Aug.Where(Function(x) x.idGrupo = Usuario.idGrupo AndAlso x.permisos IsNot Nothing AndAlso x.permisos.CodigoPermiso = CodigoPermiso).ToList()
+            Dim grupo = Aug.Where(Function(x) x.idGrupo.Equals(Usuario.idGrupo) AndAlso x.permisos IsNot Nothing AndAlso x.permisos.CodigoPermiso = CodigoPermiso).ToList()
             Return Combina(propias, grupo)
         End Function
 

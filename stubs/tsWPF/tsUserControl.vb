@@ -71,7 +71,15 @@ Namespace tsWPF
             RaiseEvent EstadoCambiado(Anterior, Nuevo)
         End Sub
 
-        Public Shared ReadOnly docPanelProperty As DependencyProperty = DependencyProperty.Register("docPanel", GetType(DocumentPanel), GetType(tsUserControl))
+        Public Shared ReadOnly docPanelProperty As DependencyProperty = DependencyProperty.Register("docPanel", GetType(DocumentPanel), GetType(tsUserControl),
+            New PropertyMetadata(Nothing, Nothing, AddressOf PanelConservado))
+        Private _PanelConservado As DocumentPanel
+        ''' <summary>A binding that finds no panel on the record (ucSerieFactura binds docPanel to its DataContext) keeps the tab's panel.</summary>
+        Private Shared Function PanelConservado(d As DependencyObject, Valor As Object) As Object
+            Dim uc = DirectCast(d, tsUserControl)
+            If Valor IsNot Nothing Then uc._PanelConservado = DirectCast(Valor, DocumentPanel)
+            Return uc._PanelConservado
+        End Function
         ''' <summary>The tab that shows the screen (set by AbreAplicacionEnPestaña, or given in XAML).</summary>
         Public Property docPanel As DocumentPanel
             Get
