@@ -1,7 +1,7 @@
 ' Working replacement of tsWPF's grid and layout controls, written from their callers in VelreRex:
 ' tsGridControl opens the double-clicked cell through the screen's Enlazar event, gives the
 ' selected rows, generates the columns of a grid that declares none that show a field, and shows
-' its new-item row, whose rows join the screen's context;
+' its new-item row where its XAML asks for one, whose rows join the screen's context;
 ' tsLayoutItem hands its editor's validation to the screen (ValidarControl) with the field it
 ' edits (PropiedadesTS); modExtensiones.AgregaTodosCampos adds a column per field; Pantallas
 ' joins every bound editor of a screen to its CampoActualizado and ValidarControl.
@@ -167,7 +167,8 @@ Namespace tsWPF
 #Region "Opciones que XAML da a la rejilla y pasan a su vista"
         Public Property EnlazarGridConDoubleClick As Boolean = True
         Public Property tsPermitirEliminar As Boolean = True
-        Public Property tsPermitirInsertar As Boolean = True
+        ''' <summary>True shows the new-item row, False hides it; not given, the view's own XAML decides.</summary>
+        Public Property tsPermitirInsertar As Boolean?
         Public Property AutoWidth As Boolean?
         Public Property ShowGroupPanel As Boolean?
         Public Property ShowTotalSummary As Boolean?
@@ -213,12 +214,13 @@ Namespace tsWPF
             If [ReadOnly] Then tv.AllowEditing = False
             If RowIndicatorWidth.HasValue Then tv.IndicatorWidth = RowIndicatorWidth.Value
             If VerticalScrollBarVisibility.HasValue Then tv.VerticalScrollbarVisibility = VerticalScrollBarVisibility.Value
-            If ShowNewItemRow.HasValue AndAlso Not ShowNewItemRow.Value OrElse Not tsPermitirInsertar Then
+            Dim tsv = TryCast(tv, tsTableView)
+            If ShowNewItemRow = False OrElse tsPermitirInsertar = False Then
                 tv.NewItemRowPosition = NewItemRowPosition.None
-            ElseIf tv.AllowEditing AndAlso tv.ReadLocalValue(TableView.NewItemRowPositionProperty) Is DependencyProperty.UnsetValue Then
-                ' The grid takes new rows (tsPermitirInsertar): on top, unless its view asks for the bottom.
-                Dim tsv = TryCast(tv, tsTableView)
-                Dim Abajo = tsv IsNot Nothing AndAlso (tsv.NewItemPlaceTop.HasValue AndAlso Not tsv.NewItemPlaceTop.Value OrElse String.Equals(tsv.NewRowPosition, "Bottom", StringComparison.OrdinalIgnoreCase))
+            ElseIf tv.AllowEditing AndAlso tv.ReadLocalValue(TableView.NewItemRowPositionProperty) Is DependencyProperty.UnsetValue AndAlso
+                   (ShowNewItemRow OrElse tsPermitirInsertar OrElse tsv IsNot Nothing AndAlso (tsv.NewItemPlaceTop.HasValue OrElse Not String.IsNullOrEmpty(tsv.NewRowPosition))) Then
+                ' The XAML asks for the new-item row: on top, unless it asks for the bottom. A grid that doesn't ask has none.
+                Dim Abajo = tsv IsNot Nothing AndAlso (tsv.NewItemPlaceTop = False OrElse String.Equals(tsv.NewRowPosition, "Bottom", StringComparison.OrdinalIgnoreCase))
                 tv.NewItemRowPosition = If(Abajo, NewItemRowPosition.Bottom, NewItemRowPosition.Top)
             End If
         End Sub
