@@ -98,7 +98,7 @@ Namespace tsWPF
             If ap IsNot Nothing Then tsUserControl.AgregaRegistroNuevo(ap.ContextoEF, e.Row)
         End Sub
 
-        ''' <summary>Whether the grid, as XAML declared it, has a column that shows a field.</summary>
+        ''' <summary>Whether the grid, as XAML declared it, has a column that shows a field (FieldName or Binding).</summary>
         Private _DeclaraColumnas As Boolean?
 
         ''' <summary>
@@ -115,7 +115,7 @@ Namespace tsWPF
                         Columns.Add(c)
                     Next
                 End If
-                _DeclaraColumnas = Bands.Count > 0 OrElse Columns.Any(Function(c) c.Visible AndAlso Not String.IsNullOrEmpty(c.FieldName))
+                _DeclaraColumnas = Bands.Count > 0 OrElse Columns.Any(Function(c) c.Visible AndAlso (Not String.IsNullOrEmpty(c.FieldName) OrElse c.Binding IsNot Nothing))
             End If
             If _DeclaraColumnas OrElse Not AutoPopulateColumns OrElse ReadLocalValue(AutoGenerateColumnsProperty) IsNot DependencyProperty.UnsetValue Then Exit Sub
             Dim Tipo = TipoFilas(ItemsSource)
