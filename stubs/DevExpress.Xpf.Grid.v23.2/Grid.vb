@@ -498,8 +498,6 @@ Namespace DevExpress.Xpf.Grid
         Public Event ShowingEditor As ShowingEditorEventHandler
         Public Event ValidateRow As GridRowValidationEventHandler
         Public Event ValidateCell As GridCellValidationEventHandler
-        Public Event RowUpdated As RowEventHandler
-        Public Event InitNewRow As InitNewRowEventHandler
         Public Event RowDoubleClick As RowDoubleClickEventHandler
         Public Sub PostEditor()
         End Sub
@@ -533,6 +531,7 @@ Namespace DevExpress.Xpf.Grid
         Inherits DataViewBase
         Public Event CanSelectRow As CanSelectRowEventHandler
         Public Event CanUnselectRow As CanUnselectRowEventHandler
+        Public Event RowUpdated As RowEventHandler
         Public Property ShowGroupPanel As Boolean = True
         Public Property AllowGrouping As Boolean = True
         Public Property ShowGroupedColumns As Boolean
@@ -549,6 +548,7 @@ Namespace DevExpress.Xpf.Grid
     <ContentProperty("Columns")>
     Public Class TableView
         Inherits GridViewBase
+        Public Event InitNewRow As InitNewRowEventHandler
         Public ReadOnly Property Columns As GridColumnCollection = New GridColumnCollection()
         Public Property KeyFieldName As String
         Public Property UseDefaultRowAnimation As Boolean

@@ -77,10 +77,10 @@ Namespace tsWPF
         Protected Overrides Sub OnPropertyChanged(e As DependencyPropertyChangedEventArgs)
             MyBase.OnPropertyChanged(e)
             If e.Property Is ItemsSourceProperty AndAlso IsInitialized Then GeneraColumnas()
-            If e.Property Is ViewProperty AndAlso e.NewValue IsNot Nothing Then
-                AddHandler DirectCast(e.NewValue, DataViewBase).InitNewRow, Sub(s, a) _FilaNueva = True
-                AddHandler DirectCast(e.NewValue, DataViewBase).RowUpdated, AddressOf FilaActualizada
-            End If
+            If e.Property IsNot ViewProperty Then Exit Sub
+            ' InitNewRow is TableView's, RowUpdated GridViewBase's.
+            If TypeOf e.NewValue Is TableView Then AddHandler DirectCast(e.NewValue, TableView).InitNewRow, Sub(s, a) _FilaNueva = True
+            If TypeOf e.NewValue Is GridViewBase Then AddHandler DirectCast(e.NewValue, GridViewBase).RowUpdated, AddressOf FilaActualizada
         End Sub
 
         ''' <summary>The user is entering a row in the new-item row.</summary>

@@ -518,7 +518,7 @@ Namespace tsWPF
             Get
                 If _Columna Is Nothing Then
                     _Columna = New tsGridColumn With {.FieldName = FieldName, .Header = Caption, .EditSettings = EditSettings}
-                    If Not String.IsNullOrEmpty(Width) Then _Columna.Width = CType(New DevExpress.Xpf.Grid.GridColumnWidthConverter().ConvertFrom(Width), DevExpress.Xpf.Grid.GridColumnWidth)
+                    If Not String.IsNullOrEmpty(Width) Then _Columna.Width = CType(ComponentModel.TypeDescriptor.GetConverter(GetType(DevExpress.Xpf.Grid.GridColumnWidth)).ConvertFrom(Width), DevExpress.Xpf.Grid.GridColumnWidth)
                 End If
                 Return _Columna
             End Get
