@@ -532,6 +532,7 @@ Namespace DevExpress.Xpf.Grid
         Public Event CanSelectRow As CanSelectRowEventHandler
         Public Event CanUnselectRow As CanUnselectRowEventHandler
         Public Event RowUpdated As RowEventHandler
+        Public Event RowCanceled As RowEventHandler
         Public Property ShowGroupPanel As Boolean = True
         Public Property AllowGrouping As Boolean = True
         Public Property ShowGroupedColumns As Boolean

@@ -291,7 +291,7 @@ Namespace tsWPF
             tsUserControl.QuitaPestaña(_Grupo, DocPanel)
         End Sub
 
-        Friend Sub NotificaError(ex As Exception, Mostrar As Boolean)
+        Friend Sub NotificaError(ex As Exception, Mostrar As Boolean) Implements IAplicacionTS.NotificaError
             Try
                 If DelegadoErrorNoControlado IsNot Nothing Then DelegadoErrorNoControlado(Me, ex)
             Catch

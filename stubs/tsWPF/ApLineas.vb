@@ -110,7 +110,7 @@ Namespace tsWPF
             Refresca(False)
         End Sub
 
-        Friend Sub NotificaError(ex As Exception, Mostrar As Boolean)
+        Friend Sub NotificaError(ex As Exception, Mostrar As Boolean) Implements IAplicacionTS.NotificaError
             Try
                 If DelegadoErrorNoControlado IsNot Nothing Then DelegadoErrorNoControlado(Me, ex)
             Catch

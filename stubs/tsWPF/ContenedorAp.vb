@@ -17,6 +17,7 @@ Namespace tsWPF
         ''' <summary>Layout function and the screen's EF context (layouts, grid row deletion).</summary>
         ReadOnly Property Diseño As ApCabLin.Diseño
         ReadOnly Property ContextoEF As System.Data.Objects.ObjectContext
+        Sub NotificaError(ex As Exception, Mostrar As Boolean)
     End Interface
 
     ''' <summary>Frame of a screen whose save button and status item the screen may hide.</summary>

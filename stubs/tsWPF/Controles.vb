@@ -78,24 +78,32 @@ Namespace tsWPF
             MyBase.OnPropertyChanged(e)
             If e.Property Is ItemsSourceProperty AndAlso IsInitialized Then GeneraColumnas()
             If e.Property IsNot ViewProperty Then Exit Sub
-            ' InitNewRow is TableView's, RowUpdated GridViewBase's.
-            If TypeOf e.NewValue Is TableView Then AddHandler DirectCast(e.NewValue, TableView).InitNewRow, Sub(s, a) _FilaNueva = True
-            If TypeOf e.NewValue Is GridViewBase Then AddHandler DirectCast(e.NewValue, GridViewBase).RowUpdated, AddressOf FilaActualizada
+            ' InitNewRow is TableView's, RowUpdated and RowCanceled GridViewBase's.
+            If TypeOf e.NewValue Is TableView Then AddHandler DirectCast(e.NewValue, TableView).InitNewRow, Sub(s, a) _FilaNueva = GetRow(a.RowHandle)
+            If TypeOf e.NewValue Is GridViewBase Then
+                AddHandler DirectCast(e.NewValue, GridViewBase).RowUpdated, AddressOf FilaActualizada
+                AddHandler DirectCast(e.NewValue, GridViewBase).RowCanceled, Sub(s, a) _FilaNueva = Nothing
+            End If
         End Sub
 
-        ''' <summary>The user is entering a row in the new-item row.</summary>
-        Private _FilaNueva As Boolean
+        ''' <summary>The row the user is entering in the new-item row (or that AddNewRow started), until it is committed or cancelled.</summary>
+        Private _FilaNueva As Object
 
         ''' <summary>
-        ''' A row committed from the new-item row joins the screen's context, by its type, when it is
+        ''' The row committed from the new-item row joins the screen's context, by its type, when it is
         ''' an entity the context does not track yet (the rows of a plain list); rows a screen adds
         ''' itself (a BindingList's AddingNew) are tracked already.
         ''' </summary>
         Private Sub FilaActualizada(sender As Object, e As RowEventArgs)
-            If Not _FilaNueva AndAlso e.RowHandle <> NewItemRowHandle Then Exit Sub
-            _FilaNueva = False
+            If _FilaNueva Is Nothing OrElse e.Row IsNot _FilaNueva Then Exit Sub
+            _FilaNueva = Nothing
             Dim ap = ContenedorAp.AplicacionDe(Me)
-            If ap IsNot Nothing Then tsUserControl.AgregaRegistroNuevo(ap.ContextoEF, e.Row)
+            If ap Is Nothing Then Exit Sub
+            Try
+                tsUserControl.AgregaRegistroNuevo(ap.ContextoEF, e.Row)
+            Catch ex As Exception
+                ap.NotificaError(ex, True)
+            End Try
         End Sub
 
         ''' <summary>Whether the grid, as XAML declared it, has a column that shows a field (FieldName or Binding).</summary>

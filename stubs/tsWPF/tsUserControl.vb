@@ -722,7 +722,7 @@ Namespace tsWPF
 
 #Region "Errores, teclas, campos y enlaces"
         ''' <summary>Hands the error to the error function and, when asked, shows it.</summary>
-        Friend Sub NotificaError(ex As Exception, Mostrar As Boolean)
+        Friend Sub NotificaError(ex As Exception, Mostrar As Boolean) Implements IAplicacionTS.NotificaError
             Try
                 If DelegadoErrorNoControlado IsNot Nothing Then DelegadoErrorNoControlado(Me, ex)
             Catch
