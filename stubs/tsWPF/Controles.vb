@@ -616,13 +616,16 @@ Namespace tsWPF
         ''' The sender CampoActualizado and ValidarControl give the screen for an editor. The
         ''' handlers read the field from sender.Parent.PropiedadesTS (the editor's tsLayoutItem), or
         ''' take the sender as the tsLayoutItem: the sender is a layout item inside one, both with
-        ''' the field of the editor's tsLayoutItem or, without one, the path of its binding of Propiedad.
+        ''' the field of the editor's tsLayoutItem or, without one, the path of its binding of Propiedad
+        ''' (else of its Text).
         ''' </summary>
         Function Remitente(Editor As Object, Propiedad As DependencyProperty) As tsLayoutItem
             Dim fe = TryCast(Editor, FrameworkElement)
             Dim Campo = TryCast(fe?.Parent, tsLayoutItem)?.PropiedadesTS
             If Campo Is Nothing Then
                 Dim b = If(fe Is Nothing OrElse Propiedad Is Nothing, Nothing, BindingOperations.GetBinding(fe, Propiedad))
+                ' An editor bound by its Text instead (as tsLayoutItem.PropiedadesTS reads it).
+                If b Is Nothing AndAlso TypeOf fe Is TextEditBase Then b = BindingOperations.GetBinding(fe, TextEditBase.TextProperty)
                 Campo = New PropiedadesTS With {.NombreCampo = If(b?.Path?.Path, "")}
             End If
             Dim Item As New tsLayoutItem With {.PropiedadesTS = Campo}
