@@ -785,19 +785,22 @@ Namespace tsWPF
 #Region "Foco y validación"
         ''' <summary>
         ''' The element of the screen that holds the keyboard focus: the grid being edited (not its
-        ''' view or cell editor), else the nearest element the screen names.
+        ''' view or cell editor), else the nearest element the screen names, else the nearest named one.
         ''' </summary>
         Public ReadOnly Property ObjetoActual As FrameworkElement
             Get
                 Dim d = TryCast(Keyboard.FocusedElement, DependencyObject)
-                Dim Nombrado As FrameworkElement = Nothing
+                Dim Nombrado As FrameworkElement = Nothing, Cercano As FrameworkElement = Nothing
                 While d IsNot Nothing AndAlso d IsNot Me
                     If TypeOf d Is DevExpress.Xpf.Grid.GridControl Then Return DirectCast(d, FrameworkElement)
                     Dim fe = TryCast(d, FrameworkElement)
-                    If Nombrado Is Nothing AndAlso fe IsNot Nothing AndAlso Not String.IsNullOrEmpty(fe.Name) AndAlso FindName(fe.Name) Is fe Then Nombrado = fe
+                    If fe IsNot Nothing AndAlso Not String.IsNullOrEmpty(fe.Name) Then
+                        If Cercano Is Nothing Then Cercano = fe
+                        If Nombrado Is Nothing AndAlso FindName(fe.Name) Is fe Then Nombrado = fe
+                    End If
                     d = If(TypeOf d Is Media.Visual, Media.VisualTreeHelper.GetParent(d), LogicalTreeHelper.GetParent(d))
                 End While
-                Return Nombrado
+                Return If(Nombrado, Cercano)
             End Get
         End Property
 
