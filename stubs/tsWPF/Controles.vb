@@ -66,7 +66,6 @@ Namespace tsWPF
             AddHandler Initialized, Sub(s, e) GeneraColumnas()
             ' A menu the screens add their items to; it opens once it has some.
             ContextMenu = New ContextMenu
-            AddHandler ContextMenuOpening, Sub(s, e) e.Handled = ContextMenu Is Nothing OrElse ContextMenu.Items.Count = 0
         End Sub
 
         ''' <summary>Named sets of columns (tsTableDefinition); the first gives a grid that declares none its columns.</summary>
@@ -77,6 +76,7 @@ Namespace tsWPF
         Protected Overrides Sub OnPropertyChanged(e As DependencyPropertyChangedEventArgs)
             MyBase.OnPropertyChanged(e)
             If e.Property Is ItemsSourceProperty AndAlso IsInitialized Then GeneraColumnas()
+            If e.Property Is ContextMenuProperty Then MenuAsignado(ContextMenu)
             If e.Property IsNot ViewProperty Then Exit Sub
             ' InitNewRow is TableView's, RowUpdated and RowCanceled GridViewBase's.
             If TypeOf e.NewValue Is TableView Then AddHandler DirectCast(e.NewValue, TableView).InitNewRow, Sub(s, a) _FilaNueva = GetRow(a.RowHandle)
@@ -84,6 +84,16 @@ Namespace tsWPF
                 AddHandler DirectCast(e.NewValue, GridViewBase).RowUpdated, AddressOf FilaActualizada
                 AddHandler DirectCast(e.NewValue, GridViewBase).RowCanceled, Sub(s, a) _FilaNueva = Nothing
             End If
+        End Sub
+
+        ''' <summary>
+        ''' The grid's menu (its own, or one XAML gives it) is enabled while it has items, so an empty
+        ''' one neither opens nor keeps the menus of the cells or of the screen from opening.
+        ''' </summary>
+        Private Sub MenuAsignado(Menu As ContextMenu)
+            ContextMenuService.SetIsEnabled(Me, Menu IsNot Nothing AndAlso Menu.Items.Count > 0)
+            If Menu IsNot Nothing Then AddHandler DirectCast(Menu.Items, Specialized.INotifyCollectionChanged).CollectionChanged,
+                Sub(s, a) If ContextMenu Is Menu Then ContextMenuService.SetIsEnabled(Me, Menu.Items.Count > 0)
         End Sub
 
         ''' <summary>The row the user is entering in the new-item row (or that AddNewRow started), until it is committed or cancelled.</summary>
