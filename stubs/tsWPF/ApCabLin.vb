@@ -177,8 +177,7 @@ Namespace tsWPF
 
         ''' <summary>
         ''' Saves: permissions and pending validation errors, a new record joins the context,
-        ''' AntesGuardar (Cancelar stops it), SaveChanges (a refused or failed save detaches the records
-        ''' it added), a new record becomes Modificacion, DespuesGuardar,
+        ''' AntesGuardar (Cancelar stops it), SaveChanges, a new record becomes Modificacion, DespuesGuardar,
         ''' then the tabs in TagsApARefrescar and the lists on the same table are refreshed. True
         ''' when nothing was saved.
         ''' </summary>
@@ -192,9 +191,7 @@ Namespace tsWPF
                 If MostrarErrores Then DXMessageBox.Show(ErroresValidacion.Mensajes, "Errores de validación")
                 Return True
             End If
-            ' A new record joins the context before AntesGuardar, whose handlers may act on it through the context;
-            ' a refused or failed save takes out what it added.
-            Dim Anteriores = tsUserControl.Añadidos(Contexto)
+            ' A new record joins the context before AntesGuardar, whose handlers may act on it through the context.
             Try
                 tsUserControl.AgregaRegistroNuevo(Contexto, DataContext)
             Catch ex As Exception
@@ -205,14 +202,12 @@ Namespace tsWPF
             Dim MensajesError As Hashtable = Nothing
             RaiseEvent AntesGuardar(sender, e, Cancelar, MensajesError)
             If Cancelar Then
-                tsUserControl.DescartaAñadidos(Contexto, Anteriores, DataContext)
                 If MostrarErrores Then tsUserControl.MuestraMensajes(MensajesError, "No se ha guardado")
                 Return True
             End If
             Try
                 Contexto.SaveChanges()
             Catch ex As Exception
-                tsUserControl.DescartaAñadidos(Contexto, Anteriores, DataContext)
                 NotificaError(ex, MostrarErrores)
                 Return True
             End Try

@@ -465,8 +465,7 @@ Namespace tsWPF
         ''' <summary>
         ''' Saves the screen: permissions, pending validation errors and the lock are checked, then
         ''' a new record joins the context, AntesGuardar (Cancelar stops here and DespuesCancelarGuardar
-        ''' follows), SaveChanges on the context (ErrorGuardando on failure; a refused or failed save
-        ''' detaches the records it added), a new record becomes
+        ''' follows), SaveChanges on the context (ErrorGuardando on failure), a new record becomes
         ''' a stored one (2), DespuesGuardar, and the screen is reloaded unless SinRefrescar (a new
         ''' record the screen can't reload, as it kept no id, stays on screen as a stored one).
         ''' Returns True when nothing was saved.
@@ -485,8 +484,7 @@ Namespace tsWPF
             If Not RegistroNuevo AndAlso Not CompruebaBloqueo(MostrarErrores) Then Return True
 
             ' A new record joins the context before AntesGuardar, whose handlers may act on it through the context;
-            ' a refused or failed save takes out what it added.
-            Dim Anteriores = Añadidos(Contexto)
+            ' a refused or failed save leaves it there, so the next save stores it as corrected.
             Try
                 AgregaRegistroNuevo(Contexto, DataContext)
             Catch ex As Exception
@@ -498,7 +496,6 @@ Namespace tsWPF
             Dim MensajesError As Hashtable = Nothing
             RaiseEvent AntesGuardar(sender, e, Cancelar, MensajesError, OpcionGuardado)
             If Cancelar Then
-                DescartaAñadidos(Contexto, Anteriores, DataContext)
                 If MostrarErrores Then MuestraMensajes(MensajesError, "No se ha guardado")
                 RaiseEvent DespuesCancelarGuardar(sender, e, OpcionGuardado)
                 Return True
@@ -507,7 +504,6 @@ Namespace tsWPF
             Try
                 GuardaContexto(Contexto)
             Catch ex As Exception
-                DescartaAñadidos(Contexto, Anteriores, DataContext)
                 RaiseEvent ErrorGuardando(sender, ex, OpcionGuardado)
                 NotificaError(ex, MostrarErrores)
                 Return True
@@ -852,50 +848,6 @@ Namespace tsWPF
             Dim Entrada As ObjectStateEntry = Nothing
             If Conjunto Is Nothing OrElse oc.ObjectStateManager.TryGetObjectStateEntry(Registro, Entrada) Then Exit Sub
             Conjunto.GetValue(oc, Nothing).AddObject(Registro)
-        End Sub
-
-        ''' <summary>The records the context holds as Added (Nothing without an ObjectContext).</summary>
-        Friend Shared Function Añadidos(Contexto As Object) As List(Of Object)
-            Dim oc = TryCast(Contexto, ObjectContext)
-            If oc Is Nothing Then Return Nothing
-            Return oc.ObjectStateManager.GetObjectStateEntries(EntityState.Added).Where(Function(x) Not x.IsRelationship).Select(Function(x) x.Entity).ToList
-        End Function
-
-        ''' <summary>
-        ''' Detaches the records Added to the context since Anteriores was noted (a save that was refused
-        ''' or failed). Detaching empties their lists, clears their links and foreign keys and takes them
-        ''' out of the screen's record: those and the record are put back as they were (without loading
-        ''' anything), so the screen still shows what was typed and a later save adds it again.
-        ''' </summary>
-        Friend Shared Sub DescartaAñadidos(Contexto As Object, Anteriores As List(Of Object), Registro As Object)
-            If Anteriores Is Nothing Then Exit Sub
-            Dim oc = DirectCast(Contexto, ObjectContext)
-            Dim Descartados = Añadidos(oc).Where(Function(x) Not Anteriores.Contains(x)).ToList
-            If Descartados.Count = 0 Then Exit Sub
-            Dim Restaurados As New List(Of Object)(Descartados)
-            Dim Entrada As ObjectStateEntry = Nothing
-            If Registro IsNot Nothing AndAlso Not Restaurados.Contains(Registro) AndAlso oc.ObjectStateManager.TryGetObjectStateEntry(Registro, Entrada) Then Restaurados.Add(Registro)
-            Dim Perezosa = oc.ContextOptions.LazyLoadingEnabled
-            oc.ContextOptions.LazyLoadingEnabled = False
-            Try
-                Dim Valores = Restaurados.SelectMany(Function(r) r.GetType.GetProperties.Where(Function(p) p.CanRead AndAlso p.CanWrite AndAlso p.GetIndexParameters.Length = 0).
-                                                         Select(Function(p) New With {r, p, .Valor = p.GetValue(r), .Filas = If(p.PropertyType.IsGenericType, TryCast(p.GetValue(r), IList)?.Cast(Of Object).ToList, Nothing)})).ToList
-                For Each r In Descartados
-                    oc.Detach(r)
-                Next
-                For Each v In Valores
-                    If v.Filas IsNot Nothing Then
-                        Dim Actuales As New HashSet(Of Object)(DirectCast(v.Valor, IList).Cast(Of Object))
-                        For Each f In v.Filas.Where(Function(x) Not Actuales.Contains(x))
-                            DirectCast(v.Valor, IList).Add(f)
-                        Next
-                    ElseIf Not Equals(v.p.GetValue(v.r), v.Valor) Then
-                        v.p.SetValue(v.r, v.Valor)
-                    End If
-                Next
-            Finally
-                oc.ContextOptions.LazyLoadingEnabled = Perezosa
-            End Try
         End Sub
 
         Friend Shared Function HayCambios(Contexto As Object) As Boolean
