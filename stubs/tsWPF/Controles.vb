@@ -482,10 +482,9 @@ Namespace tsWPF
         Public Property PropiedadesTS As PropiedadesTS
             Get
                 Dim p = CType(GetValue(PropiedadesTSProperty), PropiedadesTS)
-                If p Is Nothing Then
-                    Dim b = If(TryCast(Content, BaseEdit) IsNot Nothing, BindingOperations.GetBinding(DirectCast(Content, BaseEdit), BaseEdit.EditValueProperty), Nothing)
-                    If b Is Nothing AndAlso TypeOf Content Is TextEditBase Then b = BindingOperations.GetBinding(DirectCast(Content, TextEditBase), TextEditBase.TextProperty)
-                    If b IsNot Nothing AndAlso b.Path IsNot Nothing Then p = New PropiedadesTS With {.NombreCampo = b.Path.Path}
+                If p Is Nothing AndAlso TypeOf Content Is BaseEdit Then
+                    Dim Campo = Pantallas.CampoEnlazado(DirectCast(Content, BaseEdit), BaseEdit.EditValueProperty)
+                    If Campo IsNot Nothing Then p = New PropiedadesTS With {.NombreCampo = Campo}
                 End If
                 Return p
             End Get
@@ -622,6 +621,13 @@ Namespace tsWPF
             Return c
         End Function
 
+        ''' <summary>The field Editor is bound to through Propiedad, else through its Text (an editor bound by its Text); Nothing when neither is bound.</summary>
+        Function CampoEnlazado(Editor As FrameworkElement, Propiedad As DependencyProperty) As String
+            Dim b = If(Editor Is Nothing OrElse Propiedad Is Nothing, Nothing, BindingOperations.GetBinding(Editor, Propiedad))
+            If b Is Nothing AndAlso TypeOf Editor Is TextEditBase Then b = BindingOperations.GetBinding(Editor, TextEditBase.TextProperty)
+            Return b?.Path?.Path
+        End Function
+
         ''' <summary>
         ''' The sender CampoActualizado and ValidarControl give the screen for an editor. The
         ''' handlers read the field from sender.Parent.PropiedadesTS (the editor's tsLayoutItem), or
@@ -632,12 +638,7 @@ Namespace tsWPF
         Function Remitente(Editor As Object, Propiedad As DependencyProperty) As tsLayoutItem
             Dim fe = TryCast(Editor, FrameworkElement)
             Dim Campo = TryCast(fe?.Parent, tsLayoutItem)?.PropiedadesTS
-            If Campo Is Nothing Then
-                Dim b = If(fe Is Nothing OrElse Propiedad Is Nothing, Nothing, BindingOperations.GetBinding(fe, Propiedad))
-                ' An editor bound by its Text instead (as tsLayoutItem.PropiedadesTS reads it).
-                If b Is Nothing AndAlso TypeOf fe Is TextEditBase Then b = BindingOperations.GetBinding(fe, TextEditBase.TextProperty)
-                Campo = New PropiedadesTS With {.NombreCampo = If(b?.Path?.Path, "")}
-            End If
+            If Campo Is Nothing Then Campo = New PropiedadesTS With {.NombreCampo = If(CampoEnlazado(fe, Propiedad), "")}
             Dim Item As New tsLayoutItem With {.PropiedadesTS = Campo}
             ' The item's Parent.
             Dim Titular As New tsLayoutItem With {.PropiedadesTS = Campo, .Content = Item}
