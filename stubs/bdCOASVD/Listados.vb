@@ -90,14 +90,7 @@ Namespace bdCOASVD
                 Dim g = idGrupoTrabajo.Value
                 q = q.Where(Function(x) x.TiposDocumentos.idGrupoTrabajo = g)
             End If
-            If FechaInicio.HasValue Then
-                Dim fi = FechaInicio.Value.Date
-                q = q.Where(Function(x) x.FechaEntrada >= fi)
-            End If
-            If FechaFin.HasValue Then
-                Dim ff = FechaFin.Value.Date.AddDays(1)
-                q = q.Where(Function(x) x.FechaEntrada < ff)
-            End If
+            q = EntreFechas(q, FechaInicio, FechaFin)
             If Not Incluirtodos Then
                 Dim registrado = CInt(Documentos.eEstados.REGISTRADO)
                 q = q.Where(Function(x) x.idEstado <> registrado)
@@ -123,6 +116,19 @@ Namespace bdCOASVD
             Return Extiende(q)
         End Function
 
+        ' The documents that entered between the dates (both days included; either may be missing).
+        Private Shared Function EntreFechas(q As IQueryable(Of Documentos), FechaInicio As Date?, FechaFin As Date?) As IQueryable(Of Documentos)
+            If FechaInicio.HasValue Then
+                Dim fi = FechaInicio.Value.Date
+                q = q.Where(Function(x) x.FechaEntrada >= fi)
+            End If
+            If FechaFin.HasValue Then
+                Dim ff = FechaFin.Value.Date.AddDays(1)
+                q = q.Where(Function(x) x.FechaEntrada < ff)
+            End If
+            Return q
+        End Function
+
         ' The item of a state filter as its id: the combos without ValueMember hand over the
         ' estadoscolegio rows or the DescripcionValor items themselves.
         Public Shared Function IdEstadoFiltro(Elemento As Object) As Integer
@@ -139,14 +145,7 @@ Namespace bdCOASVD
                 Dim t = idTipoActuacion.Value
                 q = q.Where(Function(x) x.Trabajos.idTipoActuacion = t)
             End If
-            If FechaInicio.HasValue Then
-                Dim fi = FechaInicio.Value.Date
-                q = q.Where(Function(x) x.FechaEntrada >= fi)
-            End If
-            If FechaFin.HasValue Then
-                Dim ff = FechaFin.Value.Date.AddDays(1)
-                q = q.Where(Function(x) x.FechaEntrada < ff)
-            End If
+            q = EntreFechas(q, FechaInicio, FechaFin)
             Return Extiende(q.OrderByDescending(Function(x) x.FechaEntrada))
         End Function
 
