@@ -77,7 +77,7 @@ Partial Public Class ucColegiado
 
 #Region "Rotar Foto"
 
-    Private Sub btRotarFoto_Click(sender As Object, e As Windows.RoutedEventArgs) Handles btRotarFoto.Click
+    Private Sub btRotarFoto_Click(sender As Object, e As Windows.RoutedEventArgs)
         ' Nothing happens when no photo is stored.
         If FicherosImagenes.FicheroFoto IsNot Nothing Then
             Try
@@ -113,7 +113,7 @@ Partial Public Class ucColegiado
     ''' <summary>
     ''' Same steps as the photo rotation, applied to the signature.
     ''' </summary>
-    Private Sub btRotarFirma_Click(sender As Object, e As Windows.RoutedEventArgs) Handles btRotarFirma.Click
+    Private Sub btRotarFirma_Click(sender As Object, e As Windows.RoutedEventArgs)
         If FicherosImagenes.FicheroFirma IsNot Nothing Then
             Try
                 Dim imagen As Drawing.Image
@@ -140,7 +140,7 @@ Partial Public Class ucColegiado
     ''' <summary>
     ''' Same steps as the photo rotation, applied to the full signature.
     ''' </summary>
-    Private Sub btRotarFirmaCompleta_Click(sender As Object, e As Windows.RoutedEventArgs) Handles btRotarFirmaCompleta.Click
+    Private Sub btRotarFirmaCompleta_Click(sender As Object, e As Windows.RoutedEventArgs)
         If FicherosImagenes.FicheroFirmaCompleta IsNot Nothing Then
             Try
                 Dim imagen As Drawing.Image

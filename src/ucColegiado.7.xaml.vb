@@ -41,7 +41,7 @@ Partial Public Class ucColegiado
         End Select
     End Sub
 
-    Private Sub BiBuscarSubtipo_Click(sender As Object, e As RoutedEventArgs) Handles biBuscarSubtipo.Click
+    Private Sub BiBuscarSubtipo_Click(sender As Object, e As RoutedEventArgs)
         Try
             If gcExpediente.CurrentItem Is Nothing Then Exit Sub
 
@@ -230,7 +230,7 @@ Partial Public Class ucColegiado
 #End Region
 
 
-    Private Sub biCancelarSubTipo_Click(sender As Object, e As RoutedEventArgs) Handles biCancelarSubTipo.Click
+    Private Sub biCancelarSubTipo_Click(sender As Object, e As RoutedEventArgs)
         Try
             If gcExpediente.CurrentItem Is Nothing Then Exit Sub
 

@@ -218,7 +218,7 @@ Partial Public Class ucColegiado
         End If
 
     End Sub
-    Private Sub btAEAmbitosPJ_Click(sender As Object, e As RoutedEventArgs) Handles btAEAmbitosPJ.Click
+    Private Sub btAEAmbitosPJ_Click(sender As Object, e As RoutedEventArgs)
         Dim todos As List(Of partidosjudiciales) = (From x In bd.partidosjudiciales Order By x.Nombre).ToList
         Dim dph As datosperitos = gcDPJudiciales.CurrentItem
         ' The member's current districts are passed in so the dialog opens with them already
@@ -244,7 +244,7 @@ Partial Public Class ucColegiado
             gcPartidosJudiciales.ItemsSource = dph.datospartidosjudiciales.ToList
         End If
     End Sub
-    Private Sub btAEAmbitosPT_Click(sender As Object, e As RoutedEventArgs) Handles btAEAmbitosPT.Click
+    Private Sub btAEAmbitosPT_Click(sender As Object, e As RoutedEventArgs)
         Dim todos As List(Of partidosjudiciales) = (From x In bd.partidosjudiciales Order By x.Nombre).ToList
         Dim dph As datosperitos = gcDPTasadores.CurrentItem
         Dim partidos = (From x In dph.datospartidosjudiciales Where x.datosperitos.idColegiado = ra.idColegiado Select x.partidosjudiciales).ToList()
@@ -283,11 +283,11 @@ Partial Public Class ucColegiado
     ''' <summary>
     ''' Checking and unchecking both reload the invoices through the same method.
     ''' </summary>
-    Private Sub cbPendientesPago_Checked(sender As Object, e As RoutedEventArgs) Handles cbPendientesPago.Checked
+    Private Sub cbPendientesPago_Checked(sender As Object, e As RoutedEventArgs)
         EstableceItemsSourceFras()
     End Sub
 
-    Private Sub cbPendientesPago_Unchecked(sender As Object, e As RoutedEventArgs) Handles cbPendientesPago.Unchecked
+    Private Sub cbPendientesPago_Unchecked(sender As Object, e As RoutedEventArgs)
         EstableceItemsSourceFras()
     End Sub
 End Class

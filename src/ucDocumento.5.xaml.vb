@@ -209,7 +209,7 @@ Partial Public Class ucDocumento
 
 #End Region
 
-    Private Sub btCancelar_Click(sender As Object, e As RoutedEventArgs) Handles btCancelar.Click
+    Private Sub btCancelar_Click(sender As Object, e As RoutedEventArgs)
         ' Either job may not exist, so each is cancelled only if present.
         If sd IsNot Nothing Then
             sd.Cancelar()
@@ -220,7 +220,7 @@ Partial Public Class ucDocumento
         End If
     End Sub
 
-    Private Sub btVisualizarExt_Click(sender As Object, e As RoutedEventArgs) Handles btVisualizarExt.Click
+    Private Sub btVisualizarExt_Click(sender As Object, e As RoutedEventArgs)
 
         Try
 

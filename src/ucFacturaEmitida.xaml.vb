@@ -613,7 +613,7 @@ Public Class ucFacturaEmitida
         End If
     End Sub
 
-    Private Sub BeCodigoPostal_DefaultButtonClick(sender As Object, e As System.Windows.RoutedEventArgs) Handles beCodigoPostal.DefaultButtonClick
+    Private Sub BeCodigoPostal_DefaultButtonClick(sender As Object, e As System.Windows.RoutedEventArgs)
 
         Dim dxw As New dxwCodigosPostales(Me.bd, "")
         If dxw.ShowDialog Then
@@ -629,7 +629,7 @@ Public Class ucFacturaEmitida
 
     End Sub
 
-    Private Sub BtCancelarCodigoPostal_Click(sender As Object, e As System.Windows.RoutedEventArgs) Handles btCancelarCodigoPostal.Click
+    Private Sub BtCancelarCodigoPostal_Click(sender As Object, e As System.Windows.RoutedEventArgs)
 
         If Me.ContenedorAplicacion.btGuardar.IsEnabled Then
 
@@ -702,7 +702,7 @@ Public Class ucFacturaEmitida
 
     End Sub
 
-    Private Sub HlDocumentoPago_Click(sender As Object, e As System.Windows.RoutedEventArgs) Handles hlDocumentoPago.Click
+    Private Sub HlDocumentoPago_Click(sender As Object, e As System.Windows.RoutedEventArgs)
 
         If Not Me.ra.idDocumento Is Nothing Then
             Dim doc = bd.Documentos.First(Function(x) x.idDocumento = Me.ra.idDocumento.Value)
@@ -715,7 +715,7 @@ Public Class ucFacturaEmitida
 
     End Sub
 
-    Private Sub HlAsiento_Click(sender As Object, e As System.Windows.RoutedEventArgs) Handles hlAsiento.Click
+    Private Sub HlAsiento_Click(sender As Object, e As System.Windows.RoutedEventArgs)
 
         ' This requires idAsiento to be set, otherwise .Value throws.
         Dim idAsiento = Me.ra.idAsiento.Value
@@ -723,7 +723,7 @@ Public Class ucFacturaEmitida
 
     End Sub
 
-    Private Sub biBuscarConcepto_Click(sender As Object, e As System.Windows.RoutedEventArgs) Handles biBuscarConcepto.Click
+    Private Sub biBuscarConcepto_Click(sender As Object, e As System.Windows.RoutedEventArgs)
 
         If Me.tvDetalle.ActiveEditor Is Nothing Then
             ' Queued at Render priority, this opens the cell editor while the modal dialog runs,
@@ -746,7 +746,7 @@ Public Class ucFacturaEmitida
 
     End Sub
 
-    Private Sub btCIF_DefaultButtonClick(sender As Object, e As System.Windows.RoutedEventArgs) Handles btCIF.DefaultButtonClick
+    Private Sub btCIF_DefaultButtonClick(sender As Object, e As System.Windows.RoutedEventArgs)
 
         Try
             ' The client list is loaded once and kept for the life of the screen.
@@ -907,7 +907,7 @@ Public Class ucFacturaEmitida
 
     End Sub
 
-    Private Sub hlFraRectificativa_Click(sender As Object, e As System.Windows.RoutedEventArgs) Handles hlFraRectificativa.Click
+    Private Sub hlFraRectificativa_Click(sender As Object, e As System.Windows.RoutedEventArgs)
 
         ' With no refund invoice, idFacturaRectificativa is Nothing and this opens a new blank
         ' invoice.

@@ -22,6 +22,17 @@ Imports System.Data.SqlClient
 Partial Public Class ucRegistroEnt
     Inherits tsUserControl
 
+    ''' <summary>
+    ''' The entry on screen (ra), under the name the code below uses.
+    ''' </summary>
+    Private Property ruEnt As RegistroEntrada
+        Get
+            Return ra
+        End Get
+        Set(value As RegistroEntrada)
+            ra = value
+        End Set
+    End Property
 
     Public Overrides Function EstableceDCPrincipal(Optional ByVal Background As Boolean = False, Optional ByVal FuerzaNuevo As Boolean = False, Optional ByVal Refrescar As Boolean = False) As EstadosAplicacion
         Try
@@ -46,55 +57,55 @@ Partial Public Class ucRegistroEnt
 
                     estado = EstadosAplicacion.Nuevo
 
-                    ra = New RegistroEntrada()
-                    ra.RecibidoPorVentanillaUnica = False
-                    ra.EmailAcuseRecibo = ""
-                    ra.SolicitaCopiaRegistrada = False
+                    ruEnt = New RegistroEntrada()
+                    ruEnt.RecibidoPorVentanillaUnica = False
+                    ruEnt.EmailAcuseRecibo = ""
+                    ruEnt.SolicitaCopiaRegistrada = False
                     ' The entry date comes from the database server's clock, not the local
                     ' machine.
-                    ra.FechaEntrada = Utilidades.AhoraSqlServer(bd)
-                    ra.FechaDocumento = ra.FechaEntrada
-                    ra.PosicionSello = 3
-                    ra.Version = 2
+                    ruEnt.FechaEntrada = Utilidades.AhoraSqlServer(bd)
+                    ruEnt.FechaDocumento = ruEnt.FechaEntrada
+                    ruEnt.PosicionSello = 3
+                    ruEnt.Version = 2
 
                     If _idTramite.HasValue Then
-                        ra.idTramite = _idTramite
+                        ruEnt.idTramite = _idTramite
                         ' Cleared after use so a later call does not attach the next new entry to
                         ' the same procedure.
                         _idTramite = Nothing
                         ' The sender comes from the earliest outgoing filing of the procedure. If
                         ' there is none, it comes from the earliest incoming one.
-                        Dim RegSal = (From x In bd.RegistroSalida Where x.idTramite = ra.idTramite Order By x.FechaCreacion).FirstOrDefault
+                        Dim RegSal = (From x In bd.RegistroSalida Where x.idTramite = ruEnt.idTramite Order By x.FechaCreacion).FirstOrDefault
                         If Not RegSal Is Nothing Then
                             If RegSal.idColegiado IsNot Nothing Then
-                                ra.EmailAcuseRecibo = RegSal.Colegiados.Email
-                                ra.idColegiado = RegSal.idColegiado
-                                ra.Telefono = RegSal.Colegiados.Telefono1
+                                ruEnt.EmailAcuseRecibo = RegSal.Colegiados.Email
+                                ruEnt.idColegiado = RegSal.idColegiado
+                                ruEnt.Telefono = RegSal.Colegiados.Telefono1
                             Else
                                 ' On outgoing filings the entity is idEntidad, and it maps to
                                 ' idComunicante here.
-                                ra.idComunicante = RegSal.idEntidad
-                                ra.EmailAcuseRecibo = RegSal.Entidades.Email
-                                ra.Telefono = RegSal.Entidades.Telefono1
+                                ruEnt.idComunicante = RegSal.idEntidad
+                                ruEnt.EmailAcuseRecibo = RegSal.Entidades.Email
+                                ruEnt.Telefono = RegSal.Entidades.Telefono1
                             End If
                         Else
-                            Dim RegEnt = (From x In bd.RegistroEntrada Where x.idTramite = ra.idTramite Order By x.FechaPreparacion).FirstOrDefault
+                            Dim RegEnt = (From x In bd.RegistroEntrada Where x.idTramite = ruEnt.idTramite Order By x.FechaPreparacion).FirstOrDefault
                             If Not RegEnt Is Nothing Then
                                 If RegEnt.idColegiado IsNot Nothing Then
-                                    ra.idColegiado = RegEnt.idColegiado
-                                    ra.EmailAcuseRecibo = RegEnt.Colegiados.Email
-                                    ra.Telefono = RegEnt.Colegiados.Telefono1
+                                    ruEnt.idColegiado = RegEnt.idColegiado
+                                    ruEnt.EmailAcuseRecibo = RegEnt.Colegiados.Email
+                                    ruEnt.Telefono = RegEnt.Colegiados.Telefono1
                                 Else
-                                    ra.idComunicante = RegEnt.idComunicante
-                                    ra.EmailAcuseRecibo = RegEnt.Entidades.Email
-                                    ra.Telefono = RegEnt.Entidades.Telefono1
+                                    ruEnt.idComunicante = RegEnt.idComunicante
+                                    ruEnt.EmailAcuseRecibo = RegEnt.Entidades.Email
+                                    ruEnt.Telefono = RegEnt.Entidades.Telefono1
                                 End If
 
                             End If
                         End If
                     End If
 
-                    ra.Tipo = FormSelTip.Seleccionado
+                    ruEnt.Tipo = FormSelTip.Seleccionado
 
                     Dim l = bd.Departamentos.OrderBy(Function(x) x.Nombre).ToList
 
@@ -113,10 +124,10 @@ Partial Public Class ucRegistroEnt
                     gcDepDestinatarios.ItemsSource = DepDest
 
 
-                    If ra.idTramite.HasValue Then
+                    If ruEnt.idTramite.HasValue Then
                         ' ToList runs the query before the Select, so .Value is read from loaded
                         ' rows.
-                        Dim LR = (From x In bd.DestinatariosRegEnt Where x.RegistroEntrada.idTramite = ra.idTramite And x.idDepartamento IsNot Nothing).ToList.Select(Function(x) x.idDepartamento.Value).ToList
+                        Dim LR = (From x In bd.DestinatariosRegEnt Where x.RegistroEntrada.idTramite = ruEnt.idTramite And x.idDepartamento IsNot Nothing).ToList.Select(Function(x) x.idDepartamento.Value).ToList
                         IdxSeleccion = 0
                         For Each Registro In DepDest
                             If LR.Contains(Registro.idDepartamento) Then
@@ -131,9 +142,9 @@ Partial Public Class ucRegistroEnt
                     End If
                     ' New archive queries get an empty consultasaarchivo so the query tab below
                     ' has something to bind to.
-                    If ra.Tipo = RegistroEntrada.TipoRegistroEntradaEnum.ConsultaAArchivo Then
+                    If ruEnt.Tipo = RegistroEntrada.TipoRegistroEntradaEnum.ConsultaAArchivo Then
                         Dim c As New consultasaarchivo
-                        ra.consultasaarchivo.Add(c)
+                        ruEnt.consultasaarchivo.Add(c)
                     End If
                 End If
 
@@ -147,56 +158,56 @@ Partial Public Class ucRegistroEnt
                         ' A missing log or an unreadable XML ends up in the catch below, which
                         ' replaces the original error with a generic message.
                         Dim Mi = (From x In bd.Logs Where x.idLog = Me._idLog).First
-                        ra = tsl5.Utilidades.deserializar(Mi.LogXML, GetType(RegistroEntrada))
+                        ruEnt = tsl5.Utilidades.deserializar(Mi.LogXML, GetType(RegistroEntrada))
                         ' Child logs are linked to the main log by idRelacionado and told apart by
                         ' their Aplicacion tag.
                         If (From x In bd.Logs Where x.idRelacionado = Mi.idLog And x.Aplicacion = "DESTINATARIOSRE").Any Then
                             Dim Mi_DestinatariosRE = (From x In bd.Logs Where x.idRelacionado = Mi.idLog And x.Aplicacion = "DESTINATARIOSRE").First
                             For Each fRE In tsl5.Utilidades.deserializar(Mi_DestinatariosRE.LogXML, GetType(List(Of DestinatariosRegEnt)))
-                                ra.DestinatariosRegEnt.Add(fRE)
+                                ruEnt.DestinatariosRegEnt.Add(fRE)
                             Next
-                            If ra.idComunicante IsNot Nothing Then
-                                ra.Entidades = (From x In bd.Entidades Where x.idEntidad = ra.idComunicante).First
+                            If ruEnt.idComunicante IsNot Nothing Then
+                                ruEnt.Entidades = (From x In bd.Entidades Where x.idEntidad = ruEnt.idComunicante).First
                             End If
                         End If
                         If (From x In bd.Logs Where x.idRelacionado = Mi.idLog And x.Aplicacion = "ARCHIVOSADJUNTOSRE").Any Then
                             Dim Mi_archivosajuntosre = (From x In bd.Logs Where x.idRelacionado = Mi.idLog And x.Aplicacion = "ARCHIVOSADJUNTOSRE").First
                             For Each fs In tsl5.Utilidades.deserializar(Mi_archivosajuntosre.LogXML, GetType(List(Of archivosadjuntosre)))
-                                ra.archivosadjuntosre.Add(fs)
+                                ruEnt.archivosadjuntosre.Add(fs)
                             Next
-                            If ra.idComunicante IsNot Nothing Then
-                                ra.Entidades = (From x In bd.Entidades Where x.idEntidad = ra.idComunicante).First
+                            If ruEnt.idComunicante IsNot Nothing Then
+                                ruEnt.Entidades = (From x In bd.Entidades Where x.idEntidad = ruEnt.idComunicante).First
                             End If
                         End If
                     Catch ex As Exception
                         Throw New Exception("No ha sido posible mostrar el registro del cambio.")
                     End Try
                 Else
-                    ra = (From r In bd.RegistroEntrada Select r Where r.idRegistroEntrada = _idRegistro.Value).First
+                    ruEnt = (From r In bd.RegistroEntrada Select r Where r.idRegistroEntrada = _idRegistro.Value).First
 
                     ' The confidentiality check runs only on live records, not when showing a
                     ' logged version.
-                    If ra.Confidencial And Not Utilidades.PermisoConfidenciales Then Throw New Exception("No tiene permisos para visualizar este registro")
+                    If ruEnt.Confidencial And Not Utilidades.PermisoConfidenciales Then Throw New Exception("No tiene permisos para visualizar este registro")
 
                     ' Older entries without attachments get a placeholder attachment for display,
                     ' named after the registry number. For example, 1234 becomes "1234.pdf".
-                    If ra.Version Is Nothing OrElse (ra.Version < 2 AndAlso ra.archivosadjuntosre.Count = 0) Then
+                    If ruEnt.Version Is Nothing OrElse (ruEnt.Version < 2 AndAlso ruEnt.archivosadjuntosre.Count = 0) Then
                         Dim fichero As New archivosadjuntosre
                         With fichero
                             .Descripcion = "Archivo Adjunto"
-                            .NombreArchivo = ra.NumeroRegistro.ToString & ".pdf"
+                            .NombreArchivo = ruEnt.NumeroRegistro.ToString & ".pdf"
                             .Tipo = 0
 
                         End With
-                        ra.archivosadjuntosre.Add(fichero)
+                        ruEnt.archivosadjuntosre.Add(fichero)
                     End If
 
                 End If
 
                 ' Person recipients are only loaded for entries with no version or version 1 or
                 ' below. New entries get version 2, so this grid stays empty for them.
-                If ra.Version Is Nothing OrElse ra.Version <= 1 Then
-                    Dim leidos = (From x In ra.DestinatariosRegEnt Where x.idPersona IsNot Nothing Select x.idPersona).ToList
+                If ruEnt.Version Is Nothing OrElse ruEnt.Version <= 1 Then
+                    Dim leidos = (From x In ruEnt.DestinatariosRegEnt Where x.idPersona IsNot Nothing Select x.idPersona).ToList
                     Dim ListadoPersonas As List(Of Personas)
                     ' Entities deserialized from a log have no loaded navigation properties, so
                     ' people and emails are fetched by id. Otherwise the navigation properties are
@@ -204,7 +215,7 @@ Partial Public Class ucRegistroEnt
                     If _idLog.HasValue Then
                         ListadoPersonas = (From x In bd.Personas Where leidos.Contains(x.idPersona)).ToList
                     Else
-                        ListadoPersonas = (From x In ra.DestinatariosRegEnt Where x.idPersona IsNot Nothing Select x.Personas).ToList
+                        ListadoPersonas = (From x In ruEnt.DestinatariosRegEnt Where x.idPersona IsNot Nothing Select x.Personas).ToList
                     End If
 
                     Dim ListadoPersonasVigentes As List(Of Personas) = (From x In bd.Personas Where x.ReceptorRegistroEntrada AndAlso x.FechaBaja Is Nothing).ToList
@@ -218,8 +229,8 @@ Partial Public Class ucRegistroEnt
                             .ApellidosNombre = f.ApellidosNombre
                             .EnviarACorreoDirecto = False
                             .CorreoElectronico = f.CorreoElectronico
-                            If ra.DestinatariosRegEnt.Any(Function(x) x.idPersona.Equals(f.idPersona)) Then
-                                Dim dre As DestinatariosRegEnt = ra.DestinatariosRegEnt.First(Function(x) x.idPersona.Equals(f.idPersona))
+                            If ruEnt.DestinatariosRegEnt.Any(Function(x) x.idPersona.Equals(f.idPersona)) Then
+                                Dim dre As DestinatariosRegEnt = ruEnt.DestinatariosRegEnt.First(Function(x) x.idPersona.Equals(f.idPersona))
 
                                 .EnviarACorreoDirecto = dre.EnviarACorreoDirecto
                                 If dre.idCorreo IsNot Nothing Then
@@ -244,7 +255,7 @@ Partial Public Class ucRegistroEnt
                     ' order; reordering either list selects the wrong rows.
                     IdxSeleccion = 0
                     For Each Registro In favs
-                        If ra.DestinatariosRegEnt.Any(Function(x) x.idPersona.Equals(Registro.idPersona)) Then
+                        If ruEnt.DestinatariosRegEnt.Any(Function(x) x.idPersona.Equals(Registro.idPersona)) Then
                             Dim row = gcDestinatarios.GetRowHandleByListIndex(IdxSeleccion)
                             Me.gcDestinatarios.SelectItem(row)
 
@@ -255,13 +266,13 @@ Partial Public Class ucRegistroEnt
                 End If
 
                 ' Cargamos departamentos
-                Dim LeidosD As List(Of Integer) = (From x In ra.DestinatariosRegEnt Where x.idDepartamento IsNot Nothing).ToList.Select(Function(x) x.idDepartamento.Value).ToList
+                Dim LeidosD As List(Of Integer) = (From x In ruEnt.DestinatariosRegEnt Where x.idDepartamento IsNot Nothing).ToList.Select(Function(x) x.idDepartamento.Value).ToList
                 Dim ListadoDepartamentos As List(Of Departamentos)
 
                 If _idLog.HasValue Then
                     ListadoDepartamentos = (From x In bd.Departamentos Where LeidosD.Contains(x.idDepartamento)).ToList
                 Else
-                    ListadoDepartamentos = (From x In ra.DestinatariosRegEnt Where x.idDepartamento IsNot Nothing Select x.Departamentos).ToList
+                    ListadoDepartamentos = (From x In ruEnt.DestinatariosRegEnt Where x.idDepartamento IsNot Nothing Select x.Departamentos).ToList
                 End If
                 ' Every department is appended, so the grid lists all of them, with the recipients
                 ' of this entry first.
@@ -278,9 +289,9 @@ Partial Public Class ucRegistroEnt
                         .Nombre = D.Nombre
                         .EnviarACorreoDirecto = False
                         .CorreoElectronico = D.email
-                        If ra.DestinatariosRegEnt.Any(Function(x) x.idDepartamento.Equals(D.idDepartamento)) Then
+                        If ruEnt.DestinatariosRegEnt.Any(Function(x) x.idDepartamento.Equals(D.idDepartamento)) Then
 
-                            Dim dre As DestinatariosRegEnt = ra.DestinatariosRegEnt.First(Function(x) x.idDepartamento.Equals(D.idDepartamento))
+                            Dim dre As DestinatariosRegEnt = ruEnt.DestinatariosRegEnt.First(Function(x) x.idDepartamento.Equals(D.idDepartamento))
 
                             .EnviarACorreoDirecto = dre.EnviarACorreoDirecto
                             If dre.idCorreo IsNot Nothing Then
@@ -311,7 +322,7 @@ Partial Public Class ucRegistroEnt
 
                 For Each Registro In fd
 
-                    If ra.DestinatariosRegEnt.Any(Function(x) x.idDepartamento.Equals(Registro.idDepartamento)) Then
+                    If ruEnt.DestinatariosRegEnt.Any(Function(x) x.idDepartamento.Equals(Registro.idDepartamento)) Then
                         Dim row = gcDepDestinatarios.GetRowHandleByListIndex(IdxSeleccion)
                         Me.gcDepDestinatarios.SelectItem(row)
 
@@ -320,7 +331,7 @@ Partial Public Class ucRegistroEnt
                 Next
 
                 ' The query is left unexecuted and runs when the grid enumerates it.
-                Me.gcLogs.ItemsSource = (From x In bd.Logs Where (x.id = Me.ra.idRegistroEntrada And x.Aplicacion = "REGISTROENTRADA"))
+                Me.gcLogs.ItemsSource = (From x In bd.Logs Where (x.id = Me.ruEnt.idRegistroEntrada And x.Aplicacion = "REGISTROENTRADA"))
 
             End If
 
@@ -328,13 +339,13 @@ Partial Public Class ucRegistroEnt
             If estado <> EstadosAplicacion.Refrescando Then
 
                 ' An entry without a type is shown and treated as Normal.
-                If ra.Tipo Is Nothing Then
-                    ra.Tipo = RegistroEntrada.TipoRegistroEntradaEnum.Normal
+                If ruEnt.Tipo Is Nothing Then
+                    ruEnt.Tipo = RegistroEntrada.TipoRegistroEntradaEnum.Normal
                 End If
 
                 ' Normal and NoNormativo share a layout. ConsultaAArchivo hides Expone and
                 ' Solicita, relabels Asunto and shows the query tab.
-                Select Case ra.Tipo
+                Select Case ruEnt.Tipo
                     Case RegistroEntrada.TipoRegistroEntradaEnum.Normal
                         Me.tiConsultaAArchivo.Visibility = Windows.Visibility.Collapsed
                         Me.liAsunto.Label = "Asunto"
@@ -353,10 +364,10 @@ Partial Public Class ucRegistroEnt
                         Me.liSolicita.Visibility = Windows.Visibility.Collapsed
                 End Select
 
-                Me.gcFicheros.ItemsSource = ra.archivosadjuntosre
+                Me.gcFicheros.ItemsSource = ruEnt.archivosadjuntosre
 
-                If Me.ra.consultasaarchivo.Any Then
-                    Dim consulta = Me.ra.consultasaarchivo.First
+                If Me.ruEnt.consultasaarchivo.Any Then
+                    Dim consulta = Me.ruEnt.consultasaarchivo.First
 
                     Me.tiConsultaAArchivo.DataContext = consulta
                     ' Si estamos entodo el caso cargamos la ficha temporal
@@ -371,7 +382,7 @@ Partial Public Class ucRegistroEnt
                 Dim idEnumeracioncba = (From x In bd.Enumeraciones Where x.Codigo = "CBA.F").First.idEnumeracion
                 Dim idCBA As Integer?
                 idCBA = Nothing
-                If ra.Colegiados IsNot Nothing Then idCBA = ra.Colegiados.idColegiado
+                If ruEnt.Colegiados IsNot Nothing Then idCBA = ruEnt.Colegiados.idColegiado
                 ' Colegiados who left for the CBA.F reason are excluded, except the one already on
                 ' this entry, so the combo can still show it.
                 Dim lcolegiados = ColegiadoReducido.ListadoColegiadoReducido((From x In bd.Colegiados Where (x.idCausaBaja Is Nothing OrElse x.idCausaBaja <> idEnumeracioncba) OrElse (idCBA IsNot Nothing AndAlso x.idColegiado = idCBA) Order By x.Apellidos, x.Nombre, x.NumeroColegiado))
@@ -379,14 +390,14 @@ Partial Public Class ucRegistroEnt
 
                 ' Adding documents is not offered for archive queries. Action 2 is always added,
                 ' so First below never finds the list empty.
-                If ra.Tipo <> RegistroEntrada.TipoRegistroEntradaEnum.ConsultaAArchivo Then oAcciones.Add(New Accion With {.idAccion = 1, .Descripcion = "AÑADIR DOCUMENTOS"})
+                If ruEnt.Tipo <> RegistroEntrada.TipoRegistroEntradaEnum.ConsultaAArchivo Then oAcciones.Add(New Accion With {.idAccion = 1, .Descripcion = "AÑADIR DOCUMENTOS"})
                 oAcciones.Add(New Accion With {.idAccion = 2, .Descripcion = "ANULAR REGISTRO ACTUAL CON UN REGISTRO NUEVO"})
                 ContenedorAplicacion.cbAcciones.ItemsSource = oAcciones
                 ContenedorAplicacion.beAcciones.EditValue = oAcciones.First.idAccion
 
                 ' The DataContext is set last, after the collections and the type default are in
                 ' place.
-                Me.DataContext = ra
+                Me.DataContext = ruEnt
 
             End If
 
