@@ -56,20 +56,35 @@ Namespace bdCOASVD
             {GetType(comunicacionesinternas), New KeyValuePair(Of String, String()())("COMUNICACIONESINTERNAS", {})}}
 
         Public Overrides Function SaveChanges(options As System.Data.Objects.SaveOptions) As Integer
-            If Not RegistrarCambios AndAlso String.IsNullOrEmpty(OtrosDatos) Then Return MyBase.SaveChanges(options)
+            If Not RegistrarCambios AndAlso String.IsNullOrEmpty(OtrosDatos) Then Return Guarda(options)
             DetectChanges()
             Dim guardados = ObjectStateManager.GetObjectStateEntries(EntityState.Added Or EntityState.Modified).
                 Where(Function(x) Not x.IsRelationship AndAlso x.Entity IsNot Nothing AndAlso Historiales.ContainsKey(ObjectContext.GetObjectType(x.Entity.GetType())) AndAlso
                           RegistraHistorial(Historiales(ObjectContext.GetObjectType(x.Entity.GetType())).Key)).
                 Select(Function(x) x.Entity).ToList()
-            Dim n = MyBase.SaveChanges(options)
+            Dim n = Guarda(options)
             If guardados.Count > 0 Then
                 For Each r In guardados
                     GeneraHistorial(r)
                 Next
-                n += MyBase.SaveChanges(options)
+                n += Guarda(options)
             End If
             Return n
+        End Function
+
+        ' Saves; a log made under a parent log that had no idLog yet is then related to the parent's
+        ' new idLog and saved again.
+        Private Function Guarda(options As System.Data.Objects.SaveOptions) As Integer
+            Dim hijos = ObjectStateManager.GetObjectStateEntries(EntityState.Added).Select(Function(x) TryCast(x.Entity, bdCOASVD.Logs)).
+                Where(Function(l) l IsNot Nothing AndAlso l.PadrePendiente IsNot Nothing).ToList()
+            Dim n = MyBase.SaveChanges(options)
+            If hijos.Count = 0 Then Return n
+            For Each l In hijos
+                l.idRelacionado = l.PadrePendiente.idLog
+                l.PadrePendiente = Nothing
+            Next
+            DetectChanges()
+            Return n + MyBase.SaveChanges(options)
         End Function
 
         ' Writes the log of a saved record and, related to it, the logs of its lists and records.

@@ -339,9 +339,7 @@ Namespace bdCOASVD
         ' name are the configuration values CONF.NIF and CONF.RAZONSOCIAL (ValorAlfabetico1).
         Public Shared Sub GeneraFichero347(bd As COASVDEntities, Fichero As String, Año As Integer)
             Dim desde = New Date(Año, 1, 1), hasta = desde.AddYears(1)
-            Dim ventas = bd.facturasemitidas.Where(Function(x) x.FechaFactura >= desde AndAlso x.FechaFactura < hasta).
-                Select(Function(x) New With {x.NIF, x.RazonSocial, x.FechaFactura, x.TotalFactura, x.CodigoPostal}).ToList().
-                Select(Function(x) Tuple.Create(x.NIF, x.RazonSocial, x.FechaFactura.Value, x.TotalFactura, x.CodigoPostal))
+            Dim ventas = VentasDelPeriodo(bd.facturasemitidas, desde, hasta)
             Dim compras = bd.FacturasRecibidas.Where(Function(x) x.FechaFactura >= desde AndAlso x.FechaFactura < hasta AndAlso x.proveedores IsNot Nothing).
                 Select(Function(x) New With {x.proveedores.CIF, x.proveedores.RazonSocial, x.FechaFactura, x.TotalFactura, x.CodigoPostal}).ToList().
                 Select(Function(x) Tuple.Create(x.CIF, x.RazonSocial, x.FechaFactura, x.TotalFactura, x.CodigoPostal))
@@ -351,6 +349,14 @@ Namespace bdCOASVD
             conf.TryGetValue("CONF.RAZONSOCIAL", nombre)
             IO.File.WriteAllLines(Fichero, Registros(Año, nif, nombre, Agrupa("A", compras).Concat(Agrupa("B", ventas)).ToList()), Text.Encoding.GetEncoding("ISO-8859-1"))
         End Sub
+
+        ' The issued invoices dated from Desde to before Hasta, as Agrupa takes them; pro-formas (of a
+        ' series that EsPrefactura) are no sales and stay out, as in the issued-invoice totals.
+        Public Shared Function VentasDelPeriodo(Facturas As IQueryable(Of facturasemitidas), Desde As Date, Hasta As Date) As IEnumerable(Of Tuple(Of String, String, Date, Decimal, String))
+            Return Facturas.Where(Function(x) x.FechaFactura >= Desde AndAlso x.FechaFactura < Hasta AndAlso x.seriesfacturas.EsPrefactura = False).
+                Select(Function(x) New With {x.NIF, x.RazonSocial, x.FechaFactura, x.TotalFactura, x.CodigoPostal}).ToList().
+                Select(Function(x) Tuple.Create(x.NIF, x.RazonSocial, x.FechaFactura.Value, x.TotalFactura, x.CodigoPostal))
+        End Function
 
         ' The declarant record followed by the record of each declared party.
         Public Shared Function Registros(Año As Integer, NIF As String, Nombre As String, Declarados As IList(Of Declarado)) As List(Of String)

@@ -101,7 +101,7 @@ Namespace bdCOASVD
         ' Annexes are never of high complexity.
         Public Shared Function ListadoGradosComplejidadAnexos() As List(Of tsl5.DescripcionValor)
             Return tsl5.DescripcionValor.EnumADescripcionValor(GetType(CalculoCostesVisado.GradoComplejidadEnum),
-                                                               {CInt(CalculoCostesVisado.GradoComplejidadEnum.Baja), CInt(CalculoCostesVisado.GradoComplejidadEnum.Media)})
+                                                               {CInt(CalculoCostesVisado.GradoComplejidadEnum.Baja), CInt(CalculoCostesVisado.GradoComplejidadEnum.Media), CInt(CalculoCostesVisado.GradoComplejidadEnum.Otros)})
         End Function
     End Class
 

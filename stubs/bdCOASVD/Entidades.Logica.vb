@@ -155,9 +155,15 @@ Namespace bdCOASVD
         End Property
 
         ' Works the request state out again (after the request or its checks changed). Request states:
-        ' 1 signed correctly in time, 2 waiting for manual validation, 3 validated by hand.
+        ' 1 signed correctly in time, 2 waiting for manual validation, 3 validated by hand. Until the
+        ' next save the navigation may not hold the request idSolicitudElectronica names (ucEleccion
+        ' sets only the id): it is then taken from the election's requests.
         Public Sub RefrescaExtensiones()
-            _estadoSolicitud = CalculaEstado(SolicitudVotoPresencial, idSolicitudElectronica, If(solicitudesvotosporcorreo Is Nothing, CType(Nothing, Integer?), solicitudesvotosporcorreo.Estado))
+            Dim s = solicitudesvotosporcorreo
+            If idSolicitudElectronica.HasValue AndAlso (s Is Nothing OrElse s.idSolicitud <> idSolicitudElectronica.Value) AndAlso elecciones IsNot Nothing Then
+                s = elecciones.solicitudesvotosporcorreo.FirstOrDefault(Function(x) x.idSolicitud = idSolicitudElectronica.Value)
+            End If
+            _estadoSolicitud = CalculaEstado(SolicitudVotoPresencial, idSolicitudElectronica, If(s Is Nothing, CType(Nothing, Integer?), s.Estado))
         End Sub
 
         Public Shared Function CalculaEstado(Presencial As Boolean, idSolicitud As Integer?, EstadoSolicitud As Integer?) As EstadoSolicitudVotoENUM

@@ -1125,6 +1125,7 @@ Namespace bdCOASVD
         Public Property Descripcion As String
         Public Property GradoComplejidad As Nullable(Of Integer)
         Public Property GradoReforma As Nullable(Of Integer)
+        Public Property GradoReformado As Nullable(Of Integer)
         Public Property GradoReformaDSU As Nullable(Of Integer)
         Public Property idCalculo As Nullable(Of Integer)
         Public Property idPrecioReferencia As Nullable(Of Integer)
@@ -1988,10 +1989,6 @@ Namespace bdCOASVD
         End Property
         Public Property idRelacionado As Nullable(Of Integer)
         Public Property idUsuario As Nullable(Of Integer)
-        <InverseProperty("Logs2")>
-        Public Overridable Property Logs1 As ICollection(Of Logs) = New ObservableCollection(Of Logs)
-        <ForeignKey("idRelacionado")>
-        Public Overridable Property Logs2 As Logs
         Public Property LogXML As String
         <NotMapped>
         Public Property Referencia As Nullable(Of Integer)

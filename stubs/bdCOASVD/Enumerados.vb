@@ -29,13 +29,15 @@ Namespace bdCOASVD
             Timeout = 103
         End Enum
         ' Licence procedures (ucTramiteTL) are created with Tipo 0. Entries of Tipo 2 open ucTramiteCA
-        ' (ucRegistroEnt), which the entry's procedure buttons reach as RepresentacionMixta.
+        ' (ucRegistroEnt), which the entry's procedure buttons reach as RepresentacionMixta; its
+        ' procedures are of Tipo 2 (ConsultaArchivo or the entry's), which the list (ucTramites)
+        ' opens in ucTramiteCA as Cambio_Accesos.
         Public Enum TipoTramiteEnum
             Telemático = 0
             Ordinario = 1
             ConsultaArchivo = 2
             TarjetaProfesional = 3
-            Cambio_Accesos = 4
+            Cambio_Accesos = 2
             RepresentacionMixta = 2
             DENUNCIA = 6
             ESTUDIOPREVIO = 7
@@ -275,12 +277,14 @@ Namespace bdCOASVD
             Medio = 2
             Alto = 3
         End Enum
-        ' 0 is no degree chosen (dxwAgregarTdoUso asks for one when the formula needs it).
+        ' 0 is no degree chosen (dxwAgregarTdoUso asks for one when the formula needs it); 4 "otros"
+        ' needs no metres (dxwAgregarTdoUso).
         Public Enum GradoComplejidadEnum
             Ninguna = 0
             Baja = 1
             Media = 2
             Alta = 3
+            Otros = 4
         End Enum
     End Class
 

@@ -3,14 +3,18 @@
 Namespace bdCOASVD
 
     Partial Public Class Logs
+        ' A parent log not saved yet when this log was made: the context's save relates this log to
+        ' the parent's idLog once the parent has one.
+        Friend PadrePendiente As Logs
+
         ' Adds a log of Aplicacion/id (related to Padre when given) with its serialised content; saves
         ' at once when Guardar. A procedure's own log is also related to the procedure (ucTramite
-        ' lists a procedure's history by idRelacionado).
+        ' lists a procedure's history by idRelacionado, a plain column that holds a log's or a
+        ' procedure's id).
         Public Shared Function GeneraLog(bd As COASVDEntities, Aplicacion As String, id As Integer?, Padre As Logs, Accion As String, LogXML As String, Guardar As Boolean) As Logs
             Dim l As New Logs With {.Aplicacion = Aplicacion, .id = id, .Accion = Accion, .LogXML = LogXML, .Fecha = Now, .idUsuario = Utilidades.idUsuario}
             If Padre IsNot Nothing Then
-                l.Logs2 = Padre
-                If Padre.idLog > 0 Then l.idRelacionado = Padre.idLog
+                If Padre.idLog > 0 Then l.idRelacionado = Padre.idLog Else l.PadrePendiente = Padre
             ElseIf Aplicacion = "TRAMITES" Then
                 l.idRelacionado = id
             End If

@@ -193,6 +193,25 @@ Public Class BdCOASVDTests
     End Sub
 
     <Fact>
+    Public Sub SolicitudVoto_EstablecerCIF_LaSolicitudDeLaEleccionAntesDeGuardar()
+        ' ucEleccion's "Establecer CIF" sets only idSolicitudElectronica; until the save the navigation
+        ' holds nothing or the member's old request, so the request is read from the election's.
+        Dim vieja As New solicitudesvotosporcorreo With {.idSolicitud = 3, .Estado = 10}
+        Dim s As New solicitudesvotosporcorreo With {.idSolicitud = 4, .Estado = 2}
+        Dim el As New elecciones
+        el.solicitudesvotosporcorreo.Add(vieja) : el.solicitudesvotosporcorreo.Add(s)
+        Dim p As New participanteselecciones With {.elecciones = el}
+        Assert.Equal(EstadoSolicitudVotoENUM.SinSolicitud, p.EstadoSolicitudVotoDigital)
+        p.idSolicitudElectronica = 4 : p.RefrescaExtensiones()
+        Assert.Equal(EstadoSolicitudVotoENUM.SolicitudFirmadaPendiente, p.EstadoSolicitudVotoDigital)
+        p.solicitudesvotosporcorreo = vieja : p.RefrescaExtensiones()
+        Assert.Equal(EstadoSolicitudVotoENUM.SolicitudFirmadaPendiente, p.EstadoSolicitudVotoDigital)
+        ' Marked correct before the save.
+        s.Estado = 3 : p.RefrescaExtensiones()
+        Assert.True(p.SolicitudVotoPorCorreoCorrecta)
+    End Sub
+
+    <Fact>
     Public Sub EstadoSolicitudVoto_PresencialSolicitudYValidacion()
         Assert.Equal(EstadoSolicitudVotoENUM.SinSolicitud, participanteselecciones.CalculaEstado(False, Nothing, Nothing))
         Assert.Equal(EstadoSolicitudVotoENUM.SolicitadaVotoCorreoPresencial, participanteselecciones.CalculaEstado(True, 4, 3))
@@ -263,6 +282,18 @@ Public Class BdCOASVDTests
         Assert.Equal({2000D, 0D, 1500D, 0D}, d.Trimestres)
         Assert.Equal("41", d.Provincia)
         Assert.Equal("99", Modelo347.Agrupa("A", {Tuple.Create("B3", "Tres", #3/1/2024#, 4000D, CStr(Nothing))}).Single.Provincia)
+    End Sub
+
+    <Fact>
+    Public Sub Modelo347_LasPrefacturasNoSonVentas()
+        Dim serie As New seriesfacturas, prefacturas As New seriesfacturas With {.EsPrefactura = True}
+        Dim f = {New facturasemitidas With {.NIF = "B1", .RazonSocial = "Uno", .FechaFactura = #2/1/2024#, .TotalFactura = 2000D, .seriesfacturas = serie},
+                 New facturasemitidas With {.NIF = "B1", .RazonSocial = "Uno", .FechaFactura = #5/1/2024#, .TotalFactura = 2000D, .seriesfacturas = prefacturas},
+                 New facturasemitidas With {.NIF = "B1", .RazonSocial = "Uno", .FechaFactura = #1/1/2025#, .TotalFactura = 2000D, .seriesfacturas = serie}}
+        Dim v = Modelo347.VentasDelPeriodo(f.AsQueryable(), #1/1/2024#, #1/1/2025#)
+        Assert.Equal({2000D}, v.Select(Function(x) x.Item4))
+        ' Over the threshold only with the pro-forma: not declared.
+        Assert.Empty(Modelo347.Agrupa("B", v))
     End Sub
 
     <Fact>
@@ -434,6 +465,8 @@ Public Class BdCOASVDTests
         ' An entry of Tipo 2 opens ucTramiteCA on saving and from its procedure buttons.
         Assert.Equal(2, CInt(tramites.TipoTramiteEnum.RepresentacionMixta))
         Assert.Equal(2, CInt(tramites.TipoTramiteEnum.ConsultaArchivo))
+        ' ucTramiteCA's procedures (ConsultaArchivo or the entry's type) reopen there from ucTramites.
+        Assert.Equal(2, CInt(tramites.TipoTramiteEnum.Cambio_Accesos))
     End Sub
 
 End Class
