@@ -81,4 +81,11 @@ Public Class Suscripcion
             Return Descripcion
         End Get
     End Property
+    ''' <summary>
+    ''' The authorization document, its revocation date and the certificate as the subscriptions
+    ''' grid shows them. The category list fills none of them.
+    ''' </summary>
+    Public Property documentoAutorizacion As String
+    Public Property fechaRevocacion As Nullable(Of Date)
+    Public Property PKICertificado As String
 End Class

@@ -165,7 +165,7 @@ Partial Public Class ucDocumento
                                 edit.ShowDialog()
                             End If
                     End Select
-                Case "tvficherossolderel"
+                Case "tvficheroscoas"
                     Dim oficheroscolegio As FicherosColegio = gcFicherosColegio.CurrentItem
                     Select Case Celda.Column.FieldName.ToLower
                         Case "verdocumento"

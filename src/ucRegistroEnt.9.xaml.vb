@@ -41,6 +41,11 @@ Public Class DestinatarioRegEnt
             Return ApellidosNombre
         End Get
     End Property
+    ''' <summary>
+    ''' The department column of the recipients grid. A person recipient carries no department,
+    ''' so nothing fills it.
+    ''' </summary>
+    Property DescripcionDepartamento As String
 End Class
 
 ''' <summary>
@@ -57,8 +62,13 @@ Public Class DepDestinatarioRegEnt
     Property FechaEnvio As Nullable(Of Date)
     Property FechaVistoDepartamento As Nullable(Of Date)
     ''' <summary>
-    ''' The department's name as the department recipients grid shows it.
+    ''' The department's name as the department recipients grid shows it, in its name column too.
     ''' </summary>
+    ReadOnly Property DescripcionNombre As String
+        Get
+            Return Nombre
+        End Get
+    End Property
     ReadOnly Property DescripcionDepartamento As String
         Get
             Return Nombre

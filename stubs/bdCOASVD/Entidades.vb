@@ -174,6 +174,9 @@ Namespace bdCOASVD
         Public Overridable Property RegistroEntrada As RegistroEntrada
         Public Property SHA256 As String
         Public Property TAMANIO As Nullable(Of Long)
+        ' Marks the file in red in the entry's attachments grid (ucRegistroEnt).
+        <NotMapped>
+        Public Property Tamecor As Boolean
         Public Property Tipo As Integer
         <NotMapped>
         Public ReadOnly Property VerDocumentoOriginal As String
@@ -271,11 +274,24 @@ Namespace bdCOASVD
         Public Overridable Property Colegiados As Colegiados
         <ForeignKey("idEntidad")>
         Public Overridable Property Entidades As Entidades
-        Public Property idCargo As Nullable(Of Integer)
         Public Property idColegiado As Nullable(Of Integer)
         Public Property idEntidad As Nullable(Of Integer)
         Public Property idSociedad As Integer
         Public Property idTipo As Integer
+        ' The partner's position and profession as the partners' grids of ucSociedad edit them.
+        <NotMapped>
+        Public Property tCargo As Nullable(Of Integer)
+        <NotMapped>
+        Public Property tProfesion As Nullable(Of Integer)
+        <NotMapped>
+        Public Property tTipoMiembro As Integer
+            Get
+                Return idTipo
+            End Get
+            Set(value As Integer)
+                idTipo = value
+            End Set
+        End Property
         Private _Sociedades As Sociedades
         ' A new partner linked to a firm joins the firm's partners (the relationship fix-up of the
         ' generated model), so ucSociedad's rows added in its grids are saved with the firm.
@@ -1428,6 +1444,15 @@ Namespace bdCOASVD
             End Set
         End Property
         Public Property Descripcion As String
+        <NotMapped>
+        Public Property DESCVAL As String
+            Get
+                Return Descripcion
+            End Get
+            Set(value As String)
+                Descripcion = value
+            End Set
+        End Property
         Public Property EnumVF As String
         Public Property EsAgenda As Boolean
         Public Property EsNoticia As Boolean
@@ -1435,7 +1460,34 @@ Namespace bdCOASVD
         Public Property Fecha2 As Nullable(Of Date)
         <ForeignKey("idGrupoEnumeracion")>
         Public Overridable Property GruposEnumeraciones As GruposEnumeraciones
+        <NotMapped>
+        Public Property ID As Integer
+            Get
+                Return idEnumeracion
+            End Get
+            Set(value As Integer)
+                idEnumeracion = value
+            End Set
+        End Property
         Public Property idGrupoEnumeracion As Nullable(Of Integer)
+        <NotMapped>
+        Public Property idMiembro As Integer
+            Get
+                Return idEnumeracion
+            End Get
+            Set(value As Integer)
+                idEnumeracion = value
+            End Set
+        End Property
+        <NotMapped>
+        Public Property idValor As Integer
+            Get
+                Return idEnumeracion
+            End Get
+            Set(value As Integer)
+                idEnumeracion = value
+            End Set
+        End Property
         <NotMapped>
         Public Property KeyEnumeraciones As Integer
             Get
@@ -1597,6 +1649,15 @@ Namespace bdCOASVD
     Partial Public Class FacturasRecibidas
         <Key>
         Public Property idFactura As Integer
+        <NotMapped>
+        Public Property idFacturaRecibida As Integer
+            Get
+                Return idFactura
+            End Get
+            Set(value As Integer)
+                idFactura = value
+            End Set
+        End Property
         <ForeignKey("idAsiento")>
         Public Overridable Property asientos As asientos
         Public Property Codigo As String
@@ -2393,7 +2454,25 @@ Namespace bdCOASVD
     Partial Public Class Provincias
         <Key>
         Public Property CodigoProvincia As String
+        <NotMapped>
+        Public Property CODPRO As String
+            Get
+                Return CodigoProvincia
+            End Get
+            Set(value As String)
+                CodigoProvincia = value
+            End Set
+        End Property
         Public Property Nombre As String
+        <NotMapped>
+        Public Property NOMPRO As String
+            Get
+                Return Nombre
+            End Get
+            Set(value As String)
+                Nombre = value
+            End Set
+        End Property
     End Class
 
     Partial Public Class publicaciones
@@ -2881,6 +2960,15 @@ Namespace bdCOASVD
         Public Property idTipoActuacion As Integer
         <Key, Column(Order:=1)>
         Public Property idTipoActuacionHijo As Integer
+        <NotMapped>
+        Public Property idTipoActuacionSiguiente As Integer
+            Get
+                Return idTipoActuacionHijo
+            End Get
+            Set(value As Integer)
+                idTipoActuacionHijo = value
+            End Set
+        End Property
         <ForeignKey("idTipoActuacion")>
         Public Overridable Property tiposactuacionestramites As tiposactuacionestramites
     End Class
@@ -2957,6 +3045,12 @@ Namespace bdCOASVD
         Public Overridable Property Colegiados As Colegiados
         Public Property Contenido As String
         Public Property Descripcion As String
+        <NotMapped>
+        Public ReadOnly Property DescripcionMayusculas As String
+            Get
+                Return Descripcion?.ToUpper
+            End Get
+        End Property
         <InverseProperty("TiposRegistroEntrada")>
         Public Overridable Property DestinatariosTipoRegEnt As ICollection(Of DestinatariosTipoRegEnt) = New ObservableCollection(Of DestinatariosTipoRegEnt)
         Public Property Email As String

@@ -9,6 +9,17 @@ Namespace bdCOASVD
         Public Property idEntidad As Integer
         Public Property RazonSocial As String
         Public Property CIF As String
+        ' The name as the entity combo of ucRegistroEnt shows it.
+        Public ReadOnly Property Descripcion As String
+            Get
+                Return RazonSocial
+            End Get
+        End Property
+        Public ReadOnly Property DescripcionMayusculas As String
+            Get
+                Return RazonSocial?.ToUpper
+            End Get
+        End Property
         Private Shared ReadOnly Proyeccion As Expression(Of Func(Of Entidades, EntidadReducida)) =
             Function(x) New EntidadReducida With {.idEntidad = x.idEntidad, .RazonSocial = x.RazonSocial, .CIF = x.CIF}
         ' The rows of the entities given, in their order (run by the database when it is a query).
@@ -35,6 +46,17 @@ Namespace bdCOASVD
         Public ReadOnly Property Nombre As String
             Get
                 Return ApellidosNombre
+            End Get
+        End Property
+        ' The name and the id as the member combo of ucRegistroEnt shows and takes them.
+        Public ReadOnly Property DescripcionMayusculas As String
+            Get
+                Return ApellidosNombre?.ToUpper
+            End Get
+        End Property
+        Public ReadOnly Property idPersona As Integer
+            Get
+                Return idColegiado
             End Get
         End Property
         Private Shared ReadOnly Proyeccion As Expression(Of Func(Of Colegiados, ColegiadoReducido)) =

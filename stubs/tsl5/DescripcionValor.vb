@@ -7,6 +7,17 @@ Namespace tsl5
     Public Class DescripcionValor
         Public Property Valor As Integer
         Public Property Descripcion As String
+        ' The value and the description as ucRegistroEnt's stamp position combo takes and shows them.
+        Public ReadOnly Property idValor As Integer
+            Get
+                Return Valor
+            End Get
+        End Property
+        Public ReadOnly Property DescripcionMayusculas As String
+            Get
+                Return Descripcion?.ToUpper
+            End Get
+        End Property
 
         ''' <summary>
         ''' One pair per member of the enum, in value order; the description is the member's
