@@ -270,10 +270,81 @@ Namespace bdCOASVD
             End Get
         End Property
         ' The files the member sent and those of the association, as one list.
-        <NotMapped> Public ReadOnly Property archivosadjuntos As List(Of Object)
+        <NotMapped> Public ReadOnly Property archivosadjuntos As List(Of IArchivoAdjunto)
             Get
-                Return FicherosColegiados.Cast(Of Object)().Concat(FicherosColegio.Cast(Of Object)()).ToList()
+                Return FicherosColegiados.Cast(Of IArchivoAdjunto)().Concat(FicherosColegio.Cast(Of IArchivoAdjunto)()).ToList()
             End Get
+        End Property
+    End Class
+
+    ' A file of a document as its attachments grid lists it, whichever of the two kinds it is.
+    Public Interface IArchivoAdjunto
+        Property NombreFichero As String
+    End Interface
+    Partial Public Class FicherosColegiados
+        Implements IArchivoAdjunto
+        <NotMapped> Private Property NombreFicheroAdjunto As String Implements IArchivoAdjunto.NombreFichero
+            Get
+                Return NombreFichero
+            End Get
+            Set(value As String)
+                NombreFichero = value
+            End Set
+        End Property
+    End Class
+    Partial Public Class FicherosColegio
+        Implements IArchivoAdjunto
+        <NotMapped> Private Property NombreFicheroAdjunto As String Implements IArchivoAdjunto.NombreFichero
+            Get
+                Return NombreFichero
+            End Get
+            Set(value As String)
+                NombreFichero = value
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class gruposnotasvisado
+        ' The group's note types, for the type combo of its grid.
+        <NotMapped> Public ReadOnly Property Tipos_Tipos As List(Of tiposnotasvisado)
+            Get
+                Return tiposnotasvisado.OrderBy(Function(x) x.Codigo).ToList()
+            End Get
+        End Property
+    End Class
+
+    Partial Public Class Correos
+        ' Who the web enquiries list shows as having made the mail (CreadoPor.Descripcion): the
+        ' mail records no author, so its sender.
+        Public Class Creador
+            Public Property Descripcion As String
+        End Class
+        <NotMapped> Public ReadOnly Property CreadoPor As Creador
+            Get
+                Return New Creador With {.Descripcion = Remitente}
+            End Get
+        End Property
+    End Class
+
+    Partial Public Class consultasweb
+        ' The dates the web enquiries list was last searched by. Its date filters bind to the rows a
+        ' search gives (the list is its DataContext), so every row keeps them for the next search.
+        Private Shared _UltimaBusquedaDesde, _UltimaBusquedaHasta As Date?
+        <NotMapped> Public Property UltimaBusquedaDesde As Date?
+            Get
+                Return _UltimaBusquedaDesde
+            End Get
+            Set(value As Date?)
+                _UltimaBusquedaDesde = value
+            End Set
+        End Property
+        <NotMapped> Public Property UltimaBusquedaHasta As Date?
+            Get
+                Return _UltimaBusquedaHasta
+            End Get
+            Set(value As Date?)
+                _UltimaBusquedaHasta = value
+            End Set
         End Property
     End Class
 
@@ -294,6 +365,12 @@ Namespace bdCOASVD
                     p = p.publicaciones2
                 End While
                 Return New PublicacionReducida With {.idPublicacion = idPublicacion, .Codigo = Codigo, .DescripcionDetallada = String.Join(" / ", nombres)}
+            End Get
+        End Property
+        ' The priorities a publication can be given (a new one has 0), for its priority combo.
+        <NotMapped> Public ReadOnly Property GruposPrioridadesEnum As List(Of tsl5.DescripcionValor)
+            Get
+                Return Enumerable.Range(0, 10).Select(Function(i) New tsl5.DescripcionValor With {.Valor = i, .Descripcion = i.ToString()}).ToList()
             End Get
         End Property
     End Class

@@ -140,13 +140,10 @@ Namespace bdCOASVD
         Public Property SHA256 As String
         Public Property Tipo As Integer
         <NotMapped>
-        Public Property VerDocumentoOriginal As String
+        Public ReadOnly Property VerDocumentoOriginal As String
             Get
-                Return NombreArchivo
+                Return "Ver"
             End Get
-            Set(value As String)
-                NombreArchivo = value
-            End Set
         End Property
     End Class
 
@@ -671,6 +668,18 @@ Namespace bdCOASVD
         Public Property SHA256FicheroFirmado As String
         Public Property SHA256FicheroOriginal As String
         Public Property Tipo As Integer
+        <NotMapped>
+        Public ReadOnly Property VerDocumentoCompulsado As String
+            Get
+                Return "Ver"
+            End Get
+        End Property
+        <NotMapped>
+        Public ReadOnly Property VerDocumentoOriginal As String
+            Get
+                Return "Ver"
+            End Get
+        End Property
     End Class
 
     Partial Public Class comunicacionesinternas
@@ -1143,6 +1152,14 @@ Namespace bdCOASVD
         <Key>
         Public Property idDesglose As Integer
         Public Property Descripcion As String
+        ' 100 when the line is matched to no document type of the association, else 0 (the
+        ' breakdown grid of ucTipoDocumentoSOLDEREL marks the lines at 100).
+        <NotMapped>
+        Public ReadOnly Property Discrepancia As Integer
+            Get
+                Return If(idTipoDocumento.HasValue, 0, 100)
+            End Get
+        End Property
         Public Property Fichero As String
         Public Property idTipoDocumento As Nullable(Of Integer)
         Public Property idTipoDocumentosSOLDEREL As Integer
@@ -1727,6 +1744,24 @@ Namespace bdCOASVD
         Public Property NumeroFichero As Integer
         Public Property RutaFtp As String
         Public Property RutaFtpDA As String
+        <NotMapped>
+        Public ReadOnly Property VerAcuseDeRecibo As String
+            Get
+                Return "Ver"
+            End Get
+        End Property
+        <NotMapped>
+        Public ReadOnly Property VerDocumentacionAdjunta As String
+            Get
+                Return "Ver"
+            End Get
+        End Property
+        <NotMapped>
+        Public ReadOnly Property VerDocumento As String
+            Get
+                Return "Ver"
+            End Get
+        End Property
     End Class
 
     Partial Public Class FicherosColegio
@@ -1740,6 +1775,18 @@ Namespace bdCOASVD
         Public Property idFicheroAcuseRecibo As Nullable(Of Integer)
         Public Property idTipo As Nullable(Of Integer)
         Public Property NombreFichero As String
+        <NotMapped>
+        Public ReadOnly Property VerAcuse As String
+            Get
+                Return "Ver"
+            End Get
+        End Property
+        <NotMapped>
+        Public ReadOnly Property VerDocumento As String
+            Get
+                Return "Ver"
+            End Get
+        End Property
     End Class
 
     Partial Public Class ficherosconfiguracion
@@ -1800,6 +1847,18 @@ Namespace bdCOASVD
     Partial Public Class gestionestramites
         <Key>
         Public Property idGestion As Integer
+        <NotMapped>
+        Public ReadOnly Property Editar As String
+            Get
+                Return "Editar"
+            End Get
+        End Property
+        <NotMapped>
+        Public ReadOnly Property Enlace As String
+            Get
+                Return "Ver"
+            End Get
+        End Property
         Public Property Fecha As Date
         Public Property FechaFinalizacion As Nullable(Of Date)
         <ForeignKey("idFichero")>
@@ -2116,6 +2175,12 @@ Namespace bdCOASVD
         Public Property Descripcion As String
         <ForeignKey("idDocumento")>
         Public Overridable Property Documentos As Documentos
+        <NotMapped>
+        Public ReadOnly Property EditarNota As String
+            Get
+                Return "Editar"
+            End Get
+        End Property
         Public Property EsNotaVisadoHP As Boolean
         Public Property Fecha As Date
         <NotMapped>
@@ -2125,6 +2190,12 @@ Namespace bdCOASVD
         Public Property idUsuario As Integer
         Public Property NumeroNota As Integer
         Public Property Tipo As Integer
+        <NotMapped>
+        Public ReadOnly Property VerNota As String
+            Get
+                Return "Ver"
+            End Get
+        End Property
     End Class
 
     Partial Public Class notificaciones
@@ -2569,6 +2640,12 @@ Namespace bdCOASVD
         Public Overridable Property usuarios As usuarios
         <InverseProperty("RegistroSalida")>
         Public Overridable Property ValidadoresRegistroSalida As ICollection(Of ValidadoresRegistroSalida) = New ObservableCollection(Of ValidadoresRegistroSalida)
+        <NotMapped>
+        Public ReadOnly Property VerDocumento As String
+            Get
+                Return "Ver"
+            End Get
+        End Property
     End Class
 
     Partial Public Class registrosestadisticoscolegiados
@@ -2600,6 +2677,18 @@ Namespace bdCOASVD
         Public Property Operacion As Integer
         <ForeignKey("idPeticionVerifactu")>
         Public Overridable Property peticionesverifactu As peticionesverifactu
+        <NotMapped>
+        Public ReadOnly Property verpeticion As String
+            Get
+                Return "Ver"
+            End Get
+        End Property
+        <NotMapped>
+        Public ReadOnly Property verrespuesta As String
+            Get
+                Return "Ver"
+            End Get
+        End Property
     End Class
 
     Partial Public Class seriesfacturas
@@ -2934,11 +3023,25 @@ Namespace bdCOASVD
         <Key>
         Public Property idTipoNota As Integer
         Public Property Codigo As String
+        ' The type as its group's type combo lists it (Tipos_Tipos): keyed by the code its Tipo
+        ' column shows (tipos.Codigo), described by code and description.
+        <NotMapped>
+        Public ReadOnly Property Codigo_Descripcion As String
+            Get
+                Return Codigo & " - " & Descripcion
+            End Get
+        End Property
         Public Property Descripcion As String
         <ForeignKey("idFichero")>
         Public Overridable Property Ficheros As Ficheros
         <ForeignKey("idGrupoNota")>
         Public Overridable Property gruposnotasvisado As gruposnotasvisado
+        <NotMapped>
+        Public ReadOnly Property id As String
+            Get
+                Return Codigo
+            End Get
+        End Property
         Public Property idFichero As Nullable(Of Integer)
         Public Property idGrupoNota As Nullable(Of Integer)
         ' The note type itself, as its group's grid reads it (tipos.Codigo, tipos.Descripcion).
@@ -3211,6 +3314,18 @@ Namespace bdCOASVD
         Public Property estadoregistro As String
         Public Property FechaHoraPeticion As Date
         Public Property respuesta As String
+        <NotMapped>
+        Public ReadOnly Property verpeticion As String
+            Get
+                Return "Ver"
+            End Get
+        End Property
+        <NotMapped>
+        Public ReadOnly Property verrespuesta As String
+            Get
+                Return "Ver"
+            End Get
+        End Property
     End Class
 
     ' View whose columns are the mail-merge fields of the licence procedures' documents.

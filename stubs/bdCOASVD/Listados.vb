@@ -62,6 +62,12 @@ Namespace bdCOASVD
         Public Property EstadoSOLDEREL As String
         Public Property idColegiado As Integer?
         Public Property ImportePagado As Decimal?
+        ' The link column that opens the document's stamped PDF.
+        Public ReadOnly Property Visualizar As String
+            Get
+                Return "Ver"
+            End Get
+        End Property
 
         Private Shared ReadOnly Proyeccion As Expression(Of Func(Of Documentos, DocumentosExtendidos)) =
             Function(x) New DocumentosExtendidos With {.idDocumento = x.idDocumento, .idTrabajo = x.idTrabajo, .NRL = x.NRL, .NumeroExpedienteDocumento = x.NumeroExpedienteDocumento,
@@ -213,6 +219,9 @@ Namespace bdCOASVD
         Public Property NTL As String
         Public Property Arquitectos As String
         Public Property Promotores As String
+        ' Shown in the list's location column; the work records neither apart from its Localizacion.
+        Public Property Barrio As String
+        Public Property Poblacion As String
 
         ' Works with a document needing GUMA processing; already processed ones only when asked.
         Public Shared Function ObtieneTrabajosGUMA(bd As COASVDEntities, IncluirYaTramitados As Boolean) As List(Of TrabajosGUMA)

@@ -48,6 +48,17 @@ Namespace bdCOASVD
             Public Property NombreArchivo As String
             Public Property Descripcion As String
             Public Property FechaRegistro As Date?
+            ' The link columns of the procedure's files grid.
+            Public ReadOnly Property VerDocumentoOriginal As String
+                Get
+                    Return "Ver"
+                End Get
+            End Property
+            Public ReadOnly Property VerDocumentoSellado As String
+                Get
+                    Return "Ver"
+                End Get
+            End Property
         End Class
 
         Private _registrosESC As List(Of RegistroES)
