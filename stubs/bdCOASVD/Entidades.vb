@@ -276,9 +276,7 @@ Namespace bdCOASVD
         Public Property idSociedad As Integer
         Public Property idTipo As Integer
         ' The partner's position and profession as the partners' grids of ucSociedad edit them.
-        <NotMapped>
         Public Property tCargo As Nullable(Of Integer)
-        <NotMapped>
         Public Property tProfesion As Nullable(Of Integer)
         <NotMapped>
         Public Property tTipoMiembro As Integer

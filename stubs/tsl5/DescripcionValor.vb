@@ -20,15 +20,17 @@ Namespace tsl5
         End Property
 
         ''' <summary>
-        ''' One pair per member of the enum, in value order; the description is the member's
-        ''' Description attribute, else its name. With ValoresIncluidos, only those values.
+        ''' One pair per value of the enum, in value order; the description is the Description
+        ''' attribute of the first member with that value, else its name. With ValoresIncluidos,
+        ''' only those values.
         ''' </summary>
         Public Shared Function EnumADescripcionValor(TipoEnum As Type, Optional ValoresIncluidos As IEnumerable(Of Integer) = Nothing) As List(Of DescripcionValor)
             Return (From c In TipoEnum.GetFields(Reflection.BindingFlags.Public Or Reflection.BindingFlags.Static)
                     Let v = Convert.ToInt32(c.GetValue(Nothing))
                     Where ValoresIncluidos Is Nothing OrElse ValoresIncluidos.Contains(v)
                     Order By v
-                    Select New DescripcionValor With {.Valor = v, .Descripcion = TextoDe(c)}).ToList
+                    Group By v Into g = Group
+                    Select New DescripcionValor With {.Valor = v, .Descripcion = TextoDe(g.First.c)}).ToList
         End Function
 
         ''' <summary>As EnumADescripcionValor, with the value before the description: "3 - Nombre".</summary>

@@ -135,12 +135,14 @@ Public Class Tsl5Tests
         <ComponentModel.Description("En trámite")> EnTramite = 1
         Archivado = 100
         Nuevo = 0
+        Abierto = 1
     End Enum
 
     <Fact>
     Public Sub DescripcionValor_DeUnEnumConFiltro()
         Dim l = DescripcionValor.EnumADescripcionValor(GetType(EstadoPrueba))
         Assert.Equal({0, 1, 100}, l.Select(Function(x) x.Valor))
+        ' Two members of one value make one pair, under the first member.
         Assert.Equal("En trámite", l(1).Descripcion)
         Assert.Equal({0, 1}, DescripcionValor.EnumADescripcionValor(GetType(EstadoPrueba), {0, 1}).Select(Function(x) x.Valor))
         Assert.Equal("100 - Archivado", DescripcionValor.EnumADescripcionValorAmpliado(GetType(EstadoPrueba)).Last.Descripcion)
