@@ -18,7 +18,8 @@ Namespace tsWPF.Utilidades
         ''' when it is a number, a text field (CamposAlfabeticos) contains it, a field in
         ''' CamposAlfabeticosPorIgualdad equals it and a field in CamposComienzaPor starts with it.
         ''' The conditions of the words are joined by Operador ("and" or "or"). A text without words,
-        ''' or whose words fit no field, gives "".
+        ''' or whose words fit no field, gives "". Blank field names are left out: with none left the
+        ''' text filters nothing ("true").
         ''' </summary>
         Public Function GeneraExpresionBusqueda(TextoBusqueda As String,
                                                        Optional CamposNumericos() As String = Nothing,
@@ -55,6 +56,11 @@ Namespace tsWPF.Utilidades
             Dim Union = If(String.IsNullOrWhiteSpace(Operador), "and", Operador.Trim.ToLowerInvariant)
             If Union <> "and" AndAlso Union <> "or" Then Throw New ArgumentException("Operador de búsqueda no válido: " & Operador)
             If Cultura Is Nothing Then Cultura = CultureInfo.CurrentCulture
+            ' A blank field name (ucLiquidaciones passes some) takes no part in the search.
+            Dim ConNombre = Function(Campos As IEnumerable(Of String)) Campos?.Where(Function(c) Not String.IsNullOrWhiteSpace(c))
+            Numericos = ConNombre(Numericos) : Contiene = ConNombre(Contiene) : Igualdad = ConNombre(Igualdad) : ComienzaPor = ConNombre(ComienzaPor)
+            ' With no field left the text filters nothing; the screens hand the expression to Where as it comes.
+            If Not {Numericos, Contiene, Igualdad, ComienzaPor}.Any(Function(l) l IsNot Nothing AndAlso l.Any) Then Return "true"
 
             ' A word becomes a literal, or a parameter when Valores collects them.
             Dim Valor = Function(Palabra As String) As String

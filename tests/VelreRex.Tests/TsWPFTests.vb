@@ -61,6 +61,15 @@ Public Class TsWPFTests
     End Sub
 
     <Fact>
+    Public Sub GeneraExpresionBusqueda_DejaFueraLosCamposSinNombre()
+        ' ucLiquidaciones searches with blank field names only: its text filters nothing, and Where takes the expression.
+        Dim e = Varias.GeneraExpresionBusqueda("García 5", {""}, {"", ""}, Nothing, Nothing, "and")
+        Assert.Equal({25, 7, 8}, Ids(e))
+        ' A blank name beside a named field is left out.
+        Assert.Equal("(Apellidos.Contains(""García""))", Varias.GeneraExpresionBusqueda("García", {" "}, {"", "Apellidos"}))
+    End Sub
+
+    <Fact>
     Public Sub Permisos_GuardarYEliminarSegunDerechosYRegistro()
         ' ucTramiteCA clears Nuevos to hide the New button and is opened new from ucRegistroEnt: it saves with Modificar.
         Dim p As New Permisos With {.Consultar = True, .Nuevos = False, .Modificar = True, .Eliminar = True}
