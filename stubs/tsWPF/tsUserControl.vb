@@ -466,9 +466,8 @@ Namespace tsWPF
         ''' Saves the screen: permissions, pending validation errors and the lock are checked, then
         ''' a new record joins the context, AntesGuardar (Cancelar stops here and DespuesCancelarGuardar
         ''' follows), SaveChanges on the context (ErrorGuardando on failure), a new record becomes
-        ''' a stored one (2), DespuesGuardar, and the screen is reloaded unless SinRefrescar (a new
-        ''' record the screen can't reload, as it kept no id, stays on screen as a stored one).
-        ''' Returns True when nothing was saved.
+        ''' a stored one (2), DespuesGuardar, and the screen is reloaded unless SinRefrescar: it shows
+        ''' what its own reload gives. Returns True when nothing was saved.
         ''' </summary>
         Public Function Guardar(Optional sender As Object = Nothing, Optional e As ItemClickEventArgs = Nothing, Optional SinRefrescar As Boolean = False,
                                 Optional MostrarErrores As Boolean = True, Optional OpcionGuardado As Integer = 0) As Boolean
@@ -514,14 +513,7 @@ Namespace tsWPF
                 If RegistroNuevo Then Bloquea() Else Bloqueo = FuncionBloqueoRegistro.Invoke(Me, tsl5.tsBloqueo.AccionBloqueEnum.AceptarCambios)
             End If
             RaiseEvent DespuesGuardar(sender, e, OpcionGuardado)
-            Dim Guardado = DataContext
             If SinRefrescar Then EstableceTitulo() Else RefrescaUC(False, False)
-            If RegistroNuevo AndAlso Comun.EsNuevo(Estado) Then
-                ' The screen kept no id of the record it inserted and reloaded a new one: the saved record stays on screen.
-                DataContext = Guardado
-                Estado = Comun.EstadosAplicacion.Modificacion
-                EstableceTitulo()
-            End If
             RefrescaRelacionadas()
             Return False
         End Function
