@@ -303,7 +303,11 @@ Namespace tsWPF
             Try
                 Select Case Boton
                     Case ContenedorAp.Botones.Nuevo
-                        If Permisos.Nuevos Then EstableceDataContext(Nothing)
+                        ' A new record starts from a fresh context, as Cancel does: nothing a refused save left there is stored with it.
+                        If Permisos.Nuevos Then
+                            Contexto = Aplicacion.ObtieneContexto(dcn)
+                            EstableceDataContext(Nothing)
+                        End If
                     Case ContenedorAp.Botones.Guardar : Guardar(sender, e, False, True)
                     Case ContenedorAp.Botones.Eliminar : Eliminar(sender, e)
                     Case ContenedorAp.Botones.Cancelar, ContenedorAp.Botones.Refrescar : RefrescaUC(True, False)

@@ -457,6 +457,8 @@ Namespace tsWPF
                 Exit Sub
             End If
             Desbloquea()
+            ' A new record starts from a fresh context, as Cancel does: nothing a refused save left there is stored with it.
+            Contexto = ObtieneBD()
             Estado = EstableceDCPrincipal(False, True, False)
             EstableceDataContextSecundarios(False)
             EstableceTitulo()
