@@ -1,7 +1,7 @@
 ' Working replacement of tsWPF's grid and layout controls, written from their callers in VelreRex:
 ' tsGridControl opens the double-clicked cell through the screen's Enlazar event, gives the
 ' selected rows, generates the columns of a grid that declares none that show a field, and shows
-' its new-item row where its XAML asks for one, whose rows join the screen's context;
+' its new-item row where its rows take new ones or its XAML asks for one, whose rows join the screen's context;
 ' tsLayoutItem hands its editor's validation to the screen (ValidarControl) with the field it
 ' edits (PropiedadesTS); modExtensiones.AgregaTodosCampos adds a column per field; Pantallas
 ' joins every bound editor of a screen to its CampoActualizado and ValidarControl.
@@ -76,6 +76,7 @@ Namespace tsWPF
         Protected Overrides Sub OnPropertyChanged(e As DependencyPropertyChangedEventArgs)
             MyBase.OnPropertyChanged(e)
             If e.Property Is ItemsSourceProperty AndAlso IsInitialized Then GeneraColumnas()
+            If e.Property Is ItemsSourceProperty AndAlso IsLoaded Then AplicaFilaNueva()
             If e.Property Is ContextMenuProperty Then MenuAsignado(ContextMenu)
             If e.Property IsNot ViewProperty Then Exit Sub
             ' InitNewRow is TableView's, RowUpdated and RowCanceled GridViewBase's.
@@ -185,7 +186,7 @@ Namespace tsWPF
 #Region "Opciones que XAML da a la rejilla y pasan a su vista"
         Public Property EnlazarGridConDoubleClick As Boolean = True
         Public Property tsPermitirEliminar As Boolean = True
-        ''' <summary>True shows the new-item row, False hides it; not given, the view's own XAML decides.</summary>
+        ''' <summary>True shows the new-item row, False hides it; not given, the grid's rows and its view's XAML decide (AplicaFilaNueva).</summary>
         Public Property tsPermitirInsertar As Boolean?
         Public Property AutoWidth As Boolean?
         Public Property ShowGroupPanel As Boolean?
@@ -232,16 +233,45 @@ Namespace tsWPF
             If [ReadOnly] Then tv.AllowEditing = False
             If RowIndicatorWidth.HasValue Then tv.IndicatorWidth = RowIndicatorWidth.Value
             If VerticalScrollBarVisibility.HasValue Then tv.VerticalScrollbarVisibility = VerticalScrollBarVisibility.Value
+            AplicaFilaNueva()
+        End Sub
+
+        ''' <summary>Whether the view's XAML placed the new-item row itself (NewItemRowPosition), read before the grid sets it.</summary>
+        Private _PosicionDeVista As Boolean?
+
+        ''' <summary>
+        ''' The new-item row: ShowNewItemRow or tsPermitirInsertar False hides it, a position the view's
+        ''' XAML gives stays; otherwise an editable grid shows it while its XAML asks for it or its rows
+        ''' take new ones (FilasAdmitenNuevas), on top unless the XAML asks for the bottom. Applied when
+        ''' the grid loads, when its rows change and when it is made read-only or editable again.
+        ''' </summary>
+        Friend Sub AplicaFilaNueva()
+            Dim tv = TryCast(View, TableView)
+            If tv Is Nothing Then Exit Sub
+            If _PosicionDeVista Is Nothing Then _PosicionDeVista = tv.ReadLocalValue(TableView.NewItemRowPositionProperty) IsNot DependencyProperty.UnsetValue
             Dim tsv = TryCast(tv, tsTableView)
             If ShowNewItemRow = False OrElse tsPermitirInsertar = False Then
                 tv.NewItemRowPosition = NewItemRowPosition.None
-            ElseIf tv.AllowEditing AndAlso tv.ReadLocalValue(TableView.NewItemRowPositionProperty) Is DependencyProperty.UnsetValue AndAlso
-                   (ShowNewItemRow OrElse tsPermitirInsertar OrElse tsv IsNot Nothing AndAlso (tsv.NewItemPlaceTop.HasValue OrElse Not String.IsNullOrEmpty(tsv.NewRowPosition))) Then
-                ' The XAML asks for the new-item row: on top, unless it asks for the bottom. A grid that doesn't ask has none.
+            ElseIf Not _PosicionDeVista Then
+                Dim Pedida = ShowNewItemRow.GetValueOrDefault OrElse tsPermitirInsertar.GetValueOrDefault OrElse
+                             tsv IsNot Nothing AndAlso (tsv.NewItemPlaceTop.HasValue OrElse Not String.IsNullOrEmpty(tsv.NewRowPosition))
                 Dim Abajo = tsv IsNot Nothing AndAlso (tsv.NewItemPlaceTop = False OrElse String.Equals(tsv.NewRowPosition, "Bottom", StringComparison.OrdinalIgnoreCase))
-                tv.NewItemRowPosition = If(Abajo, NewItemRowPosition.Bottom, NewItemRowPosition.Top)
+                tv.NewItemRowPosition = If(Not tv.AllowEditing OrElse Not (Pedida OrElse FilasAdmitenNuevas(ItemsSource)), NewItemRowPosition.None,
+                                           If(Abajo, NewItemRowPosition.Bottom, NewItemRowPosition.Top))
             End If
         End Sub
+
+        ''' <summary>
+        ''' Rows that take new ones: a BindingList that allows them (a screen's AddingNew makes it so),
+        ''' or a record's child collection or another collection that is not read-only; not a list of
+        ''' results (a List or an array, as ToList gives them) nor a query.
+        ''' </summary>
+        Private Shared Function FilasAdmitenNuevas(Filas As Object) As Boolean
+            If TypeOf Filas Is ComponentModel.IBindingList Then Return DirectCast(Filas, ComponentModel.IBindingList).AllowNew
+            If Filas Is Nothing OrElse TypeOf Filas Is Array OrElse Filas.GetType.IsGenericType AndAlso Filas.GetType.GetGenericTypeDefinition Is GetType(List(Of )) Then Return False
+            Dim Coleccion = Filas.GetType.GetInterfaces.FirstOrDefault(Function(i) i.IsGenericType AndAlso i.GetGenericTypeDefinition Is GetType(ICollection(Of )))
+            Return Coleccion IsNot Nothing AndAlso Not CBool(Coleccion.GetProperty("IsReadOnly").GetValue(Filas, Nothing))
+        End Function
 #End Region
 
 #Region "Opciones que XAML da y la rejilla solo guarda"
@@ -556,6 +586,7 @@ Namespace tsWPF
             ElseIf TypeOf Elemento Is GridControl Then
                 Dim v = TryCast(DirectCast(Elemento, GridControl).View, DataViewBase)
                 If v IsNot Nothing Then v.AllowEditing = Not SoloLectura
+                TryCast(Elemento, tsGridControl)?.AplicaFilaNueva()
                 Exit Sub
             End If
             For Each h In LogicalTreeHelper.GetChildren(Elemento).OfType(Of DependencyObject).ToList
