@@ -260,6 +260,12 @@ Namespace bdCOASVD
     End Class
 
     Partial Public Class Documentos
+        ' The link to the stamped document that ucTramiteCA's documents grid opens.
+        <NotMapped> Public ReadOnly Property VerDocumento As String
+            Get
+                Return "Ver"
+            End Get
+        End Property
         ' The other documents of the same work.
         <NotMapped> Public ReadOnly Property DocumentosDelTrabajo As List(Of Documentos)
             Get
