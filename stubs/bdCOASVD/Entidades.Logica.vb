@@ -289,33 +289,6 @@ Namespace bdCOASVD
         End Property
     End Class
 
-    ' A file of a document as its attachments grid lists it, whichever of the two kinds it is.
-    Public Interface IArchivoAdjunto
-        Property NombreFichero As String
-    End Interface
-    Partial Public Class FicherosColegiados
-        Implements IArchivoAdjunto
-        <NotMapped> Private Property NombreFicheroAdjunto As String Implements IArchivoAdjunto.NombreFichero
-            Get
-                Return NombreFichero
-            End Get
-            Set(value As String)
-                NombreFichero = value
-            End Set
-        End Property
-    End Class
-    Partial Public Class FicherosColegio
-        Implements IArchivoAdjunto
-        <NotMapped> Private Property NombreFicheroAdjunto As String Implements IArchivoAdjunto.NombreFichero
-            Get
-                Return NombreFichero
-            End Get
-            Set(value As String)
-                NombreFichero = value
-            End Set
-        End Property
-    End Class
-
     Partial Public Class gruposnotasvisado
         ' The group's note types, for the type combo of its grid.
         <NotMapped> Public ReadOnly Property Tipos_Tipos As List(Of tiposnotasvisado)

@@ -1791,7 +1791,13 @@ Namespace bdCOASVD
         End Enum
     End Class
 
+    ' A file of a document as its attachments grid lists it, whichever of the two kinds it is.
+    Public Interface IArchivoAdjunto
+        Property NombreFichero As String
+    End Interface
+
     Partial Public Class FicherosColegiados
+        Implements IArchivoAdjunto
         <Key>
         Public Property idFicheroColegiado As Integer
         <ForeignKey("idDocumento")>
@@ -1799,7 +1805,7 @@ Namespace bdCOASVD
         Public Property FechaEnvio As Nullable(Of Date)
         Public Property FechaRechazo As Nullable(Of Date)
         Public Property idDocumento As Nullable(Of Integer)
-        Public Property NombreFichero As String
+        Public Property NombreFichero As String Implements IArchivoAdjunto.NombreFichero
         Public Property NombreFicheroDA As String
         Public Property NumeroFichero As Integer
         Public Property RutaFtp As String
@@ -1825,6 +1831,7 @@ Namespace bdCOASVD
     End Class
 
     Partial Public Class FicherosColegio
+        Implements IArchivoAdjunto
         <Key>
         Public Property idFicheroColegio As Integer
         <ForeignKey("idDocumento")>
@@ -1834,7 +1841,7 @@ Namespace bdCOASVD
         Public Property idDocumento As Integer
         Public Property idFicheroAcuseRecibo As Nullable(Of Integer)
         Public Property idTipo As Nullable(Of Integer)
-        Public Property NombreFichero As String
+        Public Property NombreFichero As String Implements IArchivoAdjunto.NombreFichero
         <NotMapped>
         Public ReadOnly Property VerAcuse As String
             Get
