@@ -37,7 +37,8 @@ Namespace bdCOASVD
         Public Shared Function CopiaDesglose(Origen As desglosedocumentos, cc As calculoscostesvisado) As desglosedocumentos
             Dim d As New desglosedocumentos With {.idTipoDocumento = Origen.idTipoDocumento, .idPrecioReferencia = Origen.idPrecioReferencia,
                 .preciosreferencia = Origen.preciosreferencia, .TiposDocumentos = Origen.TiposDocumentos, .Metros = Origen.Metros,
-                .GradoComplejidad = Origen.GradoComplejidad, .GradoReforma = Origen.GradoReforma, .Descripcion = Origen.Descripcion}
+                .GradoComplejidad = Origen.GradoComplejidad, .GradoReforma = Origen.GradoReforma, .Descripcion = Origen.Descripcion,
+                .idTipoDocumentoSOLDEREL = Origen.idTipoDocumentoSOLDEREL, .GradoReformado = Origen.GradoReformado, .GradoReformaDSU = Origen.GradoReformaDSU}
             For Each u In Origen.usosdesglosedocumentos
                 d.usosdesglosedocumentos.Add(New usosdesglosedocumentos With {.idPrecioReferencia = u.idPrecioReferencia, .preciosreferencia = u.preciosreferencia,
                                                                             .Metros = u.Metros, .TipoVivienda = u.TipoVivienda})

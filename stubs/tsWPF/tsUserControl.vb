@@ -469,7 +469,7 @@ Namespace tsWPF
         ''' a new record joins the context, AntesGuardar (Cancelar stops here and DespuesCancelarGuardar
         ''' follows), SaveChanges on the context (ErrorGuardando on failure), a new record becomes
         ''' a stored one (2), DespuesGuardar, and the screen is reloaded unless SinRefrescar: it shows
-        ''' what its own reload gives. Returns True when nothing was saved.
+        ''' what its own reload gives, and a new record is locked when that is still it. Returns True when nothing was saved.
         ''' </summary>
         Public Function Guardar(Optional sender As Object = Nothing, Optional e As ItemClickEventArgs = Nothing, Optional SinRefrescar As Boolean = False,
                                 Optional MostrarErrores As Boolean = True, Optional OpcionGuardado As Integer = 0) As Boolean
@@ -511,11 +511,11 @@ Namespace tsWPF
             End Try
 
             If RegistroNuevo Then Estado = Comun.EstadosAplicacion.Modificacion
-            If FuncionBloqueoRegistro IsNot Nothing Then
-                If RegistroNuevo Then Bloquea() Else Bloqueo = FuncionBloqueoRegistro.Invoke(Me, tsl5.tsBloqueo.AccionBloqueEnum.AceptarCambios)
-            End If
+            If FuncionBloqueoRegistro IsNot Nothing AndAlso Not RegistroNuevo Then Bloqueo = FuncionBloqueoRegistro.Invoke(Me, tsl5.tsBloqueo.AccionBloqueEnum.AceptarCambios)
             RaiseEvent DespuesGuardar(sender, e, OpcionGuardado)
             If SinRefrescar Then EstableceTitulo() Else RefrescaUC(False, False)
+            ' The new record is locked only if the screen still shows it; Bloquea skips a blank new one.
+            If RegistroNuevo Then Bloquea()
             RefrescaRelacionadas()
             Return False
         End Function

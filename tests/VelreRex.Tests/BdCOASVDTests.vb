@@ -120,11 +120,13 @@ Public Class BdCOASVDTests
         Assert.Equal(300D, cc.Deduccion)
         Assert.Equal(888D, cc.Coste)
 
-        ' A copy carries the uses and costs the same.
+        ' A copy carries the uses and the columns the breakdown grid shows, and costs the same.
         Dim otro As New calculoscostesvisado
+        d2.GradoReformado = 2
         CalculoCostesVisado.CopiaDesglose(d2, otro)
         CalculoCostesVisado.Calcula(otro)
         Assert.Equal(2, otro.desglosedocumentos.First.usosdesglosedocumentos.Count)
+        Assert.Equal(2, otro.desglosedocumentos.First.GradoReformado)
         Assert.Equal(120D, otro.Coste)
     End Sub
 
