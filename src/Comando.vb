@@ -32,16 +32,15 @@ Public Class Comando
                 If fich <> "" Then
                     Dim ad As AppDomain
                     ad = AppDomain.CreateDomain("jalberen")
-                    Dim buffer As Byte() = IO.File.ReadAllBytes(fich)
-                    ' The class name is matched ignoring case, and an unknown name gives Nothing
-                    ' instead of an exception.
-                    Tipo = ad.Load(buffer).GetType(Clase, False, True)
                     Try
+                        Dim buffer As Byte() = IO.File.ReadAllBytes(fich)
+                        ' The class name is matched ignoring case, and an unknown name gives Nothing
+                        ' instead of an exception.
+                        Tipo = ad.Load(buffer).GetType(Clase, False, True)
                         Tipo.GetMethod(tsl5.Utilidades.Ttagi(cmd, "SUB")).Invoke(Nothing, Nothing)
+                        Return
+                    Finally
                         AppDomain.Unload(ad)
-                        Tipo = Nothing
-                    Catch ex As Exception
-
                     End Try
                 Else
                     Tipo = tsl5.Utilidades.FindType(Clase)
