@@ -88,6 +88,7 @@ Public Class dxwRegistrosEntrada
             If DXSplashScreen.IsActive Then
                 DXSplashScreen.Close()
             End If
+            DXMessageBox.Show("Error al buscar los registros de entrada: " & ex.Message, "Error")
         End Try
     End Sub
 End Class
