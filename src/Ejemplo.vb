@@ -17,6 +17,7 @@ Public Class Ejemplo
            <CallerFilePath> Optional ByVal archivo As String = Nothing,
            <CallerLineNumber> Optional ByVal linea As Integer = 0)
 
+        Console.WriteLine(mensaje)
         Console.WriteLine($"Llamado desde: {miembro}")
         Console.WriteLine($"Archivo: {archivo}")
         Console.WriteLine($"Línea: {linea}")
