@@ -131,13 +131,15 @@ Public Class Enlace_PKI
   Friend Shared Function dv(ByVal Politica As PKICOAS.PKI_SOLDEREL.PoliticasCertEnum, ByVal FechaReferencia As Date, Optional ByVal bd As bdCOASVD.COASVDEntities = Nothing, Optional ByVal ForzarCRL As Boolean = True) As PKICOAS.PKI_SOLDEREL.DatosValidacion
     Dim Now As Date = FechaReferencia
     Dim Pto As Integer
+    Dim bdCreado As Boolean = bd Is Nothing
+    Dim bdn As bdCOASVD.COASVDEntities = Nothing
     Try
 
       If bd Is Nothing Then
         bd = bdCOASVD.Utilidades.NuevoContextoCOASVD(False, Nothing, Nothing)
       End If
 
-      Dim bdn = bdCOASVD.Utilidades.NuevoContextoCOASVD(False, Nothing, Nothing)
+      bdn = bdCOASVD.Utilidades.NuevoContextoCOASVD(False, Nothing, Nothing)
 
       'PUNTO 0
       'Obtenemos los certificados de la RAIZ y de la RAIZ-G2. Si alguno no es válido no habremos encontrado ninguno
@@ -165,6 +167,7 @@ Public Class Enlace_PKI
       End If
 
       Pto = 4
+      drRaizG2 = Nothing : drColegioG2 = Nothing : drColegiadosG2 = Nothing : drExternosG2 = Nothing
       If (From cr In bdn.CRL Where cr.Codigo = "RAIZ-G2" And cr.Fecha_Creacion <= Now).Any Then
         Dim crrg2 = (From ra In bdn.CRL Where ra.Codigo = "RAIZ-G2" And ra.Fecha_Creacion <= Now Order By ra.Fecha_Proxima_Actualizacion Descending).First
         drRaizG2 = ObtieneDatosCRL(crrg2)
@@ -231,6 +234,9 @@ Public Class Enlace_PKI
     Catch ex As Exception
 
       Throw New Exception("Error en dv1" & ex.Message & " punto " & Pto.ToString & vbCrLf & ex.StackTrace, ex)
+    Finally
+      If bdn IsNot Nothing Then bdn.Dispose()
+      If bdCreado AndAlso bd IsNot Nothing Then bd.Dispose()
     End Try
 
 
