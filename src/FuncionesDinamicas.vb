@@ -35,7 +35,7 @@ Public Class FuncionesDinamicas
 
     Friend Shared Sub AbrirUcL(uc As tsWPF.IApLineas, DocumentGroup As DevExpress.Xpf.Docking.DocumentGroup, dcfg As tsl5.Datos.DatosConfiguracionCliente, dcn As tsl5.Datos.DatosConexionCliente, NumeroBD As Integer, dsc As tsl5.Datos.DatosSesionCliente, OtrosParametros As String, Optional EditarEnDobleClick As Boolean = True, Optional FuncionAyuda As tsWPF.ApLineas.Ayuda = Nothing, Optional FuncionDiseño As tsWPF.ApCabLin.Diseño = Nothing)
         tsWPF.ApLineas.AbrirUcL(uc, DocumentGroup, dcfg, dcn, dsc, OtrosParametros,
-                                EditarEnDobleClick, Nothing, AddressOf Comun.Diseño, AddressOf Comun.ErrorNoControladoApL, Nothing)
+                                EditarEnDobleClick, FuncionAyuda, If(FuncionDiseño, New tsWPF.ApCabLin.Diseño(AddressOf Comun.Diseño)), AddressOf Comun.ErrorNoControladoApL, Nothing)
     End Sub
 
     Friend Shared Sub AbrirUcCL(Aplicacion As tsWPF.IApCabLin, DocumentGroup As DevExpress.Xpf.Docking.DocumentGroup, TagsApARefrescar As String(), dcfg As tsl5.Datos.DatosConfiguracionCliente, dcn As tsl5.Datos.DatosConexionCliente, NumeroBD As Integer, dsc As tsl5.Datos.DatosSesionCliente, OtrosParametros As String, ValorCampoIndice As Object, Optional ByVal SoloUnNuevo As Boolean = True)
