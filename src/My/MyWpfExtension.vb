@@ -113,7 +113,11 @@ Namespace My
                     ' The type is registered before New T() runs so that such a nested call finds
                     ' it.
                     s_WindowBeingCreated.Add(GetType(T), Nothing)
-                    Return New T()
+                    Try
+                        Return New T()
+                    Finally
+                        s_WindowBeingCreated.Remove(GetType(T))
+                    End Try
                 Else
                     Return instance
                 End If
