@@ -3,7 +3,7 @@ Imports tsWPF
 Imports tsl5
 
 ''' <summary>
-''' Each Valor assignment reports Valor as a percentage of Maximo through the delegate.
+''' Each Valor assignment, while Maximo is nonzero, reports Valor as a percentage of Maximo through the delegate.
 ''' </summary>
 Public Class ProgresoPKICOAS
     Inherits Progreso
@@ -23,7 +23,7 @@ Public Class ProgresoPKICOAS
             _Minimo = value
         End Set
     End Property
-    Private _Maximo As Object
+    Private _Maximo As Double
     Public Overrides Property Maximo As Double
         Get
             Return _Maximo
@@ -41,7 +41,9 @@ Public Class ProgresoPKICOAS
             _Valor = value
             ' Maximo 200 and Valor 50 report 25; Minimo is not subtracted, and the result is
             ' narrowed to Integer.
-            DelegadoPrg.Invoke(_Valor * 100 / _Maximo, Nothing)
+            If _Maximo <> 0 Then
+                DelegadoPrg.Invoke(_Valor * 100 / _Maximo, Nothing)
+            End If
         End Set
     End Property
 End Class
