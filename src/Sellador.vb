@@ -285,11 +285,12 @@ Public Class Sellador
     Private Async Function ExtraerPDFdeZIP() As Task(Of Boolean)
         Dim ex As Exception
         Try
-            ' Any failure here, not only a cancellation, ends the run with False and no exception.
+            ' Only a cancellation ends the run with False and no exception. Other failures propagate.
             Dim tskZIP = Task.Run(Sub() FExtraerPDFdeZIP())
             Await tskZIP
         Catch ex
-            Return False
+            If SolicitudCancelacion Then Return False
+            Throw New Exception(ex.Message, ex)
         End Try
         Return True
     End Function
