@@ -1465,7 +1465,13 @@ Public Class UtilsCert
                 End Try
 
                 ' Recibiendo la respuesta.
-                Dim resp As HttpWebResponse = CType(req.GetResponse(), HttpWebResponse)
+                Dim resp As HttpWebResponse
+                Try
+                    resp = CType(req.GetResponse(), HttpWebResponse)
+                Catch wex As WebException
+                    If wex.Response IsNot Nothing Then wex.Response.Close()
+                    Throw
+                End Try
                 Dim respStm As Stream
                 Dim ocspResp As OcspResp
                 Try
