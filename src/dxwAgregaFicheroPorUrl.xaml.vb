@@ -20,7 +20,7 @@ Public Class dxwAgregaFicheroPorUrl
 
     Private Sub btAceptar_Click(sender As Object, e As RoutedEventArgs)
         Try
-            Dim WC As New System.Net.WebClient
+            Using WC As New System.Net.WebClient
             Fichero = WC.DownloadData(teURL.EditValue)
 
             ' An empty download counts as a failure: the message below is shown and the window
@@ -28,14 +28,16 @@ Public Class dxwAgregaFicheroPorUrl
             If Fichero.Length = 0 Then
                 Throw New Exception("No se ha podido descargar el fichero de la url solicitada")
             Else
-                NombreFichero = WC.ResponseHeaders("Content-Disposition").NothingAVacio.Replace("\", "_")
+                Dim Disposicion As String = WC.ResponseHeaders("Content-Disposition").NothingAVacio
+                Dim PosNombre As Integer = Disposicion.IndexOf("filename=", StringComparison.OrdinalIgnoreCase)
+                NombreFichero = If(PosNombre >= 0, Disposicion.Substring(PosNombre + 9).Split(";"c)(0).Trim().Trim(""""c), "").Replace("\", "_")
 
                 If NombreFichero = "" Then
                     Dim NombreExtension As String = WC.ResponseHeaders("Content-Type").NothingAVacio
                     If NombreExtension.Contains("/") Then
                         ' Only the part after the first slash becomes the extension, e.g.
                         ' "application/pdf" gives "pdf".
-                        NombreExtension = NombreExtension.Split("/"c)(1)
+                        NombreExtension = NombreExtension.Split("/"c)(1).Split(";"c)(0).Trim()
                     End If
                     ' A random base name with that extension is used when the response gives no
                     ' name.
@@ -48,6 +50,7 @@ Public Class dxwAgregaFicheroPorUrl
                 Me.DialogResult = True
                 Me.Close()
             End If
+            End Using
         Catch ex As Exception
             ' Any error only shows a message; the dialog stays open so the user can retry or
             ' cancel.
