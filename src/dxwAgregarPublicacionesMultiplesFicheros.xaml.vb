@@ -42,6 +42,14 @@ Public Class dxwAgregarPublicacionesMultiplesFicheros
 
                     If respuesta = MsgBoxResult.Yes Then
                         For Each fic In openFileDlg.FileNames
+                            Dim nfic As String = System.IO.Path.GetFileName(fic)
+                            Dim existente = _bd.publicaciones.FirstOrDefault(Function(x) x.NombreFichero = nfic AndAlso x.idPublicacionPadre = idPadre)
+                            If existente IsNot Nothing Then
+                                Comun.EnviaFicheroFTP(_bd, fic, "WEBCOAS/" & idPadre.ToString & "/" & existente.NombreFichero)
+                                existente.Fecha = Now()
+                                _bd.SaveChanges()
+                                Continue For
+                            End If
                             Dim codigo As String = System.IO.Path.GetFileNameWithoutExtension(fic).Acortar(100).ToUpper
                             Dim i As Integer = 0
                             ' Codes are unique across all publications. For example, "informe.pdf"
@@ -53,11 +61,16 @@ Public Class dxwAgregarPublicacionesMultiplesFicheros
                             Loop
                             Dim publicacion As New bdCOASVD.publicaciones With {.Titulo = System.IO.Path.GetFileNameWithoutExtension(fic), .NombreFichero = System.IO.Path.GetFileName(fic), .FechaCreacion = Now(), .Fecha = Now(), .FechaInicio = Now(), .idUsuario = bdCOASVD.Utilidades.idUsuario, .idPublicacionPadre = idPadre, .EsPrivada = False, .Tipo = 1, .Orden = 0, .ContieneHijos = False, .Codigo = codigo, .Descripcion = ""}
                             _bd.publicaciones.AddObject(publicacion)
-                            Dim rut As String = "WEBCOAS/" & publicacion.idPublicacionPadre.ToString & "/" & publicacion.NombreFichero
-                            Comun.EnviaFicheroFTP(_bd, fic, rut)
-                            ' Saving each file before the next lets the next file's code check see
-                            ' this one's code in the database.
-                            _bd.SaveChanges()
+                            Try
+                                Dim rut As String = "WEBCOAS/" & publicacion.idPublicacionPadre.ToString & "/" & publicacion.NombreFichero
+                                Comun.EnviaFicheroFTP(_bd, fic, rut)
+                                ' Saving each file before the next lets the next file's code check see
+                                ' this one's code in the database.
+                                _bd.SaveChanges()
+                            Catch
+                                _bd.publicaciones.Detach(publicacion)
+                                Throw
+                            End Try
                         Next
                         Me.DialogResult = True
                         Me.Close()
