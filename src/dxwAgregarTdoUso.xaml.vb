@@ -123,7 +123,7 @@ Public Class dxwAgregarTdoUso
 		Dim grupotrabajo As bdCOASVD.GruposTrabajo = gcTrabajos.CurrentItem
 		gcDocumentos.ItemsSource = TiposDocumentos.Where(Function(x) x.idGrupoTrabajo = grupotrabajo.idGrupoTrabajo _
 																		   AndAlso (x.FormulaCalculo = "PV1" _
-																		   OrElse x.FormulaCalculo = "PV2")).ToList
+																		   OrElse x.FormulaCalculo = "PV2" OrElse x.FormulaCalculo = "PV5")).ToList
 	End Sub
 
 
