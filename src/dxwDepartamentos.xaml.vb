@@ -43,6 +43,7 @@ Public Class dxwDepartamentos
 
     Private Sub btAceptar_Click(sender As Object, e As Windows.RoutedEventArgs)
 
+        If gc.CurrentItem Is Nothing Then Exit Sub
         Seleccionado = CType(gc.CurrentItem, Departamentos).idDepartamento
 
         Me.DialogResult = True
