@@ -69,6 +69,7 @@ Public Class dxwInicioDiario
 
 
         Dim lEj As List(Of ejercicioscontables) = bd.ejercicioscontables.OrderByDescending(Function(x) x.FechaInicio).ToList
+        bd.Dispose()
 
         ' Open years are those with no FechaCierre.
         Dim el As IEnumerable(Of ejercicioscontables) = lEj.Where(Function(x) x.FechaCierre Is Nothing)
