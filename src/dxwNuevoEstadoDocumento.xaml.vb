@@ -28,8 +28,9 @@ Public Class dxwNuevoEstadoDocumento
     End Sub
 
     Private Sub btAceptar_Click(sender As Object, e As RoutedEventArgs)
-        ' Only the key is handed back, not the entity. With no focused row the cast yields Nothing
-        ' and reading the id throws.
+        ' Only the key is handed back, not the entity. With no focused row the dialog stays open
+        ' and nothing is handed back.
+        If gc.CurrentItem Is Nothing Then Return
         Seleccionado = CType(gc.CurrentItem, bdCOASVD.estadoscolegio).idEstadoColegio
         Me.DialogResult = True
         Me.Close()
