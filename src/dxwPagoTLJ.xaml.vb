@@ -31,6 +31,7 @@ Partial Public Class dxwPagoTL
         bd = Utilidades.NuevaConexion
 
         Dim iva = bd.conceptosfacturas.First(Function(x) x.Codigo = "CAU").PorcentajeIva
+        bd.Dispose()
 
         ' Insert code required on object creation below this point.
         Dim Total = Math.Round(Importe + Importe * iva / 100, 2, MidpointRounding.AwayFromZero)
@@ -52,9 +53,13 @@ Partial Public Class dxwPagoTL
 
     Private Sub btAceptar_Click(sender As Object, e As RoutedEventArgs)
 
-        ' Only the payment type is checked, because the date starts as today.
+        ' The payment type and the payment date are both required.
         If cbTipoPago.EditValue Is Nothing Then
             DXMessageBox.Show("El tipo de pago es obligatorio", "Atención")
+            Exit Sub
+        End If
+        If deFechaPago.EditValue Is Nothing Then
+            DXMessageBox.Show("La fecha de pago es obligatoria", "Atención")
             Exit Sub
         End If
 
