@@ -85,8 +85,9 @@ Public Class dxwTramites
             gcTramites.ItemsSource = tra
             DXSplashScreen.Close()
         Catch ex As Exception
-            ' The error is not shown; only the splash screen is closed.
+            ' The splash screen is closed and the error is shown.
             If DXSplashScreen.IsActive Then DXSplashScreen.Close()
+            DXMessageBox.Show(ex.Message, "Error")
         End Try
     End Sub
 End Class
