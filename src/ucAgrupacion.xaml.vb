@@ -99,12 +99,12 @@ Public Class ucAgrupacion
             If ValorCampoIndice Is Nothing Then
                 a = New bdCOASVD.Agrupaciones
                 a.idAgrupacion = 0
+                a.FechaAlta = Now
             Else
                 Dim id As Integer = ValorCampoIndice
                 ' First throws when the id has no row. The Catch below shows the error and returns
                 ' Nothing.
                 a = (From g In bd.Agrupaciones Select g Where g.idAgrupacion = id).First
-                a.FechaAlta = Now
             End If
 
             Dim qry2 As IQueryable(Of bdCOASVD.RegistroSalida)
