@@ -165,11 +165,13 @@ Partial Public Class ucApuntes
 
             Catch ex As Exception
                 ' A failure reruns the whole query, up to four attempts in all. After that the
-                ' method returns Nothing.
+                ' exception is passed on to the caller.
                 Reintentos = Reintentos + 1
+                ApuntesFinal.Clear()
+                Orden = 0
                 If Reintentos > 3 Then
                     ApuntesFinal = Nothing
-                    Exit Do
+                    Throw
                 End If
                 Continue Do
 
@@ -183,6 +185,7 @@ Partial Public Class ucApuntes
 
     Private Sub ApLineas_Enlazar(Celda As EditGridCellData, Defecto As Boolean) Handles MyBase.Enlazar
         ' Opens the journal entry for the selected row's idAsiento.
+        If CType(gc.CurrentItem, ApunteExtracto).Tipo = ApunteExtracto.ApunteExtractoTipoEnum.SALDO_ANTERIOR Then Exit Sub
         Dim idAp = CType(gc.CurrentItem, ApunteExtracto).idAsiento
         Dim nCta As New ucCuenta(idAp)
         FuncionesDinamicas.AbrirApEnPestaña(New ucDiario(idAp), OtrosParametros)
