@@ -120,8 +120,7 @@ Public Class ucAsignarUsuarioVBaFR : Inherits tsUserControl
         Dim ocupado As IQueryable(Of FacturasRecibidas)
         Dim errores As Integer = 0
 
-        ' Up to four attempts; after the fourth failure an empty list is returned without any
-        ' message.
+        ' Up to four attempts; after the fourth failure the exception is passed on to the caller.
         Do
             Try
                 ' Only invoices without an approver and whose entry has a file name are listed, so
@@ -133,7 +132,7 @@ Public Class ucAsignarUsuarioVBaFR : Inherits tsUserControl
                 errores += 1
                 If errores > 3 Then
                     ocupado = Nothing
-                    Exit Do
+                    Throw
                 End If
             End Try
         Loop
