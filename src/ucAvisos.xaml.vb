@@ -86,8 +86,8 @@ Public Class ucAvisos
         Dim vAvisos As IQueryable(Of bdCOASVD.avisos) = bd.avisos
         Dim lAvisos As New List(Of bdCOASVD.avisos)
         Dim intentos As Integer = 0
-        ' Up to four attempts are made. Each failure is swallowed, and after the fourth an empty
-        ' list is returned instead of an error.
+        ' Up to four attempts are made. Earlier failures are swallowed, and the fourth failure
+        ' is passed on to the caller.
         Do
             Try
                 If TextoBusqueda <> "" Then
@@ -107,8 +107,8 @@ Public Class ucAvisos
                     ' The end date moves one day forward and is compared with a strict "<", so
                     ' records from any hour of the chosen day are included: an end of 10 March
                     ' keeps everything before 11 March 00:00.
-                    FechaFin = FechaFin.Value.AddDays(1)
-                    vAvisos = vAvisos.Where(Function(x) x.Fecha < FechaFin.Value)
+                    Dim vFechaLimite As Date = FechaFin.Value.AddDays(1)
+                    vAvisos = vAvisos.Where(Function(x) x.Fecha < vFechaLimite)
                 End If
 
 
@@ -121,7 +121,7 @@ Public Class ucAvisos
                 intentos += 1
                 If intentos > 3 Then
                     vAvisos = Nothing
-                    Exit Do
+                    Throw
                 End If
             End Try
         Loop Until 1 = 0
