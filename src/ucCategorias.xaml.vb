@@ -87,14 +87,14 @@ Public Class ucCategorias
         Dim objetosSinCodigo = ra.Enumeraciones.Where(Function(x) IsNothing(x.Codigo) OrElse x.Codigo = "")
 
         ' Encontrar el mayor código existente
-        Dim codigoExistente = ra.Enumeraciones.Where(Function(x) Not IsNothing(x.Codigo) AndAlso x.Codigo.StartsWith("CATPUB.0")).OrderByDescending(Function(x) x.Codigo).FirstOrDefault()
+        Dim codigoExistente = ra.Enumeraciones.Where(Function(x) Not IsNothing(x.Codigo) AndAlso x.Codigo.StartsWith("CATPUB.") AndAlso Integer.TryParse(x.Codigo.Split("."c)(1), Nothing)).OrderByDescending(Function(x) CInt(x.Codigo.Split("."c)(1))).FirstOrDefault()
 
         ' With no coded row the count starts at 0, so the first blank row gets CATPUB.001.
         Dim nuevoCodigo As Integer = 0
 
         If Not IsNothing(codigoExistente) Then
-            ' The number is the text after the first dot. CInt throws on a non-numeric part, which
-            ' stops the save.
+            ' The number is the text after the first dot; only codes where it is numeric were
+            ' taken, so CInt does not throw here.
             nuevoCodigo = CInt(codigoExistente.Codigo.Split("."c)(1))
         End If
 
