@@ -111,8 +111,8 @@ Public Class ucClavesCaja
         Dim pRegistros As IQueryable(Of clavescaja)
         Dim Respuesta As New List(Of clavescaja)
         Dim contador As Integer = 0
-        ' Each failed query is retried. After the fourth failure the loop stops and an empty list
-        ' is returned, so query errors never reach the caller's error message.
+        ' Each failed query is retried. After the fourth failure the exception is rethrown, so
+        ' query errors reach the caller's error message.
         Do
             Try
                 ' Without search text every code is loaded, ordered by Descripcion descending.
@@ -131,7 +131,7 @@ Public Class ucClavesCaja
                 contador += 1
                 If contador > 3 Then
                     pRegistros = Nothing
-                    Exit Do
+                    Throw
                 End If
             End Try
         Loop
