@@ -91,6 +91,8 @@ Partial Public Class ucColegiado
                     Dim ms As New IO.MemoryStream
                     imagen2.Save(ms, Drawing.Imaging.ImageFormat.Jpeg)
                     FicherosImagenes.FicheroFoto = ms.ToArray
+                    imagen2.Dispose()
+                    imagen.Dispose()
                     ' The shrunk JPEG is decoded again, so the rotation below works on the reduced
                     ' image, not the original.
                     imagen = Drawing.Image.FromStream(New IO.MemoryStream(FicherosImagenes.FicheroFoto))
@@ -124,6 +126,8 @@ Partial Public Class ucColegiado
                     Dim ms As New IO.MemoryStream
                     imagen2.Save(ms, Drawing.Imaging.ImageFormat.Jpeg)
                     FicherosImagenes.FicheroFirma = ms.ToArray
+                    imagen2.Dispose()
+                    imagen.Dispose()
                     imagen = Drawing.Image.FromStream(New IO.MemoryStream(FicherosImagenes.FicheroFirma))
                 End If
                 imagen.RotateFlip(Drawing.RotateFlipType.Rotate90FlipNone)
@@ -151,6 +155,8 @@ Partial Public Class ucColegiado
                     Dim ms As New IO.MemoryStream
                     imagen2.Save(ms, Drawing.Imaging.ImageFormat.Jpeg)
                     FicherosImagenes.FicheroFirmaCompleta = ms.ToArray
+                    imagen2.Dispose()
+                    imagen.Dispose()
                     imagen = Drawing.Image.FromStream(New IO.MemoryStream(FicherosImagenes.FicheroFirmaCompleta))
                 End If
                 imagen.RotateFlip(Drawing.RotateFlipType.Rotate90FlipNone)
