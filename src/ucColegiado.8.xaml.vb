@@ -32,7 +32,7 @@ Partial Public Class ucColegiado
                         ' Whatever pref holds after CompruebaCertificados is the value passed on
                         ' to GenContrato.
                         VdRemoto.GenContrato(autenticador, ra.NumeroColegiado, ra.NIF, ra.Nombre, ra.Apellidos, ra.Email, Utilidades.Usuario.Usuario, bd.ip, buffer, pref)
-                        Dim carpetaFichero As String = $"{RutaTemporal}{ra.NumeroColegiado}.pdf"
+                        Dim carpetaFichero As String = $"{RutaTemporal}{ra.NumeroColegiado}"
                         Dim saveFileDialog As New Microsoft.Win32.SaveFileDialog() With {.FileName = carpetaFichero, .Filter = "Fichero pdf | *.pdf", .DefaultExt = "pdf"}
                         With saveFileDialog
                             .FileName &= ".pdf"
@@ -41,6 +41,7 @@ Partial Public Class ucColegiado
                             ' The PDF is written and opened only when the user confirms the
                             ' dialog. Cancelling discards the generated buffer.
                             If .ShowDialog() = True Then
+                                carpetaFichero = .FileName
                                 System.IO.File.WriteAllBytes(carpetaFichero, buffer)
                                 ' Opens the file with whatever program Windows has associated with
                                 ' PDF.
@@ -202,9 +203,9 @@ Partial Public Class ucColegiado
         If Dep Is Nothing Then Exit Sub
         Select Case Dep.NombreCampo.ToLower
             Case "codigoprovinciaresidencia"
-                ' The code must exist in Provincias. If it does not, FirstOrDefault returns
-                ' Nothing and reading Nombre raises.
-                ra.ProvinciaResidencia = bd.Provincias.FirstOrDefault(Function(x) x.CodigoProvincia = ra.CodigoProvinciaResidencia).Nombre
+                ' The code is looked up in Provincias. If it does not exist, FirstOrDefault returns
+                ' Nothing and the province name is left empty.
+                ra.ProvinciaResidencia = bd.Provincias.FirstOrDefault(Function(x) x.CodigoProvincia = ra.CodigoProvinciaResidencia)?.Nombre
         End Select
     End Sub
     Private Sub gcDPJudiciales_CurrentItemChanged(sender As Object, e As CurrentItemChangedEventArgs) Handles gcDPJudiciales.CurrentItemChanged
@@ -221,6 +222,7 @@ Partial Public Class ucColegiado
     Private Sub btAEAmbitosPJ_Click(sender As Object, e As RoutedEventArgs)
         Dim todos As List(Of partidosjudiciales) = (From x In bd.partidosjudiciales Order By x.Nombre).ToList
         Dim dph As datosperitos = gcDPJudiciales.CurrentItem
+        If dph Is Nothing Then Exit Sub
         ' The member's current districts are passed in so the dialog opens with them already
         ' selected.
         Dim partidos = (From x In dph.datospartidosjudiciales Where x.datosperitos.idColegiado = ra.idColegiado Select x.partidosjudiciales).ToList()
@@ -247,6 +249,7 @@ Partial Public Class ucColegiado
     Private Sub btAEAmbitosPT_Click(sender As Object, e As RoutedEventArgs)
         Dim todos As List(Of partidosjudiciales) = (From x In bd.partidosjudiciales Order By x.Nombre).ToList
         Dim dph As datosperitos = gcDPTasadores.CurrentItem
+        If dph Is Nothing Then Exit Sub
         Dim partidos = (From x In dph.datospartidosjudiciales Where x.datosperitos.idColegiado = ra.idColegiado Select x.partidosjudiciales).ToList()
         Dim Dx As New dxwSeleccionPartidoJudicial(todos, partidos)
         If Dx.ShowDialog Then
