@@ -46,7 +46,7 @@ Partial Public Class ucColegiado
             If ra.idNacionalidadActual = bd.Enumeraciones.First(Function(x) x.Codigo = "PAIS.ES").idEnumeracion Then
                 ht.Add("ALMACENAR-NIF", "El DNI/NIE no es correcto")
             Else
-                If ra.Pasaporte.Trim = "" Then
+                If ra.Pasaporte Is Nothing OrElse ra.Pasaporte.Trim = "" Then
                     ht.Add("ALMACENAR-PASAPORTE", "Para colegiados extranjeros ha de indicar el nº del pasaporte")
                 End If
 
