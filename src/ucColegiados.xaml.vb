@@ -296,6 +296,7 @@ Public Class ucColegiados
             End Select
         Catch ex As Exception
             Comun.ErrorNoControladoAp(Me, ex)
+            If DevExpress.Xpf.Core.DXSplashScreen.IsActive Then DevExpress.Xpf.Core.DXSplashScreen.Close()
             DevExpress.Xpf.Core.DXMessageBox.Show(ex.Message, "Error")
         End Try
 
