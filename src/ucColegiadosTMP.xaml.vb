@@ -54,8 +54,8 @@ Public Class ucColegiadosTMP
     Function ObtieneColegiados(ByRef DataContext As Object, ByVal BackGround As Boolean, ByVal Todos As Boolean, ByVal TextoBusqueda As String) As List(Of bdCOASVD.Colegiados)
         Dim ListaDocumentos As List(Of Colegiados) = Nothing
         Dim intentos As Integer = 0
-        ' Up to four attempts; any exception is swallowed, and after the fourth failure the caller
-        ' gets Nothing, which empties the grid.
+        ' Up to four attempts; after the fourth failure the exception is passed on to the caller,
+        ' which shows it.
         While intentos < 4
             Try
                 Dim ColegiadosConsulta As IQueryable(Of Colegiados) = Nothing
@@ -80,7 +80,7 @@ Public Class ucColegiadosTMP
                 intentos += 1
                 If intentos > 3 Then
                     ListaDocumentos = Nothing
-                    Exit While
+                    Throw
                 End If
             End Try
         End While
