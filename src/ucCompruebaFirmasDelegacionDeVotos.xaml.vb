@@ -32,7 +32,7 @@ Public Class ucCompruebaFirmasDelegacionDeVotos
     Private Sub ReasignarColegiados(sender As Object, e As RoutedEventArgs)
         If gc.CurrentItem Is Nothing Then Return
         Dim dv As bdCOASVD.delegacionesvotos = gc.CurrentItem
-        If dv.Mensajes.Trim = "" Then
+        If Extensiones.StringExtensions.NothingAVacio(dv.Mensajes).Trim = "" Then
             DXMessageBox.Show("No se puede reasignar los colegiados si no existen errores", "Atención")
             Return
         End If
@@ -138,6 +138,7 @@ Public Class ucCompruebaFirmasDelegacionDeVotos
                 If Now.Subtract(asamblea.FechaReferencia).TotalHours > 1 Then
                     If DXMessageBox.Show("¿Desea cambiar la fecha de referencia por la actual?", "Atención", MessageBoxButton.YesNo) = MessageBoxResult.Yes Then
                         asamblea.FechaReferencia = Now
+                        FechaReferencia = asamblea.FechaReferencia
                     End If
                 End If
 
@@ -222,12 +223,13 @@ Public Class ucCompruebaFirmasDelegacionDeVotos
     End Function
 
     Private Function Obtienedelegacionesvotos(Fichero As String, FechaReferencia As DateTime, ByRef bOCSP As Byte()) As bdCOASVD.delegacionesvotos
+        Dim PdfReader As TSpdf.kernel.pdf.PdfReader = Nothing
         Try
 
 
             Dim asamblea As bdCOASVD.asambleas = DataContext
             Dim delegacionesvotos As New bdCOASVD.delegacionesvotos
-            Dim PdfReader As New TSpdf.kernel.pdf.PdfReader(Fichero)
+            PdfReader = New TSpdf.kernel.pdf.PdfReader(Fichero)
             Dim pdfDocument As PdfDocument = New PdfDocument(PdfReader)
             Dim AllFormFields As IDictionary(Of String, TSpdf.forms.fields.PdfFormField) = Nothing
             Dim form As TSpdf.forms.PdfAcroForm = TSpdf.forms.PdfAcroForm.GetAcroForm(pdfDocument, False)
@@ -281,7 +283,6 @@ Public Class ucCompruebaFirmasDelegacionDeVotos
                     End If
                 End If
 
-                If colRepresentado.TipoColegiado.Codigo <> "TIPCOL.RE" Or colRepresentado.ProvinciaResidencia <> "SEVILLA" Then Errores &= "El colegiado Representado no es residente en Sevilla"
             End If
             Dim colRespresentante As bdCOASVD.Colegiados = Nothing
             Try
@@ -366,7 +367,7 @@ Public Class ucCompruebaFirmasDelegacionDeVotos
             delegacionesvotos.FechaHoraComprobacion = Now
             delegacionesvotos.NombreFichero = Extensiones.StringExtensions.Acortar(System.IO.Path.GetFileNameWithoutExtension(Fichero), 251) & ".pdf"
             If Not bOCSP Is Nothing Then
-                Dim FicheroOCSP As String = Fichero & "." & Now.ToString("yyyyMMddhhmmss")
+                Dim FicheroOCSP As String = Fichero & "." & Now.ToString("yyyyMMddHHmmss")
                 If delegacionesvotos.CorrectoGeneral Then
                     FicheroOCSP &= "_CorrectoGeneral"
                 Else
@@ -381,10 +382,11 @@ Public Class ucCompruebaFirmasDelegacionDeVotos
                 File.WriteAllBytes(FicheroOCSP, bOCSP)
             End If
 
-            PdfReader.Close()
             Return delegacionesvotos
         Catch ex As Exception
             Throw New Exception(ex.Message, ex)
+        Finally
+            If PdfReader IsNot Nothing Then PdfReader.Close()
         End Try
     End Function
 
@@ -549,6 +551,7 @@ Public Class ucCompruebaFirmasDelegacionDeVotos
                     Dim documentoSinUltimaFirma As System.IO.Stream = signUtil.ExtractRevision(fName)
                     Dim msRevision As New MemoryStream
                     documentoSinUltimaFirma.CopyTo(msRevision)
+                    documentoSinUltimaFirma.Dispose()
                     Dim SHA256DocSinUltimaFirma As String = PKICOAS.PKI_SOLDEREL.CalcularHashSHA256(msRevision.ToArray)
                     If names.Count = 2 And SHA256DocSinUltimaFirma <> SHA256VersionEnBlanco Then
                         MensajesError = "No se puede asegurar que la plantilla firmada sea la oficial"
@@ -653,6 +656,7 @@ Public Class ucCompruebaFirmasDelegacionDeVotos
 
         Select Case Celda.Column.FieldName.ToLower
             Case "nombrefichero"
+                If dv.Ficheros1 Is Nothing Then Exit Select
                 Dim TempFileName = tsl5.Utilidades.ObtieneFicheroAleatorio("pdf")
                 System.IO.File.WriteAllBytes(TempFileName, dv.Ficheros1.Fichero)
                 System.Diagnostics.Process.Start(TempFileName)
