@@ -11,6 +11,7 @@ Public Class ucCompulsa
     Private Shadows bd As bdCOASVD.COASVDEntities
     Private Shadows ra As bdCOASVD.compulsas
     Friend _idCompulsa As Integer?
+    Private _reCompulsando As Boolean
 
     Public Sub New(Optional idCompulsa As Integer? = Nothing)
         MyBase.New()
@@ -75,7 +76,9 @@ Public Class ucCompulsa
                     Else
                         If DXMessageBox.Show("¿Está seguro de querer sobreescribir la compulsa anterior?", "Atención",
                                          MessageBoxButton.YesNo) = MessageBoxResult.Yes Then
+                            _reCompulsando = True
                             ucCompulsa_DespuesGuardar(Nothing, Nothing, 2)
+                            _reCompulsando = False
                         End If
                     End If
                 Else
@@ -143,10 +146,11 @@ Public Class ucCompulsa
     Private Sub ucCompulsa_DespuesGuardar(sender As Object, e As DevExpress.Xpf.Bars.ItemClickEventArgs, OpcionGuardado As Integer) Handles Me.DespuesGuardar
         ' Keeps later reloads pointing at the saved record, which now has its id.
         Me._idCompulsa = ra.idCompulsa
+        Dim FechaCompulsaAnterior = ra.FechaCompulsa
         Try
-            ' The file is only chosen and certified while FechaCompulsa is empty. Saving a record
-            ' that is already certified does nothing here.
-            If Not ra.FechaCompulsa.HasValue Then
+            ' The file is only chosen and certified while FechaCompulsa is empty, or when the
+            ' re-certify action is run. Saving a record that is already certified does nothing here.
+            If Not ra.FechaCompulsa.HasValue OrElse _reCompulsando Then
                 DXMessageBox.Show("Seleccione ahora el fichero pdf para registrar", "Atención")
                 Dim openfiledialog1 As New Microsoft.Win32.OpenFileDialog
                 openfiledialog1.CheckPathExists = True
@@ -251,6 +255,7 @@ Public Class ucCompulsa
             If Not PKICOAS.TSException.Es(ex, "GUARDANDO_COMPULSA.*") Then
                 ra.FechaError = Now
                 ra.MotivoError = ex.Message
+                ra.FechaCompulsa = FechaCompulsaAnterior
             End If
             If DXSplashScreen.IsActive Then DXSplashScreen.Close()
             DXMessageBox.Show(ex.Message, "Error")
