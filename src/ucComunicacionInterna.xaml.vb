@@ -174,7 +174,7 @@ Partial Public Class ucComunicacionInterna
                         Throw New Exception("No ha sido posible mostrar el registro del cambio.")
                     End Try
                 Else
-                    ' A fresh entry is also added, pointing to "<id>.pdf" (id 57 gives "57.pdf")
+                    ' An entry is also added when none has that name, pointing to "<id>.pdf" (id 57 gives "57.pdf")
                     ' with no bytes. It is therefore not uploaded, and opening it downloads that
                     ' name from FTP.
                     ra = bd.comunicacionesinternas.Select(Function(r) r).Where(Function(r) r.idComunicacion = _idComunicacion.Value).First
@@ -184,7 +184,9 @@ Partial Public Class ucComunicacionInterna
                         .NombreArchivo = ra.idComunicacion.ToString.ToString & ".pdf"
                         .Tipo = 0
                     End With
-                    ra.archivosadjuntosci.Add(archivoN)
+                    If Not ra.archivosadjuntosci.Any(Function(x) x.NombreArchivo = archivoN.NombreArchivo) Then
+                        ra.archivosadjuntosci.Add(archivoN)
+                    End If
                 End If
             End If
             Dim destPersonas = (From x In ra.destinatarioscomunicacioninterna Where x.idPersona IsNot Nothing).ToList
@@ -202,6 +204,7 @@ Partial Public Class ucComunicacionInterna
             ' which hands back one instance per key, so a person appears once and current
             ' recipients come first.
             Destinatarios = destinatariosCI.Union(Destinatarios).ToList
+            Ents1 = New List(Of DestinatarioComInt)
             For Each per In Destinatarios
                 Dim des1 = New DestinatarioComInt
                 With des1
@@ -237,6 +240,7 @@ Partial Public Class ucComunicacionInterna
 
             Dim allDEP = bd.Departamentos.ToList
             Ents = destinatariosDEP.Union(allDEP).ToList
+            Ents2 = New List(Of DepDestinatarioComInt)
             For Each dep In Ents
                 Dim des2 = New DepDestinatarioComInt
                 With des2
@@ -339,13 +343,14 @@ Partial Public Class ucComunicacionInterna
                 If Estado = tsWPF.Comun.EstadosAplicacion.Modificado Then
                     ' A separate context reads the stored row, so the log captures the values
                     ' before this save, not the pending edits in Me.bd.
-                    Dim bd = Utilidades.NuevoContextoCOASVD(False, Nothing, Nothing)
+                    Using bd = Utilidades.NuevoContextoCOASVD(False, Nothing, Nothing)
                     Dim g = bd.comunicacionesinternas.First(Function(x) x.idComunicacion = ra.idComunicacion)
                     ' The main record's log is passed as parent to the logs of its recipients and
                     ' attachments.
                     Dim log = Logs.GeneraLog(bd, "COMUNICACIONESINTERNAS", g.idComunicacion, Nothing, "REGISTRO_COMPLETO", tsl5.Utilidades.Serializar(g), False)
                     Logs.GeneraLog(bd, "DESTINATARIOSCI", g.idComunicacion, log, "REGISTRO_COMPLETO", tsl5.Utilidades.Serializar(g.destinatarioscomunicacioninterna.ToList), False)
                     Logs.GeneraLog(bd, "ARCHIVOSADJUNTOSCI", g.idComunicacion, log, "REGISTRO_COMPLETO", tsl5.Utilidades.Serializar(g.archivosadjuntosci.ToList), False)
+                    End Using
                     Me.gcLogs.ItemsSource = Me.bd.Logs.Where(Function(x) x.id = Me.ra.idComunicacion And x.Aplicacion = "comunicacionesinternas")
                 End If
             Else
