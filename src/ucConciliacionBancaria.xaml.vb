@@ -115,19 +115,19 @@ Public Class ucConciliacionBancaria
                 Dim cc As String = bd.cajas.First(Function(x) x.idCaja = ra.idCaja).CuentaContable
                 ' Only entries on the ledger account whose number equals the cash account's
                 ' CuentaContable, dated on or after fechainicio, are loaded. Among those, an entry
-                ' is kept if it is unreconciled, dated no later than FechaFin, or already in this
-                ' reconciliation.
+                ' is kept if it is unreconciled and dated no later than FechaFin, dated within the
+                ' period, or already in this reconciliation.
                 Dim apuntes = (From x In bd.apuntes.Include(Function(i) i.conciliacionesbancarias).Include(Function(i) i.asientos) _
                                Where x.asientos.Fecha >= fechainicio And x.cuentas.NumeroCuenta = cc And
-                                   (x.idConciliacion Is Nothing Or x.asientos.Fecha <= ra.FechaFin Or (x.asientos.Fecha >= ra.FechaInicio And x.asientos.Fecha <= ra.FechaFin) Or
+                                   ((x.idConciliacion Is Nothing And x.asientos.Fecha <= ra.FechaFin) Or (x.asientos.Fecha >= ra.FechaInicio And x.asientos.Fecha <= ra.FechaFin) Or
                                    x.idConciliacion = ra.idConciliacion)).ToList
 
                 ' Movements come from any statement of the selected cash account. The same kinds
                 ' of test are applied to both the operation date and the value date.
                 Dim movimientos = (From x In bd.movimientosbancarios.Include(Function(i) i.conciliacionesbancarias) _
                                    Where x.extractosbancarios.idCaja = ra.idCaja And
-                                       (x.idConciliacion Is Nothing Or x.FechaOperacion <= ra.FechaFin Or (x.FechaOperacion >= ra.FechaInicio And x.FechaOperacion <= ra.FechaFin) Or
-                                       (x.idConciliacion Is Nothing Or x.FechaValor <= ra.FechaFin) Or (x.FechaValor >= ra.FechaInicio And x.FechaValor <= ra.FechaFin) Or
+                                       ((x.idConciliacion Is Nothing And x.FechaOperacion <= ra.FechaFin) Or (x.FechaOperacion >= ra.FechaInicio And x.FechaOperacion <= ra.FechaFin) Or
+                                       (x.idConciliacion Is Nothing And x.FechaValor <= ra.FechaFin) Or (x.FechaValor >= ra.FechaInicio And x.FechaValor <= ra.FechaFin) Or
                                        x.idConciliacion = ra.idConciliacion)).ToList
                 ' Every loaded row is pointed at the reconciliation on screen before the grids
                 ' receive their lists.
