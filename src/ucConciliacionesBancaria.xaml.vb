@@ -89,19 +89,18 @@ Public Class ucConciliacionesBancarias
                 EntityQ = EntityQ.Where(Function(x) x.FechaInicio >= FechaInicio.Value)
             End If
             If FechaFin.HasValue Then
-                ' Both bounds filter on FechaInicio, and this one is exclusive. With the defaults
-                ' from Cargado, a reconciliation starting at exactly the current moment falls
-                ' outside the range.
-                EntityQ = EntityQ.Where(Function(x) x.FechaInicio < FechaFin.Value)
+                ' Both bounds filter on FechaInicio, and this one takes in the whole chosen last
+                ' day.
+                Dim FechaHasta As Date = FechaFin.Value.Date.AddDays(1)
+                EntityQ = EntityQ.Where(Function(x) x.FechaInicio < FechaHasta)
             End If
 
         Catch ex As Exception
             NumError = NumError + 1
             ' The query is built at most four times (the first try plus three retries). After the
-            ' fourth failure the method returns Nothing, and the grid is bound to Nothing.
+            ' fourth failure the error goes to the caller.
             If NumError > 3 Then
-                EntityQ = Nothing
-                Exit Try
+                Throw
             End If
             GoTo 2
         End Try
