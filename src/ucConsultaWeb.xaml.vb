@@ -111,6 +111,7 @@ Public Class ucConsultaWeb
                 System.Diagnostics.Process.Start(NombreFichero)
             End If
         Catch ex As Exception
+            MessageBox.Show(ex.Message, "Error", MessageBoxButton.OK, MessageBoxImage.Error)
 
         End Try
     End Sub
