@@ -59,7 +59,7 @@ Public Class ucConsultasLlamadas
 
     Public Overrides Sub Cargado()
 
-        Me.DelegadoActivacion = FuncionDelegadoActivacion()
+        Me.DelegadoActivacion = AddressOf FuncionDelegadoActivacion
 
         Me.ContenedorAplicacion.btGuardar.IsVisible = True
         Me.ContenedorAplicacion.siEstado.IsVisible = False
