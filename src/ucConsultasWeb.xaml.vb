@@ -170,9 +170,12 @@ reintenta:
             'Filtrado
             resQuery = resQuery.Where(Function(x) lEstados.Contains(x.Estado))
 
-            ' Both date bounds are inclusive and compare the full creation date and time.
+            ' Both date bounds are inclusive; the end bound covers the whole end day.
             If FechaInicio.HasValue Then resQuery = resQuery.Where(Function(x) x.Correos.FechaCreacion >= FechaInicio.Value)
-            If FechaFin.HasValue Then resQuery = resQuery.Where(Function(x) x.Correos.FechaCreacion <= FechaFin.Value)
+            If FechaFin.HasValue Then
+                Dim FechaFinExclusiva As Date = FechaFin.Value.Date.AddDays(1)
+                resQuery = resQuery.Where(Function(x) x.Correos.FechaCreacion < FechaFinExclusiva)
+            End If
             ' The person filter only narrows the department or assignee scope above; it never
             ' widens it.
             If idPersona.HasValue Then resQuery = resQuery.Where(Function(x) x.idPersonaAsignada = idPersona.Value)
