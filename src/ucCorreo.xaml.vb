@@ -113,6 +113,7 @@ Public Class ucCorreo
                 Process.Start(rutatemporal)
             End If
         Catch ex As Exception
+            System.Windows.MessageBox.Show(ex.Message, DescripcionRegistro, MessageBoxButton.OK, MessageBoxImage.Error)
         End Try
     End Sub
 
