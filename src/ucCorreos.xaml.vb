@@ -171,18 +171,18 @@ Reintento:
                 ' The end date is moved one day on and compared with "<", so the whole chosen day
                 ' is included. An end of the 10th becomes "before the 11th", which still keeps a
                 ' message created at 23:59 on the 10th.
-                FechaFin = FechaFin.Value.AddDays(1)
-                q = q.Where(Function(x) x.FechaCreacion < FechaFin.Value)
+                Dim FechaLimite As Date = FechaFin.Value.AddDays(1)
+                q = q.Where(Function(x) x.FechaCreacion < FechaLimite)
             End If
 
             Datos = q.OrderByDescending(Function(x) x.FechaCreacion).ToList
 
         Catch ex As Exception
             ' A failing query is tried four times in all. After the fourth failure the error is
-            ' swallowed and the caller gets the empty list.
+            ' passed on to the caller.
             Cont += 1
             If Cont > 3 Then
-                q = Nothing
+                Throw
             Else
                 GoTo Reintento
             End If
