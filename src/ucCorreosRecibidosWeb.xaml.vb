@@ -105,7 +105,8 @@ Public Class ucCorreosRecibidosWeb
                     resiq = From row In resiq Where row.FechaCreacion >= FechaInicio
                 End If
                 If FechaFin IsNot Nothing Then
-                    resiq = From row In resiq Where row.FechaCreacion <= FechaFin
+                    Dim finSiguienteDia As Date = FechaFin.Value.Date.AddDays(1)
+                    resiq = From row In resiq Where row.FechaCreacion < finSiguienteDia
                 End If
 
                 Dim pars As Object() = Nothing
