@@ -299,6 +299,13 @@ Public Class ucCuenta
 		' were found.
 		If hs.Count = 0 And Not ctaActual.EsCuentaFinal Then
 			Dim l = bd.cuentas.Where(Function(x) x.idEjercicio = ctaActual.idEjercicio And x.NumeroCuenta.StartsWith(ctaActual.NumeroCuenta)).ToList
+			' The budget of each final account being deleted is taken back out of its four parent levels.
+			For Each ctaSub In l.Where(Function(x) x.EsCuentaFinal).ToList
+				ActualizaCuentaSuperior(ctaSub.CuentaSuperior4, ctaSub.PresupuestoEnero, ctaSub.PresupuestoFebrero, ctaSub.PresupuestoMarzo, ctaSub.PresupuestoAbril, ctaSub.PresupuestoMayo, ctaSub.PresupuestoJunio, ctaSub.PresupuestoJulio, ctaSub.PresupuestoAgosto, ctaSub.PresupuestoSeptiembre, ctaSub.PresupuestoOctubre, ctaSub.PresupuestoNoviembre, ctaSub.PresupuestoDiciembre, -1)
+				ActualizaCuentaSuperior(ctaSub.CuentaSuperior3, ctaSub.PresupuestoEnero, ctaSub.PresupuestoFebrero, ctaSub.PresupuestoMarzo, ctaSub.PresupuestoAbril, ctaSub.PresupuestoMayo, ctaSub.PresupuestoJunio, ctaSub.PresupuestoJulio, ctaSub.PresupuestoAgosto, ctaSub.PresupuestoSeptiembre, ctaSub.PresupuestoOctubre, ctaSub.PresupuestoNoviembre, ctaSub.PresupuestoDiciembre, -1)
+				ActualizaCuentaSuperior(ctaSub.CuentaSuperior2, ctaSub.PresupuestoEnero, ctaSub.PresupuestoFebrero, ctaSub.PresupuestoMarzo, ctaSub.PresupuestoAbril, ctaSub.PresupuestoMayo, ctaSub.PresupuestoJunio, ctaSub.PresupuestoJulio, ctaSub.PresupuestoAgosto, ctaSub.PresupuestoSeptiembre, ctaSub.PresupuestoOctubre, ctaSub.PresupuestoNoviembre, ctaSub.PresupuestoDiciembre, -1)
+				ActualizaCuentaSuperior(ctaSub.CuentaSuperior1, ctaSub.PresupuestoEnero, ctaSub.PresupuestoFebrero, ctaSub.PresupuestoMarzo, ctaSub.PresupuestoAbril, ctaSub.PresupuestoMayo, ctaSub.PresupuestoJunio, ctaSub.PresupuestoJulio, ctaSub.PresupuestoAgosto, ctaSub.PresupuestoSeptiembre, ctaSub.PresupuestoOctubre, ctaSub.PresupuestoNoviembre, ctaSub.PresupuestoDiciembre, -1)
+			Next
 			' Goes backwards through the list as each object is deleted.
 			For i = l.Count - 1 To 0 Step -1
 				bd.DeleteObject(l(i))
