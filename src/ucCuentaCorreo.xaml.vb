@@ -77,10 +77,10 @@ Public Class ucCuentaCorreo
         Dim dgr As cuentascorreo = apCL.DataContext
         ' The duplicate check is skipped when the address is empty.
         If dgr.CuentaCorreo.NothingAVacio <> "" Then
-            ' Only new records are checked, because an existing account being edited would always
+            ' The row's own id is excluded, because an existing account being edited would always
             ' match its own address.
-            Dim Nueva As Boolean = (apCL.Estado = tsWPF.EstadosCablin.Nuevo)
-            If Nueva And bd.cuentascorreo.Any(Function(x) x.CuentaCorreo = dgr.CuentaCorreo) Then
+            Dim idPropio As Integer = dgr.idCuenta
+            If bd.cuentascorreo.Any(Function(x) x.CuentaCorreo = dgr.CuentaCorreo AndAlso x.idCuenta <> idPropio) Then
                 Cancelar = True
                 ' A new Hashtable replaces whatever was passed in by reference, so it carries only
                 ' this message.
