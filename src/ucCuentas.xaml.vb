@@ -163,6 +163,8 @@ Public Class ucCuentas
                 _Cuentas = ObtieneCuentas(bd, Background, TextoBusqueda, Ejercicios.ToArray, Nivel)
             End If
 
+            If _Cuentas Is Nothing Then Throw New Exception("No se han podido obtener las cuentas.")
+
             Me.gc.ItemsSource = _Cuentas
             Me.DataContext = _Cuentas
 
