@@ -100,10 +100,10 @@ reintento:
             dcDeclaraciones = (From x In bd.v_ficherosreducidos Where x.idTipo = tipoDeclaracionResponsableVerifactu Order By x.FechaCreacion Descending).ToList()
         Catch ex As Exception
             ' Four attempts in total: the counter exceeds 3 only on the fourth failure, and the
-            ' list then comes back empty.
+            ' error is then passed on to the caller.
             dcReintentos += 1
             If dcReintentos > 3 Then 'lo dejamos en el 3 porque a veces falla en arranque problemas en red, arranque del dominio........
-                Exit Try
+                Throw
             Else
                 GoTo reintento
             End If
