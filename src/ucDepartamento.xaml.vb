@@ -34,6 +34,7 @@ Public Class ucDepartamento
         Agenda.EstableceTiposRegistroAgenda(schctrl, "")
         Dim mnCancelar As New Controls.MenuItem With {.Header = "Cancelar Cita"}
         AddHandler mnCancelar.Click, AddressOf CancelarCita
+        AddHandler schctrl.Storage.AppointmentDeleting, AddressOf Storage_AppointmentDeleting
         gcAgenda.ContextMenu.Items.Add(mnCancelar)
     End Sub
 
@@ -346,7 +347,7 @@ Public Class ucDepartamento
         ita.Asunto = Ap.Description
         ita.Departamentos = ra
         ita.Tipo = 2
-        ita.FechaCreacion = Now
+        If EsNuevo Then ita.FechaCreacion = Now
         ita.CitaTelefonica = Ap.CustomFields("CitaTelefonica")
         ' A missing NumeroExpediente is stored as an empty string.
         ita.NumeroExpediente = If(Ap.CustomFields("NumeroExpediente") Is Nothing, "", Ap.CustomFields("NumeroExpediente").ToString)
@@ -397,10 +398,9 @@ Public Class ucDepartamento
             Then mepd.Add("Almacenar-HORASINCOHERENTES", "Si se especifica hora de inicio también debe especificar la hora de fin, además la de fin debe ser posterior a la de inicio.")
         For Each ex1 As excepcioneshorariosdepartamentos In lXEx
             Dim ex11 As excepcioneshorariosdepartamentos = ex1
-            ' Each exception is compared with the others, and a pair is skipped when either id
-            ' matches. Exit For keeps the key from being added twice, since Hashtable.Add throws
-            ' on a duplicate key.
-            If lXEx.Any(Function(x) x.idTMP <> ex11.idTMP AndAlso x.idExcepcionHorario <> ex11.idExcepcionHorario AndAlso tsl5.Utilidades.IntervalosFechasCoincidentes(x.FechaInicio, x.FechaFin, ex11.FechaInicio, ex11.FechaFin, False)) Then
+            ' Each exception is compared with every other one, skipping only itself. Exit For
+            ' keeps the key from being added twice, since Hashtable.Add throws on a duplicate key.
+            If lXEx.Any(Function(x) x IsNot ex11 AndAlso tsl5.Utilidades.IntervalosFechasCoincidentes(x.FechaInicio, x.FechaFin, ex11.FechaInicio, ex11.FechaFin, False)) Then
                 mepd.Add("Almacenar-HORARIOSSOLAPADOS", "Hay excepciones en los horarios que se solapan.")
                 Exit For
             End If
@@ -438,16 +438,19 @@ Public Class ucDepartamento
 
     Private Sub schctrl_AllowAppointmentDelete(sender As Object, e As AppointmentOperationEventArgs) Handles schctrl.AllowAppointmentDelete
         e.Allow = DirectCast(e.Appointment.CustomFields("Modificable"), Boolean)
-        If e.Allow Then
-            If e.Appointment.Id IsNot Nothing Then
-                Dim cit As Integer = e.Appointment.Id
 
-                ' Only stored appointments (positive id) are queued for deletion, and each id only
-                ' once, so DeleteObject never runs twice for the same row.
-                If cit > 0 And Not ListaCitasEliminadas.Any(Function(x) x = cit) Then ListaCitasEliminadas.Add(cit)
-            End If
+    End Sub
+
+    Private Sub Storage_AppointmentDeleting(sender As Object, e As PersistentObjectCancelEventArgs)
+        Dim ap As Appointment = DirectCast(e.Object, Appointment)
+        If ap.Id IsNot Nothing Then
+            Dim cit As Integer = ap.Id
+
+            ' Only stored appointments (positive id) are queued for deletion, and each id only
+            ' once, so DeleteObject never runs twice for the same row. New ones leave the pending list.
+            If cit > 0 And Not ListaCitasEliminadas.Any(Function(x) x = cit) Then ListaCitasEliminadas.Add(cit)
+            If cit <= 0 Then ListaNuevasCitas.RemoveAll(Function(x) x.id_TMP = cit)
         End If
-
     End Sub
 
     Private Sub schctrl_AppointmentDrag(sender As Object, e As AppointmentDragEventArgs) Handles schctrl.AppointmentDrag
