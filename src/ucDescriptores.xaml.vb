@@ -77,11 +77,11 @@ Partial Public Class ucDescriptores
 	End Function
 
     ''' <summary>
-    ''' The New button opens a ucDepartamento tab with OtrosParametros rather than adding a row
-    ''' here. Rows on this grid come only through AddingNew.
+    ''' The New button adds a row to bldescriptores here. Rows on this grid come only through
+    ''' AddingNew.
     ''' </summary>
     Private Sub ucFiestas_BotonNuevoPulsado() Handles MyBase.BotonNuevoPulsado
-        FuncionesDinamicas.AbrirApEnPestaña(New ucDepartamento, OtrosParametros)
+        bldescriptores.AddNew()
     End Sub
     ''' <summary>
     ''' Adding to the context here, at creation, is what makes a new grid row part of the next save.
