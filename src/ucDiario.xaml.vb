@@ -97,9 +97,11 @@ Partial Public Class ucDiario
 .Where(Function(x) x.Valor <> bdCOASVD.asientos.TipoAsiento.ApertDefecto AndAlso x.Valor <> bdCOASVD.asientos.TipoAsiento.ApertManual AndAlso x.Valor <> bdCOASVD.asientos.TipoAsiento.ApertLeido _
                                                      AndAlso x.Valor <> bdCOASVD.asientos.TipoAsiento.Indeterminado AndAlso x.Valor <> bdCOASVD.asientos.TipoAsiento.Asignacion).ToList
 
-            ' Uses the most recent fiscal year that is still open. First throws if every year is
-            ' closed.
-            ejerc = bd.ejercicioscontables.Where(Function(x) x.FechaCierre = Nothing).OrderByDescending(Function(x) x.FechaInicio).First
+            ' Uses the most recent open fiscal year that has already started, or else the most
+            ' recent open one. First throws if every year is closed.
+            Dim hoy As Date = Now.Date
+            ejerc = bd.ejercicioscontables.Where(Function(x) x.FechaCierre Is Nothing AndAlso x.FechaInicio <= hoy).OrderByDescending(Function(x) x.FechaInicio).FirstOrDefault
+            If ejerc Is Nothing Then ejerc = bd.ejercicioscontables.Where(Function(x) x.FechaCierre Is Nothing).OrderByDescending(Function(x) x.FechaInicio).First
             ' The date defaults to today, unless the open year has already ended. Then it defaults
             ' to that year's last day, so the date always falls inside ejerc.
             e = New bdCOASVD.asientos With {.Fecha = If(ejerc.FechaFin > Now.Date, Now.Date, ejerc.FechaFin),
@@ -258,6 +260,7 @@ Partial Public Class ucDiario
                 Dim cta = bd.cuentas.First(Function(x) x.idCuenta = w.idCuenta)
                 aA.NumeroCuentaTmp = cta.NumeroCuenta
                 aA.DescripcionCuentaTmp = cta.Denominacion
+                aA.cuentas = cta
 
                 ' The row is refreshed so the grid shows the temporary fields that were set
                 ' directly on the object.
