@@ -63,11 +63,11 @@ Partial Public Class ucDocumento
             'Copiar Intervinientes del expediente
             If ra.ArqInter.Count = 0 Then
 
-                ' Candidates are documents of the same work that have a type and a non-null NRL.
+                ' Candidates are the other documents of the same work that have a type and a non-null NRL.
                 ' Each one is either a commission document with a non-empty NRL or a registration
                 ' request. Or does not short-circuit, so both type codes are always read.
                 Dim lCopiarExpedientes = ra.Trabajos.Documentos.Where(Function(d) d.idTipoDocumento.HasValue AndAlso
-                                   d.NRL IsNot Nothing AndAlso
+                                   d IsNot ra AndAlso d.NRL IsNot Nothing AndAlso
                                    (d.NRL <> "" AndAlso d.TiposDocumentos.Codigo.ToLower = "comun.encargo prof." Or d.TiposDocumentos.Codigo.ToLower = "solicitud de registro")).OrderByDescending(Function(x) x.idDocumento).ToList
 
                 ' Copying happens only when the document has no participants yet, so reloading a
