@@ -268,14 +268,14 @@ Public Class ucEjercicioContable
             bd = Utilidades.NuevoContextoCOASVD(False, Nothing, Nothing)
             Dim ej As ejercicioscontables = DataContext
             ' A later year must already exist, because the opening entry is written into it.
-            Dim EjSig As ejercicioscontables = bd.ejercicioscontables.FirstOrDefault(Function(x) x.FechaInicio > ej.FechaInicio)
+            Dim EjSig As ejercicioscontables = bd.ejercicioscontables.Where(Function(x) x.FechaInicio > ej.FechaInicio).OrderBy(Function(x) x.FechaInicio).FirstOrDefault()
             If EjSig Is Nothing Then
                 DXMessageBox.Show("Antes debe crear el nuevo ejercicio", "Información")
                 Exit Sub
             End If
 
             Dim EjecutarDeNuevo As Boolean = True
-            If EjSig.FechaCierre IsNot Nothing Then
+            If ej.FechaCierre IsNot Nothing Then
                 DXMessageBox.Show("El ejercicio actual ya tiene fecha de cierre. Si desea volverlo a cerrar primer debe quitar dicha fecha.", "Atención")
                 Exit Sub
             End If
@@ -493,6 +493,7 @@ Public Class ucEjercicioContable
                     bd.SaveChanges()
                     NumeroAsiento += 1
                 Next
+                If DXSplashScreen.IsActive Then DXSplashScreen.Close()
                 RefrescaUC(True, False)
 
             End If
