@@ -82,9 +82,9 @@ Public Class ucEjerciciosContables
 
         ' Only new years are checked; saving an edited year skips the overlap test.
         If Estado = tsWPF.Comun.EstadosAplicacion.Nuevo Then
-            ' An existing year clashes when its start or end date falls inside the new range, both
+            ' An existing year clashes when its date range overlaps the new range, both
             ' bounds inclusive, so a year starting on the new year's last day is refused.
-            If bd.ejercicioscontables.Any(Function(x) (x.FechaInicio >= csi.FechaInicio And x.FechaInicio <= csi.FechaFin) Or (x.FechaFin >= csi.FechaInicio And x.FechaFin <= csi.FechaFin)) Then
+            If bd.ejercicioscontables.Any(Function(x) x.FechaInicio <= csi.FechaFin And x.FechaFin >= csi.FechaInicio) Then
                 Cancelar = True
             End If
         End If
