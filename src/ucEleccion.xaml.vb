@@ -383,7 +383,14 @@ Public Class ucEleccion
 
             ' Saved in the same Xls format it was loaded in, then opened with the program
             ' registered for that file type.
-            doc.SaveDocument(sfd.FileName, DevExpress.Spreadsheet.DocumentFormat.Xls)
+            Try
+                doc.SaveDocument(sfd.FileName, DevExpress.Spreadsheet.DocumentFormat.Xls)
+            Catch ex As Exception
+                If DXSplashScreen.IsActive Then DXSplashScreen.Close()
+                Comun.ErrorNoControladoAp(Me, ex)
+                DXMessageBox.Show(ex.Message, "Error")
+                Exit Sub
+            End Try
             DXSplashScreen.Close()
             Process.Start(sfd.FileName)
         End If
@@ -663,6 +670,7 @@ Public Class ucEleccion
     ''' unidentified, pending and duplicate results.
     ''' </summary>
     Private Function GeneraSolicitudesvotosporcorreo(ByVal Fichero As String, el As elecciones) As EstadoSolicitudVotoENUM
+        Dim pdfReader As TSpdf.Kernel.Pdf.PdfReader = Nothing
         Try
             Dim cts As cuentascorreo = bd.cuentascorreo.First(Function(x) x.Codigo = "NOTIFICACIONES")
             Dim bin() As Byte = File.ReadAllBytes(Fichero)
@@ -670,7 +678,7 @@ Public Class ucEleccion
             ' updates the existing record instead of adding a new one.
             Dim sha256 As String = PKICOAS.PKI_SOLDEREL.CalcularHashSHA256(bin)
 
-            Dim pdfReader As New TSpdf.Kernel.Pdf.PdfReader(Fichero)
+            pdfReader = New TSpdf.Kernel.Pdf.PdfReader(Fichero)
             Dim pdfDoc As New TSpdf.Kernel.Pdf.PdfDocument(pdfReader)
 
             Dim mapaCF As IDictionary(Of String, TSpdf.Forms.Fields.PdfFormField) = Nothing
@@ -681,23 +689,25 @@ Public Class ucEleccion
             Dim BinOCSP() As Byte = Nothing
             Dim strProcesada As String = ""
             Dim FirmadoCorrectamente As Boolean = False
-            ' FirmadoCorrectamente must start False, because CompruebaFirmaPDF only ever sets it
-            ' to True outside its catch. The check uses the current time as reference.
+            ' FirmadoCorrectamente must start False, because outside its catch CompruebaFirmaPDF
+            ' sets it only when it reads a member signature. The check uses the current time as
+            ' reference.
             Dim FirmaCorrecta As Boolean = CompruebaFirmaPDF(bd, BinOCSP, pdfDoc, el.NIFAutenticidadSOLDEREL, el.SHA256FicheroPlantilla, Fallo, txt, strDNIFirmante, strNombreFirmante, FirmadoCorrectamente, Now)
             ' The certificate NIF may carry leading zeros that the stored NIF lacks, so
             ' "01234567X" is also tried as "1234567X".
             Dim strDNI2 As String = strDNIFirmante.TrimStart("0"c)
-            Dim colegiado As Colegiados = bd.Colegiados.FirstOrDefault(Function(x) (x.NIF <> "" AndAlso x.NIF = strDNIFirmante) Or x.NIF = strDNI2)
+            Dim colegiado As Colegiados = bd.Colegiados.FirstOrDefault(Function(x) x.NIF <> "" AndAlso (x.NIF = strDNIFirmante Or x.NIF = strDNI2))
             Try
                 Dim form As TSpdf.Forms.PdfAcroForm = TSpdf.Forms.PdfAcroForm.GetAcroForm(pdfDoc, True)
                 mapaCF = form.GetAllFormFields
             Catch ex As Exception
                 'Puede que el documento esté aplanado. El colegiado no podrá ser identificado por sus campos
             End Try
-            ' When the signer's NIF matches no member, the member-number field of the form is
-            ' tried. Spaces and dots are removed and the value padded to six digits, so "1.234"
-            ' becomes "001234". A match also replaces the signer NIF with the member's.
-            If colegiado Is Nothing AndAlso mapaCF IsNot Nothing Then
+            ' When the signer's NIF matches no member and no valid signature was found, the
+            ' member-number field of the form is tried. Spaces and dots are removed and the value
+            ' padded to six digits, so "1.234" becomes "001234". A match also replaces the signer
+            ' NIF with the member's.
+            If colegiado Is Nothing AndAlso mapaCF IsNot Nothing AndAlso Not FirmaCorrecta AndAlso Not FirmadoCorrectamente Then
                 Try
                     Dim strColegiado As String = mapaCF(el.NombreCampoNumeroColegiado).GetValueAsString.Trim.Replace(" ", "").Replace(".", "").PadLeft(6, "0"c)
                     If strColegiado <> "" Then
@@ -802,8 +812,8 @@ Public Class ucEleccion
 
             If BinOCSP IsNot Nothing Then
                 ' The OCSP response is saved next to the source PDF. Its name carries a 14-digit
-                ' time stamp (hour in 12-hour form) and the signature result.
-                Dim NombreFicheroOCSP As String = Fichero & "." & Now.ToString("yyyyMMddhhmmss")
+                ' time stamp (hour in 24-hour form) and the signature result.
+                Dim NombreFicheroOCSP As String = Fichero & "." & Now.ToString("yyyyMMddHHmmss")
                 If FirmadoCorrectamente Then
                     NombreFicheroOCSP &= "_FIRMACORRECTA"
                 Else
@@ -891,6 +901,7 @@ Public Class ucEleccion
         Catch ex As Exception
             ' The message is kept and the original exception becomes the inner one. The caller
             ' wraps it again with the file name.
+            If pdfReader IsNot Nothing Then pdfReader.Close()
             Throw New Exception(ex.Message, ex)
         End Try
     End Function
@@ -1087,6 +1098,7 @@ Public Class ucEleccion
 
             'La primera firma es la del colegiado y la última la de la plantilla
             Dim minimo As Integer = 0
+            Dim plantillaComprobada As Boolean = False
             ' minimo visits index 0 and then Count - 1 only. With two signatures that is 0 and 1;
             ' with four it is 0 and 3, and the ones in between are never read.
             Do
@@ -1112,18 +1124,22 @@ Public Class ucEleccion
                 If strNIF <> NIF_Autenticidad_SOLDEREL Then
                     'Firma del colegiado
                     Try
-                        ' Expiry, a broken signature and a later change to the document only set
-                        ' Fallo, and the last one found wins. Revocation and an invalid chain
-                        ' throw instead.
+                        ' Expiry, a broken signature and a later change to the document set
+                        ' Fallo, and the last one found wins; the last two also leave
+                        ' FirmadoCorrectamente False. Revocation and an invalid chain throw
+                        ' instead.
                         cert.CheckValidity(Now)
                     Catch ex As Exception
                         Fallo = "El certificado está caducado"
                     End Try
+                    Dim firmaIntegra As Boolean = True
                     If Not pkcs7.VerifySignatureIntegrityAndAuthenticity Then
                         Fallo = "La firma es incorrecta"
+                        firmaIntegra = False
                     End If
                     If Not su.SignatureCoversWholeDocument(nombreFirma) Then
                         Fallo = "El documento fue modificado después de la segunda firma"
+                        firmaIntegra = False
                     End If
 
                     DNI_En_Firma_Pdf = strNIF
@@ -1157,10 +1173,11 @@ Public Class ucEleccion
 
                     ' Set before the template signature is checked. A valid member signature with
                     ' a failing template therefore still goes to manual validation.
-                    FirmadoCorrectamente = True
+                    FirmadoCorrectamente = firmaIntegra
 
                 Else
                     'Firma de la plantilla: se comprueba la plantilla sin firmar
+                    plantillaComprobada = True
                     Dim ms As New IO.MemoryStream
                     ' The revision up to the template signature is hashed and must equal the
                     ' election's SHA256FicheroPlantilla.
@@ -1183,6 +1200,9 @@ Public Class ucEleccion
                 End If
                 minimo += 1
             Loop While minimo < listaNombresFirmas.Count
+            If Not plantillaComprobada Then
+                Fallo = "El documento no sigue el protocolo de plantilla firmada correcta"
+            End If
             ' Any failure recorded in Fallo, including more than two signatures, gives False with
             ' that message.
             If Fallo <> "" Then
