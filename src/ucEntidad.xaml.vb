@@ -107,8 +107,12 @@ Public Class ucEntidad : Implements IApCabLin
                         ' The "verdocumento" column opens the first attachment of the entry. Any
                         ' other column opens the entry in its own tab.
                         Dim drh As RegistroEntrada = gcRegistrosEntrada.CurrentItem
-                        Dim drd = bd.archivosadjuntosre.First(Function(x) x.idRegistroEntrada = drh.idRegistroEntrada)
-                        ucRegistroEnt.VisualizaArchivoAdjunto(bd, drd, drh.FechaRegistro.HasValue)
+                        Dim drd = bd.archivosadjuntosre.FirstOrDefault(Function(x) x.idRegistroEntrada = drh.idRegistroEntrada)
+                        If drd Is Nothing Then
+                            DXMessageBox.Show("El registro no tiene ningún documento adjunto", "Atención")
+                        Else
+                            ucRegistroEnt.VisualizaArchivoAdjunto(bd, drd, drh.FechaRegistro.HasValue)
+                        End If
                     Case Else
                         Dim dr As RegistroEntrada = gcRegistrosEntrada.CurrentItem
                         Dim ap As New ucRegistroEnt(dr.idRegistroEntrada, Nothing, Nothing)
@@ -276,19 +280,24 @@ Public Class ucEntidad : Implements IApCabLin
 
     Private Sub deFechaInicioEntrada_EditValueChanged(sender As Object, e As DevExpress.Xpf.Editors.EditValueChangedEventArgs) Handles deFechaInicioEntrada.EditValueChanged
         ' The entity's id is passed when one is bound. Otherwise DataContext itself is passed, and
-        ' Nothing yields a new empty entity. Either way both lists are rebuilt with the new dates.
+        ' Nothing yields a new empty entity. In those cases both lists are rebuilt with the new dates;
+        ' an unsaved entity (id zero) has no entries and is left as it is.
+        If TypeOf DataContext Is Entidades AndAlso DirectCast(DataContext, Entidades).idEntidad = 0 Then Exit Sub
         ObtieneDataContext(If(TypeOf DataContext Is Entidades, DirectCast(DataContext, Entidades).idEntidad, DataContext))
     End Sub
 
     Private Sub deFechaFinalEntrada_EditValueChanged(sender As Object, e As DevExpress.Xpf.Editors.EditValueChangedEventArgs) Handles deFechaFinalEntrada.EditValueChanged
+        If TypeOf DataContext Is Entidades AndAlso DirectCast(DataContext, Entidades).idEntidad = 0 Then Exit Sub
         ObtieneDataContext(If(TypeOf DataContext Is Entidades, DirectCast(DataContext, Entidades).idEntidad, DataContext))
     End Sub
 
     Private Sub deFechaFinalSalida_EditValueChanged(sender As Object, e As DevExpress.Xpf.Editors.EditValueChangedEventArgs) Handles deFechaFinalSalida.EditValueChanged
+        If TypeOf DataContext Is Entidades AndAlso DirectCast(DataContext, Entidades).idEntidad = 0 Then Exit Sub
         ObtieneDataContext(If(TypeOf DataContext Is Entidades, DirectCast(DataContext, Entidades).idEntidad, DataContext))
     End Sub
 
     Private Sub deFechaInicioSalida_EditValueChanged(sender As Object, e As DevExpress.Xpf.Editors.EditValueChangedEventArgs) Handles deFechaInicioSalida.EditValueChanged
+        If TypeOf DataContext Is Entidades AndAlso DirectCast(DataContext, Entidades).idEntidad = 0 Then Exit Sub
         ObtieneDataContext(If(TypeOf DataContext Is Entidades, DirectCast(DataContext, Entidades).idEntidad, DataContext))
     End Sub
 
