@@ -96,7 +96,7 @@ Public Class ucEntidades
             DataContext = lista
             gc.ItemsSource = lista
         Catch ex As Exception
-            Throw ex
+            MsgBox(ex.Message)
         Finally
             ' The container is re-enabled in both modes, including when loading throws.
             ApLineas.ContenedorL.IsEnabled = True
