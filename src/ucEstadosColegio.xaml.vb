@@ -105,10 +105,9 @@ Public Class ucEstadosColegio
             Catch ex As Exception
                 NumReintentos += 1
                 ' The first try plus three retries makes four attempts in all; after the fourth
-                ' failure the result is Nothing, and the grid gets an empty source.
+                ' failure the error is passed on to the caller, which shows it.
                 If NumReintentos > 3 Then
-                    lEs = Nothing
-                    Exit Do
+                    Throw
                 Else
                     Continue Do
                 End If
