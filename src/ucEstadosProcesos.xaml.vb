@@ -77,7 +77,7 @@ Public Class ucEstadosProcesos
         .Eliminar = False,
         .Consultar = pActual.Consultar,
         .Exportar = pActual.Exportar,
-        .Impresion = pActual.Exportar,
+        .Impresion = pActual.Impresion,
         .Otros = pActual.Otros
     }
         Return p
