@@ -6,7 +6,7 @@ Public Class ucExtractoBancario
     Public Overrides Function EstableceDCPrincipal(Optional Background As Boolean = False, Optional FuerzaNuevo As Boolean = False, Optional Refrescar As Boolean = False) As tsWPF.Comun.EstadosAplicacion
         Dim EstadoResult As tsWPF.Comun.EstadosAplicacion
         Dim Extracto As bdCOASVD.extractosbancarios
-        If (Estado = tsWPF.Comun.EstadosAplicacion.NoDefinido OrElse Not _idExtracto.HasValue) Or FuerzaNuevo Then
+        If (Not _idExtracto.HasValue) Or FuerzaNuevo Then
             Extracto = New bdCOASVD.extractosbancarios
             Me.DataContext = Extracto
             ' Clearing the id keeps later reloads on the new-statement branch until an id is set
