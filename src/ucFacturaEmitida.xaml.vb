@@ -403,7 +403,7 @@ Public Class ucFacturaEmitida
 
             ' Comprobamos si la factura tiene registros VERIFACTU no anulados
             Dim FacturaTmp = bdCOASVD.Utilidades.NuevoContextoCOASVD(False, Nothing, Nothing)
-            Dim facturaTmp2 = bd.facturasemitidas.First(Function(x) x.idFactura = ra.idFactura)
+            Dim facturaTmp2 = FacturaTmp.facturasemitidas.First(Function(x) x.idFactura = ra.idFactura)
             ' If the last record has any Estado other than 3, changing any field compared below is
             ' rejected. Estado 3 lets the change through to the correction offer.
             If Not facturaTmp2.UltimoRegistroVerifactu Is Nothing AndAlso facturaTmp2.UltimoRegistroVerifactu.Estado <> 3 Then
