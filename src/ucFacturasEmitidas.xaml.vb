@@ -155,8 +155,8 @@ Public Class ucFacturasEmitidas
 
         Dim consulta As IQueryable(Of bdCOASVD.facturasemitidas)
         Dim Resultado As New List(Of bdCOASVD.facturasemitidas)
-        ' Up to four attempts are made. After the fourth failure the empty list is returned and no
-        ' error is shown.
+        ' Up to four attempts are made. After the fourth failure the error is passed to the
+        ' caller.
         Dim cReintentos = 0
         While True
             Try
@@ -210,7 +210,7 @@ Public Class ucFacturasEmitidas
                 cReintentos += 1
                 If cReintentos > 3 Then
                     consulta = Nothing
-                    Exit While
+                    Throw
                 Else
                     Continue While
                 End If
@@ -234,7 +234,12 @@ Public Class ucFacturasEmitidas
             Dim TextoBusqueda As String = tsl5.Extensiones.ObjetExtensions.ObjetoNothingAVacio(teBusqueda.EditValue)
             Dim FechaInicio As Date? = teFechaInicio.EditValue
             Dim FechaFin As Date? = teFechaFin.EditValue
-            ' When the caller forces pending mode, the checkbox is not consulted.
+            ' When the caller forces pending mode, the checkbox is not consulted and the dates are
+            ' not applied.
+            If PendientesContabilizar Then
+                FechaInicio = Nothing
+                FechaFin = Nothing
+            End If
             Dim Pendientes As Boolean = If(PendientesContabilizar, True, cbPendientesCont.IsChecked)
 
             If Background Then
@@ -468,11 +473,13 @@ Public Class ucFacturasEmitidas
                                 ' needs.
                                 bd.SaveChanges()
                                 ' The link goes to the newest rejected record that has no
-                                ' correction yet. If there is none, First throws after the new
-                                ' record has already been saved, and the loop stops.
-                                Dim RegistroIncorrecto = Factura.registrosverifactu.Where(Function(x) x.Estado = estado AndAlso x.idRegistroCorreccion Is Nothing).OrderByDescending(Function(x) x.idRegistro).First
-                                RegistroIncorrecto.idRegistroCorreccion = nuevo.idRegistro
-                                bd.SaveChanges()
+                                ' correction yet. If there is none, as for an invoice accepted
+                                ' with errors, no link is made.
+                                Dim RegistroIncorrecto = Factura.registrosverifactu.Where(Function(x) x.Estado = estado AndAlso x.idRegistroCorreccion Is Nothing).OrderByDescending(Function(x) x.idRegistro).FirstOrDefault
+                                If RegistroIncorrecto IsNot Nothing Then
+                                    RegistroIncorrecto.idRegistroCorreccion = nuevo.idRegistro
+                                    bd.SaveChanges()
+                                End If
                             Catch ex As Exception
                                 Throw New Exception("Error generando la subsanación/alta por rechazo de la factura " & Factura.NumeroFactura & ". " & ex.Message, ex)
                             End Try
