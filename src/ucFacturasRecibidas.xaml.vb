@@ -125,8 +125,8 @@ Public Class ucFacturasRecibidas
         Dim opRet As New List(Of FacturasRecibidas)
         Dim queTot As IQueryable(Of FacturasRecibidas)
         Dim Reintentos As Integer = 0
-        ' There are at most four attempts. After the fourth failure the method returns an empty
-        ' list and no error reaches the caller.
+        ' There are at most four attempts. After the fourth failure the error is passed on to
+        ' the caller.
         Do
             Try
                 If PendientesContabilizar Then
@@ -140,10 +140,10 @@ Public Class ucFacturasRecibidas
                     queTot = queTot.Where(expr, vParams)
                 End If
                 ' Both date filters require FechaContabilizacion to have a value. In pending mode
-                ' (FechaContabilizacion Is Nothing) any date therefore yields an empty list, which
-                ' is why checking cbPendientesCont clears both dates.
-                If FechaInicio.HasValue Then queTot = queTot.Where(Function(x) x.FechaContabilizacion.HasValue AndAlso x.FechaContabilizacion >= FechaInicio.Value)
-                If FechaFin.HasValue Then queTot = queTot.Where(Function(x) x.FechaContabilizacion.HasValue AndAlso x.FechaContabilizacion <= FechaFin.Value)
+                ' (FechaContabilizacion Is Nothing) the date filters are therefore not applied,
+                ' and checking cbPendientesCont clears both dates.
+                If Not PendientesContabilizar AndAlso FechaInicio.HasValue Then queTot = queTot.Where(Function(x) x.FechaContabilizacion.HasValue AndAlso x.FechaContabilizacion >= FechaInicio.Value)
+                If Not PendientesContabilizar AndAlso FechaFin.HasValue Then queTot = queTot.Where(Function(x) x.FechaContabilizacion.HasValue AndAlso x.FechaContabilizacion <= FechaFin.Value)
 
                 opRet = queTot.OrderBy(Function(x) x.NumeroFactura).ToList
                 Exit Do
@@ -151,7 +151,7 @@ Public Class ucFacturasRecibidas
                 Reintentos += 1
                 If Reintentos > 3 Then
                     queTot = Nothing
-                    Exit Do
+                    Throw
                 End If
             End Try
         Loop
