@@ -107,14 +107,15 @@ Public Class ucFiesta
         Dim MensajesRetorno As Hashtable = New Hashtable
         ' The check uses a fresh context, so it compares against stored rows, not against unsaved
         ' edits held in bd.
-        Dim bdComprobacion As bdCOASVD.COASVDEntities = bdCOASVD.Utilidades.NuevoContextoCOASVD()
-        Dim dlf As bdCOASVD.Fiestas = Me.DataContext
+        Using bdComprobacion As bdCOASVD.COASVDEntities = bdCOASVD.Utilidades.NuevoContextoCOASVD()
+            Dim dlf As bdCOASVD.Fiestas = Me.DataContext
 
-        ' Excluding the record's own id lets an edited holiday be saved again with its date
-        ' unchanged.
-        If bdComprobacion.Fiestas.Any(Function(x) x.Fecha = dlf.Fecha AndAlso x.idFiesta <> dlf.idFiesta) Then
-            MensajesRetorno.Add("ALMACENAR-FECHA_YA_EXISTENTE", "La fecha introducida ya estaba dada de alta")
-        End If
+            ' Excluding the record's own id lets an edited holiday be saved again with its date
+            ' unchanged.
+            If bdComprobacion.Fiestas.Any(Function(x) x.Fecha = dlf.Fecha AndAlso x.idFiesta <> dlf.idFiesta) Then
+                MensajesRetorno.Add("ALMACENAR-FECHA_YA_EXISTENTE", "La fecha introducida ya estaba dada de alta")
+            End If
+        End Using
 
         ' Cancelar stops the save, and the messages are returned through MensajesError.
         If MensajesRetorno.Count > 0 Then
