@@ -133,7 +133,8 @@ Public Class ucImportacionAsemas
             Next
 
 
-            Dim sr = New System.IO.StreamReader(fs.FileName)
+            For Each NombreFichero In fs.FileNames
+            Using sr = New System.IO.StreamReader(NombreFichero)
 
             Dim Linea As String
             Dim Cont As Integer
@@ -259,12 +260,14 @@ Public Class ucImportacionAsemas
                 End If
                 Linea = sr.ReadLine()
             End While
+            End Using
+            Next
 
 
             ' Sorting by Tipo groups rows as COLEGIADO, ERROR, SOCIEDAD, each ordered by name.
             gc.ItemsSource = LstDatos.OrderBy(Function(X) X.Tipo).ThenBy(Function(X) X.RazonSocial).ToList
 
-            ' Saving is enabled only after the whole file has been read without an exception.
+            ' Saving is enabled only after every selected file has been read without an exception.
             ContenedorAplicacion.btGuardar.IsEnabled = True
 
             If DevExpress.Xpf.Core.DXSplashScreen.IsActive Then DevExpress.Xpf.Core.DXSplashScreen.Close()
