@@ -212,7 +212,7 @@ Public Class ucInformeContables
     Private Sub tvCuentasCeldas_ValidateRow(sender As Object, e As GridRowValidationEventArgs) Handles tvCuentasCeldas.ValidateRow
         Dim ht As New Hashtable
         Dim pCCell As bdCOASVD.cuentasceldasinformescontables = e.Row
-        Dim numcta As String = pCCell.NumeroCuenta
+        Dim numcta As String = If(pCCell.NumeroCuenta, "")
         ' Accepts lengths 1–4 or exactly 8; for example "43" and "4300" pass, "43000" (5) and
         ' "430000001" (9) fail. This repeats the cell check so a row committed without editing the
         ' number is still rejected.
