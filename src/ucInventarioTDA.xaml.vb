@@ -179,10 +179,10 @@ Public Class ucInventarioTDA
         End Try
     End Sub
     Private Sub ImportarInventarioArchivo(bd As COASVDEntities)
+        Dim workbook As New Workbook()
+        Dim Abrirdialog As New System.Windows.Forms.OpenFileDialog()
         Try
             Dim EntidadGeneral As New InventarioArchivo
-            Dim workbook As New Workbook()
-            Dim Abrirdialog As New System.Windows.Forms.OpenFileDialog()
             Abrirdialog.Filter = "Archivos de Excel|*.xls;*.xlsx;*.xlsm"
             ' Answering No or cancelling the file dialog leaves the table unchanged.
             If DXMessageBox.Show("Este proceso eliminará los registros existentes ¿Desea realizar la acción? (La importación dura bastante. Unos 1000 registros por minuto.)", "Atención", MessageBoxButton.YesNo) = MessageBoxResult.Yes Then
@@ -192,7 +192,7 @@ Public Class ucInventarioTDA
                     Dim route As String = Abrirdialog.FileName
 
                     ' Cargar el documento de Excel
-                    workbook.LoadDocument(route, DocumentFormat.Xlsx)
+                    workbook.LoadDocument(route)
                     ' Only the first worksheet is read.
                     Dim worksheet As Worksheet = workbook.Worksheets(0)
                     Dim contadorLineas As Integer = 1
@@ -201,8 +201,10 @@ Public Class ucInventarioTDA
                     ' before this point and leaves the existing rows untouched.
                     DXSplashScreen.SetState("Eliminando registros anteriores ...")
                     ' The old rows are removed with direct SQL and each row below is saved on its
-                    ' own, so nothing undoes this delete. If the first data row has a blank column
-                    ' B, the import ends here with the table empty.
+                    ' own, all inside one transaction. If the first data row has a blank column
+                    ' B, or a row fails, nothing is committed and the previous rows stay.
+                    bd.Connection.Open()
+                    Using transaccion = bd.Connection.BeginTransaction()
                     bd.ExecuteStoreCommand("DELETE FROM InventarioArchivo")
                     ' Sheet row 0 holds the headers, so reading starts at index 1. The loop stops
                     ' at the first row whose column B (index 1) is blank, so a gap in column B
@@ -233,13 +235,14 @@ Public Class ucInventarioTDA
                                     icd.Incidencia = "Formato no reconocido."
                                 End Try
                                 Try
-                                    If worksheet.Cells(contadorLineas, 1).Value.NumericValue.ToString IsNot Nothing Then
+                                    If worksheet.Cells(contadorLineas, 1).Value.IsNumeric Then
                                         ' CInt rounds halves to even, so 2.5 becomes 2 and 3.5
                                         ' becomes 4. A value beyond the Integer range throws and
                                         ' is reported against column B.
                                         .idArcus = CInt(worksheet.Cells(contadorLineas, 1).Value.NumericValue)
                                     Else
                                         .idArcus = 0
+                                        Throw New FormatException()
                                     End If
                                 Catch ex As Exception
                                     Dim icd As New IncidenciaInventario
@@ -389,10 +392,13 @@ Public Class ucInventarioTDA
                             contadorLineas = contadorLineas + 1
                         Catch ex As Exception
                             ' A row that fails to save stops the whole import, and the outer
-                            ' handler reports it. Rows saved before it stay in the table.
+                            ' handler reports it. The transaction is not committed, so the table
+                            ' keeps its previous rows.
                             Throw New Exception(ex.Message)
                         End Try
                     End While
+                    If contadorLineas > 1 Then transaccion.Commit()
+                    End Using
                     DXSplashScreen.Close()
                     ' Incidences do not stop the import; they are only reported at the end. They
                     ' are written to a new xlsx under a random name and opened with the program
@@ -410,6 +416,10 @@ Public Class ucInventarioTDA
             If DXSplashScreen.IsActive Then DXSplashScreen.Close()
             Comun.ErrorNoControladoAp(Me, ex)
             DXMessageBox.Show(ex.Message, "Error")
+        Finally
+            bd.Connection.Close()
+            workbook.Dispose()
+            Abrirdialog.Dispose()
         End Try
     End Sub
     ''' <summary>
