@@ -108,7 +108,7 @@ Public Class ucLogsAccesos
             .Eliminar = False
             .Consultar = permisosestándar.Consultar
             .Exportar = permisosestándar.Exportar
-            .Impresion = permisosestándar.Exportar
+            .Impresion = permisosestándar.Impresion
             .Otros = permisosestándar.Otros
         End With
 
