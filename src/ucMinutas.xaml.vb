@@ -66,7 +66,7 @@ Public Class ucMinutas
         Dim minutas As New List(Of minutas)
 
         ' One attempt plus up to three retries, four queries in all. After the fourth failure the
-        ' result is Nothing, which the caller then binds to the grid.
+        ' error is thrown on to the caller, which shows it.
         Do
             Try
 
@@ -85,7 +85,7 @@ Public Class ucMinutas
                 If Contador <= 3 Then ' Que intente recuperar el aviso tres veces, y si no lo logra que salga el aviso de error
                     Continue Do
                 Else
-                    minutas = Nothing
+                    Throw
                 End If
             End Try
             Return minutas
