@@ -130,7 +130,7 @@ Public Class ucMovimientosCaja
 
     ''' <summary>
     ''' Queries go through the field bd, not the DataContext parameter. Only building the query is
-    ''' retried, for at most 4 attempts in total, after which Nothing is returned. Errors raised
+    ''' retried, for at most 4 attempts in total, after which the error is rethrown. Errors raised
     ''' when the query runs in ToList are not caught here.
     ''' </summary>
     Function Obtienemovimientos(ByRef DataContext As Object, TextoBusqueda As String, FechaInicio As Date?, FechaFin As Date?, PendientesContabilizar As Boolean) As List(Of movimientoscaja)
@@ -167,14 +167,14 @@ Reintentar:
         Catch ex As Exception
             ReintentosTotales += 1
             If ReintentosTotales > 3 Then
-                qr = Nothing
+                Throw
             Else
                 GoTo Reintentar
             End If
         End Try
 
         ' Newest movements come first.
-        Return If(qr Is Nothing, Nothing, ((From x In qr Order By x.Fecha Descending).ToList))
+        Return (From x In qr Order By x.Fecha Descending).ToList
 
     End Function
 
@@ -270,7 +270,17 @@ Reintentar:
                                         ' Each movement is saved on its own, so a failure later in
                                         ' the loop leaves the earlier movements posted. The loop
                                         ' then stops and the summary message is never shown.
-                                        bd.SaveChanges()
+                                        Try
+                                            bd.SaveChanges()
+                                        Catch
+                                            m.FechaContabilizacion = Nothing
+                                            m.asientos = Nothing
+                                            For Each ap In A.apuntes.ToList
+                                                bd.DeleteObject(ap)
+                                            Next
+                                            bd.DeleteObject(A)
+                                            Throw
+                                        End Try
                                     Else
                                         Throw New Exception("El movimiento " + m.Codigo + " no pertenece a los ejercicios abiertos. Fecha: " + m.Fecha.ToShortDateString)
                                     End If
