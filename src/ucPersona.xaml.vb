@@ -173,13 +173,8 @@ Public Class ucPersona
                         End If
                     Else
                         If c1 <> "" OrElse c2 <> "" Then
-                            If Not IsNothing(r.usuarios) Then
-                                If c1 <> c2 Then
-                                    errores.Add("Almacenar-Contraseña", "La contraseña no coincide con la repetición")
-                                Else
-                                    Dim sha1pass = crypt.SHA1("GarsaNor." + c1)
-                                    r.usuarios.SHA1Passwd = sha1pass
-                                End If
+                            If c1 <> c2 Then
+                                errores.Add("Almacenar-Contraseña", "La contraseña no coincide con la repetición")
                             End If
                         End If
                         If errores.Count = 0 Then
@@ -190,6 +185,8 @@ Public Class ucPersona
                                     rViejo = New usuarios
                                 End If
                             End If
+                            Dim sha1pass = crypt.SHA1("GarsaNor." + c1)
+                            rViejo.SHA1Passwd = sha1pass
                         End If
                     End If
                 Else
