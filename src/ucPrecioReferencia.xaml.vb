@@ -132,7 +132,7 @@ Public Class ucPrecioReferencia
                 ' Child codes are prefixed with the group code and a dot, so with group "A1" a
                 ' typed "5" becomes "A1.5". A value already starting with "A1." is left as is, and
                 ' nothing is changed while either code is empty.
-                If e.Value.ToString.Length > 0 And ra.Codigo.Length > 0 Then
+                If Not IsNothing(e.Value) AndAlso e.Value.ToString.Length > 0 AndAlso Not String.IsNullOrEmpty(ra.Codigo) Then
                     If Not e.Value.ToString.StartsWith(ra.Codigo & ".") Then
                         Dim row As bdCOASVD.preciosreferencia = e.Row
                         row.Codigo = ra.Codigo & "." & e.Value
