@@ -88,19 +88,19 @@ Public Class ucProcesos
 
                     If ens <> "" Then
                         Dim app1 As AppDomain = AppDomain.CreateDomain("prueba2", Nothing)
-                        Dim ensamblado As Byte() = IO.File.ReadAllBytes(ens)
-
-                        objType = app1.Load(ensamblado).GetType(clase, False, True)
-
-
                         Try
+                            Dim ensamblado As Byte() = IO.File.ReadAllBytes(ens)
+
+                            objType = app1.Load(ensamblado).GetType(clase, False, True)
+
+
                             objType.GetMethod(tsl5.Utilidades.Ttagi(pro.Accion, "SUB")).Invoke(Nothing, Nothing)
-                            AppDomain.Unload(app1)
                             objType = Nothing
 
-                        Catch ex As Exception
-
+                        Finally
+                            AppDomain.Unload(app1)
                         End Try
+                        Exit Sub
 
                     Else
 
