@@ -86,8 +86,8 @@ Public Class ucProveedores
         Dim ret As New List(Of bdCOASVD.proveedores)
         Dim Intentos As Integer = 0
         Dim _ApuntesIVA As IQueryable(Of bdCOASVD.proveedores)
-        ' Up to four attempts in total. After the fourth failure the exception is discarded and
-        ' the method returns an empty list.
+        ' Up to four attempts in total. After the fourth failure the exception is passed on to
+        ' the caller.
         Do
             Try
                 ' Empty text loads every supplier, ordered by RazonSocial descending. Any other
@@ -105,7 +105,7 @@ Public Class ucProveedores
                 Intentos += 1
                 If Intentos > 3 Then
                     _ApuntesIVA = Nothing
-                    Exit Do
+                    Throw
                 End If
 
             End Try
