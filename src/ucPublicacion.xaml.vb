@@ -416,10 +416,10 @@ Partial Public Class ucPublicacion
             Dim frame As DispatcherFrame = New DispatcherFrame()
             Dim result = "Empty"
             task.ContinueWith(Function(__)
-                                  ' A faulted script returns its exception message as the result
-                                  ' text, and the caller receives that text in place of the HTML.
+                                  ' A faulted script leaves no result text, and its exception is
+                                  ' raised once the frame is left.
                                   If task.IsFaulted Then
-                                      result = task.Exception.Message
+                                      result = Nothing
                                   Else
                                       result = task.Result
                                   End If
@@ -430,6 +430,7 @@ Partial Public Class ucPublicacion
             frame.[Continue] = True
             Dispatcher.PushFrame(frame)
             timer.Enabled = False
+            If task.IsFaulted Then Throw task.Exception
             Return result
         Catch ex As Exception
             ErrorNoControladoAp(Me, ex)
@@ -443,10 +444,9 @@ Partial Public Class ucPublicacion
 
                 Case 1
                     Dim html As String = Encoding.UTF8.GetString(ra.Ficheros.Fichero).ToString
-                    ' Escapes the HTML for a single-quoted JavaScript literal. Backslashes are
-                    ' doubled first so the backslashes added afterwards are not doubled again. For
-                    ' example, it's becomes it\'s.
-                    html = html.Replace("\", "\\").Replace("'", "\'").Replace(vbCr, "\r").Replace(vbLf, "\n")
+                    ' The HTML is sent as Base64, as in webView_WebMessageReceived, so quotes and
+                    ' backslashes in it cannot break the script literal.
+                    html = Convert.ToBase64String(Encoding.UTF8.GetBytes(html))
                     webView.ExecuteScriptAsync("PegarHTML('" + html + "');")
             End Select
         Catch ex As Exception
