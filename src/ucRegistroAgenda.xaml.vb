@@ -58,8 +58,8 @@ Public Class ucRegistroAgenda
     Public Sub New(ByVal control As SchedulerControl, ByVal apt As DevExpress.XtraScheduler.Appointment, DelegadoDespuesEditar As Agenda.DelegadoDespuesEditar)
         MyBase.New()
         InitializeComponent()
-        If control Is Nothing OrElse apt Is Nothing Then Throw New ArgumentNullException("control")
-        If control Is Nothing OrElse apt Is Nothing Then Throw New ArgumentNullException("apt")
+        If control Is Nothing Then Throw New ArgumentNullException("control")
+        If apt Is Nothing Then Throw New ArgumentNullException("apt")
         Me.Control = control
         Me.Controller = New CustomAppointmentFormController(control, apt)
         Me.Appointment = apt
@@ -70,10 +70,11 @@ Public Class ucRegistroAgenda
             Controller.Subject = Estados.TipoAgenda.Persona.ToString().Replace("_", " ")
             Controller.Modificable = True
             Controller.idTipo = Estados.TipoAgenda.Persona
-            Dim contexto As COASVDEntities = Utilidades.NuevoContextoCOASVD(False, Nothing, Nothing)
+            Using contexto As COASVDEntities = Utilidades.NuevoContextoCOASVD(False, Nothing, Nothing)
 
-            ' When idPersona has a value, First throws if no matching person row exists.
-            Controller.Persona = If(Utilidades.idPersona Is Nothing, Utilidades.Usuario, contexto.Personas.First(Function(x) x.idPersona = Utilidades.idPersona.Value).ApellidosNombre)
+                ' When idPersona has a value, First throws if no matching person row exists.
+                Controller.Persona = If(Utilidades.idPersona Is Nothing, Utilidades.Usuario, contexto.Personas.First(Function(x) x.idPersona = Utilidades.idPersona.Value).ApellidosNombre)
+            End Using
             ' These fields are also written on the appointment itself, so the read-back after
             ' ApplyChanges finds them.
             Appointment.CustomFields.Item("Persona") = Controller.Persona
