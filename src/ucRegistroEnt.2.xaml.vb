@@ -182,16 +182,16 @@ Partial Public Class ucRegistroEnt
                     Catch ex As Exception
                         Throw New Exception("No ha sido posible mostrar el registro del cambio.")
                     End Try
+                    If ruEnt.Confidencial And Not Utilidades.PermisoConfidenciales Then Throw New Exception("No tiene permisos para visualizar este registro")
                 Else
                     ruEnt = (From r In bd.RegistroEntrada Select r Where r.idRegistroEntrada = _idRegistro.Value).First
 
-                    ' The confidentiality check runs only on live records, not when showing a
-                    ' logged version.
+                    ' The confidentiality check runs on live records and on logged versions.
                     If ruEnt.Confidencial And Not Utilidades.PermisoConfidenciales Then Throw New Exception("No tiene permisos para visualizar este registro")
 
                     ' Older entries without attachments get a placeholder attachment for display,
                     ' named after the registry number. For example, 1234 becomes "1234.pdf".
-                    If ruEnt.Version Is Nothing OrElse (ruEnt.Version < 2 AndAlso ruEnt.archivosadjuntosre.Count = 0) Then
+                    If (ruEnt.Version Is Nothing OrElse ruEnt.Version < 2) AndAlso ruEnt.archivosadjuntosre.Count = 0 Then
                         Dim fichero As New archivosadjuntosre
                         With fichero
                             .Descripcion = "Archivo Adjunto"
@@ -382,7 +382,7 @@ Partial Public Class ucRegistroEnt
                 Dim idEnumeracioncba = (From x In bd.Enumeraciones Where x.Codigo = "CBA.F").First.idEnumeracion
                 Dim idCBA As Integer?
                 idCBA = Nothing
-                If ruEnt.Colegiados IsNot Nothing Then idCBA = ruEnt.Colegiados.idColegiado
+                If ruEnt.idColegiado IsNot Nothing Then idCBA = ruEnt.idColegiado
                 ' Colegiados who left for the CBA.F reason are excluded, except the one already on
                 ' this entry, so the combo can still show it.
                 Dim lcolegiados = ColegiadoReducido.ListadoColegiadoReducido((From x In bd.Colegiados Where (x.idCausaBaja Is Nothing OrElse x.idCausaBaja <> idEnumeracioncba) OrElse (idCBA IsNot Nothing AndAlso x.idColegiado = idCBA) Order By x.Apellidos, x.Nombre, x.NumeroColegiado))
