@@ -206,6 +206,7 @@ Partial Public Class ucRegistroEnt
 
             Cancelar = True
             errores.Add("Almacenar-Excepcion", ex.Message)
+            MensajesError = errores
 
         End Try
 
@@ -218,9 +219,9 @@ Partial Public Class ucRegistroEnt
             Select Case idAccion
                 Case 1
 
-                    ' New files are refused once the entry has a preparation date or came through
-                    ' the single window.
-                    If ra.FechaPreparacion IsNot Nothing OrElse ra.RecibidoPorVentanillaUnica Then
+                    ' New files are refused once the entry has a preparation date (unless its
+                    ' registration failed) or came through the single window.
+                    If (ra.FechaPreparacion IsNot Nothing AndAlso Not (ra.FechaError IsNot Nothing AndAlso ra.FechaRegistro Is Nothing)) OrElse ra.RecibidoPorVentanillaUnica Then
 
                         DXMessageBox.Show("No se puede subir más documentos si el documento ya está registrado, pendiente de registro o recibido por sede digital", "Atención")
 
@@ -270,6 +271,7 @@ Partial Public Class ucRegistroEnt
                                         ' The whole PDF is read into memory and kept on the entity
                                         ' until saved.
                                         .FicheroOriginal_TMP = IO.File.ReadAllBytes(fichero)
+                                        .NombreFicheroOriginalAleatorio_TMP = Nothing
                                         .Tipo = 0
                                     End With
                                     ra.archivosadjuntosre.Add(ar)
