@@ -516,7 +516,7 @@ Public Class ucRegistroSalida
                     ' A separate context reads the stored row so the sent e-mail can be compared
                     ' with the edited values in bd.
                     If apCL.Estado = EstadosCablin.Modificacion Then
-                        Dim beg = NuevoContextoCOASVD(False, Nothing, Nothing)
+                        Using beg = NuevoContextoCOASVD(False, Nothing, Nothing)
                         Dim rt = (From x In beg.RegistroSalida Where x.idRegistroSalida = ra.idRegistroSalida).First
 
                         punto = 9
@@ -574,6 +574,8 @@ Public Class ucRegistroSalida
                             End If
 
                         End If
+
+                        End Using
 
                         punto = 13
                         gcLogs.ItemsSource = (From x In bd.Logs Where x.id = ra.idRegistroSalida And x.Aplicacion = "REGISTROSALIDA")
