@@ -119,7 +119,7 @@ reintento:
             If Utilidades.idPersona IsNot Nothing AndAlso Not ConsultaTotal Then
                 idsDepartamento = bd.PersonasDepartamento.Where(Function(x) x.idPersona = Utilidades.idPersona AndAlso x.idDepartamento.HasValue).Select(Function(x) x.idDepartamento.Value).ToList
             Else
-                idsDepartamento = bd.PersonasDepartamento.Select(Function(x) x.idDepartamento.Value).ToList
+                idsDepartamento = bd.PersonasDepartamento.Where(Function(x) x.idDepartamento.HasValue).Select(Function(x) x.idDepartamento.Value).ToList
             End If
 
             If SoloPendientes Then
@@ -140,11 +140,13 @@ reintento:
             End If
 
             If FechaInicio.HasValue Then
-                ' Both date bounds are inclusive and each applies only when set.
+                ' Both date bounds are inclusive, the end bound covers the whole end day, and each
+                ' applies only when set.
                 reTotal = reTotal.Where(Function(x) x.FechaEntrada >= FechaInicio)
             End If
             If FechaFin.HasValue Then
-                reTotal = reTotal.Where(Function(x) x.FechaEntrada <= FechaFin)
+                Dim FechaFinExclusiva As Date = FechaFin.Value.Date.AddDays(1)
+                reTotal = reTotal.Where(Function(x) x.FechaEntrada < FechaFinExclusiva)
             End If
 
             ' Without confidential rights, confidential entries are excluded whatever the other
@@ -199,9 +201,10 @@ reintento:
             Dim registro As RegistroEntrada = gcRegistroEntrada.CurrentItem
 
             Dim ar = bd.archivosadjuntosre.FirstOrDefault(Function(x) x.idRegistroEntrada = registro.idRegistroEntrada)
+            Dim esProvisional As Boolean = False
             ' With no stored attachment and a Version that is missing or below 2, an attachment
             ' named from the registry number is built, e.g. 123 gives "123.pdf". It is added to
-            ' the entry in memory only.
+            ' the entry in memory only, and taken off again once it has been shown.
             If ar Is Nothing AndAlso (registro.Version Is Nothing OrElse registro.Version < 2) Then
 
                 ar = New archivosadjuntosre
@@ -212,10 +215,17 @@ reintento:
                 End With
 
                 registro.archivosadjuntosre.Add(ar)
+                esProvisional = True
 
             End If
 
             ucRegistroEnt.VisualizaArchivoAdjunto(bd, ar, registro.FechaRegistro.HasValue = False)
+
+            If esProvisional Then
+                registro.archivosadjuntosre.Remove(ar)
+                Dim entrada As System.Data.Objects.ObjectStateEntry = Nothing
+                If bd.ObjectStateManager.TryGetObjectStateEntry(ar, entrada) Then bd.Detach(ar)
+            End If
 
 
 
