@@ -172,7 +172,10 @@ Public Class ucRegistrosSalida
                         ' A record with no FechaRegistro is filtered by FechaCreacion instead, so
                         ' unregistered records still appear.
                         If FechaInicio.HasValue Then q = q.Where(Function(x) x.FechaRegistro >= FechaInicio OrElse (x.FechaRegistro Is Nothing AndAlso x.FechaCreacion >= FechaInicio))
-                        If FechaFin.HasValue Then q = q.Where(Function(x) x.FechaRegistro <= FechaFin OrElse (x.FechaRegistro Is Nothing AndAlso x.FechaCreacion <= FechaFin))
+                        If FechaFin.HasValue Then
+                            Dim FechaFinExclusiva As Date = FechaFin.Value.Date.AddDays(1)
+                            q = q.Where(Function(x) x.FechaRegistro < FechaFinExclusiva OrElse (x.FechaRegistro Is Nothing AndAlso x.FechaCreacion < FechaFinExclusiva))
+                        End If
                     End If
                 Else 'Si no es otros sólo puede ver los de sus departamentos
                     Dim lp As List(Of Integer) = (From x In bd.PersonasDepartamento
@@ -189,6 +192,7 @@ Public Class ucRegistrosSalida
                     Else
                         ' In this branch records without FechaRegistro never match a date bound.
                         ' Newest register number comes first.
+                        q = q.Where(Function(x) lp.Contains(x.idDepartamento)).OrderByDescending(Function(x) x.NumeroRegistro)
                         If FechaInicio.HasValue Then q = q.Where(Function(x) x.FechaRegistro >= FechaInicio AndAlso lp.Contains(x.idDepartamento)).OrderByDescending(Function(x) x.NumeroRegistro)
                         If FechaFin.HasValue Then q = q.Where(Function(x) x.FechaRegistro <= FechaFin AndAlso lp.Contains(x.idDepartamento)).OrderByDescending(Function(x) x.NumeroRegistro)
 
