@@ -140,7 +140,11 @@ Public Class ucSociedades
             End If
 
 
-            ' When every attempt failed, sociedades is Nothing and the grid is left empty.
+            ' When every attempt failed, sociedades is Nothing, the user is told and the grid is left empty.
+            If sociedades Is Nothing Then
+                If DXSplashScreen.IsActive Then DXSplashScreen.Close()
+                DXMessageBox.Show("No se han podido obtener las sociedades.", "Error")
+            End If
             gc.ItemsSource = sociedades
             Me.DataContext = sociedades
 
