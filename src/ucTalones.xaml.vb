@@ -125,11 +125,11 @@ Public Class ucTalones
     Public Function ObtieneTalones(ByRef DataContext As Object, TextoBusqueda As String, FechaInicio As Date?, FechaFin As Date?, SoloPendientesContabilizar As Boolean) As List(Of bdCOASVD.talones)
 
         Dim q As IQueryable(Of bdCOASVD.talones)
+        Dim lista As List(Of bdCOASVD.talones) = Nothing
 
         Dim CuantasVeces As Integer = 0
         ' Up to four attempts are made (CuantasVeces 0 to 3) to get past a dropped MySQL
-        ' connection. After the fourth failure q is set to Nothing and the method returns Nothing
-        ' instead of a list.
+        ' connection. After the fourth failure the exception is rethrown to the caller.
         While CuantasVeces <= 3 'Intento evitar el error MySql.Data.MySqlClient.MySqlException (0x80004005): Connection Reset by Peer
             Try
                 If SoloPendientesContabilizar Then
@@ -156,21 +156,17 @@ Public Class ucTalones
                 If FechaFin.HasValue Then
                     q = q.Where(Function(x) x.Fecha <= FechaFin.Value)
                 End If
+                lista = q.OrderByDescending(Function(x) x.Fecha).ToList
                 Exit While
             Catch ex As Exception
                 CuantasVeces += 1
                 If CuantasVeces > 3 Then
-                    q = Nothing
-                    Exit While
+                    Throw
                 End If
             End Try
         End While
-        If Not q Is Nothing Then
-            ' Results are newest first by Fecha.
-            Return q.OrderByDescending(Function(x) x.Fecha).ToList
-        Else
-            Return Nothing
-        End If
+        ' Results are newest first by Fecha.
+        Return lista
 
     End Function
 
