@@ -233,7 +233,7 @@ Public Class ucTipoRegEnt
 
             Dim Acciones As List(Of Accion) = New List(Of Accion)
             Acciones.Add(New Accion With {.idAccion = 1, .Descripcion = "AÑADIR DOCUMENTOS"})
-            Acciones.Add(New Accion With {.idAccion = 1, .Descripcion = "ANULAR REGISTRO ACTUAL CON UN REGISTRO NUEVO"})
+            Acciones.Add(New Accion With {.idAccion = 2, .Descripcion = "ANULAR REGISTRO ACTUAL CON UN REGISTRO NUEVO"})
 
             ContenedorAplicacion.cbAcciones.ItemsSource = Acciones
             ContenedorAplicacion.beAcciones.EditValue = Acciones.First.idAccion
