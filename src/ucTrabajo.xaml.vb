@@ -230,7 +230,8 @@ Public Class ucTrabajo
                 DevExpress.Xpf.Core.DXMessageBox.Show("No existe ningún Acredito asociado a esta gestión", "Atención")
             End If
         Catch ex As Exception
-
+            Comun.ErrorNoControladoAp(Me, ex)
+            DXMessageBox.Show(ex.Message, "Error")
         End Try
     End Sub
 
@@ -284,7 +285,8 @@ Public Class ucTrabajo
                 End If
             End If
         Catch ex As Exception
-            Throw New Exception(ex.Message, ex)
+            Comun.ErrorNoControladoAp(Me, ex)
+            DXMessageBox.Show(ex.Message, "Error")
         End Try
     End Sub
 
@@ -306,7 +308,8 @@ Public Class ucTrabajo
                 gcDesglose.RefreshRow(gcDesglose.View.FocusedRowHandle)
             End If
         Catch ex As Exception
-
+            Comun.ErrorNoControladoAp(Me, ex)
+            DXMessageBox.Show(ex.Message, "Error")
         End Try
     End Sub
 
@@ -325,7 +328,8 @@ Public Class ucTrabajo
                 DevExpress.Xpf.Core.DXMessageBox.Show("No existe ningún justificante asociado a esta gestión", "Atención")
             End If
         Catch ex As Exception
-
+            Comun.ErrorNoControladoAp(Me, ex)
+            DXMessageBox.Show(ex.Message, "Error")
         End Try
     End Sub
 
@@ -374,7 +378,8 @@ Public Class ucTrabajo
                 End If
             End If
         Catch ex As Exception
-            Throw New Exception(ex.Message, ex)
+            Comun.ErrorNoControladoAp(Me, ex)
+            DXMessageBox.Show(ex.Message, "Error")
         End Try
     End Sub
 
@@ -395,7 +400,8 @@ Public Class ucTrabajo
                 gcDesglose.RefreshRow(gcDesglose.View.FocusedRowHandle)
             End If
         Catch ex As Exception
-
+            Comun.ErrorNoControladoAp(Me, ex)
+            DXMessageBox.Show(ex.Message, "Error")
         End Try
     End Sub
 
@@ -411,7 +417,7 @@ Public Class ucTrabajo
                 Case 1
                     DevExpress.Xpf.Core.DXSplashScreen.Show(Of SplashScreenJalberen)(WindowStartupLocation:=WindowStartupLocation.CenterScreen)
                     DevExpress.Xpf.Core.DXSplashScreen.SetState("Descargando Documentos ...")
-                    Dim Modelo As List(Of bdCOASVD.DocumentoTramitacionGUMA) = gcDesglose.ItemsSource
+                    Dim Modelo As IEnumerable(Of bdCOASVD.DocumentoTramitacionGUMA) = ra.DocumentosTramitacionGUMA
                     ' This is the same per-NTL folder the single-document view uses. The folder is
                     ' opened at the end.
                     Dim ruta = RutaTemporal & "TRAMITESGMU\" & ra.NTL & "\"
