@@ -199,7 +199,7 @@ Partial Public Class ucTrabajoTramitacionGUMA
                 DXMessageBox.Show("No existe ningún Acredito asociado a esta gestión", "Atención")
             End If
         Catch ex As Exception
-
+            DXMessageBox.Show(ex.Message, "Error")
         End Try
     End Sub
 
@@ -255,7 +255,7 @@ Partial Public Class ucTrabajoTramitacionGUMA
 
             End If
         Catch ex As Exception
-            Throw New Exception(ex.Message, ex)
+            DXMessageBox.Show(ex.Message, "Error")
         End Try
     End Sub
     Private Sub CancelarDocumentoA(sender As Object, e As RoutedEventArgs)
@@ -278,7 +278,7 @@ Partial Public Class ucTrabajoTramitacionGUMA
             End If
 
         Catch ex As Exception
-
+            DXMessageBox.Show(ex.Message, "Error")
         End Try
     End Sub
 
@@ -295,7 +295,7 @@ Partial Public Class ucTrabajoTramitacionGUMA
                 DXMessageBox.Show("No existe ningún justificante asociado a esta gestión", "Atención")
             End If
         Catch ex As Exception
-
+            DXMessageBox.Show(ex.Message, "Error")
         End Try
     End Sub
     Private Sub Examinar(sender As Object, e As RoutedEventArgs) Handles btFicheroJ.DefaultButtonClick
@@ -339,7 +339,7 @@ Partial Public Class ucTrabajoTramitacionGUMA
 
             End If
         Catch ex As Exception
-            Throw New Exception(ex.Message, ex)
+            DXMessageBox.Show(ex.Message, "Error")
         End Try
     End Sub
     Private Sub CancelarDocumento(sender As Object, e As RoutedEventArgs)
@@ -358,7 +358,7 @@ Partial Public Class ucTrabajoTramitacionGUMA
             End If
 
         Catch ex As Exception
-
+            DXMessageBox.Show(ex.Message, "Error")
         End Try
     End Sub
 
