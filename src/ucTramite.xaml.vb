@@ -93,7 +93,7 @@ Public Class ucTramite
         ' The id assigned by the save is kept, so later reloads fetch the saved case instead of
         ' building a new one.
         _idTramite = ra.idTramite
-        _idRegistroSalida = Nothing
+        _idRegistroEntrada = Nothing
         _idRegistroSalida = Nothing
         ' The history grid lists Logs rows tied to this case with Aplicacion "TRAMITES". It is
         ' requeried after saving because a new case only gets its id then.
@@ -367,7 +367,7 @@ Public Class ucTramite
             ' tracked in bd. A notification is generated only for an existing case whose state
             ' actually differs from the stored one.
             If Estado = tsWPF.Comun.EstadosAplicacion.Modificado Then
-                Dim bdaux = NuevoContextoCOASVD(False, Nothing, Nothing)
+                Using bdaux = NuevoContextoCOASVD(False, Nothing, Nothing)
                 Dim rAntes As bdCOASVD.tramites = bdaux.tramites.First(Function(x) x.idTramite = ra.idTramite)
                 If ra.Estado <> rAntes.Estado Then
                     Dim numeronoti = notificaciones.GeneraNotificacionTramite(ra.idTramite, ra.Estado)
@@ -377,6 +377,7 @@ Public Class ucTramite
                         DXMessageBox.Show("Atención, hay " & numeronoti.ToString & " comunicantes sin cif a los que no se les puede generar la notificación de cambio de estado.")
                     End If
                 End If
+                End Using
             End If
         Else
             MensajesError = mensajes
@@ -610,10 +611,9 @@ Public Class ucTramite
                 Case "estado"
                     ' The closing date is stamped with the current time only when it is empty and
                     ' the new state is Archivado, Cerrado, REGISTROESPERA, Timeout or REPOSICION.
-                    ' Every other combination clears the date, so any state outside that list
-                    ' reopens the case.
-                    If ra.FechaCierre Is Nothing AndAlso (Not (ra.Estado <> tramites.EstadoTramiteEnum.Archivado AndAlso ra.Estado <> tramites.EstadoTramiteEnum.Cerrado AndAlso ra.Estado <> tramites.EstadoTramiteEnum.REGISTROESPERA AndAlso ra.Estado <> tramites.EstadoTramiteEnum.Timeout) OrElse ra.Estado = tramites.EstadoTramiteEnum.REPOSICION) Then
-                        ra.FechaCierre = Now
+                    ' Any state outside that list clears the date and reopens the case.
+                    If (Not (ra.Estado <> tramites.EstadoTramiteEnum.Archivado AndAlso ra.Estado <> tramites.EstadoTramiteEnum.Cerrado AndAlso ra.Estado <> tramites.EstadoTramiteEnum.REGISTROESPERA AndAlso ra.Estado <> tramites.EstadoTramiteEnum.Timeout) OrElse ra.Estado = tramites.EstadoTramiteEnum.REPOSICION) Then
+                        If ra.FechaCierre Is Nothing Then ra.FechaCierre = Now
                     Else
                         ra.FechaCierre = Nothing
                     End If
@@ -628,13 +628,13 @@ Public Class ucTramite
     End Sub
     Private Sub gcRegistros_AntesEliminar(ByVal gc As tsGridControl, ByRef Cancelar As Boolean) Handles gcRegistros.AntesEliminar
         ' The grid's own delete is always cancelled, and the link is removed from the entity
-        ' collection before the grid is rebuilt. Any type other than ENTRADA is looked up among
-        ' the exit entries.
+        ' collection before the grid is rebuilt. SALIDA rows are looked up among the exit
+        ' entries, and other types are left linked.
         Cancelar = True
         Dim registrosd = CType(gcRegistros.CurrentItem, tramites.RegistroES)
         If registrosd.Tipo = "ENTRADA" Then
             ra.RegistroEntrada.Remove(ra.RegistroEntrada.First(Function(x) x.idRegistroEntrada = registrosd.idRegistro))
-        Else
+        ElseIf registrosd.Tipo = "SALIDA" Then
             ra.RegistroSalida.Remove(ra.RegistroSalida.First(Function(x) x.idRegistroSalida = registrosd.idRegistro))
         End If
         RefrescaRegistros()
