@@ -538,7 +538,7 @@ Public Class ucTramiteCA
         ' The stored state is read through a separate context, because bd already holds the edited
         ' value. A notification is generated only when the state actually changed.
         If Estado = tsWPF.Comun.EstadosAplicacion.Modificar Then
-            Dim l As bdCOASVD.COASVDEntities = bdCOASVD.Utilidades.NuevoContextoCOASVD
+            Using l As bdCOASVD.COASVDEntities = bdCOASVD.Utilidades.NuevoContextoCOASVD
             Dim ft As bdCOASVD.tramites = l.tramites.First(Function(x) x.idTramite = ra.idTramite)
             If ra.Estado <> ft.Estado Then
                 Dim nt As Integer = bdCOASVD.notificaciones.GeneraNotificacionTramite(ra.idTramite, ra.Estado)
@@ -549,6 +549,7 @@ Public Class ucTramiteCA
 
                 End If
             End If
+            End Using
         End If
 
     End Sub
@@ -842,14 +843,14 @@ Public Class ucTramiteCA
 
                 Case "estado"
                     If ra.FechaCierre Is Nothing Then
-                        ' Only states 100–103 set a closing date here, and any other state clears
-                        ' it. With a closing date set, choosing 5 therefore clears the date.
-                        If ra.Estado = 100 OrElse ra.Estado = 101 OrElse ra.Estado = 102 OrElse ra.Estado = 103 Then
+                        ' Only states 100–103 and 5 set a closing date here, and any other state
+                        ' clears it. With a closing date set, choosing 5 therefore keeps the date.
+                        If ra.Estado = 100 OrElse ra.Estado = 101 OrElse ra.Estado = 102 OrElse ra.Estado = 103 OrElse ra.Estado = 5 Then
                             ra.FechaCierre = Now
                         End If
                     Else
 
-                        If ra.Estado <> 100 AndAlso ra.Estado <> 101 AndAlso ra.Estado <> 102 AndAlso ra.Estado <> 103 Then
+                        If ra.Estado <> 100 AndAlso ra.Estado <> 101 AndAlso ra.Estado <> 102 AndAlso ra.Estado <> 103 AndAlso ra.Estado <> 5 Then
                             ra.FechaCierre = Nothing
                         End If
                     End If
@@ -884,7 +885,7 @@ Public Class ucTramiteCA
         reesc = gcRegistros.CurrentItem
         If reesc.Tipo = "ENTRADA" Then
             ra.RegistroEntrada.Remove(ra.RegistroEntrada.First(Function(x) x.idRegistroEntrada = reesc.idRegistro))
-        Else
+        ElseIf reesc.Tipo = "SALIDA" Then
             ra.RegistroSalida.Remove(ra.RegistroSalida.First(Function(x) x.idRegistroSalida = reesc.idRegistro))
         End If
         RefrescaRegistros()
@@ -978,7 +979,7 @@ Public Class ucTramiteCA
     Private Sub BeCodigoPostal_DefaultButtonClick(sender As Object, e As RoutedEventArgs)
 
         ' The picker only opens while the save button is enabled.
-        If Me.ContenedorAplicacion.btGuardar.IsEnabled Then
+        If Me.ContenedorAplicacion.btGuardar.IsEnabled AndAlso ra.DatosConsultaArchivo IsNot Nothing Then
             Dim NC As New dxwCodigosPostales(bd, "")
             NC.ShowDialog()
             If NC.DialogResult Then
