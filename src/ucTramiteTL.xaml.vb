@@ -100,7 +100,7 @@ Public Class ucTramiteTL
     Private Sub ucTramite_DespuesGuardar(sender As System.Object, e As ItemClickEventArgs, OpcionGuardado As Integer) Handles Me.DespuesGuardar
         _idTramite = ra.idTramite
         _idRegistroSalida = Nothing
-        _idRegistroSalida = Nothing
+        _idRegistroEntrada = Nothing
     End Sub
     Public Overrides Function EstableceDCPrincipal(Optional Background As Boolean = False, Optional FuerzaNuevo As Boolean = False, Optional Refrescar As Boolean = False) As EstadosAplicacion
         Try
@@ -403,7 +403,7 @@ Public Class ucTramiteTL
         End If
         ' A separate context is needed to read the Estado stored in the database, because bd
         ' already holds the edited value. The same context writes the step files.
-        Dim bdc As COASVDEntities = bdCOASVD.Utilidades.NuevoContextoCOASVD(False, Nothing, Nothing)
+        Using bdc As COASVDEntities = bdCOASVD.Utilidades.NuevoContextoCOASVD(False, Nothing, Nothing)
         If Estado = EstadosAplicacion.EDICION Then
             Dim raa = (From x In bdc.tramites Where x.idTramite = ra.idTramite).First
             If ra.Estado <> raa.Estado Then
@@ -441,6 +441,7 @@ Public Class ucTramiteTL
                 gt.idAplicacion = fich.idFichero
             End If
         Next
+        End Using
     End Sub
     Private Sub ucTramite_EjecutarAccion(sender As System.Object, e As ItemClickEventArgs, idAccion As Integer) Handles Me.EjecutarAccion
         Try
@@ -452,6 +453,7 @@ Public Class ucTramiteTL
                     Dim gta = (From x In ra.gestionestramites Order By x.idGestion Descending).
                         FirstOrDefault
                     Dim pgta As Boolean = True
+                    If gta IsNot Nothing Then
                     Select Case CType(gta.tiposactuacionestramites.Aplicacion, tiposactuacionestramites.AplicacionesEnum)
                         Case tiposactuacionestramites.AplicacionesEnum.DOCUMENTO
                             ' A DOCUMENTO step other than "02.01" must have its document generated
@@ -461,6 +463,7 @@ Public Class ucTramiteTL
                                 pgta = False
                             End If
                     End Select
+                    End If
                     If pgta Then
                         ' The candidate next steps are the successors allowed for tl's current
                         ' step type. Types marked SoloAutomatica are excluded, and the rest are
@@ -496,7 +499,7 @@ Public Class ucTramiteTL
                                     ' step, and the exception thrown here is shown by the Catch
                                     ' below.
                                     Case "04.01"
-                                        If gta.tiposactuacionestramites.Codigo <> "02.01" Then
+                                        If gta Is Nothing OrElse gta.tiposactuacionestramites.Codigo <> "02.01" Then
                                             Throw New Exception("El trámite anterior debe ser '02.01'")
                                         Else
                                             If CType(gta.tiposactuacionestramites.Aplicacion, tiposactuacionestramites.AplicacionesEnum) = tiposactuacionestramites.AplicacionesEnum.DOCUMENTO AndAlso
@@ -519,7 +522,7 @@ Public Class ucTramiteTL
                                     ' appends an open step of the chosen type, and points tl to
                                     ' that type. The case Estado is then taken from the type's
                                     ' EstadoTramite.
-                                    If Not gta.FechaFinalizacion.HasValue Then gta.FechaFinalizacion = Now
+                                    If gta IsNot Nothing AndAlso Not gta.FechaFinalizacion.HasValue Then gta.FechaFinalizacion = Now
                                     Dim gtl As New gestionestramites
                                     With gtl
                                         .Fecha = Now
