@@ -55,7 +55,7 @@ Public Class ucTramitesCA
         btBuscar_Click(Nothing, Nothing)
     End Function
     Public Overrides Sub Cargado()
-        MyBase.DelegadoActivacion = FuncionDelegadoActivacion()
+        MyBase.DelegadoActivacion = AddressOf FuncionDelegadoActivacion
         MyBase.HabilitarRefresco = True
         MyBase.GridSeleccion = gcTramites
     End Sub
@@ -113,7 +113,7 @@ Public Class ucTramitesCA
                     Query = Query.Where(Function(x) x.RegistroEntrada.FechaEntrada >= FechaInicio)
                 End If
                 If FechaFin IsNot Nothing Then
-                    Query = Query.Where(Function(x) x.RegistroEntrada.FechaEntrada <= FechaFin)
+                    Query = Query.Where(Function(x) x.RegistroEntrada.FechaEntrada < FechaFin)
                 End If
 
 
@@ -161,7 +161,7 @@ Public Class ucTramitesCA
             If teFechaFin.EditValue IsNot Nothing Then
                 FechaFin = teFechaFin.EditValue
                 ' Moves the end date forward one day so that entries timed during the chosen day
-                ' still pass the <= filter. For example, day 10 becomes day 11 at 00:00.
+                ' still pass the < filter. For example, day 10 becomes day 11 at 00:00.
                 FechaFin = FechaFin.Value.AddDays(1)
             End If
 
