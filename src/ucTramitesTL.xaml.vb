@@ -149,14 +149,14 @@ Public Class ucTramitesTL
                     Dim qry = bd.tramitacioneslicencias.Where(Function(x) x.tiposactuacionestramites.Codigo = "05.01").ToList
                     ' Keeps the procedures whose latest gestion, the one with the highest
                     ' idGestion, has no FechaFinalizacion.
-                    aTramitaciones = qry.Where(Function(x) Not x.tramites?.gestionestramites?.OrderByDescending(Function(y) y.idGestion).FirstOrDefault?.FechaFinalizacion.HasValue).ToList
+                    aTramitaciones = qry.Where(Function(x) Not If(x.tramites?.gestionestramites?.OrderByDescending(Function(y) y.idGestion).FirstOrDefault?.FechaFinalizacion.HasValue, False)).ToList
                 Else
                     Dim query = bd.tramitacioneslicencias.AsQueryable
                     If FechaInicio.HasValue Then
                         query = query.Where(Function(x) x.tramites.FechaApertura >= FechaInicio)
                     End If
                     If FechaFin.HasValue Then
-                        query = query.Where(Function(x) x.tramites.FechaApertura <= FechaFin)
+                        query = query.Where(Function(x) x.tramites.FechaApertura < FechaFin)
                     End If
 
 
@@ -231,7 +231,7 @@ Public Class ucTramitesTL
             End If
             If teFechaFin.EditValue IsNot Nothing Then
                 FechaFin = teFechaFin.EditValue
-                ' The end date is moved one day later so the whole chosen day matches the "<="
+                ' The end date is moved one day later so the whole chosen day matches the "<"
                 ' filter. For example, choosing 10 March gives a limit of 11 March 00:00.
                 FechaFin = FechaFin.Value.AddDays(1.0)
             End If
