@@ -74,6 +74,11 @@ Partial Public Class ucUsuarioUA
         End If
 
         Dim repeticion As String = TryCast(pbeRepeticion.EditValue, String)
+        If hsError.Count > 0 Then
+            MensajesError = hsError
+            Cancelar = True
+            Exit Sub
+        End If
         If contraseña <> "" Or repeticion <> "" Then
             If contraseña <> repeticion Then
                 If Not hsError.ContainsKey("ALMACENAR-CONTRASEÑA_OBLIGATORIA") Then
