@@ -120,9 +120,9 @@ Public Class ucUsuariosUA : Inherits tsUserControl
 
 
     ''' <summary>
-    ''' Makes four attempts in total. If the fourth also throws, the exception is dropped and an
-    ''' empty list is returned. Only the unfiltered query is sorted by Nombre; search results come
-    ''' back in database order.
+    ''' Makes four attempts in total. If the fourth also throws, the exception is rethrown to the
+    ''' caller. Only the unfiltered query is sorted by Nombre; search results come back in
+    ''' database order.
     ''' </summary>
     Function ObtieneUsuariospap(ByRef DataContext As Object, TextoBusqueda As String) As List(Of usuariospap)
 
@@ -154,7 +154,7 @@ Reintento:
             Intentos += 1
             If Intentos > 3 Then
                 Sale = Nothing
-                Exit Try
+                Throw
             Else
                 GoTo Reintento
             End If
@@ -176,6 +176,7 @@ Reintento:
                 Dim lista = bd.usuariospap.ToList
                 If openFile.ShowDialog Then
                     DXSplashScreen.Show(Of tsWPF.SplashScreenJalberen)(WindowStartupLocation.CenterScreen, Nothing, SplashScreenClosingMode.Default)
+                    Try
                     DXSplashScreen.SetState("Importando datos ...")
                     Dim libro As New DevExpress.Spreadsheet.Workbook
                     libro.LoadDocument(openFile.FileName, DevExpress.Spreadsheet.DocumentFormat.Xlsx)
@@ -204,7 +205,12 @@ Reintento:
                     ' One save covers every row. If any row throws first, none of the sheet is
                     ' written.
                     bd.SaveChanges()
-                    DXSplashScreen.Close()
+                    Catch ex As Exception
+                        If DXSplashScreen.IsActive Then DXSplashScreen.Close()
+                        DXMessageBox.Show(ex.Message, "Error")
+                    Finally
+                        If DXSplashScreen.IsActive Then DXSplashScreen.Close()
+                    End Try
                 End If
         End Select
     End Sub
