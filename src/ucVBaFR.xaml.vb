@@ -112,8 +112,8 @@ Public Class ucVBaFR
         Dim fri As IQueryable(Of bdCOASVD.FacturasRecibidas)
         Dim lfr As New List(Of bdCOASVD.FacturasRecibidas)
         Dim Intentos As Integer = 0
-        ' The query gets up to four attempts. After the fourth failure the empty list is returned,
-        ' so the caller sees the same result as a search with no matches.
+        ' The query gets up to four attempts. After the fourth failure the exception is rethrown
+        ' to the caller.
         Do
             Try
                 ' In signature mode, pending means approved but not yet marked ready. Otherwise
@@ -142,7 +142,8 @@ Public Class ucVBaFR
                 End If
 
                 If FechaFin.HasValue Then
-                    fri = fri.Where(Function(x) x.FechaRegistro <= FechaFin.Value)
+                    Dim FechaFinExclusiva As Date = FechaFin.Value.Date.AddDays(1)
+                    fri = fri.Where(Function(x) x.FechaRegistro < FechaFinExclusiva)
                 End If
                 lfr = fri.OrderBy(Function(x) x.NumeroFactura).ToList
                 Exit Do
@@ -150,7 +151,7 @@ Public Class ucVBaFR
                 Intentos += 1
                 If Intentos > 3 Then
                     fri = Nothing
-                    Exit Do
+                    Throw
                 End If
                 Continue Do
             End Try
