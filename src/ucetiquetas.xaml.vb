@@ -67,7 +67,7 @@ Public Class ucEtiquetas
     End Function
 
     Private Sub ucFiestas_BotonNuevoPulsado() Handles Me.BotonNuevoPulsado
-        FuncionesDinamicas.AbrirApEnPestaña(New ucDepartamento, Me.OtrosParametros)
+        blEtiquetas.AddNew()
     End Sub
 
     ''' <summary>
