@@ -86,6 +86,15 @@ Namespace DevExpress.XtraScheduler
     Public Delegate Sub AppointmentOperationEventHandler(sender As Object, e As AppointmentOperationEventArgs)
     Public Delegate Sub AppointmentResizeEventHandler(sender As Object, e As AppointmentResizeEventArgs)
     Public Delegate Sub AppointmentDragEventHandler(sender As Object, e As AppointmentDragEventArgs)
+    Public Class PersistentObjectEventArgs
+        Inherits EventArgs
+        Public Property [Object] As Object
+    End Class
+    Public Class PersistentObjectCancelEventArgs
+        Inherits PersistentObjectEventArgs
+        Public Property Cancel As Boolean
+    End Class
+    Public Delegate Sub PersistentObjectCancelEventHandler(sender As Object, e As PersistentObjectCancelEventArgs)
     Public Enum SchedulerViewType
         Day
         WorkWeek
@@ -114,6 +123,7 @@ Namespace DevExpress.Xpf.Scheduler
     End Class
     Public Class SchedulerStorage
         Public ReadOnly Property AppointmentStorage As AppointmentStorage = New AppointmentStorage()
+        Public Event AppointmentDeleting As DevExpress.XtraScheduler.PersistentObjectCancelEventHandler
         Public Sub BeginUpdate()
         End Sub
         Public Sub EndUpdate()
