@@ -277,13 +277,18 @@ Namespace DevExpress.Spreadsheet
                 Return Type = CellValueType.None
             End Get
         End Property
+        Public ReadOnly Property IsNumeric As Boolean
+            Get
+                Return Type = CellValueType.Numeric
+            End Get
+        End Property
         Public Shared Function FromObject(value As Object) As CellValue
             If value Is Nothing Then Return Empty
             If TypeOf value Is CellValue Then Return CType(value, CellValue)
             If TypeOf value Is String Then Return New CellValue(CellValueType.Text, value)
             If TypeOf value Is Boolean Then Return New CellValue(CellValueType.Boolean, value)
             If TypeOf value Is DateTime Then Return New CellValue(CellValueType.DateTime, value)
-            If IsNumeric(value) Then Return New CellValue(CellValueType.Numeric, CDbl(value))
+            If Microsoft.VisualBasic.IsNumeric(value) Then Return New CellValue(CellValueType.Numeric, CDbl(value))
             Return New CellValue(CellValueType.Text, value.ToString())
         End Function
         Public Function ToObject() As Object
