@@ -67,6 +67,16 @@ Public Class ProgramaTests
     End Sub
 
     <Fact>
+    Public Sub ProgresoPKICOAS_ValorAntesDeMaximo_NoSeInforma()
+        Dim avance As New List(Of Integer)
+        Dim p As New ProgresoPKICOAS(Sub(v, t) avance.Add(v))
+        p.Valor = 1
+        p.Maximo = 4
+        p.Valor = 2
+        Assert.Equal({50}, avance)
+    End Sub
+
+    <Fact>
     Public Sub CreaEvento_LlevaLosDatosDeLaCitaSinMarcarlaModificada()
         Dim ev As Object = Amigo(GetType(Agenda), "CreaEvento", "Cita", "Revisión", "Secretaría", "Ana Pérez", 1, Estados.TipoAgenda.Persona,
                                  #3/4/2024 9:00:00 AM#, #3/4/2024 9:30:00 AM#, #3/1/2024#, 12, True, True, "2024/0015")
