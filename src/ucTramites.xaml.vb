@@ -57,9 +57,9 @@ Public Class ucTramites
     End Function
 
     Overrides Sub Cargado()
-        ' This call runs now. With the first search disabled, it skips that one search and clears
-        ' the flag.
-        DelegadoActivacion = FuncionDelegadoActivacion()
+        ' The search runs each time the tab is shown. With the first search disabled, the first
+        ' showing skips it and clears the flag.
+        DelegadoActivacion = AddressOf FuncionDelegadoActivacion
         HabilitarRefresco = True
         GridSeleccion = gcTramites
     End Sub
