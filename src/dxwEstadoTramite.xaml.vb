@@ -41,6 +41,7 @@ Public Class dxwEstadoTramite
 
     Private Sub btAceptar_Click(sender As Object, e As Windows.RoutedEventArgs)
 
+        If gc.CurrentItem Is Nothing Then Exit Sub
         Seleccionado = CType(gc.CurrentItem, tsl5.DescripcionValor).Valor
 
         Me.DialogResult = True
