@@ -111,8 +111,7 @@ Public Class ucAsientosModelos
             Catch ex As Exception
                 Intentos += 1
                 If Intentos > 3 Then
-                    Resultado = Nothing
-                    Exit Do
+                    Throw
                 End If
             End Try
         Loop
