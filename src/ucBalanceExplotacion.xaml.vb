@@ -99,8 +99,8 @@ Partial Public Class ucBalanceExplotacion
 
         Dim Contador As Integer = 0
 
-        ' The query is tried up to four times. A failure goes back to the start through Continue
-        ' Do, and the fourth failure returns Nothing.
+        ' The query is tried up to four times. A failure clears the rows and goes back to the
+        ' start through Continue Do, and the fourth failure is passed on to the caller.
         Do
 
 
@@ -144,10 +144,10 @@ Partial Public Class ucBalanceExplotacion
                 Contador = Contador + 1
 
                 If Contador > 3 Then
-                    ResBalExpl = Nothing
-                    Exit Do
+                    Throw
 
                 End If
+                ResBalExpl.Clear()
 
                 Continue Do
 
