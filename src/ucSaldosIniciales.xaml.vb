@@ -132,12 +132,12 @@ Public Class ucSaldosIniciales
             Catch ex As Exception
 
                 ' Any exception counts as an attempt, so the query is tried at most four times.
-                ' After the fourth failure the method returns Nothing, not an empty list.
+                ' After the fourth failure the error is passed on to the caller.
                 Intentos += 1
                 If Intentos > 3 Then
-                    SaldosIniciales = Nothing
-                    Exit Do
+                    Throw
                 End If
+                SaldosIniciales.Clear()
             End Try
         Loop
 
