@@ -234,7 +234,7 @@ Public Class Comun
         tsWPF.ApCabLin.AbrirUcCL(Aplicacion, DocumentGroup, TagsApARefrescar, dcfg, dcn, NumeroBD, dsc, OtrosParametros, ValorCampoIndice, SoloUnNuevo, Nothing, AddressOf Comun.Diseño, AddressOf Comun.ErrorNoControladoApCL)
     End Sub
     Friend Shared Sub AbrirUcL(uc As tsWPF.IApLineas, DocumentGroup As DevExpress.Xpf.Docking.DocumentGroup, dcfg As tsl5.Datos.DatosConfiguracionCliente, dcn As tsl5.Datos.DatosConexionCliente, NumeroBD As Integer, dsc As tsl5.Datos.DatosSesionCliente, OtrosParametros As String, Optional EditarEnDobleClick As Boolean = True, Optional FuncionAyuda As tsWPF.ApCabLin.Ayuda = Nothing, Optional FuncionDiseño As tsWPF.ApCabLin.Diseño = Nothing)
-        tsWPF.ApLineas.AbrirUcL(uc, DocumentGroup, dcfg, dcn, dsc, OtrosParametros, EditarEnDobleClick, Nothing, AddressOf Comun.Diseño, AddressOf Comun.ErrorNoControladoApL)
+        tsWPF.ApLineas.AbrirUcL(uc, DocumentGroup, dcfg, dcn, dsc, OtrosParametros, EditarEnDobleClick, If(FuncionAyuda Is Nothing, Nothing, New tsWPF.ApLineas.Ayuda(AddressOf FuncionAyuda.Invoke)), If(FuncionDiseño, New tsWPF.ApCabLin.Diseño(AddressOf Comun.Diseño)), AddressOf Comun.ErrorNoControladoApL)
     End Sub
     Friend Shared Sub AbrirAP(uc As tsWPF.tsUserControl, idAp As String, OtrosParametros As String)
         uc.AbreAplicacionEnPestaña(dwi.grupodoc, Nothing, AddressOf Comun.Diseño, AddressOf ErrorNoControladoAp, OtrosParametros, Nothing)
