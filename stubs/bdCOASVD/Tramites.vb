@@ -190,7 +190,8 @@ Namespace bdCOASVD
             ReiniciaArchivosAdjuntosES()
         End Sub
 
-        ' Procedures opened between FechaInicio and FechaFin (either may be missing) in the states given
+        ' Procedures opened from FechaInicio's day to before FechaFin (either may be missing; the callers
+        ' hand the day after the chosen end day) in the states given
         ' (all when none), of the types given (all when none), whose description or id contains Filtro;
         ' NoVisualizados keeps those with an entry sent to the person's departments not seen yet.
         Public Shared Function ObtieneTramites(idPersona As Integer?, bd As COASVDEntities, Background As Boolean, FechaInicio As Date?, FechaFin As Date?,
@@ -201,7 +202,7 @@ Namespace bdCOASVD
                 q = q.Where(Function(x) x.FechaApertura >= fi)
             End If
             If FechaFin.HasValue Then
-                Dim ff = FechaFin.Value.Date.AddDays(1)
+                Dim ff = FechaFin.Value
                 q = q.Where(Function(x) x.FechaApertura < ff)
             End If
             If Estados IsNot Nothing AndAlso Estados.Count > 0 Then q = q.Where(Function(x) Estados.Contains(x.Estado))
