@@ -170,7 +170,6 @@ Partial Public Class ucApuntes
                 ApuntesFinal.Clear()
                 Orden = 0
                 If Reintentos > 3 Then
-                    ApuntesFinal = Nothing
                     Throw
                 End If
                 Continue Do

@@ -131,7 +131,6 @@ Public Class ucAsignarUsuarioVBaFR : Inherits tsUserControl
             Catch ex As Exception
                 errores += 1
                 If errores > 3 Then
-                    ocupado = Nothing
                     Throw
                 End If
             End Try

@@ -120,7 +120,6 @@ Public Class ucAvisos
             Catch ex As Exception
                 intentos += 1
                 If intentos > 3 Then
-                    vAvisos = Nothing
                     Throw
                 End If
             End Try

@@ -130,7 +130,6 @@ Public Class ucClavesCaja
             Catch ex As Exception
                 contador += 1
                 If contador > 3 Then
-                    pRegistros = Nothing
                     Throw
                 End If
             End Try

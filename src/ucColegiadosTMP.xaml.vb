@@ -79,7 +79,6 @@ Public Class ucColegiadosTMP
             Catch ex As Exception
                 intentos += 1
                 If intentos > 3 Then
-                    ListaDocumentos = Nothing
                     Throw
                 End If
             End Try

@@ -209,7 +209,6 @@ Public Class ucFacturasEmitidas
                 'probando error de entity framework "Spatial types are not supported in LINQ to Entities"
                 cReintentos += 1
                 If cReintentos > 3 Then
-                    consulta = Nothing
                     Throw
                 Else
                     Continue While

@@ -150,7 +150,6 @@ Public Class ucFacturasRecibidas
             Catch ex As Exception
                 Reintentos += 1
                 If Reintentos > 3 Then
-                    queTot = Nothing
                     Throw
                 End If
             End Try

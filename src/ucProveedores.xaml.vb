@@ -104,7 +104,6 @@ Public Class ucProveedores
             Catch ex As Exception
                 Intentos += 1
                 If Intentos > 3 Then
-                    _ApuntesIVA = Nothing
                     Throw
                 End If
 

@@ -153,7 +153,6 @@ Reintento:
         Catch ex As Exception
             Intentos += 1
             If Intentos > 3 Then
-                Sale = Nothing
                 Throw
             Else
                 GoTo Reintento

@@ -150,7 +150,6 @@ Public Class ucVBaFR
             Catch ex As Exception
                 Intentos += 1
                 If Intentos > 3 Then
-                    fri = Nothing
                     Throw
                 End If
                 Continue Do
