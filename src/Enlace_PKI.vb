@@ -42,7 +42,9 @@ Public Class Enlace_PKI
           If CertUsu.NotAfter < Now Then Throw New Exception("El certificado está caducado")
           If Not CertUsu.Subject.Contains("CN=" & ra.DocumentoIdentidad) AndAlso Not ra.DocumentoIdentidad = "Q4175003E" Then Throw New Exception("El certificado no pertenece a la persona actual")
 
-          Dim cp = PKICOAS.PKI_SOLDEREL.CalcularHashSHA256(Text.Encoding.UTF8.GetBytes(CertUsu.NotAfter.ToLongDateString & CertUsu.Thumbprint & "-JALBEREN"))
+          Dim Aleatorio(31) As Byte
+          Using rng As New Security.Cryptography.RNGCryptoServiceProvider : rng.GetBytes(Aleatorio) : End Using
+          Dim cp = PKICOAS.PKI_SOLDEREL.CalcularHashSHA256(Aleatorio)
           Dim CerBin = CertUsu.Export(X509ContentType.Pfx, cp)
 
           Dim Autenticador = WCFInterno.ObtieneAutenticador(wci, 3)

@@ -53,9 +53,9 @@ Partial Public Class ucBalanceExplotacion
         Dim qEjerciciosAbiertos = qEjercicios.Where(Function(x) Not x.FechaCierre.HasValue)
 
         ' The range runs from the earliest start to the latest end of the open fiscal years. With
-        ' no open year, First throws.
-        deFechaInicio.EditValue = qEjerciciosAbiertos.OrderBy(Function(x) x.FechaInicio).First.FechaInicio
-        deFechaFin.EditValue = qEjerciciosAbiertos.OrderByDescending(Function(x) x.FechaFin).First.FechaFin
+        ' no open year both dates stay empty.
+        deFechaInicio.EditValue = qEjerciciosAbiertos.OrderBy(Function(x) x.FechaInicio).FirstOrDefault?.FechaInicio
+        deFechaFin.EditValue = qEjerciciosAbiertos.OrderByDescending(Function(x) x.FechaFin).FirstOrDefault?.FechaFin
 
 
     End Sub

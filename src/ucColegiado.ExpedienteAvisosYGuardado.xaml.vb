@@ -236,8 +236,7 @@ Partial Public Class ucColegiado
 
             Dim der As bd.expedientescolegiados
             der = gcExpediente.CurrentItem
-            ' With no type set, the subtype picker ignores this row.
-            der.idTipo = Nothing
+            der.idSubtipo = Nothing
             gcExpediente.RefreshRow(tvExpediente.FocusedRowHandle)
 
         Catch ex As Exception

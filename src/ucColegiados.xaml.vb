@@ -278,9 +278,8 @@ Public Class ucColegiados
                         ' 54 × 365 = 19710 days. One 1500-day gap leaves 18210, and 18210 / 365 ≈
                         ' 49.9 becomes 50.
                         Dim años As Integer = ddAux / 365
-                        ' Only members whose rounded total is exactly 50 are listed. Higher totals
-                        ' are left out.
-                        If años = 50 Then
+                        ' Members whose rounded total is 50 or more are listed.
+                        If años >= 50 Then
 
                             regsAux.Add(Regcol)
                         End If

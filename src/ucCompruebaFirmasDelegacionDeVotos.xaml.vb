@@ -470,8 +470,6 @@ Public Class ucCompruebaFirmasDelegacionDeVotos
             'Preparamos las claves y certificados de confianza
             Dim signUtil = New TSpdf.signatures.SignatureUtil(pdfd)
             Dim names As IList(Of String) = signUtil.GetSignatureNames()
-            Dim ahora As DateTime = bbdd.AhoraSqlServer(bd)
-            If ahora > #02/19/2022# Then Throw New Exception("No se tiene acceso a servidores ocsp")
             Dim cadenaCertificacion As New List(Of Byte())
             Dim Cert = (From x In bd.CertificadosPublicos Where x.Tipo = "OTROS" Select x.Codigo, x.ContenedorClaves).ToList
             For Each c In Cert

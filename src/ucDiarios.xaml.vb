@@ -79,12 +79,12 @@ Public Class ucDiarios
     ''' <remarks></remarks>
     Public Overrides Sub Cargado()
         ' The default range runs from the earliest start to the latest end among the fiscal years
-        ' with no closing date. First throws when no year is open.
+        ' with no closing date. With no open year both dates stay empty.
         Dim ListadoEjercicios As List(Of bdCOASVD.ejercicioscontables) = (From x As bdCOASVD.ejercicioscontables In bd.ejercicioscontables Order By x.FechaInicio Descending Select x).ToList
         Dim EjeActual = From x In ListadoEjercicios Where Not x.FechaCierre.HasValue
 
-        deFechaInicio.EditValue = (From x In EjeActual Order By x.FechaInicio Select x).First.FechaInicio
-        deFechaFin.EditValue = (From x In EjeActual Order By x.FechaFin Descending Select x).First.FechaFin
+        deFechaInicio.EditValue = (From x In EjeActual Order By x.FechaInicio Select x).FirstOrDefault?.FechaInicio
+        deFechaFin.EditValue = (From x In EjeActual Order By x.FechaFin Descending Select x).FirstOrDefault?.FechaFin
     End Sub
 
     ''' <summary>

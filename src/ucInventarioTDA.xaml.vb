@@ -140,8 +140,9 @@ Public Class ucInventarioTDA
             Dim Acciones As New List(Of tsWPF.Accion)
             Dim pm = permisos.ObtienePermisos(bd, "AP.ADMINISTRATIVOS", Utilidades.idUsuario)
             ' The id 1 must match the Case in ApLineas_EjecutarAccion, which starts the import.
-            ' Without the Consultar permission no import action is offered.
-            If pm.Consultar Then Acciones.Add(New tsWPF.Accion With {.idAccion = 1, .Descripcion = "IMPORTAR INVENTARIO ARCHIVO"})
+            ' The import deletes and rewrites every row, so it is offered only with the Modificar
+            ' permission.
+            If pm.Modificar Then Acciones.Add(New tsWPF.Accion With {.idAccion = 1, .Descripcion = "IMPORTAR INVENTARIO ARCHIVO"})
             ContenedorAplicacion.cbAcciones.ItemsSource = Acciones
             If Acciones.Count > 0 Then ContenedorAplicacion.beAcciones.EditValue = Acciones.First.idAccion
         End If

@@ -109,12 +109,8 @@ Public Class ucLiquidaciones
     End Function
 
     Private Sub ucLiquidaciones_BotonNuevoPulsado() Handles Me.BotonNuevoPulsado
-        Dim idRegistro As Integer
-        ' A row must be selected. With none, CurrentItem is Nothing and reading idLiquidacion
-        ' throws.
-        idRegistro = CType(gc.CurrentItem, liquidaciones).idLiquidacion
-
-        AbrirApEnPestaña(New ucLiquidacion(idRegistro), OtrosParametros)
+        ' Nothing as the id opens a blank settlement.
+        AbrirApEnPestaña(New ucLiquidacion(Nothing), OtrosParametros)
 
     End Sub
 

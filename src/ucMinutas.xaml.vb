@@ -94,10 +94,8 @@ Public Class ucMinutas
     End Function
 
     Private Sub ucMinutas_BotonNuevoPulsado() Handles MyBase.BotonNuevoPulsado
-        ' Needs a selected row of type minutas; the chosen statement opens in its own tab.
-        Dim m As minutas = CType(gc.CurrentItem, minutas)
-        Dim idMinuta As Integer = m.idMinuta
-        FuncionesDinamicas.AbrirApEnPestaña(New ucMinuta(idMinuta), OtrosParametros)
+        ' Nothing as the id opens a blank statement in its own tab.
+        FuncionesDinamicas.AbrirApEnPestaña(New ucMinuta(Nothing), OtrosParametros)
     End Sub
 
     Public Overrides Function EstableceDCPrincipal(Optional Background As Boolean = False, Optional FuerzaNuevo As Boolean = False, Optional Refrescar As Boolean = False) As EstadosAplicacion

@@ -60,7 +60,6 @@ Public Class ucModificacionOC
                 ' Defaults pick the lowest id. First throws if the table has no rows.
                 ra.idTipoModificacion = (From x In bd.tiposmodificaciones Order By x.idTipo).First.idTipo
                 ra.idTipoRecurso = (From x In bd.tiposrecursos Order By x.idTipoRecurso).First.idTipoRecurso
-                _idPublicacion = Nothing
 
                 ra.Organismo = ""
                 ra.Fuente = ""
@@ -191,7 +190,7 @@ Public Class ucModificacionOC
                     End With
                 End If
 
-                If _fichero.Fichero.Count = 0 Then
+                If _fichero IsNot Nothing AndAlso _fichero.Fichero.Count = 0 Then
                     mensajes.Add("Almacenar-FaltaAdjuntarHTML", "Es necesario adjuntar el código html.")
                 End If
             End If
@@ -212,8 +211,7 @@ Public Class ucModificacionOC
     ''' <summary>
     ''' Blocks until the WebView2 script result is ready while still pumping the UI dispatcher
     ''' through a nested frame. The task completes on the UI thread, so waiting on Result directly
-    ''' would never return. On a faulted task this returns the exception message instead of the
-    ''' script result.
+    ''' would never return. A faulted task's error is thrown to the caller.
     ''' </summary>
     Private Function CustomWait(task As System.Threading.Tasks.Task(Of String)) As String
         Try
@@ -236,8 +234,9 @@ Public Class ucModificacionOC
             CurrentFrame.Continue = True
             Dispatcher.PushFrame(CurrentFrame)
             WaitedTimer.Enabled = False
+            If task.IsFaulted Then Throw task.Exception.InnerException
             Return taskadded
-        Catch ex As Exception
+        Catch ex As Exception When Not task.IsFaulted
             Comun.ErrorNoControladoAp(Me, ex)
             DXMessageBox.Show(ex.Message, "Error")
 

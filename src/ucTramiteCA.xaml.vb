@@ -669,7 +669,7 @@ Public Class ucTramiteCA
                     End If
                 Else
                     If Original Then
-                        rutaper = "REGISTRO/ENTRADA/" & re1.NumeroRegistro.Split("-")(0) & "/" & re1.idRegistroEntrada.ToString & "/" & IO.Path.GetFileNameWithoutExtension(arch.NombreArchivo) & final & IO.Path.GetExtension(arch.NombreArchivo)
+                        rutaper = "REGISTRO/ENTRADA/" & re1.idRegistroEntrada.ToString & "/" & IO.Path.GetFileNameWithoutExtension(arch.NombreArchivo) & final & IO.Path.GetExtension(arch.NombreArchivo)
                     Else
                         ' A stamped copy only exists once the record is numbered.
                         Throw New PKICOAS.TSException("Registro no numerado", "REGISTRO_ENTRADA.NO_NUMERADO", Nothing)

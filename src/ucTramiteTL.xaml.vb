@@ -601,7 +601,7 @@ Public Class ucTramiteTL
                     End If
                 Else
                     If Original Then
-                        rutaOrigen = "REGISTRO/ENTRADA/" & re.NumeroRegistro.Split("-"c)(0) & "/" &
+                        rutaOrigen = "REGISTRO/ENTRADA/" &
                         re.idRegistroEntrada.ToString & "/" & IO.Path.GetFileNameWithoutExtension(archivo.NombreArchivo) & sregistrado & IO.Path.GetExtension(archivo.NombreArchivo)
                     Else
                         ' An unnumbered entry has no stamped copy, so this is reported as a
