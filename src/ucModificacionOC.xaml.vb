@@ -108,7 +108,7 @@ Public Class ucModificacionOC
             If Estado = tsWPF.Comun.EstadosAplicacion.Nuevo Then
                 Return "modificaciones.Nuevo"
             Else
-                Return "modificaciones." & CType(Me.DataContext, modificaciones).idPublicacion.ToString
+                Return "modificaciones." & CType(Me.DataContext, modificaciones).idModificacion.ToString
             End If
         End Get
     End Property
